@@ -1,0 +1,18 @@
+''' <summary>Helpers shared by the program's forms and controls.</summary>
+Public Module CommonControls
+
+    ''' <summary>Gives a form the program's standard font.</summary>
+    Public Sub SetFonts(Frm As Form)
+        Frm.Font = DevExpress.Utils.AppearanceObject.DefaultFont
+    End Sub
+
+    ''' <summary>Disposes a control's children and then the control.</summary>
+    Public Sub DisposeControls(Ctl As Control)
+        If Ctl Is Nothing OrElse Ctl.IsDisposed Then Exit Sub
+        For Each Child As Control In Ctl.Controls.Cast(Of Control).ToList
+            DisposeControls(Child)
+        Next
+        Ctl.Dispose()
+    End Sub
+
+End Module
