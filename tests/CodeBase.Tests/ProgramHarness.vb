@@ -1,0 +1,48 @@
+''' <summary>
+''' Runs the program's own start (Start_Form) inside a program process (see ProgramProcess), and
+''' answers the windows it opens on the way: the startup dialog with a chosen button, and any
+''' message box, which is closed and its text recorded.
+''' </summary>
+Public Class ProgramHarness
+    Implements IDisposable
+
+    Public ReadOnly Messages As New List(Of String)
+    Public StartupDialogAnswer As Func(Of StartupControl_Form, Button)
+    Public StartupDialogSeen As Boolean
+    Friend Splash As Start_Form
+    Private WithEvents Answerer As New Timer With {.Interval = 100}
+
+    Public Sub New()
+        StartupDialogAnswer = Function(Dlg) Dlg.BTN_Workspace
+    End Sub
+
+    ''' <summary>Shows the splash as the program does; its Load runs the whole start.</summary>
+    Public Sub Start()
+        Answerer.Start()
+        Splash = New Start_Form
+        Splash.Show()
+        Application.DoEvents()
+        Answerer.Stop()
+    End Sub
+
+    Private Sub Answerer_Tick(sender As Object, e As EventArgs) Handles Answerer.Tick
+        For Each Frm As Form In Application.OpenForms.Cast(Of Form).ToList
+            If TypeOf Frm Is StartupControl_Form AndAlso Frm.Visible Then
+                StartupDialogSeen = True
+                StartupDialogAnswer(CType(Frm, StartupControl_Form)).PerformClick()
+            ElseIf Frm.GetType.Name = "MessageBoxForm" Then
+                ' Mono's message box keeps its text in a field of its own.
+                Dim TextField = Frm.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                Messages.Add(If(TextField?.GetValue(Frm), Frm.Text).ToString)
+                Frm.Close()
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Closes the main window, as the user ends the program.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Answerer.Dispose()
+        If FORMMDI IsNot Nothing AndAlso Not FORMMDI.IsDisposed Then FORMMDI.Close()
+        Application.DoEvents()
+    End Sub
+End Class
