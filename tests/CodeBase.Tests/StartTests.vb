@@ -55,4 +55,37 @@ Public Class StartTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnOlderVersionsINIIsCarriedOverWithItsChanges()
+        Dim UserFolder = ProgramProcess.NewUserFolder()
+        Dim OldFolder = Path.Combine(UserFolder, ".config", "Mimerix", "Impulse", "8")
+        Directory.CreateDirectory(OldFolder)
+        File.WriteAllLines(Path.Combine(OldFolder, "Impulse8.ini"), {
+            "RENVEVIA IMPULSE 8 INI FILE", "[GENERAL PREFERENCES]", "ShowStartUpWindow= 0", "Elevation Specified= 1",
+            "", "[Additional Loss Defaults]", "Loss= 3", "", "[WORKSPACE PREFERENCES]", "ShowNameNumber= 3"})
+        ProgramProcess.Run(GetType(StartTests), NameOf(StartAfterAnOlderVersion), UserFolder:=UserFolder)
+    End Sub
+
+    Public Shared Sub StartAfterAnOlderVersion()
+        Using Program As New ProgramHarness
+            Program.Start()
+
+            Dim INI = File.ReadAllLines(INI_FileName)
+            Assert.Equal("RENVEVIA IMPULSE 9 INI FILE", INI(0))
+            Assert.Contains("Elevation Specified= 2", INI)
+            Assert.DoesNotContain("[Additional Loss Defaults]", INI)
+            Assert.DoesNotContain("Loss= 3", INI)
+            Assert.False(Program.StartupDialogSeen)
+            ' ShowNameNumber 3 shows both the number and the name: entries 2 and 1, then 5 (pipes) or 3.
+            Assert.Equal({2, 1, 5}, WorkspaceLabelsPref.PipeParameters(OutputParamGroupEnum.paramGroupPipeSpecial).Select(Function(t) t.Item1))
+            Assert.Equal({2, 1, 3}, WorkspaceLabelsPref.JctParameters(OutputParamGroupEnum.paramGroupJctSpecial).Select(Function(t) t.Item1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheDataFileChecksumIsTheStandardCRC32()
+        Dim Bytes = Text.Encoding.ASCII.GetBytes("123456789")
+        Assert.Equal(&HCBF43926, New Checksum_Cls().CRC32(Bytes, Bytes.Length, 0))
+    End Sub
+
 End Class
