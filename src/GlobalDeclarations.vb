@@ -104,7 +104,6 @@ Public Module GlobalDeclarations
     Public Const AppName As String = "Impulse"
     Public Const RENVEVIAAppName As String = "RENVEVIA Impulse"
     Public RENVEVIAAppNameVer As String = RENVEVIAAppName
-    Public AFTAppName As String = RENVEVIAAppName
 
     ' Features and licence state
     Public LimitRuns As Integer
