@@ -50,12 +50,17 @@ Public Module FluidProperties_Mod
         End If
         Dim P = If(In1 = stmcalcPropEnum.stmcalcPressure, Value1, Value2)
         Dim T = If(In1 = stmcalcPropEnum.stmcalcTemperature, Value1, Value2)
-        Region = If(P >= LiquidCorrelations.GetValue(LiquidKind.VaporPressure, T), 0, 1)
+        Region = LiquidRegion(P, T)
         Select Case Out
             Case stmcalcPropEnum.stmcalcDensity : Return LiquidCorrelations.GetValue(LiquidKind.Density, T)
             Case stmcalcPropEnum.stmcalcViscosity : Return LiquidCorrelations.GetValue(LiquidKind.Viscosity, T)
             Case Else : Return LiquidCorrelations.GetValue(LiquidKind.BulkModulus, T)
         End Select
+    End Function
+
+    ''' <summary>0 when the fluid is liquid at P (psia) and T (deg. R), 1 when P is below its vapour pressure.</summary>
+    Friend Function LiquidRegion(P As Double, T As Double) As Integer
+        Return If(P >= LiquidCorrelations.GetValue(LiquidKind.VaporPressure, T), 0, 1)
     End Function
 
     ''' <summary>The project fluid carries no solids unless the slurry module is on.</summary>
@@ -82,7 +87,7 @@ Public Module Chempak
     Public Function RENVEVIAGetChempakPropertyPT(Prop As Integer, P As Double, T As Double, X As Double, ByRef ErrorFlag As Integer, ByRef Region As Integer, ShowErrors As Boolean, Phase As Integer) As Double
         ErrorFlag = If(LiquidCorrelations.Knows(ChempakFluidName), 0, 1)
         If ErrorFlag <> 0 Then Return 0
-        Region = If(P >= LiquidCorrelations.GetValue(LiquidKind.VaporPressure, T), 0, 1)
+        Region = LiquidRegion(P, T)
         Select Case Prop
             Case 2 : Return LiquidCorrelations.GetValue(LiquidKind.Density, T)
             Case 6 : Return LiquidCorrelations.GetValue(LiquidKind.Viscosity, T)
