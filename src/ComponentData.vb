@@ -2,7 +2,7 @@
 ''' The project's data objects and the user's preferences: system (fluid) data, preferred units,
 ''' workspace and general preferences, and the solution utilities.
 ''' </summary>
-Public Module ComponentData
+Partial Public Module ComponentData
 
     ''' <summary>Preferences kept in the INI's [GENERAL PREFERENCES] section.</summary>
     Public Class GeneralPrefType
@@ -43,6 +43,26 @@ Public Module ComponentData
         Public ParametricStudyManager As Parametric.Manager
     End Class
 
+    ''' <summary>The transient run's settings.</summary>
+    Partial Public Structure TransientControlStyle
+        Public StartTimeSeconds As Single
+        Public StopTimeSeconds As Single
+    End Structure
+
+    ''' <summary>The pipe sectioning's settings and result.</summary>
+    Partial Public Structure SectioningProperties
+        ''' <summary>The solver's time step, in seconds.</summary>
+        Public TimeStep As Single
+    End Structure
+
+    ''' <summary>The pulsation frequency analysis settings.</summary>
+    Partial Public Structure PFAParamsStruct
+        Public PFAPulseLocationJctIndex As Integer
+    End Structure
+
+    Public TransientControl As TransientControlStyle
+    Public SectioningData As SectioningProperties
+    Public PFAParameters As PFAParamsStruct
     Public GeneralPref As New GeneralPrefType
     Public SystemData As SystemDataType
     Public ParameterData As ParameterDataType

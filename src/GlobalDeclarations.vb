@@ -2,7 +2,7 @@
 ''' Program-wide state: debug flags, edition and licence state, the model's object arrays, the
 ''' main forms and the file names set up at start.
 ''' </summary>
-Public Module GlobalDeclarations
+Partial Public Module GlobalDeclarations
 
     Public Enum gendebugEnum
         gendebugNone = 0
@@ -134,6 +134,7 @@ Public Module GlobalDeclarations
     Public GeneralPipeDataObj As Pipe_Cls
     Public PipeObj() As Pipe_Cls
     Public JctObj() As JunctionCommon
+    Public MaxPipeIndex As Integer, MaxJctIndex As Integer
     Public LanguageObj As Language
     Public TransOutFile As TransientOutputFile
     Public RENVEVIAHelp As RENVEVIAHelpClass

@@ -6,11 +6,12 @@ Imports System.IO
 ''' </summary>
 Public Module INI_Mod
 
-    ''' <summary>Reads the keys of one INI section; an empty dictionary when it is missing.</summary>
-    Public Function ReadINISection(Heading As String) As Dictionary(Of String, String)
+    ''' <summary>Reads the keys of one section of the INI (or of FileName); an empty dictionary when it is missing.</summary>
+    Public Function ReadINISection(Heading As String, Optional FileName As String = Nothing) As Dictionary(Of String, String)
         Dim Values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        If Not FileExists(INI_FileName) Then Return Values
-        For Each Line In File.ReadAllLines(INI_FileName).SkipWhile(Function(l) String.Compare(l.Trim, Heading, True) <> 0).Skip(1).TakeWhile(Function(l) Not l.Trim.StartsWith("["))
+        If FileName Is Nothing Then FileName = INI_FileName
+        If Not FileExists(FileName) Then Return Values
+        For Each Line In File.ReadAllLines(FileName).SkipWhile(Function(l) String.Compare(l.Trim, Heading, True) <> 0).Skip(1).TakeWhile(Function(l) Not l.Trim.StartsWith("["))
             Dim Pos = Line.IndexOf("="c)
             If Pos > 0 Then Values(Line.Substring(0, Pos).Trim) = Line.Substring(Pos + 1).Trim
         Next

@@ -1,11 +1,14 @@
 ''' <summary>A junction of the model: its number, name and the data common to every junction type.</summary>
-Public Class JunctionCommon
+Partial Public Class JunctionCommon
 
     Public ThisIsATempObj As Boolean
     Public InitialPressure As Double
     Public InitialTemperature As Double
     Public InitialCost As Double
     Public HasAllJctTypes As Boolean
+    Public Number As Integer
+    Public Name As String = ""
+    Public JctType As Integer
 
     ''' <summary>Marks this object as the template that carries the data of every junction type.</summary>
     Public Sub SetObjWithAllJctTypes()

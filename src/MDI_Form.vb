@@ -68,7 +68,7 @@ Public Class MDI_Form
         ' Analysis Setup and Run come with their own work; until then they stay off.
         tb_Analysis_Setup.Enabled = False
         tb_Analysis_Run.Enabled = False
-        tb_File_Open.Enabled = False
+        AddHandler tb_File_Open.Click, Sub() ChooseAndOpenProject()
         AddHandler tb_File_Exit.Click, Sub() Close()
         AddHandler tb_Help_About.Click, Sub() ShowMessage($"{RENVEVIAAppName} {GetAppVersionString(AppVersionInfoEnum.versioninfoRelease8)}{vbCrLf}{GetCopyrightInfo(True)}", MessageBoxButtons.OK, MessageBoxIcon.Information, Me)
     End Sub
@@ -76,6 +76,21 @@ Public Class MDI_Form
     ''' <summary>Creates the workspace window inside the main window.</summary>
     Public Sub Initiialize()
         FORMWorkspace = New Workspace_Form With {.MdiParent = Me}
+    End Sub
+
+    ''' <summary>File > Open: the user chooses a project file, which opens as at start.</summary>
+    Private Sub ChooseAndOpenProject()
+        Using Dialog As New OpenFileDialog With {.Filter = "Projects (*.imp)|*.imp|All files (*.*)|*.*", .InitialDirectory = Environment.CurrentDirectory}
+            If Dialog.ShowDialog(Me) = DialogResult.OK Then OpenProject(Dialog.FileName)
+        End Using
+    End Sub
+
+    ''' <summary>Opens a project file through OldProject, with the project's folder as the current directory.</summary>
+    Public Sub OpenProject(FileName As String)
+        ProjectPathName = FileName
+        Environment.CurrentDirectory = GetFolderPathOnly(FileName)
+        OldProject()
+        PrimaryWindowTools.ChangeMenus(1)
     End Sub
 
     ''' <summary>Lets the user work in the window (True) or holds it while the program is busy.</summary>

@@ -15,6 +15,14 @@ Public Class Workspace_Form
         Text = $"Workspace - {ProjectName}"
         LST_Model.Items.Clear()
         LST_Model.Items.Add($"Project: {ProjectName}")
+        For i = 1 To MaxPipeIndex
+            With PipeObj(i)
+                LST_Model.Items.Add($"Pipe {.Number} {.Name}: junction {JctObj(.UpstreamJctIndex).Number} to {JctObj(.DownstreamJctIndex).Number}")
+            End With
+        Next
+        For i = 1 To MaxJctIndex
+            LST_Model.Items.Add($"Junction {JctObj(i).Number} {JctObj(i).Name} ({JctObj(i).JctType})")
+        Next
     End Sub
 
     ' The workspace stays while the program runs; closing it only hides it.
