@@ -24,7 +24,7 @@ Public Class Fluid
     ' Correlations of the fluids the program knows by name, in deg. F, lbm/ft3, lbm/sec-ft and psia,
     ' fitted over 40 to 200 deg. F.
     Private Shared ReadOnly Library As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
-        {"Water", "Water|deg. F|lbm/ft3|lbm/sec-ft|psia|psia|62.6 -0.00085 -0.0000465|0.00146 -0.0000123 0.0000000291|0.0848 0.00058 -0.0000121 0.000000139|290000 1200 -6.5"}}
+        {"Water", "Water|deg. F|lbm/ft3|lbm/sec-ft|psia|psia|62.3227 0.00736049 -0.000118746 0.000000116195|0.00194117 -0.0000314616 0.000000247003 -0.000000000954256 0.0000000000014408|0.395869 -0.0185932 0.000395073 -0.00000294989 0.0000000141506|257703 1269.89 -5.23747"}}
 
     Private Shared Function Evaluate(Coefs As Double(), T As Double) As Double
         Dim Result = 0.0

@@ -115,7 +115,14 @@ Public Module Project_Mod
         Else
             NewValue = SetItem(Current, MemberType, Rest, Value)
         End If
-        If TypeOf Member Is FieldInfo Then CType(Member, FieldInfo).SetValue(Target, NewValue) Else CType(Member, PropertyInfo).SetValue(Target, NewValue)
+        If TypeOf Target Is ValueType Then
+            ' Passed as a ValueType, the structure's box is the one set, not a copy of it.
+            CType(Member, FieldInfo).SetValue(DirectCast(Target, ValueType), NewValue)
+        ElseIf TypeOf Member Is FieldInfo Then
+            CType(Member, FieldInfo).SetValue(Target, NewValue)
+        Else
+            CType(Member, PropertyInfo).SetValue(Target, NewValue)
+        End If
         Return Target
     End Function
 

@@ -715,7 +715,7 @@ Friend Class Start_Form
                                         Case 2, 3
                                             ComponentData.SystemData.Pressure = .FastTrackOptions.FluidPressure
                                             ComponentData.SystemData.PressureUnits = .FastTrackOptions.FluidPressureUnits
-                                            If RecentFluidList(FluidIndex).FluidIR < 600 And RecentFluidList(FluidIndex).FluidIR > 755 Then
+                                            If RecentFluidList(FluidIndex).FluidIR < 600 Or RecentFluidList(FluidIndex).FluidIR > 755 Then
                                                 SkipPressure = False
                                             Else
                                                 SkipPressure = True

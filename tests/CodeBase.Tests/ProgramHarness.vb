@@ -8,6 +8,8 @@ Public Class ProgramHarness
 
     Public ReadOnly Messages As New List(Of String)
     Public StartupDialogAnswer As Func(Of StartupControl_Form, Button)
+    ''' <summary>The examples folder of the source tree.</summary>
+    Public Shared ReadOnly Examples As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "..", "examples"))
     Public StartupDialogSeen As Boolean
     Friend Splash As Start_Form
     Private WithEvents Answerer As New Timer With {.Interval = 100}
@@ -22,14 +24,14 @@ Public Class ProgramHarness
         Splash = New Start_Form
         Splash.Show()
         Application.DoEvents()
-        Answerer.Stop()
     End Sub
 
     Private Sub Answerer_Tick(sender As Object, e As EventArgs) Handles Answerer.Tick
         For Each Frm As Form In Application.OpenForms.Cast(Of Form).ToList
             If TypeOf Frm Is StartupControl_Form AndAlso Frm.Visible Then
                 StartupDialogSeen = True
-                StartupDialogAnswer(CType(Frm, StartupControl_Form)).PerformClick()
+                ' An answer of Nothing has set the dialog's result itself.
+                StartupDialogAnswer(CType(Frm, StartupControl_Form))?.PerformClick()
             ElseIf Frm.GetType.Name = "MessageBoxForm" Then
                 ' Mono's message box keeps its text in a field of its own.
                 Dim TextField = Frm.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
