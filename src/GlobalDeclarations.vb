@@ -136,7 +136,7 @@ Partial Public Module GlobalDeclarations
     Public JctObj() As JunctionCommon
     Public MaxPipeIndex As Integer, MaxJctIndex As Integer
     Public LanguageObj As Language
-    Public TransOutFile As TransientOutputFile
+    Public TransOutFile As New TransientOutputFile
     Public RENVEVIAHelp As RENVEVIAHelpClass
     Public ObjectBackup As BackupObjMgr
     Public DesignNotebookObj As DesignNotebook
