@@ -1,48 +1,32 @@
 ''' <summary>
 ''' The pipe values the transient output file and the checkpoint read: the stagnation pressure and
 ''' the flows at each station (0..NSections) at the new time level, and the factor that turns a
-''' stagnation pressure into a static one. The solver calls the station values as indexed
-''' properties (also in their get_X forms); the arrays behind them are sized when the pipe's
-''' transient data is set up.
+''' stagnation pressure into a static one. The station values are arrays, sized when the pipe's
+''' transient data is set up; the solver also reads them through get_X functions (a VB property
+''' would not take those calls: its own accessor already bears the name).
 ''' </summary>
 Partial Public Class Pipe_Cls
     Public NSections As Integer
     ''' <summary>Static pressure = stagnation pressure − AP·Q² (solver units).</summary>
     Public AP As Double
-    Public mvarPStagSecNew() As Double
-    Public mvarFlowUpSecNew() As Double
-    Public mvarFlowDnSecNew() As Double
-
     ''' <summary>Stagnation pressure at a station, new time level (psia).</summary>
-    Public Property PStagSecNew(Index As Integer) As Double
-        Get
-            Return mvarPStagSecNew(Index)
-        End Get
-        Set(value As Double)
-            mvarPStagSecNew(Index) = value
-        End Set
-    End Property
-
+    Public PStagSecNew() As Double
     ''' <summary>Mass flow at the upstream face of a station, new time level (lbm/s).</summary>
-    Public Property FlowUpSecNew(Index As Integer) As Double
-        Get
-            Return mvarFlowUpSecNew(Index)
-        End Get
-        Set(value As Double)
-            mvarFlowUpSecNew(Index) = value
-        End Set
-    End Property
-
+    Public FlowUpSecNew() As Double
     ''' <summary>Mass flow at the downstream face of a station, new time level (lbm/s).</summary>
-    Public Property FlowDnSecNew(Index As Integer) As Double
-        Get
-            Return mvarFlowDnSecNew(Index)
-        End Get
-        Set(value As Double)
-            mvarFlowDnSecNew(Index) = value
-        End Set
-    End Property
+    Public FlowDnSecNew() As Double
 
+    Public Function get_PStagSecNew(Index As Integer) As Double
+        Return PStagSecNew(Index)
+    End Function
+
+    Public Function get_FlowUpSecNew(Index As Integer) As Double
+        Return FlowUpSecNew(Index)
+    End Function
+
+    Public Function get_FlowDnSecNew(Index As Integer) As Double
+        Return FlowDnSecNew(Index)
+    End Function
 End Class
 
 ''' <summary>The junction values the transient output file writes each output step.</summary>

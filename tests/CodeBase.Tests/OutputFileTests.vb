@@ -18,7 +18,7 @@ Public Class OutputFileTests
         ProjectName = "Valve"
         MaxPipeIndex = 1 : MaxJctIndex = 2
         PipeObj = {Nothing, New Pipe_Cls With {.Number = 7, .NSections = 2, .AP = 0.5,
-                   .mvarPStagSecNew = New Double(2) {}, .mvarFlowUpSecNew = New Double(2) {}, .mvarFlowDnSecNew = New Double(2) {}}}
+                   .PStagSecNew = New Double(2) {}, .FlowUpSecNew = New Double(2) {}, .FlowDnSecNew = New Double(2) {}}}
         JctObj = {Nothing, New JunctionCommon With {.Number = 10}, New JunctionCommon With {.Number = 20}}
     End Sub
 
@@ -89,8 +89,8 @@ Public Class OutputFileTests
         Assert.True(CheckpointIsActive)
         GlobalDeclarations.Checkpoint.AnalysisData.CurrentTime = 0.1F
         GlobalDeclarations.Checkpoint.Load()
-        Assert.Equal({110.0, 109, 108}, PipeObj(1).mvarPStagSecNew)
-        Assert.Equal({3.0, 3, 3}, PipeObj(1).mvarFlowUpSecNew)
+        Assert.Equal({110.0, 109, 108}, PipeObj(1).PStagSecNew)
+        Assert.Equal({3.0, 3, 3}, PipeObj(1).FlowUpSecNew)
         Assert.Equal(51.0, JctObj(2).TransientJctPressure)
         Assert.Equal("", PipeObj(1).Name)
 
