@@ -17,7 +17,7 @@ Public Class AS_ArtificialTransientUC
 
         With ArtificialTransientData
 
-            BTN_Defaults.Text = AFTAppName.Replace("AFT", "").Trim() & " &Defaults"
+            BTN_Defaults.Text = RENVEVIAAppName.Replace("RENVEVIA", "").Trim() & " &Defaults"
 
             Loadflag = True
 

@@ -1,5 +1,5 @@
 ''' <summary>Helpers shared by the program's forms and controls.</summary>
-Public Module CommonControls
+Partial Public Module CommonControls
 
     ''' <summary>Gives a form the program's standard font.</summary>
     Public Sub SetFonts(Frm As Form)

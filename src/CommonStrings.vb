@@ -1,7 +1,7 @@
 Imports System.Globalization
 
 ''' <summary>String helpers.</summary>
-Public Module CommonStrings
+Partial Public Module CommonStrings
 
     ''' <summary>Upper-cases with the invariant culture, which keeps the string's length.</summary>
     Public Function ToUpperRENVEVIA(Text As String) As String

@@ -65,9 +65,9 @@ Public Class MDI_Form
         Controls.Add(ScenarioMgrControl1)
         Controls.Add(MainMenu)
         MainMenuStrip = MainMenu
-        ' Analysis Setup and Run come with their own work; until then they stay off.
-        tb_Analysis_Setup.Enabled = False
+        ' Run comes with its own work; until then it stays off.
         tb_Analysis_Run.Enabled = False
+        AddHandler tb_Analysis_Setup.Click, Sub() ShowAnalysisSetup()
         AddHandler tb_File_Open.Click, Sub() ChooseAndOpenProject()
         AddHandler tb_File_Exit.Click, Sub() Close()
         AddHandler tb_Help_About.Click, Sub() ShowMessage($"{RENVEVIAAppName} {GetAppVersionString(AppVersionInfoEnum.versioninfoRelease8)}{vbCrLf}{GetCopyrightInfo(True)}", MessageBoxButtons.OK, MessageBoxIcon.Information, Me)
@@ -91,6 +91,13 @@ Public Class MDI_Form
         Environment.CurrentDirectory = GetFolderPathOnly(FileName)
         OldProject()
         PrimaryWindowTools.ChangeMenus(1)
+    End Sub
+
+    ''' <summary>Analysis > Analysis Setup: the open project's analysis settings, in a dialog.</summary>
+    Public Sub ShowAnalysisSetup()
+        Using Setup As New AnalysisSetup_Form
+            Setup.ShowDialog(Me)
+        End Using
     End Sub
 
     ''' <summary>Lets the user work in the window (True) or holds it while the program is busy.</summary>
