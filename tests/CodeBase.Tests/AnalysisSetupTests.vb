@@ -1,0 +1,206 @@
+''' <summary>The Analysis Setup window and its cavitation and artificial-transient panels.</summary>
+Public Class AnalysisSetupTests
+
+    ' The example project with extra [TRANSIENT CONTROL] lines, written in a fresh folder, quoted for the command line.
+    Private Shared Function ProjectWith(ParamArray TransientLines As String()) As String
+        Dim Folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until Directory.Exists(Path.Combine(Folder.FullName, "examples"))
+            Folder = Folder.Parent
+        Loop
+        Dim Lines = File.ReadAllLines(Path.Combine(Folder.FullName, "examples", "ReservoirPipeValve.imp")).ToList
+        Lines.InsertRange(Lines.IndexOf("[TRANSIENT CONTROL]") + 1, TransientLines)
+        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "Project.imp")
+        File.WriteAllLines(FileName, Lines)
+        Return """" & FileName & """"
+    End Function
+
+    ''' <summary>
+    ''' Opens Analysis Setup from the main window's menu and runs Action on the window while it is
+    ''' shown; Action ends by pressing OK or Cancel.
+    ''' </summary>
+    Private Shared Sub WithSetup(Action As Action(Of AnalysisSetup_Form))
+        Dim Ran = False
+        Dim Failure As Exception = Nothing
+        Using Waiter As New Timer With {.Interval = 50}
+            AddHandler Waiter.Tick, Sub()
+                                        Dim Setup = Application.OpenForms.OfType(Of AnalysisSetup_Form).FirstOrDefault
+                                        If Setup Is Nothing OrElse Not Setup.Visible Then Exit Sub
+                                        Waiter.Stop()
+                                        Ran = True
+                                        Try
+                                            Action(Setup)
+                                        Catch ex As Exception
+                                            Failure = ex
+                                        End Try
+                                        If Setup.Visible Then Setup.Close()
+                                    End Sub
+            Waiter.Start()
+            FORMMDI.tb_Analysis_Setup.PerformClick()
+        End Using
+        If Failure IsNot Nothing Then Throw New Exception(Failure.ToString, Failure)
+        Assert.True(Ran, "Analysis Setup did not open.")
+    End Sub
+
+    ''' <summary>Shows the section whose panel is a T and returns the panel.</summary>
+    Private Shared Function Panel(Of T As UserControl)(Setup As AnalysisSetup_Form) As T
+        Dim Index = Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is T)
+        Setup.LST_Sections.SelectedIndex = Index
+        Application.DoEvents()
+        Assert.True(Setup.Sections(Index).Panel.Visible)
+        Return CType(Setup.Sections(Index).Panel, T)
+    End Function
+
+    Private Shared Function Flagged(Box As Control) As Boolean
+        Dim Icon = UndefinedIcon(Box)
+        Return Icon IsNot Nothing AndAlso Icon.Visible
+    End Function
+
+    <Fact>
+    Public Sub TheArtificialTransientPanelShowsEditsAndHandsOnTheProjectsSettings()
+        ProgramProcess.Run(GetType(AnalysisSetupTests), NameOf(ArtificialTransientPanel), ProjectWith(
+            "StopOnArtificialTransient= 1", "ArtificialTransientCriteria= 2.5", "ArtificialTransientMinFlowCriteria= 3", "ArtificialTransientMinFlowCriteriaUnits= ft3/sec"))
+    End Sub
+
+    Public Shared Sub ArtificialTransientPanel()
+        Using Program As New ProgramHarness
+            Program.Start()
+            ' Bad entries are flagged; Cancel leaves the model as it was.
+            WithSetup(Sub(Setup)
+                          Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
+                          Assert.True(AT.CHK_StopOnArtificalTransient.Checked)
+                          Assert.Equal("2.5", AT.TXT_TransientCriteria.Text)
+                          Assert.Equal("3", AT.TXT_TransientFlowCriteria.Text)
+                          Assert.Equal("ft3/sec", AT.CMB_TransientFlowCriteriaUnits.Text)
+                          Assert.Equal("Impulse &Defaults", AT.BTN_Defaults.Text)
+                          Assert.False(Flagged(AT.TXT_TransientCriteria))
+                          AT.TXT_TransientCriteria.Text = "-1"
+                          Assert.True(Flagged(AT.TXT_TransientCriteria))
+                          AT.TXT_TransientCriteria.Text = ""
+                          Assert.True(Flagged(AT.TXT_TransientCriteria))
+                          AT.TXT_TransientFlowCriteria.Text = "x"
+                          Assert.True(Flagged(AT.TXT_TransientFlowCriteria))
+                          Setup.BTN_Cancel.PerformClick()
+                      End Sub)
+            Assert.Equal(2.5!, ComponentData.TransientControl.ArtificialTransientCriteria)
+            Assert.Equal(ModelSaveFlagEnum.modelIsSaved, ModelSavedFlag)
+
+            ' OK hands the edits to TransientControl, where the solver reads them, and the window shows them again.
+            WithSetup(Sub(Setup)
+                          Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
+                          AT.CHK_StopOnArtificalTransient.Checked = False
+                          AT.TXT_TransientCriteria.Text = "1.5"
+                          AT.TXT_TransientFlowCriteria.Text = "20"
+                          Assert.True(Change_ComboBox_ListIndex(AT.CMB_TransientFlowCriteriaUnits, "gal/min"))
+                          Setup.BTN_OK.PerformClick()
+                      End Sub)
+            With ComponentData.TransientControl
+                Assert.False(.StopOnArtificialTransient)
+                Assert.Equal(1.5!, .ArtificialTransientCriteria)
+                Assert.Equal(20.0!, .ArtificialTransientMinFlowCriteria)
+                Assert.Equal("gal/min", .ArtificialTransientMinFlowCriteriaUnits)
+            End With
+            Assert.Equal(ModelSaveFlagEnum.modelNotSaved, ModelSavedFlag)
+            WithSetup(Sub(Setup)
+                          Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
+                          Assert.False(AT.CHK_StopOnArtificalTransient.Checked)
+                          Assert.Equal("1.5", AT.TXT_TransientCriteria.Text)
+                          Assert.Equal("20", AT.TXT_TransientFlowCriteria.Text)
+                          ' Blank entries reach the model as "undefined" (-1) and "no minimum flow" (units None).
+                          AT.TXT_TransientCriteria.Text = ""
+                          AT.TXT_TransientFlowCriteria.Text = ""
+                          Setup.BTN_OK.PerformClick()
+                      End Sub)
+            Assert.Equal(-1.0!, ComponentData.TransientControl.ArtificialTransientCriteria)
+            Assert.Equal("None", ComponentData.TransientControl.ArtificialTransientMinFlowCriteriaUnits)
+            WithSetup(Sub(Setup)
+                          Assert.Equal(AnalysisSetup.Status.Undefined, Setup.SectionStatus(Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is AS_ArtificialTransientUC)))
+                          Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
+                          Assert.Equal("", AT.TXT_TransientCriteria.Text)
+                          Assert.True(Flagged(AT.TXT_TransientCriteria))
+                          Setup.BTN_Cancel.PerformClick()
+                      End Sub)
+            Assert.Empty(Program.Messages)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheCavitationPanelShowsEditsAndHandsOnTheProjectsCavitationSettings()
+        ProgramProcess.Run(GetType(AnalysisSetupTests), NameOf(CavitationPanel), ProjectWith(
+            "CavitationModel= cavitationModelDGCM", "PSI= 0.8", "VoidFraction= 0.001", "VoidFractionReferencePressure= 2",
+            "VoidFractionReferencePressureUnits= bar", "VoidReferencePressurePSIA= 29.0075", "ArtificialTransientCriteria= 0.5"))
+    End Sub
+
+    Public Shared Sub CavitationPanel()
+        Using Program As New ProgramHarness
+            Program.Start()
+            ' A void fraction out of (0, 1] or a Psi of 0 is flagged; Cancel leaves the model.
+            WithSetup(Sub(Setup)
+                          Dim Cav = Panel(Of AS_CavitationUC)(Setup)
+                          Assert.Equal(AnalysisSetup.Status.Defined, Setup.SectionStatus(Setup.Sections.FindIndex(Function(s) s.Panel Is Cav)))
+                          Assert.True(Cav.OPT_EnableCavitation.Checked)
+                          Assert.Equal(cavitationModelEnum.cavitationModelDGCM, CType(Cav.CMB_CavitationModel.AFTListSelectedValue, cavitationModelEnum))
+                          Assert.Equal("0.8", Cav.TXT_Psi.Text)
+                          Assert.Equal("0.001", Cav.TXT_VoidFraction.Text)
+                          Assert.Equal("2", Cav.TXT_VoidFractionPressure.Text)
+                          Assert.Equal("bar", Cav.CMB_VoidFractionPressureUnits.Text)
+                          Cav.TXT_VoidFraction.Text = "1.5"
+                          Assert.True(Flagged(Cav.TXT_VoidFraction))
+                          Cav.TXT_VoidFraction.Text = "0"
+                          Assert.True(Flagged(Cav.TXT_VoidFraction))
+                          Cav.TXT_Psi.Text = "0"
+                          Assert.True(Flagged(Cav.TXT_Psi))
+                          Cav.TXT_VoidFraction.Text = "0.5"
+                          Assert.False(Flagged(Cav.TXT_VoidFraction))
+                          Setup.BTN_Cancel.PerformClick()
+                      End Sub)
+            Assert.Equal(0.001!, ComponentData.TransientControl.VoidFraction)
+            Assert.Equal(0.8!, ComponentData.TransientControl.PSI)
+
+            ' OK: the values reach TransientControl and show when the window opens again.
+            WithSetup(Sub(Setup)
+                          Dim Cav = Panel(Of AS_CavitationUC)(Setup)
+                          Cav.TXT_VoidFraction.Text = "0.01"
+                          Cav.TXT_VoidFractionPressure.Text = "1"
+                          Assert.True(Change_ComboBox_ListIndex(Cav.CMB_VoidFractionPressureUnits, "atm"))
+                          Setup.BTN_OK.PerformClick()
+                      End Sub)
+            With ComponentData.TransientControl
+                Assert.Equal(cavitationModelEnum.cavitationModelDGCM, .CavitationModel)
+                Assert.Equal(0.8!, .PSI)
+                Assert.Equal(0.01!, .VoidFraction)
+                Assert.Equal("atm", .VoidFractionReferencePressureUnits)
+                Assert.Equal(14.696, .VoidReferencePressurePSIA, 3)
+                ' The artificial-transient settings stay as they were.
+                Assert.Equal(0.5!, .ArtificialTransientCriteria)
+            End With
+
+            ' Filling/draining with air: the gas and its process are recognised again after OK.
+            WithSetup(Sub(Setup)
+                          Dim Cav = Panel(Of AS_CavitationUC)(Setup)
+                          Assert.Equal("0.01", Cav.TXT_VoidFraction.Text)
+                          Assert.Equal("atm", Cav.CMB_VoidFractionPressureUnits.Text)
+                          Cav.OPT_EnableFillingDraining.Checked = True
+                          Assert.True(Cav.OPT_FillingDraining_Air.Checked)
+                          ' The process is the user's choice; Isentropic takes the gas's expansion factor as the index.
+                          Assert.True(Change_ComboBox_ListIndex(Cav.CMB_FillingDraining_CompressionProcess, "Isentropic"))
+                          Assert.Equal("1.4", Cav.TXT_FillingDraining_PolytropicConstant.Text)
+                          Cav.TXT_MaxNumberOfBlocks.Text = "12"
+                          Setup.BTN_OK.PerformClick()
+                      End Sub)
+            Assert.Equal(cavitationModelEnum.cavitationModelFillingDraining, ComponentData.TransientControl.CavitationModel)
+            Assert.Equal(12, ComponentData.TransientControl.FillingATRMaxNumberBlocks)
+            WithSetup(Sub(Setup)
+                          Dim Cav = Panel(Of AS_CavitationUC)(Setup)
+                          Assert.True(Cav.OPT_FillingDraining_Air.Checked)
+                          Assert.Equal("1.4", Cav.TXT_FillingDraining_PolytropicConstant.Text)
+                          Assert.Equal("Isentropic", Cav.CMB_FillingDraining_CompressionProcess.Text)
+                          Cav.OPT_FillingDraining_Other.Checked = True
+                          Cav.TXT_FillingDraining_MolecularWeight.Text = "-4"
+                          Assert.True(Flagged(Cav.TXT_FillingDraining_MolecularWeight))
+                          Setup.BTN_Cancel.PerformClick()
+                      End Sub)
+            Assert.Empty(Program.Messages)
+        End Using
+    End Sub
+
+End Class
