@@ -203,4 +203,94 @@ Public Class AnalysisSetupTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub InputChecksAcceptOnlyNumbersWithinTheirBounds()
+        Assert.True(ValueOK("0", 0, True, 1, True, ValidationDataType.Float))
+        Assert.False(ValueOK("0", 0, False, 1, True, ValidationDataType.Float))
+        Assert.True(ValueOK("1", 0, False, 1, True, ValidationDataType.Float))
+        Assert.False(ValueOK("1.0001", 0, False, 1, True, ValidationDataType.Float))
+        Assert.False(ValueOK("", Single.MinValue, True, Single.MaxValue, True, ValidationDataType.Float))
+        Assert.False(ValueOK("abc", Single.MinValue, True, Single.MaxValue, True, ValidationDataType.Float))
+        Assert.False(ValueOK("2.5", 0, True, 10, True, ValidationDataType.Integer))
+        Assert.True(ValueOK(" 1E-7 ", 0, False, 1, True, ValidationDataType.Float))
+        Assert.True(ControlDefined(New TextBox With {.Text = "-3.5"}))
+        Assert.False(ControlDefined(New TextBox With {.Text = " "}))
+        Assert.Throws(Of FormatException)(Function() CommonNumbers.CSingle(""))
+        Assert.False(UnitsExist("None"))
+    End Sub
+
+    <Fact>
+    Public Sub ComboEntriesAreFoundByValueWhateverTheNumbersType()
+        Dim Combo As New AFTComboBox
+        Combo.BindStart()
+        Combo.AFTListAdd("DVCM", 1)
+        Combo.AFTListAdd("DGCM", 2)
+        Combo.BindEnd()
+        Assert.Equal(2, Combo.Items.Count)
+        Assert.Equal(1, Combo.AFTListGetIndex(cavitationModelEnum.cavitationModelDGCM))
+        Assert.Equal(-1, Combo.AFTListGetIndex(cavitationModelEnum.cavitationModelNone))
+        Combo.SelectedValue = cavitationModelEnum.cavitationModelDGCM
+        Assert.Equal(2, Combo.AFTListSelectedValue)
+        Assert.Equal("DGCM", Combo.AFTListSelectedNameText)
+        Assert.True(Change_ComboBox_ListIndex(Combo, "dvcm"))
+        Assert.Equal(1, Combo.SelectedValue)
+        Assert.False(Change_ComboBox_ListIndex(Combo, "None"))
+    End Sub
+
+    <Fact>
+    Public Sub AnExpandablePanelCollapsesToItsHeaderAndReportsIt()
+        Dim Events As New List(Of String)
+        Dim Xpand As New AFTPanelXpand With {.HeaderHeight = 25, .ExpandedHeight = 198}
+        AddHandler Xpand.PanelExpanded, Sub(p) Events.Add("expanded")
+        AddHandler Xpand.PanelContracted, Sub(p) Events.Add("contracted")
+        Assert.Equal(198, Xpand.Height)
+        Xpand.IsExpanded = False
+        Assert.Equal(25, Xpand.Height)
+        Xpand.IsExpanded = False
+        Xpand.IsExpanded = True
+        Assert.Equal(198, Xpand.Height)
+        ' Sizing the expanded panel sets the height it expands to.
+        Xpand.Height = 300
+        Xpand.IsExpanded = False
+        Xpand.IsExpanded = True
+        Assert.Equal(300, Xpand.Height)
+        Assert.Equal({"contracted", "expanded", "contracted", "expanded"}, Events)
+    End Sub
+
+    <Fact>
+    Public Sub EachSectionHandsOnOnlyItsOwnTransientSettings()
+        Dim Saved = ComponentData.TransientControl
+        Try
+            ComponentData.TransientControl = New ComponentData.TransientControlStyle With {
+                .StopTimeSeconds = 10, .CavitationModel = cavitationModelEnum.cavitationModelDVCM, .PSI = 0.5, .ArtificialTransientCriteria = 0.5, .ArtificialTransientMinFlowCriteriaUnits = "gal/min"}
+            Dim Transient As New AnalysisSetup.TransientData
+            Dim Misc As New AnalysisSetup.MiscData
+            Assert.Equal(AnalysisSetup.Status.Defined, Transient.Status())
+            Assert.Equal(AnalysisSetup.Status.Defined, Misc.Status())
+
+            Misc.ArtificialTransientCriteria = 2
+            Transient.LocalTransientControl.CavitationModel = cavitationModelEnum.cavitationModelNone
+            Assert.False(Misc.IsEquivalentTo(New AnalysisSetup.MiscData))
+            Assert.Contains("Artificial Transient Criteria: 0.5 % -> 2 %", Misc.GetMyDifferencesListRelativeTo(New AnalysisSetup.MiscData).ToString)
+            Misc.TransferDataToExternalObjects()
+            Transient.TransferDataToExternalObjects()
+            Assert.Equal(2.0!, ComponentData.TransientControl.ArtificialTransientCriteria)
+            Assert.Equal(cavitationModelEnum.cavitationModelNone, ComponentData.TransientControl.CavitationModel)
+            Assert.True(Misc.IsEquivalentTo(New AnalysisSetup.MiscData))
+
+            ' A void fraction out of (0, 1] or a stop time not after the start leaves the section undefined.
+            Transient.LocalTransientControl = New ComponentData.TransientControlStyle With {
+                .StopTimeSeconds = 10, .CavitationModel = cavitationModelEnum.cavitationModelDGCM, .PSI = 1, .VoidFraction = 1.5, .VoidReferencePressurePSIA = 14.7}
+            Assert.Equal(AnalysisSetup.Status.Undefined, Transient.Status())
+            Transient.LocalTransientControl.VoidFraction = 1
+            Assert.Equal(AnalysisSetup.Status.Defined, Transient.Status())
+            Transient.LocalTransientControl.StopTimeSeconds = 0
+            Assert.Equal(AnalysisSetup.Status.Undefined, Transient.Status(AnalysisSetup.Section.SimulationDuration))
+            Misc.ArtificialTransientCriteria = -1
+            Assert.Equal(AnalysisSetup.Status.Undefined, Misc.Status())
+        Finally
+            ComponentData.TransientControl = Saved
+        End Try
+    End Sub
+
 End Class
