@@ -1,14 +1,11 @@
 ''' <summary>The Analysis Setup window and its cavitation and artificial-transient panels.</summary>
 Public Class AnalysisSetupTests
 
-    ' The example project with extra [TRANSIENT CONTROL] lines, written in a fresh folder, quoted for the command line.
+    ' The example project with [TRANSIENT CONTROL] lines added at the section's end (so they win), written in a fresh folder, quoted for the command line.
     Private Shared Function ProjectWith(ParamArray TransientLines As String()) As String
-        Dim Folder = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        Do Until Directory.Exists(Path.Combine(Folder.FullName, "examples"))
-            Folder = Folder.Parent
-        Loop
-        Dim Lines = File.ReadAllLines(Path.Combine(Folder.FullName, "examples", "ReservoirPipeValve.imp")).ToList
-        Lines.InsertRange(Lines.IndexOf("[TRANSIENT CONTROL]") + 1, TransientLines)
+        Dim Lines = File.ReadAllLines(Path.Combine(ProgramHarness.Examples, "ReservoirPipeValve.imp")).ToList
+        Dim SectionEnd = Lines.FindIndex(Lines.IndexOf("[TRANSIENT CONTROL]") + 1, Function(l) l.StartsWith("["))
+        Lines.InsertRange(SectionEnd, TransientLines)
         Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "Project.imp")
         File.WriteAllLines(FileName, Lines)
         Return """" & FileName & """"
