@@ -374,7 +374,7 @@ Partial Class AS_CavitationUC
         Me.PNL_ATR.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
         Me.PNL_ATR.BorderTop = False
         Me.PNL_ATR.BorderUnderHeader = False
-        Me.PNL_ATR.Caption = "Artifical Transient Resolution Settings"
+        Me.PNL_ATR.Caption = "Artificial Transient Resolution Settings"
         Me.PNL_ATR.CollapsedImage = My.Resources.Resources.chevrondown
         Me.PNL_ATR.Controls.Add(Me.CHK_ATRHalt)
         Me.PNL_ATR.Controls.Add(Me.GRP_PressureTol)

@@ -32,7 +32,7 @@ Friend Class AnalysisSetup_Form
 
     Public Sub New()
         Text = "Analysis Setup"
-        Size = New Size(1000, 720)
+        Size = New Size(1100, 760)
         StartPosition = FormStartPosition.CenterParent
         ShowInTaskbar = False
         MinimizeBox = False
