@@ -48,7 +48,8 @@ Friend Class AnalysisSetup_Form
         AddHandler LST_Sections.DrawItem, AddressOf DrawSectionItem
         AddHandler BTN_OK.Click, Sub() ApplyChanges()
 
-        ' One line per section; a section's panel is built from the section's data.
+        ' One line per section; a section's panel is built from the section's data. A panel that reads
+        ' another section's data gets it from the fields above or SectionData(Of T).
         AddSection("Cavitation", TransientSetupData, Function(Data) New AS_CavitationUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.CavitationData)
         AddSection("Artificial Transients", MiscSetupData, Function(Data) New AS_ArtificialTransientUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.ArtificialTransientData)
 
