@@ -2,7 +2,7 @@
 ' they belong to.
 Namespace DevExpress.Utils
 
-    Public Class AppearanceObject
+    Partial Public Class AppearanceObject
         Public Shared Property DefaultFont As Font = Control.DefaultFont
 
         Friend Owner As Control
