@@ -4,7 +4,7 @@ Imports System.IO
 ''' The user's INI file (INI_FileName): "[HEADING]" sections of "Key= value" lines. Booleans are
 ''' written -1 (True) and 0 (False).
 ''' </summary>
-Public Module INI_Mod
+Partial Public Module INI_Mod
 
     ''' <summary>Reads the keys of one section of the INI (or of FileName); an empty dictionary when it is missing.</summary>
     Public Function ReadINISection(Heading As String, Optional FileName As String = Nothing) As Dictionary(Of String, String)
