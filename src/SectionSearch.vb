@@ -324,17 +324,22 @@ Friend Class SectionSearch
 
         Dim lowAvgModelVariance As Single = Single.PositiveInfinity
 
+        Dim bestLock As New Object
+
         ' The upper bound of Parallel.For is exclusive, so i runs from 0 to trials - 2. With 500
         ' trials, that is 499 time steps starting at the minimum.
         Parallel.For(0, trials - 1, Sub(i)
                                         Dim localTestTimeStep As Single = minTimeStepSeconds + i * TimeStepStep
                                         Dim localVariance = CalcModelVarianceForTimestep(localTestTimeStep)
-                                        If Math.Abs(localVariance.MaxAbsFractionalVariance) < minModelVarianceSeconds Then
-                                            minModelVarianceSeconds = Math.Abs(localVariance.MaxAbsFractionalVariance)
-                                            lowModelVarianceTimeStepSeconds = localTestTimeStep
-                                            lowModelVariancePipeTag = localVariance.MaxAbsFractionalVariancePipeTag
-                                            lowAvgModelVariance = localVariance.AvgAbsFractionalVariance
-                                        End If
+                                        ' The trials run at once, so the best so far is tested and replaced under a lock.
+                                        SyncLock bestLock
+                                            If Math.Abs(localVariance.MaxAbsFractionalVariance) < minModelVarianceSeconds Then
+                                                minModelVarianceSeconds = Math.Abs(localVariance.MaxAbsFractionalVariance)
+                                                lowModelVarianceTimeStepSeconds = localTestTimeStep
+                                                lowModelVariancePipeTag = localVariance.MaxAbsFractionalVariancePipeTag
+                                                lowAvgModelVariance = localVariance.AvgAbsFractionalVariance
+                                            End If
+                                        End SyncLock
 
                                     End Sub)
 
