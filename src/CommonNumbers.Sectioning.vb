@@ -10,3 +10,14 @@ Partial Public Module CommonNumbers
     End Function
 
 End Module
+
+Partial Public Module CommonNumbers
+
+    ''' <summary>Whether two numbers are near: equal, or of one sign with the smaller at least Ratio of the larger (0.99999 is within 0.001 %).</summary>
+    Public Function NearRealNumbers(Value1 As Double, Value2 As Double, Ratio As Double) As Boolean
+        If Value1 = Value2 Then Return True
+        If Math.Sign(Value1) <> Math.Sign(Value2) Then Return False
+        Return Math.Min(Math.Abs(Value1), Math.Abs(Value2)) / Math.Max(Math.Abs(Value1), Math.Abs(Value2)) >= Ratio
+    End Function
+
+End Module

@@ -48,3 +48,12 @@ Partial Public Module ComponentData
     End Structure
 
 End Module
+
+Partial Public Module ComponentData
+
+    Partial Public Class GeneralPrefType
+        ''' <summary>Whether the sectioning panel shows each mode's results and the details grid.</summary>
+        Public ShowSectioningDetails As Boolean = True
+    End Class
+
+End Module

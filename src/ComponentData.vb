@@ -5,7 +5,7 @@
 Partial Public Module ComponentData
 
     ''' <summary>Preferences kept in the INI's [GENERAL PREFERENCES] section.</summary>
-    Public Class GeneralPrefType
+    Partial Public Class GeneralPrefType
         Public ShowStartUpWindow As Boolean = True
         Public ShowActivateModulesStartup As Boolean = False
         Public ShowNewVersionWelcomeAtStartup As Boolean = False

@@ -196,6 +196,11 @@ Namespace DevExpress.XtraEditors
             Layout(e.Graphics, wrapWidth)
         End Sub
 
+        ''' <summary>The height the text takes when wrapped within the given width.</summary>
+        Public Function PreferredHeight(width As Integer) As Integer
+            Return Layout(Nothing, width).Height
+        End Function
+
         ''' <summary>One piece of text with its style.</summary>
         Private Structure Run
             Public Text As String
