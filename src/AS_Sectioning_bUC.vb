@@ -1035,6 +1035,7 @@ Public Class AS_Sectioning_bUC
 
             'Variance
             OPT_Variance10Percent.Checked = ReadSectData.UseStandardVariance
+            OPT_VarianceUserDefined.Checked = Not ReadSectData.UseStandardVariance
         End If
 
     End Sub

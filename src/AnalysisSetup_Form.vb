@@ -51,6 +51,7 @@ Friend Class AnalysisSetup_Form
         ' One line per section; a section's panel is built from the section's data.
         AddSection("Cavitation", TransientSetupData, Function(Data) New AS_CavitationUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.CavitationData)
         AddSection("Artificial Transients", MiscSetupData, Function(Data) New AS_ArtificialTransientUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.ArtificialTransientData)
+        AddSection("Pipe Sectioning", New AnalysisSetup.PipeSectioningData, Function(Data) New AS_Sectioning_bUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.UCSectioningData)
 
         If Sections.Count > 0 Then LST_Sections.SelectedIndex = 0
         UpdateFileSizeEstimation()

@@ -142,7 +142,7 @@ Friend Class SectionSearch
         ' steps.
         transControl.TotalTimeSteps = CommonNumbers.NearLong((transControl.StopTimeSeconds - transControl.StartTimeSeconds) / sectioningProps.TimeStep, False)
         transControl.TimeStepSeconds = sectioningProps.TimeStep
-        transControl.TimeStep = sectioningProps.TimeStep * Units_Mod.Convert_To_seconds(transControl.TimeStepUnits)
+        transControl.TimeStep = sectioningProps.TimeStep * Units_Mod.Convert_From_seconds(transControl.TimeStepUnits)
 
         searchProvider.ApplySectioningToPipes(sectioningProps.TimeStep, pipes)
 
