@@ -52,6 +52,7 @@ Friend Class AnalysisSetup_Form
         AddSection("Cavitation", TransientSetupData, Function(Data) New AS_CavitationUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.CavitationData)
         AddSection("Artificial Transients", MiscSetupData, Function(Data) New AS_ArtificialTransientUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.ArtificialTransientData)
         AddSection("Pipe Sectioning", New AnalysisSetup.PipeSectioningData, Function(Data) New AS_Sectioning_bUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.UCSectioningData)
+        OutputValuesPerTimeStep = Function() SectionData(Of AnalysisSetup.PipeSectioningData).TotalNumberOfSections + SectionData(Of AnalysisSetup.PipeSectioningData).TotalNumberOfJunctionParameters
 
         If Sections.Count > 0 Then LST_Sections.SelectedIndex = 0
         UpdateFileSizeEstimation()

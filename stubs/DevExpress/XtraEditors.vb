@@ -96,7 +96,22 @@ Namespace DevExpress.XtraEditors
         Private _value As String = ""
         Private _showing As Boolean
         Public ReadOnly Property Properties As New Repository.RepositoryItemTextEdit
-        Public Event CustomDisplayText As EventHandler(Of Controls.CustomDisplayTextEventArgs)
+        Private _customDisplayText As EventHandler(Of Controls.CustomDisplayTextEventArgs)
+
+        ''' <summary>Lets a handler change the display text; the shown text follows at once.</summary>
+        Public Custom Event CustomDisplayText As EventHandler(Of Controls.CustomDisplayTextEventArgs)
+            AddHandler(value As EventHandler(Of Controls.CustomDisplayTextEventArgs))
+                _customDisplayText = CType([Delegate].Combine(_customDisplayText, value), EventHandler(Of Controls.CustomDisplayTextEventArgs))
+                ShowText()
+            End AddHandler
+            RemoveHandler(value As EventHandler(Of Controls.CustomDisplayTextEventArgs))
+                _customDisplayText = CType([Delegate].Remove(_customDisplayText, value), EventHandler(Of Controls.CustomDisplayTextEventArgs))
+                ShowText()
+            End RemoveHandler
+            RaiseEvent(sender As Object, e As Controls.CustomDisplayTextEventArgs)
+                _customDisplayText?.Invoke(sender, e)
+            End RaiseEvent
+        End Event
 
         Public Sub New()
             Properties.Owner = Me
@@ -196,6 +211,11 @@ Namespace DevExpress.XtraEditors
             Layout(e.Graphics, wrapWidth)
         End Sub
 
+        Private Shared Function SpaceWidth(f As Font) As Integer
+            Dim flags = TextFormatFlags.NoPadding Or TextFormatFlags.NoPrefix
+            Return TextRenderer.MeasureText("a a", f, Size.Empty, flags).Width - TextRenderer.MeasureText("aa", f, Size.Empty, flags).Width
+        End Function
+
         ''' <summary>The height the text takes when wrapped within the given width.</summary>
         Public Function PreferredHeight(width As Integer) As Integer
             Return Layout(Nothing, width).Height
@@ -275,7 +295,9 @@ Namespace DevExpress.XtraEditors
                 Using f As New Font(Font, r.Style)
                     For Each word In Regex.Split(r.Text, "(?<= )")
                         If word = "" Then Continue For
-                        Dim sz = TextRenderer.MeasureText(word, f, New Size(Integer.MaxValue, Integer.MaxValue), flags)
+                        ' MeasureText leaves out trailing spaces, so they are added one by one.
+                        Dim sz = TextRenderer.MeasureText(word.TrimEnd(" "c), f, New Size(Integer.MaxValue, Integer.MaxValue), flags)
+                        sz.Width += (word.Length - word.TrimEnd(" "c).Length) * SpaceWidth(f)
                         If x > 0 AndAlso x + sz.Width > wrapWidth AndAlso word.Trim <> "" Then
                             x = 0
                             y += lineHeight

@@ -169,9 +169,11 @@ Namespace DevExpress.XtraLayout
             Dim rows = _root.Items.Where(Function(i) i.IsShown).GroupBy(Function(i) i.Location.Y).OrderBy(Function(g) g.Key).Select(Function(g) g.OrderBy(Function(i) i.Location.X).ToList).ToList
             If rows.Count = 0 Then Return
 
-            ' Heights: a row is fixed when each item in it has a maximum height; the others share the rest.
+            ' Heights: a row is fixed when each item with a control in it (or, failing those, each item)
+            ' has a maximum height; the other rows share the rest.
             Dim fixedHeight = Function(i As BaseLayoutItem) If(i.MaxSize.Height > 0, i.MaxSize.Height, -1)
-            Dim rowHeights = rows.Select(Function(r) If(r.All(Function(i) fixedHeight(i) > 0), r.Max(Function(i) fixedHeight(i)), -1)).ToList
+            Dim deciding = Function(r As List(Of BaseLayoutItem)) If(r.Any(Function(i) TypeOf i Is LayoutControlItem), r.Where(Function(i) TypeOf i Is LayoutControlItem).ToList, r)
+            Dim rowHeights = rows.Select(Function(r) If(deciding(r).All(Function(i) fixedHeight(i) > 0), deciding(r).Max(Function(i) fixedHeight(i)), -1)).ToList
             Dim flexibleRows = rowHeights.Where(Function(h) h < 0).Count
             Dim spareHeight = Math.Max(0, ClientSize.Height - 2 * Margin - rowHeights.Where(Function(h) h > 0).Sum)
             Dim width = Math.Max(0, ClientSize.Width - 2 * Margin)

@@ -88,6 +88,22 @@ Public Class SectioningTests
         If Failure IsNot Nothing Then Throw New Exception(Failure.ToString, Failure)
     End Sub
 
+    ''' <summary>Runs Action answering its question Yes (the harness, which closes message boxes, waits meanwhile).</summary>
+    Private Shared Sub AnswerYes(Program As ProgramHarness, Action As Action)
+        Dim Answerer = CType(GetType(ProgramHarness).GetProperty("Answerer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Program), Timer)
+        Answerer.Stop()
+        Using Yes As New Timer With {.Interval = 20}
+            AddHandler Yes.Tick, Sub()
+                                     For Each Box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType.Name = "MessageBoxForm" AndAlso f.Visible).ToList
+                                         Box.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")?.PerformClick()
+                                     Next
+                                 End Sub
+            Yes.Start()
+            Action()
+        End Using
+        Answerer.Start()
+    End Sub
+
     Private Shared Function Flagged(Box As Control) As Boolean
         Dim Icon = UndefinedIcon(Box)
         Return Icon IsNot Nothing AndAlso Icon.Visible
@@ -126,6 +142,7 @@ Public Class SectioningTests
                           ' Automatic at 10 %: 2 sections in the controlling pipe P1 at 0.125 s; P2 gets 3.
                           Assert.True(Sec.OPT_ModeAutomatic.Checked)
                           Assert.True(Sec.OPT_Variance10Percent.Checked)
+                          Assert.Equal("10", Sec.TXT_MaxAllowedAbsPercentVariance.Text)
                           Assert.Equal("2", Sec.TXT_AutoSectionCount.Text)
                           Assert.InRange(Shown(Sec.TXT_AutoTimeStep), 0.12499, 0.12501)
                           Assert.InRange(Shown(Sec.TXT_AutoMaxVariance), 0, 0.0001)
@@ -193,15 +210,7 @@ Public Class SectioningTests
                           Sec.TXT_FixedCountSectionCount.Text = "5"
                           Sec.OPT_VarianceUserDefined.Checked = True
                           Sec.TXT_MaxAllowedAbsPercentVariance.Text = "5"
-                          Using Yes As New Timer With {.Interval = 20}
-                              AddHandler Yes.Tick, Sub()
-                                                       For Each Box In Application.OpenForms.Cast(Of Form).Where(Function(f) f.GetType.Name = "MessageBoxForm").ToList
-                                                           Box.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")?.PerformClick()
-                                                       Next
-                                                   End Sub
-                              Yes.Start()
-                              Sec.BTN_SetAsDefault.PerformClick()
-                          End Using
+                          AnswerYes(Program, Sub() Sec.BTN_SetAsDefault.PerformClick())
                           Setup.BTN_OK.PerformClick()
                       End Sub)
             Assert.InRange(SectioningData.TimeStep, 0.12499, 0.12501)
