@@ -6,7 +6,6 @@
 ''' would not take those calls: its own accessor already bears the name).
 ''' </summary>
 Partial Public Class Pipe_Cls
-    Public NSections As Integer
     ''' <summary>Static pressure = stagnation pressure − AP·Q² (solver units).</summary>
     Public AP As Double
     ''' <summary>Stagnation pressure at a station, new time level (psia).</summary>
