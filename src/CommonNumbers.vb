@@ -1,7 +1,7 @@
 Imports System.Globalization
 
 ''' <summary>Number helpers.</summary>
-Public Module CommonNumbers
+Partial Public Module CommonNumbers
 
     ''' <summary>
     ''' Reads an integer from text, rounding a decimal; text that is not a number gives 0, and a

@@ -29,7 +29,7 @@ Partial Public Module ComponentData
     End Class
 
     ''' <summary>The user's preferred units, by unit class.</summary>
-    Public Class ParameterDataType
+    Partial Public Class ParameterDataType
         Public PreferredUnits(30) As String
     End Class
 

@@ -1042,7 +1042,7 @@ Module PFA_Mod
             ' Digits 4 gives "0.000E+00", so 0.5 Hz shows as 5.000E-01.
             Dim NumberFormatToUse As String = "0." & New String("0"c, ComponentData.OutputData.Digits - 1) & "E+00"
 
-            Dim formatedFrequencyResolution As String = Microsoft.VisualBasic.Compatibility.VB6.Support.Format(LongestFreq, NumberFormatToUse)
+            Dim formatedFrequencyResolution As String = LongestFreq.ToString(NumberFormatToUse)
 
             FORMMDI.PulsationMgrControl1.LBL_FreqRes.Text = "Frequency Resolution: " & formatedFrequencyResolution & " Hz"
 

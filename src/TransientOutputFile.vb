@@ -1,3 +1,3 @@
 ''' <summary>The transient run's output file beside the project.</summary>
-Public Class TransientOutputFile
+Partial Public Class TransientOutputFile
 End Class

@@ -2,7 +2,7 @@
 ''' Units and conversions. The base units (named "") are psia for pressure and deg. R for
 ''' temperature.
 ''' </summary>
-Public Module Units_Mod
+Partial Public Module Units_Mod
 
     Public Const AtmosphericPressure_psia As Double = 14.696
 

@@ -1,0 +1,245 @@
+' What PFA_Mod's result functions call (the frequency spectra, the API 674 check, the PFA panel of
+' the graph window, the reciprocating pump's cycle) and that the program does not have yet: the
+' transient output file's readers, the message list, the graph window's controls, the solver's
+' stored pressures and the pump's slider-crank physics. Declared here only so that PFA_Mod
+' compiles; every member that would have to do work says so by throwing. The results come with
+' their own issue, which replaces this file.
+
+Partial Public Module GlobalDeclarations
+
+    Public Enum diaChangeEnum
+        diaSolverReduced = 0
+    End Enum
+
+    Public Enum transFilePipeEnum
+        transFilePipePressureStatic = 0
+    End Enum
+
+    ''' <summary>The run's message list.</summary>
+    Public MessageManager As MessageMgr
+
+    ''' <summary>The main window's docked controls.</summary>
+    Public FORMMDIControls As MdiControls
+
+End Module
+
+Friend Module PFA_Dependencies
+    Friend Const NotBuiltYet As String = "The results of the pulsation frequency analysis are not built yet."
+End Module
+
+Partial Public Module ComponentData
+
+    ''' <summary>The output's state and display settings.</summary>
+    Public Class OutputDataType
+        Public IsThereOutput As Integer
+        Public Digits As Integer
+    End Class
+
+    Public OutputData As New OutputDataType
+
+    Partial Public Class ParameterDataType
+        Public SIDefault As Boolean
+    End Class
+
+End Module
+
+Partial Public Module CommonNumbers
+
+    Public Function FormatNum(Text As String, Digits As Integer, Style As Integer) As String
+        Throw New NotSupportedException(NotBuiltYet)
+    End Function
+
+    Public Function FormattedNumber(Value As Object, Low As Object, High As Object, Digits As Integer) As String
+        Throw New NotSupportedException(NotBuiltYet)
+    End Function
+
+End Module
+
+Partial Public Module Units_Mod
+
+    Public Function Convert_From_lbf(Units As String) As Double
+        Throw New NotSupportedException(NotBuiltYet)
+    End Function
+
+End Module
+
+''' <summary>The run's message list.</summary>
+Public Class MessageMgr
+
+    Public Enum messageTypeEnum
+        PFANumMaxPeakExceeded
+        PSNumItems
+        PSMostSevere
+        PSItemsPSI
+        PSItemsKPA
+        PFAAllPeakPressOK
+        PSAllOK
+        PFAVaporPress
+        PSBelowVaporMargins
+        PSLocationsBelowVaporMargins
+        PFAAllVaporPressOK
+        PSAllVaporMarginsOK
+    End Enum
+
+    Public Sub addMessage(MessageType As messageTypeEnum, Data As List(Of String), JctNumber As Integer, Flag As Boolean)
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+End Class
+
+Partial Public Class TransientOutputFile
+
+    Public ReadOnly Property FileIsOpen As Boolean
+        Get
+            Throw New NotSupportedException(NotBuiltYet)
+        End Get
+    End Property
+
+    Public Sub OpenFile(Flag1 As Boolean, Index As Integer, Flag2 As Boolean, Flag3 As Boolean)
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+    Public Sub CloseFile(Flag As Boolean)
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+    Public Sub GetRangePipeWHValues(Parameter As transFilePipeEnum, PipeNumber As Integer, Section As Integer, ByRef EndSection As Integer, ByRef Values() As Single,
+                                    Offset As Integer, Count As Integer, StartTimeIndex As Integer, EndTimeIndex As Integer, Units As String,
+                                    Flag1 As Boolean, Flag2 As Boolean, Progress As Object)
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+    Public Sub GetRangeForceValues(ByRef StartIndex As Integer, IncludeMomentum As Boolean, IncludeFriction As Boolean, ForceSetID As Integer, ByRef Values() As Single,
+                                   StartTime As Single, StopTime As Single, Flag As Boolean, Progress As Object)
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+End Class
+
+Partial Public Class MDI_Form
+    ''' <summary>The PFA panel of the graph window.</summary>
+    Public PulsationMgrControl1 As PulsationMgrControl
+End Class
+
+''' <summary>The PFA panel of the graph window.</summary>
+Public Class PulsationMgrControl
+    Inherits UserControl
+    Public LBL_FreqRes As New Label
+End Class
+
+''' <summary>The main window's docked controls.</summary>
+Public Class MdiControls
+    Public MdiControlsGraph1 As MdiControlsGraph
+End Class
+
+''' <summary>The graph window's controls.</summary>
+Public Class MdiControlsGraph
+    Inherits UserControl
+    Public pnlPFA As New Panel
+    Public Splitter2 As New Splitter
+    Public TabTop As New TabControl
+End Class
+
+''' <summary>A dialog that lists lines of information under a header.</summary>
+Public Class General_Info_Form
+    Inherits Form
+
+    Public LBL_Header As New Label
+
+    Public Sub HideHelp()
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+    Public Sub ShowDataWithList(Flag1 As Integer, Flag2 As Integer, Lines As List(Of String), Flag3 As Boolean, Flag4 As Boolean)
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+End Class
+
+Partial Public Class Pipe_Cls
+
+    Public rho As Single
+    Public bulkMod As Single
+    Public vp(1) As Single
+    Public IDFeet(0) As Single
+    Public PFAMaxPercentOfAPILimit As Single
+
+    Public Function NumberAndName(Flag1 As Boolean, Style As Integer, Flag2 As Boolean) As String
+        Throw New NotSupportedException(NotBuiltYet)
+    End Function
+
+End Class
+
+Partial Public Class JunctionCommon
+
+    Public PipeIndex(1) As Integer
+    Public PipeIndexSigned(1) As Integer
+
+    Public Function GetDownstreamPipeIndex() As Integer
+        Throw New NotSupportedException(NotBuiltYet)
+    End Function
+
+End Class
+
+Partial Public Class RawDataSet
+
+    ''' <summary>
+    ''' Would build the table's copy in the solver's units for the transient run. The solver is not
+    ''' in the program yet, so nothing reads such a copy and none is made.
+    ''' </summary>
+    Public Sub SetupArraysInSolverUnits(Arg1 As Integer, Arg2 As Integer, Arg3 As Integer, Flag As Boolean, Arg4 As Integer)
+    End Sub
+
+End Class
+
+Partial Module SolverTransient_Mod
+    Friend StaticPressureOfAllSectionsAcrossAllTime As New List(Of List(Of List(Of Single)))
+End Module
+
+Partial Public Module Pipe_Mod
+
+    Public ForceSetManager As ForceSetManagerType
+
+    ''' <summary>The model's force sets.</summary>
+    Public Class ForceSetManagerType
+        Default Public ReadOnly Property Item(Index As Integer) As ForceSet
+            Get
+                Throw New NotSupportedException(NotBuiltYet)
+            End Get
+        End Property
+
+        Public Function GetForceSetIndexFromID(ID As Integer) As Integer
+            Throw New NotSupportedException(NotBuiltYet)
+        End Function
+    End Class
+
+    Public Class ForceSet
+        Public ForceSetName As String
+    End Class
+
+End Module
+
+''' <summary>The pump's slider-crank physics.</summary>
+Public Module Pump_Mod
+
+    Public Sub EstimateValveTimingCrankAngles(FullStrokeFeet As Single, HalfStrokeFeet As Single, RodLengthFeet As Single, PressureRisePsi As Single,
+                                              ClearanceInches As Single, Density As Single, BulkModulus As Single, IsLoopConnection As Boolean,
+                                              ByRef SuctionChamferAngle As Double, ByRef SuctionStartAngle As Double, ByRef SuctionEndAngle As Double, ByRef Guess As Double)
+        Throw New NotSupportedException(NotBuiltYet)
+    End Sub
+
+    Public Function GetMulticylinderVolumetricFlow_Liquid(Arrangement As Pump.cylinderArrangement, NumHeads As Integer, DoubleActing As Boolean, RPM As Single,
+                                                          CrankAngle As Double, BoreFeet As Double, HalfStrokeFeet As Single, RodLengthFeet As Single,
+                                                          IsLoopConnection As Boolean, SuctionChamferAngle As Double, SuctionStartAngle As Double,
+                                                          SuctionEndAngle As Double, Guess As Double, A1 As Double, A2 As Double, A3 As Double, A4 As Double, A5 As Double) As Double
+        Throw New NotSupportedException(NotBuiltYet)
+    End Function
+
+End Module
+
+''' <summary>Pump geometry.</summary>
+Public NotInheritable Class Pump
+    Public Enum cylinderArrangement
+        Radial
+    End Enum
+End Class
