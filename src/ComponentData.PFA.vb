@@ -178,22 +178,6 @@ Partial Public Module ComponentData
         PFAPulseSourceOther = 1
     End Enum
 
-    ''' <summary>The transient run's settings.</summary>
-    Partial Public Structure TransientControlStyle
-        ''' <summary>The number of time steps of the run.</summary>
-        Public TotalTimeSteps As Integer
-        ''' <summary>The time step, in TimeStepUnits.</summary>
-        Public TimeStep As Single
-        Public TimeStepSeconds As Single
-        Public TimeStepUnits As String
-    End Structure
-
-    ''' <summary>The pipe sectioning's settings and result.</summary>
-    Partial Public Structure SectioningProperties
-        ''' <summary>The index in PipeObj of the pipe with the shortest wave travel time.</summary>
-        Public ControllingPipeIndex As Integer
-    End Structure
-
     ''' <summary>The junction types the PFA works with, as JunctionCommon.JctType holds them.</summary>
     Public Enum JunctionTypeEnum
         jctFlowKnown = 3

@@ -8,11 +8,7 @@ Partial Public Module Units_Mod
         MassRateClass
     End Enum
 
-    ' Factors to seconds, feet, ft3/sec and lbm/sec of the units the program offers.
-    Private ReadOnly TimeFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"seconds", 1}, {"sec", 1}, {"milliseconds", 0.001}, {"minutes", 60}, {"hours", 3600}}
-    Private ReadOnly LengthFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"feet", 1}, {"inches", 1 / 12}, {"meters", 1 / 0.3048}, {"cm", 1 / 30.48}, {"mm", 1 / 304.8}}
+    ' Factors to ft3/sec and lbm/sec of the units the program offers.
     Private ReadOnly VolumeRateFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
         {"ft3/sec", 1}, {"ft3/min", 1 / 60}, {"ft3/hr", 1 / 3600},
         {"gal/sec", 0.133680556}, {"gal/min", 0.133680556 / 60}, {"gal/hr", 0.133680556 / 3600},
@@ -32,16 +28,6 @@ Partial Public Module Units_Mod
             Case Else : Table = MassRateFactors
         End Select
         Return Factor(Table, FromUnits) / Factor(Table, ToUnits)
-    End Function
-
-    ''' <summary>The factor that turns a time in Units into seconds.</summary>
-    Public Function Convert_To_seconds(Units As String) As Double
-        Return Factor(TimeFactors, Units)
-    End Function
-
-    ''' <summary>The factor that turns a time in seconds into Units.</summary>
-    Public Function Convert_From_seconds(Units As String) As Double
-        Return 1 / Factor(TimeFactors, Units)
     End Function
 
     ''' <summary>The factor that turns a length in Units into feet.</summary>
