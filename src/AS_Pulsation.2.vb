@@ -17,7 +17,7 @@ Partial Public Class AS_Pulsation
                     .PulsationFrequencyAnalysisMode = pulsationFreqAnalysisModeEnum.NaturalFrequencyEvaluation
                     .EvaluatingAPI618 = False
                     If Not String.IsNullOrEmpty(CMB_PulseLocation.Text) Then
-                        Dim jctIndex As Integer = CMB_PulseLocation.RENVEVIAListSelectedValue
+                        Dim jctIndex As Integer = CMB_PulseLocation.AFTListSelectedValue
                         ' The junction Number is stored as the tag, not the list index.
                         ' CheckPFAPulseLocationTagValid maps the tag back to an index with
                         ' JctIndexFromTag.
@@ -44,7 +44,7 @@ Partial Public Class AS_Pulsation
                         If ControlDefined(TXT_CutoffFreqSpeedBuffer) Then .PFAPumpSpeedBuffer = CSingle(TXT_CutoffFreqSpeedBuffer.Text)
                     End If
 
-                    If FRM_ExcitationRPMScenarios.RENVEVIAChecked Then
+                    If FRM_ExcitationRPMScenarios.AFTChecked Then
                         .PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump
 
                         If ControlDefined(TXT_MinPumpRPM) Then
@@ -63,7 +63,7 @@ Partial Public Class AS_Pulsation
 
                         If ControlDefined(TXT_Bore) Then
                             .PFAPumpBore = CSingle(TXT_Bore.Text)
-                            .PFAPumpBoreUnits = CMB_BoreUnits.RENVEVIAListSelectedNameText
+                            .PFAPumpBoreUnits = CMB_BoreUnits.AFTListSelectedNameText
                         Else
                             .PFAPumpBore = 0
                             .PFAPumpBoreUnits = "None"
@@ -71,7 +71,7 @@ Partial Public Class AS_Pulsation
 
                         If ControlDefined(TXT_Stroke) Then
                             .PFAPumpStroke = CSingle(TXT_Stroke.Text)
-                            .PFAPumpStrokeUnits = CMB_StrokeUnits.RENVEVIAListSelectedNameText
+                            .PFAPumpStrokeUnits = CMB_StrokeUnits.AFTListSelectedNameText
                         Else
                             .PFAPumpStroke = 0
                             .PFAPumpStrokeUnits = "None"
@@ -79,7 +79,7 @@ Partial Public Class AS_Pulsation
 
                         If ControlDefined(TXT_RodLength) Then
                             .PFAPumpRodLength = CSingle(TXT_RodLength.Text)
-                            .PFAPumpRodLengthUnits = CMB_RodLengthUnits.RENVEVIAListSelectedNameText
+                            .PFAPumpRodLengthUnits = CMB_RodLengthUnits.AFTListSelectedNameText
                         Else
                             .PFAPumpRodLength = 0
                             .PFAPumpRodLengthUnits = "None"
@@ -95,7 +95,7 @@ Partial Public Class AS_Pulsation
 
                         If ControlDefined(TXT_SuctionPressure) Then
                             .PFAPumpSuctionPress = CSingle(TXT_SuctionPressure.Text)
-                            .PFAPumpSuctionPressUnits = CMB_SuctionPressureUnits.RENVEVIAListSelectedNameText
+                            .PFAPumpSuctionPressUnits = CMB_SuctionPressureUnits.AFTListSelectedNameText
                         Else
                             .PFAPumpSuctionPress = 0
                             .PFAPumpSuctionPressUnits = "None"
@@ -103,7 +103,7 @@ Partial Public Class AS_Pulsation
 
                         If ControlDefined(TXT_DischargePressure) Then
                             .PFAPumpDischargePress = CSingle(TXT_DischargePressure.Text)
-                            .PFAPumpDischargePressUnits = CMB_DischargePressureUnits.RENVEVIAListSelectedNameText
+                            .PFAPumpDischargePressUnits = CMB_DischargePressureUnits.AFTListSelectedNameText
                         Else
                             .PFAPumpDischargePress = 0
                             .PFAPumpDischargePressUnits = "None"
@@ -155,7 +155,7 @@ Partial Public Class AS_Pulsation
 
                     If ControlDefined(TXT_PulseStartTime) Then
                         .PFAPulseStartTime = CSingle(TXT_PulseStartTime.Text)
-                        .PFAPulseStartTimeUnits = CMB_PulseStartTimeUnits.RENVEVIAListSelectedNameText
+                        .PFAPulseStartTimeUnits = CMB_PulseStartTimeUnits.AFTListSelectedNameText
                     Else
                         .PFAPulseStartTime = 0
                         .PFAPulseStartTimeUnits = "None"
@@ -164,7 +164,7 @@ Partial Public Class AS_Pulsation
                     ' In natural-frequency mode the settling tolerances and block counts are
                     ' always copied. In steady-state mode they are copied only when steadying is
                     ' enabled.
-                    .AllowedMismatchAvgPressure_ToleranceType = CMB_AvgPressure_ToleranceType.RENVEVIAListGetValue(CMB_AvgPressure_ToleranceType.Text)
+                    .AllowedMismatchAvgPressure_ToleranceType = CMB_AvgPressure_ToleranceType.AFTListGetValue(CMB_AvgPressure_ToleranceType.Text)
                     If ControlDefined(TXT_ToleranceAvgPressure_Absolute) Then .AllowedMismatchAvgPressure_Absolute = CSingle(TXT_ToleranceAvgPressure_Absolute.Text)
                     .AllowedMismatchAvgPressure_Absolute_Units = CMB_ToleranceAvgPressure_Absolute_Units.Text
                     If ControlDefined(TXT_ToleranceAvgPressure_Relative) Then .AllowedMismatchAvgPressure_Relative = CSingle(TXT_ToleranceAvgPressure_Relative.Text)
@@ -183,7 +183,7 @@ Partial Public Class AS_Pulsation
                     Select Case True
                         Case OPT_RecipCompressor.Checked
                             .PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump
-                            .ReciprocatingCompressorTag = CMB_Compressor.RENVEVIAListSelectedValue
+                            .ReciprocatingCompressorTag = CMB_Compressor.AFTListSelectedValue
                             If ControlDefined(TXT_PDCompressorRPM) Then
                                 .PFAPumpSpeed = CSingle(TXT_PDCompressorRPM.Text)
                                 .PFAPumpSpeed_CutoffFreq = .PFAPumpSpeed 'values need to be set the same as special case for API618
@@ -218,7 +218,7 @@ Partial Public Class AS_Pulsation
                     End If
 
                     If .UsePulsationSteadying Then
-                        .AllowedMismatchAvgPressure_ToleranceType = CMB_AvgPressure_ToleranceType.RENVEVIAListGetValue(CMB_AvgPressure_ToleranceType.Text)
+                        .AllowedMismatchAvgPressure_ToleranceType = CMB_AvgPressure_ToleranceType.AFTListGetValue(CMB_AvgPressure_ToleranceType.Text)
                         If ControlDefined(TXT_ToleranceAvgPressure_Absolute) Then
                             .AllowedMismatchAvgPressure_Absolute = CSingle(TXT_ToleranceAvgPressure_Absolute.Text)
                         End If
@@ -295,13 +295,13 @@ Partial Public Class AS_Pulsation
         ElseIf OPT_EstimateCutOffFreq.Checked Then
             If OPT_Mode_NaturalFreqEval.Checked Then
                 With localPFAData.localPFAParameters
-                    ' The three text boxes must hold numbers here. CSingle throws on empty or
-                    ' non-numeric text, and no ControlDefined guard precedes these calls.
-                    .PFACutoffFrequency = EstimateCutoffFrequency(CSingle(TXT_CutoffFreqNumHeads.Text), CSingle(TXT_CutoffFreqPumpSpeed.Text), CSingle(TXT_CutoffFreqSpeedBuffer.Text))
+                    ' A box that does not hold a number gives no estimate (-1); ValidateInput has
+                    ' flagged it.
+                    .PFACutoffFrequency = If(ControlDefined(TXT_CutoffFreqNumHeads) AndAlso ControlDefined(TXT_CutoffFreqPumpSpeed) AndAlso ControlDefined(TXT_CutoffFreqSpeedBuffer), EstimateCutoffFrequency(CSingle(TXT_CutoffFreqNumHeads.Text), CSingle(TXT_CutoffFreqPumpSpeed.Text), CSingle(TXT_CutoffFreqSpeedBuffer.Text)), -1)
                 End With
             ElseIf OPT_Mode_SSPulsation.Checked Then
                 With localPFAData.localPFAParameters
-                    .PFACutoffFrequency = EstimateCutoffFrequency(CSingle(TXT_NumberOfHeads.Text), CSingle(TXT_PDCompressorRPM.Text), CSingle(TXT_CutoffFreqSpeedBuffer.Text))
+                    .PFACutoffFrequency = If(ControlDefined(TXT_NumberOfHeads) AndAlso ControlDefined(TXT_PDCompressorRPM) AndAlso ControlDefined(TXT_CutoffFreqSpeedBuffer), EstimateCutoffFrequency(CSingle(TXT_NumberOfHeads.Text), CSingle(TXT_PDCompressorRPM.Text), CSingle(TXT_CutoffFreqSpeedBuffer.Text)), -1)
                 End With
             End If
             ' A stored cutoff of -1 is treated as no estimate, and the cutoff-based checks stay
@@ -380,9 +380,9 @@ Partial Public Class AS_Pulsation
         End If
 
         'Duration in seconds
-        Dim PFAStartTime As Single = localTransientData.bue.StartTime
-        Dim PFAStopTime As Single = localTransientData.bue.StopTime
-        Dim PFATimeUnits As String = localTransientData.bue.TimeUnits
+        Dim PFAStartTime As Single = localTransientData.LocalTransientControl.StartTimeSeconds
+        Dim PFAStopTime As Single = localTransientData.LocalTransientControl.StopTimeSeconds
+        Dim PFATimeUnits As String = "seconds"
         ' Only a Defined or OptionalDefault duration section is used. Otherwise the duration is 0,
         ' and the min-samples check fails for any positive requirement.
         If localTransientData.Status(AnalysisSetup.Section.SimulationDuration) = AnalysisSetup.Status.Defined OrElse localTransientData.Status(AnalysisSetup.Section.SimulationDuration) = AnalysisSetup.Status.OptionalDefault Then
@@ -462,8 +462,8 @@ Partial Public Class AS_Pulsation
         Dim baseFlow As Single
         Dim units As String
         If CMB_PulseLocation.Items.Count > 0 Then
-            If CMB_PulseLocation.RENVEVIAListSelectedValue <> 0 Then
-                Dim jctIndex As Integer = CMB_PulseLocation.RENVEVIAListSelectedValue
+            If CMB_PulseLocation.AFTListSelectedValue <> 0 Then
+                Dim jctIndex As Integer = CMB_PulseLocation.AFTListSelectedValue
                 If jctIndex > 0 Then
                     With JctObj(jctIndex)
                         Select Case .JctType
@@ -525,8 +525,8 @@ Partial Public Class AS_Pulsation
                 With CMB_PulseLocation
                     ' The matching combo entry is reselected only when the junction index is
                     ' present in the list.
-                    If .RENVEVIAListGetIndex(jctIndex) <> -1 Then
-                        .RENVEVIAListSetSelectedItem(jctIndex, True)
+                    If .AFTListGetIndex(jctIndex) <> -1 Then
+                        .AFTListSetSelectedItem(jctIndex)
                     Else
                         .SelectedItem = 1
                         PFAParameters.PFAPulseLocationTag = CInt(.SelectedValue)

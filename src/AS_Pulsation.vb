@@ -202,7 +202,7 @@ Partial Public Class AS_Pulsation
                 PNL_Advanced.Height = 175
                 PNL_Advanced.IsExpanded = False
 
-                CMB_AvgPressure_ToleranceType.AFTListSetSelectedItem(.AllowedMismatchAvgPressure_ToleranceType, True)
+                CMB_AvgPressure_ToleranceType.AFTListSetSelectedItem(.AllowedMismatchAvgPressure_ToleranceType)
                 If .AllowedMismatchAvgPressure_Absolute > 0.0# Then TXT_ToleranceAvgPressure_Absolute.Text = .AllowedMismatchAvgPressure_Absolute.ToString()
                 CMB_ToleranceAvgPressure_Absolute_Units.Text = .AllowedMismatchAvgPressure_Absolute_Units
                 If .AllowedMismatchAvgPressure_Relative > 0.0# Then TXT_ToleranceAvgPressure_Relative.Text = .AllowedMismatchAvgPressure_Relative.ToString()
@@ -400,7 +400,7 @@ Partial Public Class AS_Pulsation
                         End If
 
                         'The pressure tolerance default values are set in the properties themselves
-                        CMB_AvgPressure_ToleranceType.AFTListSetSelectedItem(.AllowedMismatchAvgPressure_ToleranceType, True)
+                        CMB_AvgPressure_ToleranceType.AFTListSetSelectedItem(.AllowedMismatchAvgPressure_ToleranceType)
                         If .AllowedMismatchAvgPressure_Absolute > 0.0# Then TXT_ToleranceAvgPressure_Absolute.Text = .AllowedMismatchAvgPressure_Absolute.ToString()
                         CMB_ToleranceAvgPressure_Absolute_Units.Text = .AllowedMismatchAvgPressure_Absolute_Units
                         If .AllowedMismatchAvgPressure_Relative > 0.0# Then TXT_ToleranceAvgPressure_Relative.Text = .AllowedMismatchAvgPressure_Relative.ToString()
@@ -464,7 +464,7 @@ Partial Public Class AS_Pulsation
                         If .UsePulsationSteadying = True Then
                             'Only load data if pulse steadying is on, otherwise leave as defaults
                             ' to save memory space
-                            CMB_AvgPressure_ToleranceType.AFTListSetSelectedItem(.AllowedMismatchAvgPressure_ToleranceType, True)
+                            CMB_AvgPressure_ToleranceType.AFTListSetSelectedItem(.AllowedMismatchAvgPressure_ToleranceType)
                             If .AllowedMismatchAvgPressure_Absolute > 0.0# Then TXT_ToleranceAvgPressure_Absolute.Text = .AllowedMismatchAvgPressure_Absolute.ToString()
                             CMB_ToleranceAvgPressure_Absolute_Units.Text = .AllowedMismatchAvgPressure_Absolute_Units
                             If .AllowedMismatchAvgPressure_Relative > 0.0# Then TXT_ToleranceAvgPressure_Relative.Text = .AllowedMismatchAvgPressure_Relative.ToString()

@@ -51,6 +51,14 @@ Friend Class AnalysisSetup_Form
         ' One line per section; a section's panel is built from the section's data.
         AddSection("Cavitation", TransientSetupData, Function(Data) New AS_CavitationUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.CavitationData)
         AddSection("Artificial Transients", MiscSetupData, Function(Data) New AS_ArtificialTransientUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.ArtificialTransientData)
+        ' The pulsation section is the licensed PFA module's; OK also applies its pulse.
+        If FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse Then
+            AddSection("Pulsation", New AnalysisSetup.PulsationData, Function(Data) New AS_Pulsation(Data, FluidSetupData, TransientSetupData, If(SectionData(Of AnalysisSetup.PipeSectioningData)(), New AnalysisSetup.PipeSectioningData), MiscSetupData),
+                       Sub(Panel)
+                           Panel.TransferData()
+                           Panel.ApplyForcingFunction()
+                       End Sub, Function(Panel) Panel.localPFAData)
+        End If
 
         If Sections.Count > 0 Then LST_Sections.SelectedIndex = 0
         UpdateFileSizeEstimation()

@@ -9,4 +9,17 @@ Partial Public Module Common_Mod
         Return 9
     End Function
 
+    ''' <summary>Writes an exception to the program's log, without telling the user.</summary>
+    Public Sub WriteLog(Ex As Exception)
+        Try
+            My.Application.Log.WriteException(Ex)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>Value rounded to Digits decimal places (Mode 1, the only one used).</summary>
+    Public Function RoundNumber(Value As Double, Mode As Integer, Digits As Integer) As Double
+        Return Math.Round(Value, Digits)
+    End Function
+
 End Module

@@ -35,4 +35,26 @@ Partial Public Module Units_Mod
         Return Factor(LengthFactors, Units)
     End Function
 
+    ''' <summary>The lists of units LoadUnitsInCombo fills a combo with.</summary>
+    Public Enum LoadComboOptions
+        Pressures
+    End Enum
+
+    ''' <summary>Fills a unit combo with the units of one class, the first one chosen.</summary>
+    Public Sub LoadUnitsInCombo(Combo As AFTComboBox, Options As LoadComboOptions)
+        Select Case Options
+            Case LoadComboOptions.Pressures : Load_Pressure_Units(Combo)
+        End Select
+    End Sub
+
+    ''' <summary>Fills a unit combo with the length units, the first one (inches) chosen.</summary>
+    Public Sub Load_Length_Units(Combo As AFTComboBox)
+        LoadUnitList(Combo, {"inches", "feet", "mm", "cm", "meters"})
+    End Sub
+
+    ''' <summary>Fills a unit combo with the time units, the first one (seconds) chosen.</summary>
+    Public Sub Load_Time_Units(Combo As AFTComboBox)
+        LoadUnitList(Combo, {"seconds", "milliseconds", "minutes", "hours"})
+    End Sub
+
 End Module
