@@ -343,7 +343,7 @@ Partial Public Class AS_Pulsation
         LBL_Pulsation_CurrentSections.Text = String.Format("Current Number of Sections: {0}", PFAnumSections)
 
         If Flag_MinNumDurationSecondsOK AndAlso flag_PFANumSectionsOK AndAlso PFANumSectionsMeetsRequired Then
-            PFATimeStep = localPipeSectioningData.LocalSectioningData.TimeStep
+            PFATimeStep = CDec(localPipeSectioningData.LocalSectioningData.TimeStep) ' its decimal digits, so 0.025 s needs exactly 5 sections for 10 Hz over 10 sections
             If PFATimeStep > 0 Then
                 ' The highest resolvable frequency is half the sampling rate. For example, a 0.001
                 ' s step gives 1 / 0.002 = 500 Hz. It is computed only for a positive step, so no

@@ -329,7 +329,7 @@ Module PFA_Mod
         Dim InitialTime As Double
         Dim InitialFlow As Double
         Dim PulseFlow As Double
-        Dim TempPulse As Single
+        Dim TempPulse As Decimal
         Dim TimeIndex As Integer
         Dim StartTime_S As Single
         ' The count of 2 makes the pulse exactly two time steps wide.
@@ -484,7 +484,7 @@ Module PFA_Mod
                             ' Worked example: TimeStep 0.01 and start 0.05 give the steady level
                             ' at 0 through 0.04, the pulse at 0.05 and 0.06, and the steady level
                             ' from 0.07 on.
-                            TempPulse = TimeIndex * .TimeStep
+                            TempPulse = CDec(TimeIndex) * CDec(.TimeStep)
 
                             Select Case TempPulse
                                 Case Is < InitialTime
@@ -523,7 +523,7 @@ Module PFA_Mod
 
                         For PulseIndex As Integer = 0 To ComponentData.TransientControl.TotalTimeSteps - 1
 
-                            Dim PulseTime As Single = PulseIndex * .TimeStep
+                            Dim PulseTime As Decimal = CDec(PulseIndex) * CDec(.TimeStep)
 
                             Select Case PulseTime
                                 Case Is < InitialTime
@@ -1338,7 +1338,7 @@ Module PFA_Mod
         If NumSections <= 0 Then Return False
 
         Dim TransientDuration As Single
-        Dim SectioningTimeStep As Double = ComponentData.SectioningData.TimeStep
+        Dim SectioningTimeStep As Double = CDec(ComponentData.SectioningData.TimeStep)
         ' This guards the division in MaxResolvedFreq below.
         If SectioningTimeStep <= 0 Then Return False
 
