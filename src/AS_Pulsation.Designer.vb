@@ -225,19 +225,19 @@ Partial Class AS_Pulsation
         Me.Label2.AutoSize = True
         Me.Label2.Location = New System.Drawing.Point(10, 27)
         Me.Label2.Name = "Label2"
-        Me.Label2.Size = New System.Drawing.Size(136, 17)
+        Me.Label2.Size = New System.Drawing.Size(126, 17)
         Me.Label2.Text = "Minimum Speed:"
         '
         'TXT_MinPumpRPM
         '
-        Me.TXT_MinPumpRPM.Location = New System.Drawing.Point(150, 24)
+        Me.TXT_MinPumpRPM.Location = New System.Drawing.Point(140, 24)
         Me.TXT_MinPumpRPM.Name = "TXT_MinPumpRPM"
         Me.TXT_MinPumpRPM.Size = New System.Drawing.Size(80, 20)
         '
         'Label3
         '
         Me.Label3.AutoSize = True
-        Me.Label3.Location = New System.Drawing.Point(235, 27)
+        Me.Label3.Location = New System.Drawing.Point(240, 27)
         Me.Label3.Name = "Label3"
         Me.Label3.Size = New System.Drawing.Size(60, 17)
         Me.Label3.Text = "RPM"
@@ -247,12 +247,12 @@ Partial Class AS_Pulsation
         Me.LBL_ExcitationRPMNumberOfHeads.AutoSize = True
         Me.LBL_ExcitationRPMNumberOfHeads.Location = New System.Drawing.Point(10, 53)
         Me.LBL_ExcitationRPMNumberOfHeads.Name = "LBL_ExcitationRPMNumberOfHeads"
-        Me.LBL_ExcitationRPMNumberOfHeads.Size = New System.Drawing.Size(136, 17)
+        Me.LBL_ExcitationRPMNumberOfHeads.Size = New System.Drawing.Size(126, 17)
         Me.LBL_ExcitationRPMNumberOfHeads.Text = "Number of Heads:"
         '
         'TXT_ExcitationRPMNumberOfHeads
         '
-        Me.TXT_ExcitationRPMNumberOfHeads.Location = New System.Drawing.Point(150, 50)
+        Me.TXT_ExcitationRPMNumberOfHeads.Location = New System.Drawing.Point(140, 50)
         Me.TXT_ExcitationRPMNumberOfHeads.Name = "TXT_ExcitationRPMNumberOfHeads"
         Me.TXT_ExcitationRPMNumberOfHeads.Size = New System.Drawing.Size(80, 20)
         '
@@ -261,18 +261,18 @@ Partial Class AS_Pulsation
         Me.Label4.AutoSize = True
         Me.Label4.Location = New System.Drawing.Point(10, 79)
         Me.Label4.Name = "Label4"
-        Me.Label4.Size = New System.Drawing.Size(136, 17)
+        Me.Label4.Size = New System.Drawing.Size(126, 17)
         Me.Label4.Text = "Bore:"
         '
         'TXT_Bore
         '
-        Me.TXT_Bore.Location = New System.Drawing.Point(150, 76)
+        Me.TXT_Bore.Location = New System.Drawing.Point(140, 76)
         Me.TXT_Bore.Name = "TXT_Bore"
         Me.TXT_Bore.Size = New System.Drawing.Size(80, 20)
         '
         'CMB_BoreUnits
         '
-        Me.CMB_BoreUnits.Location = New System.Drawing.Point(235, 76)
+        Me.CMB_BoreUnits.Location = New System.Drawing.Point(240, 76)
         Me.CMB_BoreUnits.Name = "CMB_BoreUnits"
         Me.CMB_BoreUnits.Size = New System.Drawing.Size(110, 21)
         Me.CMB_BoreUnits.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
@@ -282,18 +282,18 @@ Partial Class AS_Pulsation
         Me.Label5.AutoSize = True
         Me.Label5.Location = New System.Drawing.Point(10, 105)
         Me.Label5.Name = "Label5"
-        Me.Label5.Size = New System.Drawing.Size(136, 17)
+        Me.Label5.Size = New System.Drawing.Size(126, 17)
         Me.Label5.Text = "Stroke:"
         '
         'TXT_Stroke
         '
-        Me.TXT_Stroke.Location = New System.Drawing.Point(150, 102)
+        Me.TXT_Stroke.Location = New System.Drawing.Point(140, 102)
         Me.TXT_Stroke.Name = "TXT_Stroke"
         Me.TXT_Stroke.Size = New System.Drawing.Size(80, 20)
         '
         'CMB_StrokeUnits
         '
-        Me.CMB_StrokeUnits.Location = New System.Drawing.Point(235, 102)
+        Me.CMB_StrokeUnits.Location = New System.Drawing.Point(240, 102)
         Me.CMB_StrokeUnits.Name = "CMB_StrokeUnits"
         Me.CMB_StrokeUnits.Size = New System.Drawing.Size(110, 21)
         Me.CMB_StrokeUnits.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
@@ -303,18 +303,18 @@ Partial Class AS_Pulsation
         Me.Label6.AutoSize = True
         Me.Label6.Location = New System.Drawing.Point(10, 131)
         Me.Label6.Name = "Label6"
-        Me.Label6.Size = New System.Drawing.Size(136, 17)
+        Me.Label6.Size = New System.Drawing.Size(126, 17)
         Me.Label6.Text = "Rod Length:"
         '
         'TXT_RodLength
         '
-        Me.TXT_RodLength.Location = New System.Drawing.Point(150, 128)
+        Me.TXT_RodLength.Location = New System.Drawing.Point(140, 128)
         Me.TXT_RodLength.Name = "TXT_RodLength"
         Me.TXT_RodLength.Size = New System.Drawing.Size(80, 20)
         '
         'CMB_RodLengthUnits
         '
-        Me.CMB_RodLengthUnits.Location = New System.Drawing.Point(235, 128)
+        Me.CMB_RodLengthUnits.Location = New System.Drawing.Point(240, 128)
         Me.CMB_RodLengthUnits.Name = "CMB_RodLengthUnits"
         Me.CMB_RodLengthUnits.Size = New System.Drawing.Size(110, 21)
         Me.CMB_RodLengthUnits.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
@@ -324,19 +324,19 @@ Partial Class AS_Pulsation
         Me.Label7.AutoSize = True
         Me.Label7.Location = New System.Drawing.Point(10, 157)
         Me.Label7.Name = "Label7"
-        Me.Label7.Size = New System.Drawing.Size(136, 17)
+        Me.Label7.Size = New System.Drawing.Size(126, 17)
         Me.Label7.Text = "Clearance:"
         '
         'TXT_Clearance
         '
-        Me.TXT_Clearance.Location = New System.Drawing.Point(150, 154)
+        Me.TXT_Clearance.Location = New System.Drawing.Point(140, 154)
         Me.TXT_Clearance.Name = "TXT_Clearance"
         Me.TXT_Clearance.Size = New System.Drawing.Size(80, 20)
         '
         'Label8
         '
         Me.Label8.AutoSize = True
-        Me.Label8.Location = New System.Drawing.Point(235, 157)
+        Me.Label8.Location = New System.Drawing.Point(240, 157)
         Me.Label8.Name = "Label8"
         Me.Label8.Size = New System.Drawing.Size(60, 17)
         Me.Label8.Text = "%"
@@ -346,18 +346,18 @@ Partial Class AS_Pulsation
         Me.Label9.AutoSize = True
         Me.Label9.Location = New System.Drawing.Point(10, 183)
         Me.Label9.Name = "Label9"
-        Me.Label9.Size = New System.Drawing.Size(136, 17)
+        Me.Label9.Size = New System.Drawing.Size(126, 17)
         Me.Label9.Text = "Suction Pressure:"
         '
         'TXT_SuctionPressure
         '
-        Me.TXT_SuctionPressure.Location = New System.Drawing.Point(150, 180)
+        Me.TXT_SuctionPressure.Location = New System.Drawing.Point(140, 180)
         Me.TXT_SuctionPressure.Name = "TXT_SuctionPressure"
         Me.TXT_SuctionPressure.Size = New System.Drawing.Size(80, 20)
         '
         'CMB_SuctionPressureUnits
         '
-        Me.CMB_SuctionPressureUnits.Location = New System.Drawing.Point(235, 180)
+        Me.CMB_SuctionPressureUnits.Location = New System.Drawing.Point(240, 180)
         Me.CMB_SuctionPressureUnits.Name = "CMB_SuctionPressureUnits"
         Me.CMB_SuctionPressureUnits.Size = New System.Drawing.Size(110, 21)
         Me.CMB_SuctionPressureUnits.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
@@ -367,18 +367,18 @@ Partial Class AS_Pulsation
         Me.Label10.AutoSize = True
         Me.Label10.Location = New System.Drawing.Point(10, 209)
         Me.Label10.Name = "Label10"
-        Me.Label10.Size = New System.Drawing.Size(136, 17)
+        Me.Label10.Size = New System.Drawing.Size(126, 17)
         Me.Label10.Text = "Discharge Pressure:"
         '
         'TXT_DischargePressure
         '
-        Me.TXT_DischargePressure.Location = New System.Drawing.Point(150, 206)
+        Me.TXT_DischargePressure.Location = New System.Drawing.Point(140, 206)
         Me.TXT_DischargePressure.Name = "TXT_DischargePressure"
         Me.TXT_DischargePressure.Size = New System.Drawing.Size(80, 20)
         '
         'CMB_DischargePressureUnits
         '
-        Me.CMB_DischargePressureUnits.Location = New System.Drawing.Point(235, 206)
+        Me.CMB_DischargePressureUnits.Location = New System.Drawing.Point(240, 206)
         Me.CMB_DischargePressureUnits.Name = "CMB_DischargePressureUnits"
         Me.CMB_DischargePressureUnits.Size = New System.Drawing.Size(110, 21)
         Me.CMB_DischargePressureUnits.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
@@ -439,19 +439,19 @@ Partial Class AS_Pulsation
         Me.Label11.AutoSize = True
         Me.Label11.Location = New System.Drawing.Point(10, 79)
         Me.Label11.Name = "Label11"
-        Me.Label11.Size = New System.Drawing.Size(136, 17)
+        Me.Label11.Size = New System.Drawing.Size(126, 17)
         Me.Label11.Text = "Speed:"
         '
         'TXT_PDCompressorRPM
         '
-        Me.TXT_PDCompressorRPM.Location = New System.Drawing.Point(150, 76)
+        Me.TXT_PDCompressorRPM.Location = New System.Drawing.Point(140, 76)
         Me.TXT_PDCompressorRPM.Name = "TXT_PDCompressorRPM"
         Me.TXT_PDCompressorRPM.Size = New System.Drawing.Size(80, 20)
         '
         'Label12
         '
         Me.Label12.AutoSize = True
-        Me.Label12.Location = New System.Drawing.Point(235, 79)
+        Me.Label12.Location = New System.Drawing.Point(240, 79)
         Me.Label12.Name = "Label12"
         Me.Label12.Size = New System.Drawing.Size(60, 17)
         Me.Label12.Text = "RPM"
@@ -461,12 +461,12 @@ Partial Class AS_Pulsation
         Me.Label13.AutoSize = True
         Me.Label13.Location = New System.Drawing.Point(10, 105)
         Me.Label13.Name = "Label13"
-        Me.Label13.Size = New System.Drawing.Size(136, 17)
+        Me.Label13.Size = New System.Drawing.Size(126, 17)
         Me.Label13.Text = "Number of Heads:"
         '
         'TXT_NumberOfHeads
         '
-        Me.TXT_NumberOfHeads.Location = New System.Drawing.Point(150, 102)
+        Me.TXT_NumberOfHeads.Location = New System.Drawing.Point(140, 102)
         Me.TXT_NumberOfHeads.Name = "TXT_NumberOfHeads"
         Me.TXT_NumberOfHeads.Size = New System.Drawing.Size(80, 20)
         '
@@ -889,7 +889,7 @@ Partial Class AS_Pulsation
         '
         'CMB_ToleranceAvgPressure_Absolute_Units
         '
-        Me.CMB_ToleranceAvgPressure_Absolute_Units.Location = New System.Drawing.Point(180, 52)
+        Me.CMB_ToleranceAvgPressure_Absolute_Units.Location = New System.Drawing.Point(195, 52)
         Me.CMB_ToleranceAvgPressure_Absolute_Units.Name = "CMB_ToleranceAvgPressure_Absolute_Units"
         Me.CMB_ToleranceAvgPressure_Absolute_Units.Size = New System.Drawing.Size(110, 21)
         Me.CMB_ToleranceAvgPressure_Absolute_Units.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
@@ -911,7 +911,7 @@ Partial Class AS_Pulsation
         'Label19
         '
         Me.Label19.AutoSize = True
-        Me.Label19.Location = New System.Drawing.Point(180, 83)
+        Me.Label19.Location = New System.Drawing.Point(195, 83)
         Me.Label19.Name = "Label19"
         Me.Label19.Size = New System.Drawing.Size(60, 17)
         Me.Label19.Text = "%"
