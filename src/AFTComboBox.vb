@@ -67,9 +67,10 @@ Public Class AFTComboBox
         End Get
     End Property
 
-    ''' <summary>Chooses the entry with this value, or with this text when ByText is set; False when there is none.</summary>
-    Public Function AFTListSetSelectedItem(ValueOrText As Object, Optional ByText As Boolean = False) As Boolean
-        Dim Index = If(ByText, AFTList.FindIndex(Function(Item) Item.Text = CStr(ValueOrText)), AFTListGetIndex(ValueOrText))
+    ''' <summary>Chooses the entry with this value or, when MatchText is set and no value fits, with this text; False when there is none.</summary>
+    Public Function AFTListSetSelectedItem(ValueOrText As Object, Optional MatchText As Boolean = False) As Boolean
+        Dim Index = AFTListGetIndex(ValueOrText)
+        If Index < 0 And MatchText Then Index = AFTList.FindIndex(Function(Item) Item.Text = CStr(ValueOrText))
         If Index < 0 Then Return False
         SelectedIndex = Index
         Return True

@@ -54,6 +54,14 @@ Friend Class AnalysisSetup_Form
         AddSection("Artificial Transients", MiscSetupData, Function(Data) New AS_ArtificialTransientUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.ArtificialTransientData)
         AddSection("Pipe Sectioning", New AnalysisSetup.PipeSectioningData, Function(Data) New AS_Sectioning_bUC(Data), Sub(Panel) Panel.TransferData(), Function(Panel) Panel.UCSectioningData)
         OutputValuesPerTimeStep = Function() SectionData(Of AnalysisSetup.PipeSectioningData).TotalNumberOfSections + SectionData(Of AnalysisSetup.PipeSectioningData).TotalNumberOfJunctionParameters
+        ' The pulsation section is the licensed PFA module's; OK also applies its pulse.
+        If FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse Then
+            AddSection("Pulsation", New AnalysisSetup.PulsationData, Function(Data) New AS_Pulsation(Data, FluidSetupData, TransientSetupData, If(SectionData(Of AnalysisSetup.PipeSectioningData)(), New AnalysisSetup.PipeSectioningData), MiscSetupData),
+                       Sub(Panel)
+                           Panel.TransferData()
+                           Panel.ApplyForcingFunction()
+                       End Sub, Function(Panel) Panel.localPFAData)
+        End If
 
         If Sections.Count > 0 Then LST_Sections.SelectedIndex = 0
         UpdateFileSizeEstimation()
