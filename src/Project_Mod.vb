@@ -40,7 +40,9 @@ Public Module Project_Mod
     Private Sub ReadProjectFile(FileName As String)
         Dim System = ReadSection(New SystemDataType, "[SYSTEM]", FileName, True)
         Dim Transient = ReadSection(New TransientControlStyle, "[TRANSIENT CONTROL]", FileName, False)
-        Dim Sectioning = ReadSection(New SectioningProperties, "[SECTIONING]", FileName, False)
+        Dim Sectioning As New SectioningProperties
+        LoadSectioningDefaults(Sectioning)
+        Sectioning = ReadSection(Sectioning, "[SECTIONING]", FileName, False)
         Dim Pulsation = ReadSection(New PFAParamsStruct, "[PULSATION]", FileName, False)
         Dim Pipes = ReadObjects(Of Pipe_Cls)("PIPE", FileName)
         Dim Jcts = ReadObjects(Of JunctionCommon)("JUNCTION", FileName)

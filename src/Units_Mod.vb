@@ -97,8 +97,13 @@ Partial Public Module Units_Mod
             For I = 0 To UBound(.PreferredUnits)
                 .PreferredUnits(I) = ""
             Next
+            .PreferredUnits(0) = "feet"
+            .PreferredUnits(3) = "feet/sec"
+            .PreferredUnits(4) = "gal/min"
             .PreferredUnits(6) = "psia"
+            .PreferredUnits(7) = "deg. F"
             .PreferredUnits(8) = "lbm/ft3"
+            .PreferredUnits(11) = "psia"
             .PreferredUnits(12) = "psia"
             .PreferredUnits(19) = "lbm/sec-ft"
         End With
