@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>File and folder helpers, and the heading-and-key reader for the INI and project files.</summary>
-Public Module CommonFiles
+Partial Public Module CommonFiles
 
     Private HeadingLines As New List(Of String)
 

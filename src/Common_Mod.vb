@@ -2,7 +2,7 @@ Imports System.Text
 Imports System.IO
 
 ''' <summary>Messages to the user and the debug trace.</summary>
-Public Module Common_Mod
+Partial Public Module Common_Mod
 
     ''' <summary>
     ''' Shows a message box over Owner (a window, or Nothing) and returns the button chosen. Text

@@ -5,14 +5,14 @@
 Partial Public Module ComponentData
 
     ''' <summary>Preferences kept in the INI's [GENERAL PREFERENCES] section.</summary>
-    Public Class GeneralPrefType
+    Partial Public Class GeneralPrefType
         Public ShowStartUpWindow As Boolean = True
         Public ShowActivateModulesStartup As Boolean = False
         Public ShowNewVersionWelcomeAtStartup As Boolean = False
     End Class
 
     ''' <summary>The system's working fluid and its properties.</summary>
-    Public Class SystemDataType
+    Partial Public Class SystemDataType
         Public DatabaseSource As Integer
         Public Temperature As Double, TemperatureUnits As String = "deg. F"
         Public Pressure As Double, PressureUnits As String = "psia"
@@ -29,7 +29,7 @@ Partial Public Module ComponentData
     End Class
 
     ''' <summary>The user's preferred units, by unit class.</summary>
-    Public Class ParameterDataType
+    Partial Public Class ParameterDataType
         Public PreferredUnits(30) As String
     End Class
 

@@ -4,7 +4,7 @@ Imports System.Globalization
 ''' A working fluid with its own property correlations: each property is a polynomial in
 ''' temperature (in TemperatureUnits), c0 + c1 T + c2 T^2 + ...
 ''' </summary>
-Public Class Fluid
+Partial Public Class Fluid
 
     Public FluidType As Integer
     Public FluidName As String = ""

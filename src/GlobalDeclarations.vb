@@ -48,6 +48,7 @@ Partial Public Module GlobalDeclarations
     Public Enum BatchRunTypeEnum
         ProjectFileList = 0
         ScenarioList = 1
+        AutomaticVariation = 2
     End Enum
 
     Public Enum slurrymodulesAccessEnum

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The main window: the menus, the scenario manager at the left and the workspace window inside.
 ''' </summary>
-Public Class MDI_Form
+Partial Public Class MDI_Form
     Inherits Form
 
     ''' <summary>The workspace's layers (pipes, junctions, labels) that the user can show or hide.</summary>

@@ -1,5 +1,5 @@
 ''' <summary>The solver's ties to the solution progress window.</summary>
-Public Module Solver3
+Partial Public Module Solver3
 
     ''' <summary>Adds a line to the progress window's messages and shows it.</summary>
     Public Sub AddMessageToIterateForm(Message As String)

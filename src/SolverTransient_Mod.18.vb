@@ -268,7 +268,7 @@ Partial Module SolverTransient_Mod
                         ' Any() returns True once per pipe, so iCount counts pipes next to
                         ' interfaces, not interfaces. Several interfaces on one segment still
                         ' count as one.
-                        If AdjacentInterfacesList.Any(Function([interface]) [interface].SegmentIndex = Abs(ctw)) = True Then ' if there is an interface adjacent junction, and this is the pipe that is directly connected
+                        If AdjacentInterfacesList.Any(Function([interface]) [interface].PipeIndex = Abs(ctw)) = True Then ' if there is an interface adjacent junction, and this is the pipe that is directly connected
                             ' junction adjacent to an interface, skip for now, do later
                             iCount = iCount + 1
                         Else
@@ -422,7 +422,7 @@ Partial Module SolverTransient_Mod
                     With PipeObj(Abs(ctw)) 'begin with count 2 - sectioning
                         ' don't consider pipes with interfaces during this part of the analysis
                         ' all pipes for interface handled in interface adjacent analysis
-                        If AdjacentInterfacesList.Any(Function([interface]) [interface].SegmentIndex = Abs(ctw)) = False Then ' if there is an interface adjacent junction, and this is the pipe that is directly connected
+                        If AdjacentInterfacesList.Any(Function([interface]) [interface].PipeIndex = Abs(ctw)) = False Then ' if there is an interface adjacent junction, and this is the pipe that is directly connected
                             If ctw > 0 Then
                                 sectionNumber = .NSections
                                 FlowSum += .FlowDnSecNew(sectionNumber)
@@ -440,7 +440,7 @@ Partial Module SolverTransient_Mod
                     ctw = .PipeIndexSigned(j)
                     With PipeObj(Abs(ctw))
                         ' only perform calculations at a interface
-                        If AdjacentInterfacesList.Any(Function([interface]) [interface].SegmentIndex = Abs(ctw)) = True Then ' if there is an interface adjacent junction, and this is the pipe that is directly connected
+                        If AdjacentInterfacesList.Any(Function([interface]) [interface].PipeIndex = Abs(ctw)) = True Then ' if there is an interface adjacent junction, and this is the pipe that is directly connected
                             If ctw > 0 Then
                                 sectionNumber = .NSections
                                 ' the flow in

@@ -88,7 +88,7 @@ Partial Module SolverTransient_Mod
                 End With
                 ' This runs after the check valve logic so that a closed valve imposes zero flow.
                 UpdateData_KnownFlow(jct, Q, False, 0, 0, False, True)
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then PumpVaporCalculations(jct, , Upipe2, Dpipe2, P1, P2, rho2, rho1, CurrentTime)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then PumpVaporCalculations(jct, 0, Upipe2, Dpipe2, P1, P2, rho2, rho1, CurrentTime)
                 ' This stores the flow actually imposed, including the zero from a closed valve.
                 JctObj(jct).JPump.LastPumpFlow = Q
             Case PumpCommon.TransWhatIfSpecialCondition.StaticHead

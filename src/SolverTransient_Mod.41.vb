@@ -13,19 +13,9 @@ Imports System.Linq
 
 Partial Module SolverTransient_Mod
 
-	Private Trans_Exec_Time As Single ' total execution time for just the transient model calculations (for comparing with Physical time and calculation speed calcs)
-
-	Private ActiveCavitationModel As cavitationModelEnum
-
-	Private DeltaTime As Single
-	Private PSI As Single
-	Private ArtificialTransientResolution_RunFlag As Boolean
 	Friend Property UseThreads As Boolean
 	Friend Property PipeAndSections As PipeAndSectionTable
 
-	Friend GasBubbleObject As List(Of GasBubble)
-	Private BubbleAddedByAirValve As List(Of Integer) 'List is used rather than arrays. need to redimension dynamically for
-	'each new addition of air pocket had issues with GC collecting and not releasing memory.
 
 	Private Sub NearZeroFlowHelper(ByRef jct As Long, ByRef Pu As Double, ByRef Pd As Double,
 								   ByRef Cv As Double, ByRef mDotLossless As Double,

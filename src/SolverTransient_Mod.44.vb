@@ -291,7 +291,7 @@ Partial Module SolverTransient_Mod
         ' Only assigned pressure and assigned flow junctions that begin an infinite pipe are
         ' checked. The first failed rule returns False; True means every such junction passed.
         For jct = 1 To MaxJctIndex 'check all junctions
-            If JctObj(jct).JctType() = ComponentData.JunctionType.AssignedPressure Then
+            If JctObj(jct).JctType = ComponentData.JunctionType.AssignedPressure Then
 
                 With JctObj(jct).JPresKnown
                     If .TransientSpecialCondition = SpecialCondition.BeginningOfInfinitePipe Then
@@ -333,7 +333,7 @@ Partial Module SolverTransient_Mod
                     End If
                 End With
 
-            ElseIf JctObj(jct).JctType() = ComponentData.JunctionType.AssignedFlow Then
+            ElseIf JctObj(jct).JctType = ComponentData.JunctionType.AssignedFlow Then
 
                 With JctObj(jct).JFlowKnown
                     If .TransientSpecialCondition = SpecialCondition.BeginningOfInfinitePipe Then

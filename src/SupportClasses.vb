@@ -3,7 +3,7 @@ Public Enum languageNames
     English = 0
 End Enum
 
-Public Class Language
+Partial Public Class Language
     Public ReadOnly Name As languageNames
     Public Sub New(Name As languageNames, IsDefault As Boolean)
         Me.Name = Name
@@ -60,7 +60,7 @@ End Namespace
 
 Namespace Parametric
     ''' <summary>Holds the parametric study of the project; none is defined in a new project.</summary>
-    Public Class Manager
+    Partial Public Class Manager
     End Class
 End Namespace
 

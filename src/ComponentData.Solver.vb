@@ -1,0 +1,135 @@
+''' <summary>The project data the transient solver reads.</summary>
+Partial Public Module ComponentData
+
+    Partial Public Structure TransientControlStyle
+        Public AirValveMaxIter As Integer
+        Public AirValveRelax As Double
+        Public AirValveTol As Double
+        Public AllowNegativeDP As Boolean
+        ''' <summary>Whether cavitation tests stagnation or static pressure against the vapour pressure (StagStaticTypeEnum).</summary>
+        Public CavitationPressureType As Integer
+        Public CheckpointCreateAtPeriodicStepOpt As CheckpointDiagFreq
+        Public CheckpointCreateAtStepOpt As CheckpointDiagFreq
+        Public CheckpointCreateAtTimeOpt As CheckpointDiagFreq
+        Public CheckpointCreateForFinalStepsOpt As CheckpointDiagFreq
+        Public CheckpointSpecifiedStep As Long
+        Public CheckpointSpecifiedStepInterval As Long
+        Public CheckpointSpecifiedTime As Double
+        Public CheckpointSpecifiedTimeUnits As String
+        Public CheckpointWriteAtEndOfRun As Boolean
+        Public EventOrDesignAlertID As Integer
+        Public EventOrDesignAlertName As String
+        Public NumPipeCalcThreads As Integer
+        Public NumPipeTransientThreads As Integer
+        Public PumpStartRelax As Double
+        Public PumpTripRelax As Double
+        Public ReliefValveRelax As Double
+        Public SimulationEndType As Integer
+        Public TotalTimeSteps As Long
+        Public TransientFrictionModel As Integer
+        Public UseThreads As Boolean
+        Private mFrequency As Integer
+
+        ''' <summary>Output is written every Frequency time steps (at least 1).</summary>
+        Public Property Frequency As Integer
+            Get
+                Return Math.Max(1, mFrequency)
+            End Get
+            Set(value As Integer)
+                mFrequency = value
+            End Set
+        End Property
+
+        ''' <summary>Whether a cavitation model is chosen.</summary>
+        Public ReadOnly Property IsCavitationModeled As Boolean
+            Get
+                Return CavitationModel <> cavitationModelEnum.cavitationModelNone
+            End Get
+        End Property
+
+        ''' <summary>The solver's time step (s): the sectioning's.</summary>
+        Public ReadOnly Property TimeStep As Single
+            Get
+                Return SectioningData.TimeStep
+            End Get
+        End Property
+
+        Public ReadOnly Property TimeStepSeconds As Single
+            Get
+                Return SectioningData.TimeStep
+            End Get
+        End Property
+    End Structure
+
+    Partial Public Structure SectioningProperties
+        ''' <summary>Single grid (0, every section every step) or variable grid (1, alternate sections).</summary>
+        Public SolutionGridType As Integer
+    End Structure
+
+    Partial Public Structure PFAParamsStruct
+        Public AllowedMismatchAvgPressure_Absolute As Double
+        Public AllowedMismatchAvgPressure_Absolute_Units As String
+        Public AllowedMismatchAvgPressure_Relative As Double
+        Public AllowedMismatchAvgPressure_ToleranceType As Integer
+        Public EvaluatingAPI618 As Boolean
+        Public MaximumSettlingBlocks As Integer
+        Public PFACutoffFequencyType As Integer
+        Public PFACutoffFrequency As Double
+        Public PFAPulseSource As Integer
+        Public PFAPumpNumHeads As Integer
+        Public PFAPumpSpeed As Double
+        Public PFAPumpSpeedBuffer As Double
+        Public PFAScenarioRPM As Double
+        Public PulsationFrequencyAnalysisMode As Integer
+        Public RevolutionsOrStepsPerSettlingBlock As Integer
+        Public SuccessiveSettlingBlocksRequired As Integer
+        Public UsePulsationSteadying As Boolean
+    End Structure
+
+    Partial Public Class GeneralPrefType
+        Public AutoSave As Integer
+        Public ExtrapolateData As Integer
+    End Class
+
+    Partial Public Class SystemDataType
+        Public VariableGExists As Boolean
+        ''' <summary>Gravity (ft/s²) against time (s) when it varies.</summary>
+        Public VariableGTable As New RawDataSet
+        Public AmbientPressure As Double = 14.696, AmbientPressureUnits As String = "psia"
+        Public StartIndex As Integer
+    End Class
+
+    ''' <summary>How output is shown.</summary>
+    Public Class OutputDataType
+        Public Digits As Integer = 5
+        ''' <summary>-1: no limit on the messages kept per junction.</summary>
+        Public MaxMesagesPerJct As Integer = -1
+    End Class
+
+    Public Class ScenarioType
+        Public ReadOnlyScenarioFlag As Integer
+        Public ScenarioTypeFlag As Integer
+    End Class
+
+    Public Class ScenarioManagerType
+        Public ActiveScenario As New ScenarioType
+    End Class
+
+    ''' <summary>The design alerts: none are set in a project here, so none is hit.</summary>
+    Public Class DesignAlertManagerType
+        Public Sub CheckDAHitStatus(CurrentStep As Long)
+        End Sub
+    End Class
+
+    Public OutputData As New OutputDataType
+    Public ScenarioMgr As New ScenarioManagerType
+    Public DesignAlertMgr As New DesignAlertManagerType
+    ''' <summary>The project's data tables (pump curves, ...), 1-based.</summary>
+    Public RawDataManager As New List(Of RawDataSet) From {New RawDataSet}
+
+    ''' <summary>The name of a junction type.</summary>
+    Public Function JunctionTypeText(JctType As Integer) As String
+        Return [Enum].GetName(GetType(JunctionTypeEnum), JctType)?.Replace("JctType", "")
+    End Function
+
+End Module

@@ -1,0 +1,105 @@
+''' <summary>
+''' The unit conversions the transient solver calls. Convert_To_X(units) is the factor that turns
+''' a value in those units into X (the solver's units); Convert_From_X(units) the factor back.
+''' </summary>
+Partial Public Module Units_Mod
+
+    Private ReadOnly LengthFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
+        {"", 1}, {"feet", 1}, {"ft", 1}, {"inches", 1 / 12}, {"in", 1 / 12}, {"meters", 3.2808399}, {"m", 3.2808399},
+        {"cm", 0.032808399}, {"mm", 0.0032808399}, {"km", 3280.8399}, {"miles", 5280}}
+    Private ReadOnly TimeFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
+        {"", 1}, {"sec", 1}, {"seconds", 1}, {"s", 1}, {"ms", 0.001}, {"min", 60}, {"minutes", 60}, {"hr", 3600}, {"hours", 3600}}
+    Private ReadOnly VolFlowFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
+        {"", 1}, {"ft3/sec", 1}, {"ft3/min", 1 / 60}, {"gal/min", 1 / 448.83117}, {"gpm", 1 / 448.83117}, {"m3/sec", 35.314667},
+        {"m3/hr", 35.314667 / 3600}, {"L/sec", 0.035314667}, {"L/min", 0.035314667 / 60}}
+    Private ReadOnly MassFlowFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
+        {"", 1}, {"lbm/sec", 1}, {"lbm/min", 1 / 60}, {"lbm/hr", 1 / 3600}, {"kg/sec", 2.2046226}, {"kg/min", 2.2046226 / 60}, {"kg/hr", 2.2046226 / 3600}}
+
+    Private Function UnitFactor(Table As Dictionary(Of String, Double), Units As String) As Double
+        Dim Value As Double
+        If Table.TryGetValue(If(Units, "").Trim, Value) Then Return Value
+        Throw New ArgumentException($"Unknown units '{Units}'.")
+    End Function
+
+    ''' <summary>Kv (m³/hr at 1 bar) of a Cv (gpm at 1 psi).</summary>
+    Public Function Cv_To_Kv(Cv As Double) As Double
+        Return Cv / 1.1560992
+    End Function
+
+    Public Function Kv_To_Cv(Kv As Double) As Double
+        Return Kv * 1.1560992
+    End Function
+
+    Public Function Convert_To_Feet(Units As String) As Double
+        Return UnitFactor(LengthFactors, Units)
+    End Function
+
+    Public Function Convert_From_Feet(Units As String) As Double
+        Return 1 / UnitFactor(LengthFactors, Units)
+    End Function
+
+    Public Function Convert_To_Feet_Squared(Units As String) As Double
+        Dim U = If(Units, "").Trim
+        If U.EndsWith("2") Then U = U.Substring(0, U.Length - 1)
+        Return UnitFactor(LengthFactors, U) ^ 2
+    End Function
+
+    Public Function Convert_To_seconds(Units As String) As Double
+        Return UnitFactor(TimeFactors, Units)
+    End Function
+
+    Public Function Convert_To_FPS(Units As String) As Double
+        Dim Parts = If(Units, "").Split("/"c)
+        If Parts.Length <> 2 Then Return 1
+        Return UnitFactor(LengthFactors, Parts(0)) / UnitFactor(TimeFactors, Parts(1))
+    End Function
+
+    Public Function Convert_From_FPS(Units As String) As Double
+        Return 1 / Convert_To_FPS(Units)
+    End Function
+
+    Public Function Convert_To_ft_p_sec2(Units As String) As Double
+        Dim U = If(Units, "").Trim
+        If U.EndsWith("2") Then U = U.Substring(0, U.Length - 1)
+        Return Convert_To_FPS(U)
+    End Function
+
+    Public Function Convert_From_ft_p_sec2(Units As String) As Double
+        Return 1 / Convert_To_ft_p_sec2(Units)
+    End Function
+
+    ''' <summary>Volumetric flow to ft³/sec.</summary>
+    Public Function Convert_To_CFS(Units As String) As Double
+        Return UnitFactor(VolFlowFactors, Units)
+    End Function
+
+    ''' <summary>A mass flow's units to lbm/sec; a volumetric flow's with the density (lbm/ft³).</summary>
+    Public Function Convert_To_lbm_s(Units As String, Optional Density As Double = -1, Optional Reserved As Double = -1) As Double
+        Dim Value As Double
+        If MassFlowFactors.TryGetValue(If(Units, "").Trim, Value) Then Return Value
+        Return UnitFactor(VolFlowFactors, Units) * If(Density > 0, Density, 62.4)
+    End Function
+
+    ''' <summary>A pressure difference's units to psi (no gauge offset).</summary>
+    Public Function Convert_To_psid(Units As String) As Double
+        Return ConvertPressure(1, Units, "psia") - ConvertPressure(0, Units, "psia")
+    End Function
+
+    Public Function Convert_From_psid(Units As String) As Double
+        Return 1 / Convert_To_psid(Units)
+    End Function
+
+    Public Function Convert_From_DegreesAngle(Units As String) As Double
+        Return If(If(Units, "").StartsWith("rad", StringComparison.OrdinalIgnoreCase), Math.PI / 180, 1)
+    End Function
+
+    ''' <summary>The factor from Units to the base units of a unit class (0 length, 4 volumetric flow, 6 pressure difference).</summary>
+    Public Function GetConversionFactor(UnitClass As Integer, ToUnits As String, FromUnits As String) As Double
+        Select Case UnitClass
+            Case 0 : Return Convert_To_Feet(FromUnits) / Convert_To_Feet(ToUnits)
+            Case 4 : Return Convert_To_CFS(FromUnits) / Convert_To_CFS(ToUnits)
+            Case Else : Return Convert_To_psid(FromUnits) / Convert_To_psid(ToUnits)
+        End Select
+    End Function
+
+End Module
