@@ -28,17 +28,8 @@ Partial Public Module ComponentData
         Public TotalTimeSteps As Long
         Public TransientFrictionModel As Integer
         Public UseThreads As Boolean
-        Private mFrequency As Integer
-
-        ''' <summary>Output is written every Frequency time steps (at least 1).</summary>
-        Public Property Frequency As Integer
-            Get
-                Return Math.Max(1, mFrequency)
-            End Get
-            Set(value As Integer)
-                mFrequency = value
-            End Set
-        End Property
+        ''' <summary>Output is written every Frequency time steps.</summary>
+        Public Frequency As Integer
 
         ''' <summary>Whether a cavitation model is chosen.</summary>
         Public ReadOnly Property IsCavitationModeled As Boolean

@@ -35,8 +35,8 @@ Partial Public Class Tank
     Public LastElevation As Double
     Public LastLiquidVolumeFt3 As Double
     Public LastPressure As Double
-    Public LiquidElevationFt() As Double
-    Public LiquidHeightFt() As Double
+    Public LiquidElevationFt() As Double = {0, 0}
+    Public LiquidHeightFt() As Double = {0, 0}
     Public PipeDepthFt() As Double
     Public Resistance(,) As Double
     Public ResistanceDataExists As Boolean

@@ -65,8 +65,7 @@ Partial Public Class MDI_Form
         Controls.Add(ScenarioMgrControl1)
         Controls.Add(MainMenu)
         MainMenuStrip = MainMenu
-        ' Run comes with its own work; until then it stays off.
-        tb_Analysis_Run.Enabled = False
+        AddHandler tb_Analysis_Run.Click, Sub() RunTransient()
         AddHandler tb_Analysis_Setup.Click, Sub() ShowAnalysisSetup()
         AddHandler tb_File_Open.Click, Sub() ChooseAndOpenProject()
         AddHandler tb_File_Exit.Click, Sub() Close()

@@ -11,7 +11,7 @@ Partial Module SolverTransient_Mod
 
         Public Sub New()
             If ComponentData.TransientControl.NumPipeCalcThreads = Nothing Then
-                ComponentData.TransientControl.NumPipeTransientThreads = 2
+                ComponentData.TransientControl.NumPipeCalcThreads = 2
             End If
             If ComponentData.TransientControl.NumPipeTransientThreads = Nothing Then
                 ComponentData.TransientControl.NumPipeTransientThreads = 4

@@ -49,7 +49,7 @@ Partial Module SolverTransient_Mod
                     NewPipeAndSectionEnd.SectionIndex = Me(nEnd).SectionIndex
                     PipeAndSectionEnds(n) = NewPipeAndSectionEnd
 
-                    nStart = DividedSectionLength + 1
+                    nStart = nEnd + 1
                     nEnd += DividedSectionLength
 
                     'NOTE: the end of the last thread may not be exactly equal to the 
