@@ -17,7 +17,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum AlternativeOptionEnum
-        UseAlternativeOption = 0
+        UseAlternativeOption = 1
     End Enum
 
     Public Enum AnimationModeEnum
@@ -27,7 +27,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum BPType
-        BPType_Variable = 0
+        BPType_Variable = 1
     End Enum
 
     Public Enum ComponentListEnum
@@ -35,7 +35,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum ControlIfExceededOptions
-        ImaginaryRoots = 0
+        ImaginaryRoots = 1
     End Enum
 
     Public Enum CurveFitTypeEnum
@@ -123,7 +123,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum JunctionSpecialCondition
-        ShuttleValvePressureSource = 0
+        ShuttleValvePressureSource = 1
     End Enum
 
     Public Enum JunctionTypeEnum
@@ -311,7 +311,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum SpecialCondition
-        BeginningOfInfinitePipe = 0
+        BeginningOfInfinitePipe = 1
     End Enum
 
     Public Enum SpecialConditionEnum
@@ -342,11 +342,11 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum TankTypeEnum
-        TankGeneral = 0
+        TankGeneral = 1
     End Enum
 
     Public Enum TransientSpecialConditionEnum
-        TransientPump_SimpleDemandPattern = 0
+        TransientPump_SimpleDemandPattern = 2
     End Enum
 
     Public Enum VolumeVsElevOpts
@@ -569,7 +569,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum tankSpecialConditionEnum
-        TankBoosterPump = 0
+        TankBoosterPump = 1
     End Enum
 
     Public Enum transientFrictionModelEnum
@@ -578,7 +578,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum transientSpecConEnums
-        transientSpecConInfinitePipe = 0
+        transientSpecConInfinitePipe = 1
     End Enum
 
     Public Enum transientStateEnum

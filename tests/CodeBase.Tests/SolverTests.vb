@@ -43,4 +43,78 @@ Public Class SolverTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AModelTheSolverCannotRunEndsWithItsMessage()
+        ProgramProcess.Run(GetType(SolverTests), NameOf(ErrorModelRun))
+    End Sub
+
+    ''' <summary>
+    ''' The reservoir made an assigned pressure that begins an infinite pipe, on a sloped pipe: the
+    ''' solver refuses it before the first step, with its message, and the program goes on.
+    ''' </summary>
+    Public Shared Sub ErrorModelRun()
+        Using Program As New ProgramHarness
+            Program.Start()
+            FORMMDI.OpenProject(ExampleCopy("ReservoirPipeValve.imp",
+                Function(t) t.Replace("JctType= 2", "JctType= 6" & vbLf & "JPresKnown.TransientSpecialCondition= 1").
+                              Replace("FrictionFactor= 0.02", "FrictionFactor= 0.02" & vbLf & "EndElevation= 10")))
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            Dim Message = Assert.Single(Program.Messages)
+            Assert.Contains("Error occurred while running Transient Solver.", Message)
+            Assert.Contains("An infinite pipe junction is not valid.", Message)
+            Assert.Equal(SolutionStageEnum.SolutionError, SolutionStage)
+            Assert.True(FORMMDI.MainMenu.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TablesInterpolateBetweenTheirRowsAndHoldOrExtendTheirEnds()
+        ProgramProcess.Run(GetType(SolverTests), NameOf(Interpolation))
+    End Sub
+
+    Public Shared Sub Interpolation()
+        ' Rows in any order; a second group of Y values.
+        Dim Table As New RawDataSet With {.Rows = New List(Of Double()) From {New Double() {2, 0, 10}, New Double() {0, 100, 30}, New Double() {1, 50, 20}}}
+        Dim Extrapolated As Boolean
+        Assert.Equal(75, Table.GetInterpolatedValueSolverUnits(0.5), 9)
+        Assert.Equal(15, Table.GetInterpolatedValueSolverUnits(1.5, 2), 9)
+        Assert.Equal(0, Table.GetInterpolatedValueSolverUnits(3, 1, False, 0, Extrapolated), 9)
+        Assert.True(Extrapolated)
+        Assert.Equal(-50, Table.GetInterpolatedValueSolverUnits(3, 1, True), 9)
+        Assert.Equal(100, Table.GetInterpolatedValueSolverUnits(-1), 9)
+        Assert.Equal(0.5, Table.GetInterpolatedXValueFromY(75, 1, True), 9)
+        Assert.Equal(-50, Table.GetContinuousDerivativeInterpolatedDataSolverUnits(1.5), 9)
+        Assert.Equal(0, Table.FirstValidSolverXValue(1), 9)
+        Assert.Equal(2, Table.LastValidSolverXValue(1), 9)
+    End Sub
+
+    <Fact>
+    Public Sub AJunctionsControlParameterFollowsItsProfileOrStaysSteady()
+        ProgramProcess.Run(GetType(SolverTests), NameOf(ControlParameter))
+    End Sub
+
+    Public Shared Sub ControlParameter()
+        MaxJctIndex = 1
+        Dim J As New JunctionCommon
+        JctObj = {Nothing, J}
+        J.TransientData0.Rows = New List(Of Double()) From {New Double() {0, 300}, New Double() {0.5, 300}, New Double() {0.6, 0}}
+        ' No transient: the steady value.
+        Assert.Equal(322.0, SolveMod.GetControlParameterValue(1, 0.55, 322.0), 9)
+        ' A time profile: the table at the run's time.
+        J.TransientExists = True
+        Assert.Equal(150, SolveMod.GetControlParameterValue(1, 0.55, 322.0), 6)
+        Assert.Equal(0, SolveMod.GetControlParameterValue(1, 5, 322.0), 9)
+        ' Event profiles: steady until the event starts, then the event's table from its start,
+        ' resumed part way by the offset.
+        J.JctHasEvents = True
+        Assert.Equal(322.0, SolveMod.GetControlParameterValue(1, 0.55, 322.0), 9)
+        J.TransEventFlag = 1
+        J.EventStartTime = 2
+        Assert.Equal(300, SolveMod.GetControlParameterValue(1, 2.3, 322.0), 9)
+        Assert.Equal(150, SolveMod.GetControlParameterValue(1, 2.3, 322.0, -1, -1, False, False, False, 1, 0.25), 6)
+        J.TransEventFlag = 2
+        J.TransientData1.Rows = New List(Of Double()) From {New Double() {0, 0}, New Double() {1, 200}}
+        Assert.Equal(100, SolveMod.GetControlParameterValue(1, 2.5, 322.0), 6)
+    End Sub
+
 End Class
