@@ -90,7 +90,7 @@ Partial Public Module CommonNumbers
         Index = -1
         If Values Is Nothing OrElse Values.Count = 0 Then Return 0
         Index = 0
-        For i = 1 To Values.Count - 1
+        For i As Integer = 1 To Values.Count - 1
             If (Which = MaxMinEnum.MaxFlag AndAlso Values(i) > Values(Index)) OrElse (Which = MaxMinEnum.MinFlag AndAlso Values(i) < Values(Index)) Then Index = i
         Next
         Return Values(Index)
@@ -110,14 +110,14 @@ Partial Public Module CommonNumbers
     Public Function FindRoot(Coeffs As Double(), N As Integer, ByRef Root As Double, Guess As Double, Positive As Boolean, Negative As Boolean, Reserved As Boolean, Tolerance As Double) As Common_Mod.rootEnum
         Dim F = Function(x As Double) As Double
                     Dim s As Double = 0
-                    For i = N To 0 Step -1
+                    For i As Integer = N To 0 Step -1
                         s = s * x + Coeffs(i)
                     Next
                     Return s
                 End Function
         Dim dF = Function(x As Double) As Double
                      Dim s As Double = 0
-                     For i = N To 1 Step -1
+                     For i As Integer = N To 1 Step -1
                          s = s * x + i * Coeffs(i)
                      Next
                      Return s
@@ -129,7 +129,7 @@ Partial Public Module CommonNumbers
             Return Common_Mod.rootEnum.Root
         End If
         Dim x0 = Guess
-        For Iter = 1 To 200
+        For Iter As Integer = 1 To 200
             Dim d = dF(x0)
             If d = 0 Then x0 += Math.Max(Math.Abs(x0) * 0.001, 0.001) : Continue For
             Dim x1 = x0 - F(x0) / d

@@ -97,7 +97,7 @@ Partial Public Class JunctionCommon
         If ConnectedPipes Is Nothing Then
             ConnectedPipes = New List(Of Integer)
             Dim Me_Index = If(JctObj Is Nothing, -1, Array.IndexOf(JctObj, Me))
-            For p = 1 To MaxPipeIndex
+            For p As Integer = 1 To MaxPipeIndex
                 If PipeObj(p) Is Nothing Then Continue For
                 If PipeObj(p).DownstreamJctIndex = Me_Index Then ConnectedPipes.Add(p)
                 If PipeObj(p).UpstreamJctIndex = Me_Index Then ConnectedPipes.Add(-p)
@@ -216,7 +216,7 @@ Partial Public Class JunctionCommon
         TransientDataExtrapolated = False
         If Not TransientExists Then TransientExists = TransientData0.NumDataPoints > 0
         Dim NetIn As Double
-        For i = 1 To NumberOfPipes()
+        For i As Integer = 1 To NumberOfPipes()
             Dim S = PipeIndexSigned(i)
             NetIn += If(S > 0, PipeObj(S).OutputFlowPipe, -PipeObj(-S).OutputFlowPipe)
         Next
@@ -240,7 +240,7 @@ Partial Public Class JunctionCommon
     ''' <summary>The status of the partially full pipes at the junction: the lowest status of its pipes (0 full).</summary>
     Public Sub UpdatePartialPipeStatus()
         Dim Status = 0
-        For i = 1 To NumberOfPipes()
+        For i As Integer = 1 To NumberOfPipes()
             Status = Math.Max(Status, PipeObj(PipeIndex(i)).PartialPipeStatus)
         Next
         PartialConnectedPipeStatus = Status

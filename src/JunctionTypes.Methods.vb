@@ -111,7 +111,7 @@ Partial Public Class Turbine
     Public Sub GetInterpolatedFourQuadData(GateOpenPercent As Double, ByRef HeadData() As Double, ByRef TorqueData() As Double)
         Dim N = WH.NumDataPoints
         ReDim HeadData(Math.Max(N - 1, 0)), TorqueData(Math.Max(N - 1, 0))
-        For i = 1 To N
+        For i As Integer = 1 To N
             HeadData(i - 1) = WH.YValue(i, 1)
             TorqueData(i - 1) = If(WH.Rows(i - 1).Length > 2, WH.YValue(i, 2), 0)
         Next

@@ -221,7 +221,7 @@ Partial Public Class Pipe_Cls
         If SystemData IsNot Nothing Then
             Dim Pv = Units_Mod.ConvertPressure(SystemData.VaporPressure, SystemData.VaporPressureUnits, "psia")
             ReDim mvp(Math.Max(ThermalCodeNum, 1))
-            For i = 0 To mvp.Length - 1
+            For i As Integer = 0 To mvp.Length - 1
                 mvp(i) = Pv
             Next
         End If
@@ -248,7 +248,7 @@ Partial Public Class Pipe_Cls
             RTotal = FrictionFactor * LengthTotalFeet / (2 * Gc * rho * DiameterFeet(diaChangeEnum.diaSolverReduced) * A ^ 2 * 144)
         End If
         If RTotal < 0 Then RTotal = 0
-        For i = 0 To N
+        For i As Integer = 0 To N
             ZSec(i) = BeginElevation + Rise * i / N
             If i > 0 Then
                 dz(i) = ZSec(i) - ZSec(i - 1)
@@ -276,7 +276,7 @@ Partial Public Class Pipe_Cls
         Array.Copy(FlowDnSecNew, FlowDnSecOld, N + 1)
         Array.Copy(VVSecNew, mVVSecOld, N + 1)
         Array.Copy(PInteriorNew, PInteriorOld, N + 1)
-        For i = 0 To N
+        For i As Integer = 0 To N
             If i > 0 Then
                 Dim Qa = FlowDnSecOld(i - 1)
                 cp(i) = PStagSecOld(i - 1) + BSolver * Qa - HToP * dz(i)
@@ -292,7 +292,7 @@ Partial Public Class Pipe_Cls
 
     ''' <summary>Sets the characteristics of a zero-length connector pipe at both its ends.</summary>
     Public Sub SetCharacteristicConstants(CpValue As Double, CMValue As Double, BPValue As Double, BMValue As Double, Section As Integer, OtherSection As Integer)
-        For Each i In {Section, OtherSection}
+        For Each i As Integer In {Section, OtherSection}
             If i >= 0 AndAlso i <= NSections Then
                 cp(i) = CpValue : CM(i) = CMValue : BP(i) = BPValue : BM(i) = BMValue
             End If
@@ -323,7 +323,7 @@ Partial Public Class Pipe_Cls
 
     ''' <summary>Takes the new values into each section's max/min.</summary>
     Public Sub UpdateTransientMaxMin(CurrentTime As Single)
-        For i = 0 To NSections
+        For i As Integer = 0 To NSections
             PStagSecMax(i) = Math.Max(PStagSecMax(i), PStagSecNew(i)) : PStagSecMin(i) = Math.Min(PStagSecMin(i), PStagSecNew(i))
             FlowUpSecMax(i) = Math.Max(FlowUpSecMax(i), FlowUpSecNew(i)) : FlowUpSecMin(i) = Math.Min(FlowUpSecMin(i), FlowUpSecNew(i))
             FlowDnSecMax(i) = Math.Max(FlowDnSecMax(i), FlowDnSecNew(i)) : FlowDnSecMin(i) = Math.Min(FlowDnSecMin(i), FlowDnSecNew(i))
@@ -335,8 +335,8 @@ Partial Public Class Pipe_Cls
     Public Sub FillingDraining_UpdateGasSectionTracking()
         Dictionary_GasBubbleIndexAtSection.Clear()
         Dim Me_Index = PipeIndex
-        For b = 0 To SolverTransient_Mod.GasBubbleObject.Count - 1
-            For Each Section In SolverTransient_Mod.GasBubbleObject(b).GetGasSectionListForPipe(Me_Index)
+        For b As Integer = 0 To SolverTransient_Mod.GasBubbleObject.Count - 1
+            For Each Section As Integer In SolverTransient_Mod.GasBubbleObject(b).GetGasSectionListForPipe(Me_Index)
                 Dictionary_GasBubbleIndexAtSection(Section) = b
             Next
         Next

@@ -70,10 +70,10 @@ Partial Public Module GlobalDeclarations
     Public Function MultiFit(Of T)(Items As List(Of T), Cost As Func(Of T, Double), Groups As Integer, Iterations As Integer, Reserved As Boolean) As List(Of List(Of T))
         Dim Result As New List(Of List(Of T))
         Dim Totals As New List(Of Double)
-        For g = 1 To Math.Max(Groups, 1)
+        For Group As Integer = 1 To Math.Max(Groups, 1)
             Result.Add(New List(Of T)) : Totals.Add(0)
         Next
-        For Each Item In Items.OrderByDescending(Function(x) Cost(x))
+        For Each Item As T In Items.OrderByDescending(Function(x) Cost(x))
             Dim Lightest = Totals.IndexOf(Totals.Min)
             Result(Lightest).Add(Item)
             Totals(Lightest) += Cost(Item)
@@ -120,7 +120,7 @@ Partial Public Class RawDataSet
     ''' <summary>The rows (1-based, sorted by X) below and above X.</summary>
     Public Function GetDataPointsForInterpolation(X As Double, ByRef Upper As Integer, ByRef Lower As Integer, Optional Group As Integer = 1, Optional A As Boolean = False, Optional B As Boolean = False) As Boolean
         Upper = 1 : Lower = 1
-        For i = 1 To NumDataPoints
+        For i As Integer = 1 To NumDataPoints
             If XValue(i) <= X Then Lower = i
         Next
         Upper = Math.Min(Lower + 1, NumDataPoints)
@@ -131,10 +131,10 @@ End Class
 Partial Public Module Solver3
     ''' <summary>Whether the pipes the events name exist (events name pipes by index).</summary>
     Public Function CheckEventPipes() As Boolean
-        For j = 1 To MaxJctIndex
+        For j As Integer = 1 To MaxJctIndex
             With JctObj(j)
                 If .EventFirstObjectIndex Is Nothing Then Continue For
-                For Each P In .EventFirstObjectIndex
+                For Each P As Integer In .EventFirstObjectIndex
                     If P > MaxPipeIndex Then Return False
                 Next
             End With

@@ -112,7 +112,7 @@ Partial Public Module GlobalDeclarations
         Dim N = JctObj(jct).NumberOfPipes
         If N = 0 Then Return JctObj(jct).rho
         Dim Sum As Double
-        For i = 1 To N
+        For i As Integer = 1 To N
             Sum += PipeObj(JctObj(jct).PipeIndex(i)).rho
         Next
         Return Sum / N
@@ -160,7 +160,7 @@ Partial Public Module GlobalDeclarations
 
     ''' <summary>Whether any junction has events to wait for.</summary>
     Public Function CheckEventsExist() As Boolean
-        For j = 1 To MaxJctIndex
+        For j As Integer = 1 To MaxJctIndex
             If JctObj(j).JctHasEvents Then Return True
         Next
         Return False
@@ -168,7 +168,7 @@ Partial Public Module GlobalDeclarations
 
     ''' <summary>Starts each junction's next event whose condition is met at CurrentTime.</summary>
     Public Sub UpdateEvents(CurrentTime As Single)
-        For j = 1 To MaxJctIndex
+        For j As Integer = 1 To MaxJctIndex
             With JctObj(j)
                 If .JctHasEvents AndAlso .EventParameter IsNot Nothing AndAlso .TransEventFlag < .EventParameter.Length Then
                     SolverTransient_Mod.StartNewEvents(j, .TransEventFlag + 1, CurrentTime)
@@ -218,7 +218,7 @@ Partial Public Module GlobalDeclarations
     Public Function DbgGetFieldDictionary(Obj As Object, Expanded As HashSet(Of Object), Depth As Integer) As DevExpress.XtraRichEdit.Utils.SortedList(Of Tuple(Of String, Object))
         Dim List As New DevExpress.XtraRichEdit.Utils.SortedList(Of Tuple(Of String, Object))(Comparer(Of Tuple(Of String, Object)).Create(Function(a, b) String.CompareOrdinal(a.Item1, b.Item1)))
         If Obj Is Nothing Then Return List
-        For Each F In Obj.GetType.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
+        For Each F As Reflection.FieldInfo In Obj.GetType.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
             List.Add(Tuple.Create(F.Name, F.GetValue(Obj)))
         Next
         Return List
@@ -229,7 +229,7 @@ Partial Public Module GlobalDeclarations
         Dim List As New DevExpress.XtraRichEdit.Utils.SortedList(Of Tuple(Of String, Object))(Comparer(Of Tuple(Of String, Object)).Create(Function(a, b) String.CompareOrdinal(a.Item1, b.Item1)))
         Dim T = GetType(GlobalDeclarations).Assembly.GetType("CodeBase." & ModuleName)
         If T Is Nothing Then Return List
-        For Each F In T.GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
+        For Each F As Reflection.FieldInfo In T.GetFields(Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
             List.Add(Tuple.Create(F.Name, F.GetValue(Nothing)))
         Next
         Return List
@@ -360,7 +360,7 @@ Public Class General_Info_Form
     ''' <summary>Writes the form's header and list to the batch log.</summary>
     Public Sub PrintFormToBatchLog(WithHeader As Boolean)
         If WithHeader Then AddStringToBatchErrorArray(Text & ": " & LBL_Header.Text)
-        For Each Item In LST_Info.Items
+        For Each Item As Object In LST_Info.Items
             AddStringToBatchErrorArray("   " & Item.ToString)
         Next
     End Sub
@@ -397,7 +397,7 @@ Partial Public Module CommonControls
         If TypeOf Items Is String Then
             List.Items.Add(Items)
         Else
-            For Each Item In CType(Items, IEnumerable)
+            For Each Item As Object In CType(Items, IEnumerable)
                 List.Items.Add(Item)
             Next
         End If

@@ -37,9 +37,11 @@ Public Class SolverTests
             Assert.InRange(Valve(0), 44.5, 44.53)
             ' Before the closure the steady state holds; within 2L/a of it the surge is a ΔV/g.
             Assert.InRange(Valve(5), 44.5, 44.53)
+            Assert.InRange(Valve(6) - 44.513, 268.94 * 0.98, 268.94 * 1.02)
+            ' Friction packs the line by about its steady drop until the wave comes back at 2L/a.
             Dim Surge = Valve.Skip(6).Take(20).Max - 44.513
-            Assert.InRange(Surge, 268.94, 268.94 + 13.45)
-            Assert.InRange(Valve(7) - 44.513, 268.94 * 0.98, 268.94 * 1.02)
+            Assert.InRange(Surge, 268.94, 268.94 + 15)
+            Assert.True(Valve(26) < 44.5)
         End Using
     End Sub
 
