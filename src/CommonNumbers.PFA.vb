@@ -11,10 +11,4 @@ Partial Public Module CommonNumbers
         Return CSng(CDouble(Value, Flag1, Flag2))
     End Function
 
-    ''' <summary>A value as a Double, read as CSingle reads it.</summary>
-    Public Function CDouble(Value As Object, Flag1 As Boolean, Flag2 As Boolean) As Double
-        If TypeOf Value Is String Then Return Double.Parse(CStr(Value).Trim, NumberStyles.Float, CultureInfo.CurrentCulture)
-        Return Convert.ToDouble(Value, CultureInfo.CurrentCulture)
-    End Function
-
 End Module

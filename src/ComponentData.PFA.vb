@@ -178,12 +178,6 @@ Partial Public Module ComponentData
         PFAPulseSourceOther = 1
     End Enum
 
-    ''' <summary>The junction types the PFA works with, as JunctionCommon.JctType holds them.</summary>
-    Public Enum JunctionTypeEnum
-        jctFlowKnown = 3
-        jctPump = 17
-    End Enum
-
     ''' <summary>What an assigned-flow junction's Flow gives.</summary>
     Public Enum AssignedFlowTypeEnum
         FlowVolumeRate = 0
@@ -195,10 +189,6 @@ Partial Public Module ComponentData
         LPMassFlowPump = 1
         HPMassFlowPump = 2
         ReciprocatingCmp = 3
-    End Enum
-
-    Public Enum PumpCategoryEnum
-        PumpCategoryPD = 1
     End Enum
 
     ''' <summary>How a positive-displacement pump's flow is given.</summary>

@@ -12,7 +12,7 @@ Partial Public Module ComponentData
     End Class
 
     ''' <summary>The system's working fluid and its properties.</summary>
-    Public Class SystemDataType
+    Partial Public Class SystemDataType
         Public DatabaseSource As Integer
         Public Temperature As Double, TemperatureUnits As String = "deg. F"
         Public Pressure As Double, PressureUnits As String = "psia"

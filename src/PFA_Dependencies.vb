@@ -7,10 +7,6 @@
 
 Partial Public Module GlobalDeclarations
 
-    Public Enum diaChangeEnum
-        diaSolverReduced = 0
-    End Enum
-
     ''' <summary>The main window's docked controls.</summary>
     Public FORMMDIControls As MdiControls
 
@@ -22,14 +18,6 @@ End Module
 
 Partial Public Module ComponentData
 
-    ''' <summary>The output's state and display settings.</summary>
-    Public Class OutputDataType
-        Public IsThereOutput As Integer
-        Public Digits As Integer
-    End Class
-
-    Public OutputData As New OutputDataType
-
     Partial Public Class ParameterDataType
         Public SIDefault As Boolean
     End Class
@@ -39,10 +27,6 @@ End Module
 Partial Public Module CommonNumbers
 
     Public Function FormatNum(Text As String, Digits As Integer, Style As Integer) As String
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
-
-    Public Function FormattedNumber(Value As Object, Low As Object, High As Object, Digits As Integer) As String
         Throw New NotSupportedException(NotBuiltYet)
     End Function
 
@@ -89,68 +73,19 @@ Public Class MdiControlsGraph
     Public TabTop As New TabControl
 End Class
 
-''' <summary>A dialog that lists lines of information under a header.</summary>
-Public Class General_Info_Form
-    Inherits Form
-
-    Public LBL_Header As New Label
-
-    Public Sub HideHelp()
-        Throw New NotSupportedException(NotBuiltYet)
-    End Sub
-
-    Public Sub ShowDataWithList(Flag1 As Integer, Flag2 As Integer, Lines As List(Of String), Flag3 As Boolean, Flag4 As Boolean)
-        Throw New NotSupportedException(NotBuiltYet)
-    End Sub
-
-End Class
-
 Partial Public Class Pipe_Cls
 
-    Public rho As Single
     Public bulkMod As Single
-    Public vp(1) As Single
-    Public IDFeet(0) As Single
     Public PFAMaxPercentOfAPILimit As Single
 
-    Public Function NumberAndName(Flag1 As Boolean, Style As Integer, Flag2 As Boolean) As String
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
-
 End Class
-
-Partial Public Class JunctionCommon
-
-    Public PipeIndex(1) As Integer
-    Public PipeIndexSigned(1) As Integer
-
-    Public Function GetDownstreamPipeIndex() As Integer
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
-
-End Class
-
-Partial Public Class RawDataSet
-
-    ''' <summary>
-    ''' Would build the table's copy in the solver's units for the transient run. The solver is not
-    ''' in the program yet, so nothing reads such a copy and none is made.
-    ''' </summary>
-    Public Sub SetupArraysInSolverUnits(Arg1 As Integer, Arg2 As Integer, Arg3 As Integer, Flag As Boolean, Arg4 As Integer)
-    End Sub
-
-End Class
-
-Partial Module SolverTransient_Mod
-    Friend StaticPressureOfAllSectionsAcrossAllTime As New List(Of List(Of List(Of Single)))
-End Module
 
 Partial Public Module Pipe_Mod
 
-    Public ForceSetManager As ForceSetManagerType
+    Public ForceSetManager As New ForceSetManagerType
 
     ''' <summary>The model's force sets.</summary>
-    Public Class ForceSetManagerType
+    Partial Public Class ForceSetManagerType
         Default Public ReadOnly Property Item(Index As Integer) As ForceSet
             Get
                 Throw New NotSupportedException(NotBuiltYet)
@@ -186,9 +121,3 @@ Public Module Pump_Mod
 
 End Module
 
-''' <summary>Pump geometry.</summary>
-Public NotInheritable Class Pump
-    Public Enum cylinderArrangement
-        Radial
-    End Enum
-End Class

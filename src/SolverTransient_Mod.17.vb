@@ -23,7 +23,7 @@ Partial Module SolverTransient_Mod
         Dim PInf As Double, FInf As Double, VVInf As Double
 
         Select Case JctObj(jct).JctType
-            Case GlobalDeclarations.JunctionTypeEnum.KQ_DadtConstant
+            Case ComponentData.JunctionTypeEnum.KQ_DadtConstant
                 KnownFlowKN = JctObj(jct).JFlowKnown
                 tempP1 = KnownFlowKN.PNSec1TMinus2
                 tempP2 = KnownFlowKN.PNSec2TMinus3
@@ -35,7 +35,7 @@ Partial Module SolverTransient_Mod
                 tempVV1 = KnownFlowKN.VVNSec1TMinus2
                 tempVV2 = KnownFlowKN.VVNSec2TMinus3
                 KnownFlowKN = Nothing
-            Case GlobalDeclarations.JunctionTypeEnum.KP_DadtConstant
+            Case ComponentData.JunctionTypeEnum.KP_DadtConstant
                 KNKnownPres = JctObj(jct).JPresKnown
                 tempP1 = KNKnownPres.PNSec1TMinus2
                 tempP2 = KNKnownPres.PNSec2TMinus3
@@ -179,13 +179,13 @@ Partial Module SolverTransient_Mod
         End If
         VVSecOld = myPipe.VVSecOld(m, True)
         Select Case JctObj(jct).JctType
-            Case GlobalDeclarations.JunctionTypeEnum.KQ_DadtConstant
+            Case ComponentData.JunctionTypeEnum.KQ_DadtConstant
                 KnownFlowKN = JctObj(jct).JFlowKnown
                 PStagSecOld2 = KnownFlowKN.PNSec2TMinus2
                 FlowSecOld2 = KnownFlowKN.FlowNSec2TMinus2
                 VVSecOld2 = KnownFlowKN.VVNSec2TMinus2
                 KnownFlowKN = Nothing
-            Case GlobalDeclarations.JunctionTypeEnum.KP_DadtConstant
+            Case ComponentData.JunctionTypeEnum.KP_DadtConstant
                 KNKnownPres = JctObj(jct).JPresKnown
                 PStagSecOld2 = KNKnownPres.PNSec2TMinus2
                 FlowSecOld2 = KNKnownPres.FlowNSec2TMinus2
@@ -232,7 +232,7 @@ Partial Module SolverTransient_Mod
         ' Shifts the stored history one step for the next call. The values read at the start of
         ' this routine must be taken before this overwrite.
         Select Case JctObj(jct).JctType
-            Case GlobalDeclarations.JunctionTypeEnum.KQ_DadtConstant
+            Case ComponentData.JunctionTypeEnum.KQ_DadtConstant
                 KnownFlowKN = JctObj(jct).JFlowKnown
                 With KnownFlowKN
                     .PInfTMinus1 = PNewInf
@@ -249,7 +249,7 @@ Partial Module SolverTransient_Mod
                     .VVNSec2TMinus2 = VVSec2
                 End With
                 KnownFlowKN = Nothing
-            Case GlobalDeclarations.JunctionTypeEnum.KP_DadtConstant
+            Case ComponentData.JunctionTypeEnum.KP_DadtConstant
                 KNKnownPres = JctObj(jct).JPresKnown
                 With KNKnownPres
                     .PInfTMinus1 = PNewInf
@@ -387,10 +387,10 @@ Partial Module SolverTransient_Mod
             pipeNum = x.PipeIndexSigned(i)
             Dim UpDownPipeNum As Integer
             Select Case x.JctType
-                Case GlobalDeclarations.JunctionTypeEnum.KPI_TeeWye
+                Case ComponentData.JunctionTypeEnum.KPI_TeeWye
                     Rterm = x.JTeeWye.Resistance(i)
                     Hterm = 0
-                Case GlobalDeclarations.JunctionTypeEnum.KP_Branch
+                Case ComponentData.JunctionTypeEnum.KP_Branch
                     ' The resistance table is indexed 2 for a pipe ending at the junction and 1
                     ' for a pipe leaving it.
                     If pipeNum > 0 Then UpDownPipeNum = 2 Else UpDownPipeNum = 1
@@ -398,11 +398,11 @@ Partial Module SolverTransient_Mod
                     ' The elevation offset is converted from feet to pressure with the pipe's HToP
                     ' and taken off the C term.
                     Hterm = -x.JBranch.PipeElevDeltaFt(i) * PipeObj(Math.Abs(pipeNum)).HToP
-                Case GlobalDeclarations.JunctionTypeEnum.KP_SurgeTank
+                Case ComponentData.JunctionTypeEnum.KP_SurgeTank
                     If pipeNum > 0 Then UpDownPipeNum = 2 Else UpDownPipeNum = 1
                     Rterm = x.JSurgeTank.Resistance(i, UpDownPipeNum)
                     Hterm = -x.JSurgeTank.PipeElevDeltaFt(i) * PipeObj(Math.Abs(pipeNum)).HToP
-                Case GlobalDeclarations.JunctionTypeEnum.KP_Tank
+                Case ComponentData.JunctionTypeEnum.KP_Tank
                     If x.JTank.TankType = 1 Then
                         If pipeNum > 0 Then UpDownPipeNum = 2 Else UpDownPipeNum = 1
                         Rterm = x.JTank.Resistance(i, UpDownPipeNum)
