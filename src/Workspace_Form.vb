@@ -21,7 +21,7 @@ Public Class Workspace_Form
             End With
         Next
         For i = 1 To MaxJctIndex
-            LST_Model.Items.Add($"Junction {JctObj(i).Number} {JctObj(i).Name} ({JctObj(i).JctType})")
+            LST_Model.Items.Add($"Junction {JctObj(i).Number} {JctObj(i).Name} ({JunctionTypeText(JctObj(i).JctType)})")
         Next
     End Sub
 

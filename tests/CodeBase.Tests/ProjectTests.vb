@@ -23,7 +23,7 @@ Public Class ProjectTests
         Assert.Equal(62.3, SystemData.Density)
         Assert.Equal(10.0F, TransientControl.StopTimeSeconds)
         Assert.Contains("Pipe 1 Supply line: junction 1 to 2", FORMWorkspace.LST_Model.Items.Cast(Of String))
-        Assert.Contains("Junction 2 Valve", FORMWorkspace.LST_Model.Items.Cast(Of String).Last)
+        Assert.Equal("Junction 2 Valve (Valve)", FORMWorkspace.LST_Model.Items.Cast(Of String).Last)
     End Sub
 
     <Fact>
