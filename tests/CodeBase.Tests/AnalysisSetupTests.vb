@@ -11,33 +11,6 @@ Public Class AnalysisSetupTests
         Return """" & FileName & """"
     End Function
 
-    ''' <summary>
-    ''' Opens Analysis Setup from the main window's menu and runs Action on the window while it is
-    ''' shown; Action ends by pressing OK or Cancel.
-    ''' </summary>
-    Private Shared Sub WithSetup(Action As Action(Of AnalysisSetup_Form))
-        Dim Ran = False
-        Dim Failure As Exception = Nothing
-        Using Waiter As New Timer With {.Interval = 50}
-            AddHandler Waiter.Tick, Sub()
-                                        Dim Setup = Application.OpenForms.OfType(Of AnalysisSetup_Form).FirstOrDefault
-                                        If Setup Is Nothing OrElse Not Setup.Visible Then Exit Sub
-                                        Waiter.Stop()
-                                        Ran = True
-                                        Try
-                                            Action(Setup)
-                                        Catch ex As Exception
-                                            Failure = ex
-                                        End Try
-                                        If Setup.Visible Then Setup.Close()
-                                    End Sub
-            Waiter.Start()
-            FORMMDI.tb_Analysis_Setup.PerformClick()
-        End Using
-        If Failure IsNot Nothing Then Throw New Exception(Failure.ToString, Failure)
-        Assert.True(Ran, "Analysis Setup did not open.")
-    End Sub
-
     ''' <summary>Shows the section whose panel is a T and returns the panel.</summary>
     Private Shared Function Panel(Of T As UserControl)(Setup As AnalysisSetup_Form) As T
         Dim Index = Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is T)
@@ -62,7 +35,7 @@ Public Class AnalysisSetupTests
         Using Program As New ProgramHarness
             Program.Start()
             ' Bad entries are flagged; Cancel leaves the model as it was.
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
                           Assert.True(AT.CHK_StopOnArtificalTransient.Checked)
                           Assert.Equal("2.5", AT.TXT_TransientCriteria.Text)
@@ -82,7 +55,7 @@ Public Class AnalysisSetupTests
             Assert.Equal(ModelSaveFlagEnum.modelIsSaved, ModelSavedFlag)
 
             ' OK hands the edits to TransientControl, where the solver reads them, and the window shows them again.
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
                           AT.CHK_StopOnArtificalTransient.Checked = False
                           AT.TXT_TransientCriteria.Text = "1.5"
@@ -97,7 +70,7 @@ Public Class AnalysisSetupTests
                 Assert.Equal("gal/min", .ArtificialTransientMinFlowCriteriaUnits)
             End With
             Assert.Equal(ModelSaveFlagEnum.modelNotSaved, ModelSavedFlag)
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
                           Assert.False(AT.CHK_StopOnArtificalTransient.Checked)
                           Assert.Equal("1.5", AT.TXT_TransientCriteria.Text)
@@ -109,7 +82,7 @@ Public Class AnalysisSetupTests
                       End Sub)
             Assert.Equal(-1.0!, ComponentData.TransientControl.ArtificialTransientCriteria)
             Assert.Equal("None", ComponentData.TransientControl.ArtificialTransientMinFlowCriteriaUnits)
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Assert.Equal(AnalysisSetup.Status.Undefined, Setup.SectionStatus(Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is AS_ArtificialTransientUC)))
                           Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
                           Assert.Equal("", AT.TXT_TransientCriteria.Text)
@@ -131,7 +104,7 @@ Public Class AnalysisSetupTests
         Using Program As New ProgramHarness
             Program.Start()
             ' A void fraction out of (0, 1] or a Psi of 0 is flagged; Cancel leaves the model.
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim Cav = Panel(Of AS_CavitationUC)(Setup)
                           Assert.Equal(AnalysisSetup.Status.Defined, Setup.SectionStatus(Setup.Sections.FindIndex(Function(s) s.Panel Is Cav)))
                           Assert.True(Cav.OPT_EnableCavitation.Checked)
@@ -154,7 +127,7 @@ Public Class AnalysisSetupTests
             Assert.Equal(0.8!, ComponentData.TransientControl.PSI)
 
             ' OK: the values reach TransientControl and show when the window opens again.
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim Cav = Panel(Of AS_CavitationUC)(Setup)
                           Cav.TXT_VoidFraction.Text = "0.01"
                           Cav.TXT_VoidFractionPressure.Text = "1"
@@ -172,7 +145,7 @@ Public Class AnalysisSetupTests
             End With
 
             ' Filling/draining with air: the gas and its process are recognised again after OK.
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim Cav = Panel(Of AS_CavitationUC)(Setup)
                           Assert.Equal("0.01", Cav.TXT_VoidFraction.Text)
                           Assert.Equal("atm", Cav.CMB_VoidFractionPressureUnits.Text)
@@ -186,7 +159,7 @@ Public Class AnalysisSetupTests
                       End Sub)
             Assert.Equal(cavitationModelEnum.cavitationModelFillingDraining, ComponentData.TransientControl.CavitationModel)
             Assert.Equal(12, ComponentData.TransientControl.FillingATRMaxNumberBlocks)
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim Cav = Panel(Of AS_CavitationUC)(Setup)
                           Assert.True(Cav.OPT_FillingDraining_Air.Checked)
                           Assert.Equal("1.4", Cav.TXT_FillingDraining_PolytropicConstant.Text)

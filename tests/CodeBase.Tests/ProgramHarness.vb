@@ -41,6 +41,33 @@ Public Class ProgramHarness
         Next
     End Sub
 
+    ''' <summary>
+    ''' Opens Analysis Setup from the main window's menu and runs Action on the window while it is
+    ''' shown; Action ends by pressing OK or Cancel.
+    ''' </summary>
+    Friend Shared Sub WithSetup(Action As Action(Of AnalysisSetup_Form))
+        Dim Ran = False
+        Dim Failure As Exception = Nothing
+        Using Waiter As New Timer With {.Interval = 50}
+            AddHandler Waiter.Tick, Sub()
+                                        Dim Setup = Application.OpenForms.OfType(Of AnalysisSetup_Form).FirstOrDefault
+                                        If Setup Is Nothing OrElse Not Setup.Visible Then Exit Sub
+                                        Waiter.Stop()
+                                        Ran = True
+                                        Try
+                                            Action(Setup)
+                                        Catch ex As Exception
+                                            Failure = ex
+                                        End Try
+                                        If Setup.Visible Then Setup.Close()
+                                    End Sub
+            Waiter.Start()
+            FORMMDI.tb_Analysis_Setup.PerformClick()
+        End Using
+        If Failure IsNot Nothing Then Throw New Exception(Failure.ToString, Failure)
+        Assert.True(Ran, "Analysis Setup did not open.")
+    End Sub
+
     ''' <summary>Closes the main window, as the user ends the program.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Answerer.Dispose()

@@ -6,30 +6,6 @@ Public Class PulsationTests
 
     Private Shared ReadOnly Example As String = """" & Path.Combine(ProgramHarness.Examples, "AssignedFlowPulse.imp") & """"
 
-    ''' <summary>Opens Analysis Setup from the menu and runs Action on it while it is shown; Action ends with OK or Cancel.</summary>
-    Private Shared Sub WithSetup(Action As Action(Of AnalysisSetup_Form))
-        Dim Ran = False
-        Dim Failure As Exception = Nothing
-        Using Waiter As New Timer With {.Interval = 50}
-            AddHandler Waiter.Tick, Sub()
-                                        Dim Setup = Application.OpenForms.OfType(Of AnalysisSetup_Form).FirstOrDefault
-                                        If Setup Is Nothing OrElse Not Setup.Visible Then Exit Sub
-                                        Waiter.Stop()
-                                        Ran = True
-                                        Try
-                                            Action(Setup)
-                                        Catch ex As Exception
-                                            Failure = ex
-                                        End Try
-                                        If Setup.Visible Then Setup.Close()
-                                    End Sub
-            Waiter.Start()
-            FORMMDI.tb_Analysis_Setup.PerformClick()
-        End Using
-        If Failure IsNot Nothing Then Throw New Exception(Failure.ToString, Failure)
-        Assert.True(Ran, "Analysis Setup did not open.")
-    End Sub
-
     Private Shared Function Flagged(Box As Control) As Boolean
         Dim Icon = UndefinedIcon(Box)
         Return Icon IsNot Nothing AndAlso Icon.Visible
@@ -45,13 +21,13 @@ Public Class PulsationTests
             Program.Start()
             ' The licence stand-in refuses the PFA module, so the window has no pulsation section.
             Assert.NotEqual(pfaAccessEnum.pfaAccessUse, FORMMDI.pfaAccess)
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Assert.DoesNotContain(Setup.Sections, Function(s) TypeOf s.Panel Is AS_Pulsation)
                           Setup.BTN_Cancel.PerformClick()
                       End Sub)
 
             FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim Index = Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is AS_Pulsation)
                           Setup.LST_Sections.SelectedIndex = Index
                           Application.DoEvents()

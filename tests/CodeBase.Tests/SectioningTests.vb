@@ -66,26 +66,12 @@ Public Class SectioningTests
 
     ''' <summary>Opens Analysis Setup from the menu, shows the sectioning panel and runs Action on it; Action ends with OK or Cancel.</summary>
     Private Shared Sub WithPanel(Action As Action(Of AnalysisSetup_Form, AS_Sectioning_bUC))
-        Dim Failure As Exception = Nothing
-        Using Waiter As New Timer With {.Interval = 50}
-            AddHandler Waiter.Tick, Sub()
-                                        Dim Setup = Application.OpenForms.OfType(Of AnalysisSetup_Form).FirstOrDefault
-                                        If Setup Is Nothing OrElse Not Setup.Visible Then Exit Sub
-                                        Waiter.Stop()
-                                        Try
-                                            Dim Index = Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is AS_Sectioning_bUC)
-                                            Setup.LST_Sections.SelectedIndex = Index
-                                            Application.DoEvents()
-                                            Action(Setup, CType(Setup.Sections(Index).Panel, AS_Sectioning_bUC))
-                                        Catch ex As Exception
-                                            Failure = ex
-                                        End Try
-                                        If Setup.Visible Then Setup.Close()
-                                    End Sub
-            Waiter.Start()
-            FORMMDI.tb_Analysis_Setup.PerformClick()
-        End Using
-        If Failure IsNot Nothing Then Throw New Exception(Failure.ToString, Failure)
+        ProgramHarness.WithSetup(Sub(Setup)
+                                     Dim Index = Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is AS_Sectioning_bUC)
+                                     Setup.LST_Sections.SelectedIndex = Index
+                                     Application.DoEvents()
+                                     Action(Setup, CType(Setup.Sections(Index).Panel, AS_Sectioning_bUC))
+                                 End Sub)
     End Sub
 
     ''' <summary>Runs Action answering its question Yes (the harness, which closes message boxes, waits meanwhile).</summary>
