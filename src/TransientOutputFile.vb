@@ -11,7 +11,7 @@ Imports System.Globalization
 ''' of that step. WriteWHSummaryOutput adds the maximum and minimum at each station. The Get...
 ''' members read the file back (record index 0 = the first step written).
 ''' </summary>
-Public Class TransientOutputFile
+Partial Public Class TransientOutputFile
 
     Private Const PipeColumns As Integer = 4
     Private Const JctColumns As Integer = 5
