@@ -32,6 +32,8 @@ Partial Public Class MDI_Form
     Public ReadOnly tb_Analysis_Run As New ToolStripMenuItem("&Run")
     Public ReadOnly tb_Analysis_OptimizationControl As New ToolStripMenuItem("&Optimization Control...")
     Public ReadOnly tb_Analysis_CostSettings As New ToolStripMenuItem("&Cost Settings...")
+    Public ReadOnly tb_Output As New ToolStripMenuItem("O&utput")
+    Public ReadOnly tb_Output_Graph As New ToolStripMenuItem("&Graph Results...")
     Public ReadOnly tb_Help As New ToolStripMenuItem("&Help")
     Public ReadOnly tb_Help_About As New ToolStripMenuItem("&About...")
     Public ReadOnly tb_Help_HowtoOrder As New ToolStripMenuItem("&How to Order...")
@@ -59,7 +61,8 @@ Partial Public Class MDI_Form
         tb_File.DropDownItems.AddRange({tb_File_Open, tb_File_SmartPlant, tb_File_Exit})
         tb_Analysis.DropDownItems.AddRange({tb_Analysis_Setup, tb_Analysis_Run, tb_Analysis_OptimizationControl, tb_Analysis_CostSettings})
         tb_Help.DropDownItems.AddRange({tb_Help_About, tb_Help_HowtoOrder, tb_Help_WebLatest_Release, TB_DEVELOPER_SOLVERERRORTRAPPING})
-        MainMenu.Items.AddRange({tb_File, tb_Analysis, tb_Help})
+        tb_Output.DropDownItems.Add(tb_Output_Graph)
+        MainMenu.Items.AddRange({tb_File, tb_Analysis, tb_Output, tb_Help})
         ScenarioMgrControl1.Dock = DockStyle.Left
         ScenarioMgrControl1.Width = 180
         Controls.Add(ScenarioMgrControl1)
@@ -68,6 +71,7 @@ Partial Public Class MDI_Form
         ' Run comes with its own work; until then it stays off.
         tb_Analysis_Run.Enabled = False
         AddHandler tb_Analysis_Setup.Click, Sub() ShowAnalysisSetup()
+        AddHandler tb_Output_Graph.Click, Sub() ShowGraphResults()
         AddHandler tb_File_Open.Click, Sub() ChooseAndOpenProject()
         AddHandler tb_File_Exit.Click, Sub() Close()
         AddHandler tb_Help_About.Click, Sub() ShowMessage($"{RENVEVIAAppName} {GetAppVersionString(AppVersionInfoEnum.versioninfoRelease8)}{vbCrLf}{GetCopyrightInfo(True)}", MessageBoxButtons.OK, MessageBoxIcon.Information, Me)

@@ -11,9 +11,6 @@ Partial Public Module GlobalDeclarations
         diaSolverReduced = 0
     End Enum
 
-    ''' <summary>The main window's docked controls.</summary>
-    Public FORMMDIControls As MdiControls
-
 End Module
 
 Friend Module PFA_Dependencies
@@ -22,29 +19,9 @@ End Module
 
 Partial Public Module ComponentData
 
-    ''' <summary>The output's state and display settings.</summary>
-    Public Class OutputDataType
-        Public IsThereOutput As Integer
-        Public Digits As Integer
-    End Class
-
-    Public OutputData As New OutputDataType
-
     Partial Public Class ParameterDataType
         Public SIDefault As Boolean
     End Class
-
-End Module
-
-Partial Public Module CommonNumbers
-
-    Public Function FormatNum(Text As String, Digits As Integer, Style As Integer) As String
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
-
-    Public Function FormattedNumber(Value As Object, Low As Object, High As Object, Digits As Integer) As String
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
 
 End Module
 
@@ -56,46 +33,6 @@ Partial Public Module Units_Mod
 
 End Module
 
-Partial Public Class MDI_Form
-    ''' <summary>The PFA panel of the graph window.</summary>
-    Public PulsationMgrControl1 As PulsationMgrControl
-End Class
-
-''' <summary>The PFA panel of the graph window.</summary>
-Public Class PulsationMgrControl
-    Inherits UserControl
-    Public LBL_FreqRes As New Label
-End Class
-
-''' <summary>The main window's docked controls.</summary>
-Public Class MdiControls
-    Public MdiControlsGraph1 As MdiControlsGraph
-End Class
-
-''' <summary>The graph window's controls.</summary>
-Public Class MdiControlsGraph
-    Inherits UserControl
-    Public pnlPFA As New Panel
-    Public Splitter2 As New Splitter
-    Public TabTop As New TabControl
-End Class
-
-''' <summary>A dialog that lists lines of information under a header.</summary>
-Public Class General_Info_Form
-    Inherits Form
-
-    Public LBL_Header As New Label
-
-    Public Sub HideHelp()
-        Throw New NotSupportedException(NotBuiltYet)
-    End Sub
-
-    Public Sub ShowDataWithList(Flag1 As Integer, Flag2 As Integer, Lines As List(Of String), Flag3 As Boolean, Flag4 As Boolean)
-        Throw New NotSupportedException(NotBuiltYet)
-    End Sub
-
-End Class
-
 Partial Public Class Pipe_Cls
 
     Public rho As Single
@@ -103,10 +40,6 @@ Partial Public Class Pipe_Cls
     Public vp(1) As Single
     Public IDFeet(0) As Single
     Public PFAMaxPercentOfAPILimit As Single
-
-    Public Function NumberAndName(Flag1 As Boolean, Style As Integer, Flag2 As Boolean) As String
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
 
 End Class
 

@@ -931,14 +931,13 @@ Module PFA_Mod
                                                 PipeSectionNumber, _
                                                 EndSectionNumber, _
                                                 PressureArrayOut, _
-                                                0, _
+                                                1, _
                                                 -1, _
                                                 StartTimeIndex, _
                                                 EndTimeIndex, _
                                                 PressureUnits, False, False, Nothing)
 
-            ' Pressure values are read with the default offset of 1, where the first value in the
-            ' array sits at index 1.
+            ' The offset of 1 above puts the first value at index 1, where FFTData starts.
             FFTData(PressureArrayOut, BlockSize, SampleRate, FrequencyList, MagnitudeList, PressureComplexData, False, True)
 
             Select Case FlowUnits
