@@ -3,7 +3,7 @@
 ''' place of {0}, {1}..., and the number of the pipe or junction it tells about (-1 for none).
 ''' Events (a junction's change of state at a time) are kept apart, in the order they happen.
 ''' </summary>
-Public Class MessageMgr
+Partial Public Class MessageMgr
 
     Public Enum messageTypeEnum
         TransientSolverHaltedOnError

@@ -2321,9 +2321,9 @@ Module PFA_Mod
             CurFreq = ComponentData.PFAParameters.PFACutoffFrequency * counter / 100
             DimensionlessFreq = CurFreq / CompressorSpeedRevsPerSec
             CurMaxPressLim = PressConstBetaOneOverSix / Sqrt(DimensionlessFreq)
-            ' The limit is computed in psi and scaled by the value of 1 psia in the requested
-            ' units.
-            CurMaxPressLim *= Units_Mod.ConvertPressure(1, "psia", units, -1)
+            ' The limit is computed in psi and scaled by the size of 1 psi in the requested
+            ' units (an amplitude, so gauge units scale as absolute ones).
+            CurMaxPressLim *= Units_Mod.ConvertPressure(1, "psia", units, -1) - Units_Mod.ConvertPressure(0, "psia", units, -1)
 
             LimitCurveFreqs.Add(CurFreq)
             LimitCurveVals.Add(CurMaxPressLim)
