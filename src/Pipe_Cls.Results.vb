@@ -1,8 +1,5 @@
-''' <summary>The pipe's length, as the animation lays its stations out along it, and its label in the results.</summary>
+''' <summary>The pipe's label in the results.</summary>
 Partial Public Class Pipe_Cls
-
-    ''' <summary>The pipe's total length (ft).</summary>
-    Public LengthTotalFeet As Double
 
     ''' <summary>
     ''' The pipe's label, "P" and its number, then its name in brackets when it has one and

@@ -8,11 +8,7 @@ Partial Public Module Units_Mod
         MassRateClass
     End Enum
 
-    ' Factors to seconds, feet, ft3/sec and lbm/sec of the units the program offers.
-    Private ReadOnly TimeFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"seconds", 1}, {"sec", 1}, {"milliseconds", 0.001}, {"minutes", 60}, {"hours", 3600}}
-    Private ReadOnly LengthFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"feet", 1}, {"inches", 1 / 12}, {"meters", 1 / 0.3048}, {"cm", 1 / 30.48}, {"mm", 1 / 304.8}}
+    ' Factors to ft3/sec and lbm/sec of the units the program offers.
     Private ReadOnly VolumeRateFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
         {"ft3/sec", 1}, {"ft3/min", 1 / 60}, {"ft3/hr", 1 / 3600},
         {"gal/sec", 0.133680556}, {"gal/min", 0.133680556 / 60}, {"gal/hr", 0.133680556 / 3600},
@@ -34,19 +30,31 @@ Partial Public Module Units_Mod
         Return Factor(Table, FromUnits) / Factor(Table, ToUnits)
     End Function
 
-    ''' <summary>The factor that turns a time in Units into seconds.</summary>
-    Public Function Convert_To_seconds(Units As String) As Double
-        Return Factor(TimeFactors, Units)
-    End Function
-
-    ''' <summary>The factor that turns a time in seconds into Units.</summary>
-    Public Function Convert_From_seconds(Units As String) As Double
-        Return 1 / Factor(TimeFactors, Units)
-    End Function
-
     ''' <summary>The factor that turns a length in Units into feet.</summary>
     Public Function Convert_To_Feet(Units As String) As Double
         Return Factor(LengthFactors, Units)
     End Function
+
+    ''' <summary>The lists of units LoadUnitsInCombo fills a combo with.</summary>
+    Public Enum LoadComboOptions
+        Pressures
+    End Enum
+
+    ''' <summary>Fills a unit combo with the units of one class, the first one chosen.</summary>
+    Public Sub LoadUnitsInCombo(Combo As AFTComboBox, Options As LoadComboOptions)
+        Select Case Options
+            Case LoadComboOptions.Pressures : Load_Pressure_Units(Combo)
+        End Select
+    End Sub
+
+    ''' <summary>Fills a unit combo with the length units, the first one (inches) chosen.</summary>
+    Public Sub Load_Length_Units(Combo As AFTComboBox)
+        LoadUnitList(Combo, {"inches", "feet", "mm", "cm", "meters"})
+    End Sub
+
+    ''' <summary>Fills a unit combo with the time units, the first one (seconds) chosen.</summary>
+    Public Sub Load_Time_Units(Combo As AFTComboBox)
+        LoadUnitList(Combo, {"seconds", "milliseconds", "minutes", "hours"})
+    End Sub
 
 End Module
