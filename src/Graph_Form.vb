@@ -277,14 +277,16 @@ Public Class Graph_Form
 
     Public Sub New()
         Text = "Graph Results"
-        Size = New Size(700, 480)
+        StartPosition = FormStartPosition.Manual
+        Location = New Point(10, 10)
+        Size = New Size(640, 460)
         Controls.Add(Chart)
         Controls.Add(LBL_Status)
     End Sub
 
     ''' <summary>
-    ''' Charts the stations' spectra from PFA_Mod.GetPFAFrequencyData, up to the cutoff frequency
-    ''' (or half the sample rate), and the API 674 limit of each of their pipes when asked for.
+    ''' Charts the stations' spectra from PFA_Mod.GetPFAFrequencyData, from the first frequency
+    ''' above 0 up to the cutoff frequency (or half the sample rate), and the API 674 limit of each of their pipes when asked for.
     ''' </summary>
     Public Sub GraphFrequency(Stations As List(Of String), PressureUnits As String, FlowUnits As String, ShowLimit As Boolean)
         StopAnimation()
@@ -297,7 +299,8 @@ Public Class Graph_Form
         Chart.YTitle = If(FlowUnits = "None", $"Pressure ({PressureUnits})", $"Pressure/Flow ({PressureUnits} per {FlowUnits})")
         Dim Nyquist = 0.5 / ComponentData.TransientControl.TimeStepSeconds
         Dim Cutoff = ComponentData.PFAParameters.PFACutoffFrequency
-        Chart.XMin = 0
+        ' From the first bin above 0 Hz: the mean level at 0 Hz is no pulsation.
+        Chart.XMin = 1 / (ComponentData.TransientControl.TotalTimeSteps * ComponentData.TransientControl.TimeStepSeconds)
         Chart.XMax = If(Cutoff > 0 AndAlso Cutoff < Nyquist, Cutoff, Nyquist)
         For Each Key In Stations
             Dim Parts = Key.Split(","c)

@@ -7,22 +7,13 @@ Imports NationalInstruments
 Public Class ResultsTests
 
     ''' <summary>
-    ''' One water pipe, 1000 ft at 4000 ft/s (T = L/a = 0.25 s), 6 in, from a reservoir (junction 1)
+    ''' The example of one water pipe, 1000 ft at 4000 ft/s (T = L/a = 0.25 s), from a reservoir (junction 1)
     ''' to an assigned flow of 100 gal/min (junction 2); 10 sections, dt 0.025 s, 10 s; a natural-
     ''' frequency pulse at the assigned flow from 0.1 s.
     ''' </summary>
     Private Shared Function OnePipeProject() As String
-        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "OnePipe.imp")
-        File.WriteAllLines(FileName, {
-            "[SYSTEM]", "Density= 62.3", "DensityUnits= lbm/ft3",
-            "[TRANSIENT CONTROL]", "StartTimeSeconds= 0", "StopTimeSeconds= 10", "TotalTimeSteps= 400", "TimeStepSeconds= 0.025", "TimeStep= 0.025", "TimeStepUnits= seconds",
-            "[SECTIONING]", "TimeStep= 0.025", "ControllingPipeIndex= 1",
-            "[PULSATION]", "PulsationFrequencyAnalysisMode= NaturalFrequencyEvaluation", "PFAPulseLocationTag= 2", "PFAPulseSource= PFAPulseSourceOther",
-            "PFAPulseMagnitudeType= AutomaticallyCalculated", "PFAPulseStartTime= 0.1", "PFAPulseStartTimeUnits= seconds",
-            "PFACutoffFequencyType= pfacutofftypeUser", "PFACutoffFrequency= 10", "MinNumFequencySamples= 100",
-            "[PIPE 1]", "Number= 1", "Name= Line", "UpstreamJctIndex= 1", "DownstreamJctIndex= 2", "NSections= 10", "LengthTotalFeet= 1000", "IDFeet(0)= 0.5",
-            "[JUNCTION 1]", "Number= 1", "Name= Reservoir",
-            "[JUNCTION 2]", "Number= 2", "Name= Draw", "JctType= 3", "JFlowKnown.FlowType= FlowVolumeRate", "JFlowKnown.Flow= 100", "JFlowKnown.FlowUnits= gal/min"})
+        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "AssignedFlowPulse.imp")
+        File.Copy(Path.Combine(ProgramHarness.Examples, "AssignedFlowPulse.imp"), FileName)
         Return """" & FileName & """"
     End Function
 
