@@ -1,5 +1,5 @@
 ''' <summary>Sorting helpers.</summary>
-Public Module CommonSort
+Partial Public Module CommonSort
 
     ''' <summary>
     ''' Sorts Keys(1) to Keys(Count) and carries Data(1) to Data(Count) along with them, ascending

@@ -6,22 +6,6 @@
 ''' </summary>
 Partial Public Module GlobalDeclarations
 
-    ''' <summary>
-    ''' How the transient solver is being run: played through as a run (AnimationModePlay, also
-    ''' when nothing is animated), or animated step by step by the graph window, a step on each push
-    ''' of a button or continuously.
-    ''' </summary>
-    Public Enum AnimationModeEnum
-        AnimationContinuous = 0
-        AnimationModePlay = 1
-        AnimationOnPushButton = 2
-    End Enum
-
-    ''' <summary>What an animation shows; the solver's own steps (paramValAnimateSolver).</summary>
-    Public Enum paramValEnum
-        paramValAnimateSolver = 1
-    End Enum
-
     Private mvarFORMGraph As Graph_Form
     Private mvarFORMMDIControls As MdiControls
 
@@ -402,17 +386,3 @@ Public Class Graph_Form
     End Sub
 
 End Class
-
-Partial Public Module ComponentData
-
-    ''' <summary>The state of the output and how it is shown.</summary>
-    Public Class OutputDataType
-        ''' <summary>1 when there are results to show (the run's output file holds steps), else 0.</summary>
-        Public IsThereOutput As Integer
-        ''' <summary>The significant digits numbers are shown with.</summary>
-        Public Digits As Integer = 4
-    End Class
-
-    Public OutputData As New OutputDataType
-
-End Module

@@ -5,14 +5,6 @@
 ' compiles; every member that would have to do work says so by throwing. The results come with
 ' their own issue, which replaces this file.
 
-Partial Public Module GlobalDeclarations
-
-    Public Enum diaChangeEnum
-        diaSolverReduced = 0
-    End Enum
-
-End Module
-
 Friend Module PFA_Dependencies
     Friend Const NotBuiltYet As String = "The results of the pulsation frequency analysis are not built yet."
 End Module
@@ -35,22 +27,8 @@ End Module
 
 Partial Public Class Pipe_Cls
 
-    Public rho As Single
     Public bulkMod As Single
-    Public vp(1) As Single
-    Public IDFeet(0) As Single
     Public PFAMaxPercentOfAPILimit As Single
-
-End Class
-
-Partial Public Class JunctionCommon
-
-    Public PipeIndex(1) As Integer
-    Public PipeIndexSigned(1) As Integer
-
-    Public Function GetDownstreamPipeIndex() As Integer
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
 
 End Class
 
@@ -65,16 +43,12 @@ Partial Public Class RawDataSet
 
 End Class
 
-Partial Module SolverTransient_Mod
-    Friend StaticPressureOfAllSectionsAcrossAllTime As New List(Of List(Of List(Of Single)))
-End Module
-
 Partial Public Module Pipe_Mod
 
-    Public ForceSetManager As ForceSetManagerType
+    Public ForceSetManager As New ForceSetManagerType
 
     ''' <summary>The model's force sets.</summary>
-    Public Class ForceSetManagerType
+    Partial Public Class ForceSetManagerType
         Default Public ReadOnly Property Item(Index As Integer) As ForceSet
             Get
                 Throw New NotSupportedException(NotBuiltYet)

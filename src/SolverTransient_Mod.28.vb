@@ -128,7 +128,7 @@ Partial Module SolverTransient_Mod
         Dim DoubPAtmos As Double, ElevHead As Double, AscndSect As Long, ElevSect As Long, DescndSect As Long, DescndPipe As Integer
 
         ' If not a pump, exit now
-        If Not JctObj(jct).JctType = GlobalDeclarations.junctionTypeEnum.ModifiedPumpNode Then Exit Sub
+        If Not JctObj(jct).JctType = ComponentData.junctionTypeEnum.ModifiedPumpNode Then Exit Sub
 
         ' Pump: get pipes, sections, and data; initialize static outputs
         GetConnectingPipeSectionNums(jct, typPipeNum, SctNmDnstrm, SctNmUpstrm, ElCrv)

@@ -62,7 +62,7 @@ Public Class PulsationTests
                           Assert.True(P.OPT_Mode_NaturalFreqEval.Checked)
                           Assert.True(P.FRM_PulseLocation.Visible)
                           Assert.False(P.FRM_PulseSource.Visible)
-                          Assert.Equal({"J2 (Demand)"}, P.CMB_PulseLocation.AFTList.Select(Function(i) i.Text))
+                          Assert.Equal({"J2 Demand"}, P.CMB_PulseLocation.AFTList.Select(Function(i) i.Text))
                           Assert.Equal(2, P.CMB_PulseLocation.AFTListSelectedValue)
                           Assert.True(P.OPT_PulseMagAuto.Checked)
                           Assert.Equal("Peak: 200.00 gal/min", P.LBL_PeakMagValue.Text)
@@ -170,7 +170,7 @@ Public Class PulsationTests
         SetUpModel(AssignedFlow(9, 100, "gal/min"), Pump, New JunctionCommon With {.Number = 2, .Name = "Valve"}, CurvePump, AssignedFlow(3, 5, "lbm/sec"))
         Dim Locations = PFA_Mod.GetListOfPossiblePulseLocations()
         Assert.Equal({5, 2, 1}, Locations.Keys)
-        Assert.Equal({"J3 (Flow)", "J5 (Pump)", "J9 (Flow)"}, Locations.Values)
+        Assert.Equal({"J3 Flow", "J5 Pump", "J9 Flow"}, Locations.Values)
 
         ' The pulse lies on the start time: 0.05 s with 0.01 s steps puts it at 0.05 and 0.06 s.
         Dim Params As New ComponentData.PFAParamsStruct With {.PFAPulseLocationTag = 9, .PFAPulseStartTime = 0.05, .PFAPulseStartTimeUnits = "seconds"}

@@ -105,7 +105,7 @@ Public Class ResultsTests
                 AddHandler Closer.Tick, Sub()
                                             Dim Dlg = Application.OpenForms.OfType(Of General_Info_Form).FirstOrDefault
                                             If Dlg Is Nothing OrElse Not Dlg.Visible Then Exit Sub
-                                            Listed.AddRange(Dlg.LST_Data.Items.Cast(Of String))
+                                            Listed.AddRange(Dlg.LST_Info.Items.Cast(Of String))
                                             Dlg.Close()
                                         End Sub
                 Closer.Start()
@@ -123,7 +123,7 @@ Public Class ResultsTests
     Private Shared Sub SinePressures(Amplitude As Double)
         ProjectDir = ProgramProcess.NewUserFolder() : ProjectName = "Sine"
         MaxPipeIndex = 1 : MaxJctIndex = 2
-        PipeObj = {Nothing, New Pipe_Cls With {.Number = 1, .NSections = 2, .IDFeet = {0.5F}, .vp = {0, 2},
+        PipeObj = {Nothing, New Pipe_Cls With {.Number = 1, .NSections = 2, .IDFeet = {0.5, 0.5},
                    .PStagSecNew = {100.0, 100, 100}, .FlowUpSecNew = New Double(2) {}, .FlowDnSecNew = New Double(2) {}}}
         JctObj = {Nothing, New JunctionCommon With {.Number = 1}, New JunctionCommon With {.Number = 2}}
         TransientControl.TotalTimeSteps = 1000
