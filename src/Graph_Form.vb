@@ -311,7 +311,7 @@ Public Class Graph_Form
         Chart.Clear()
         AnimationType = paramValEnum.paramValAnimateSolver
         AnimationMode = AnimationModeEnum.AnimationOnPushButton
-        TransientOutputFile.SolverModuleCall("InitializeAnimation", Nothing, Nothing)
+        SolverTransient_Mod.InitializeAnimation()
         AnimationStep = 0
         Animating = True
         ShowProfile()
@@ -321,10 +321,10 @@ Public Class Graph_Form
     Public Sub StepAnimation()
         If Not Animating Then StartAnimation()
         AnimationStep += 1
-        Dim Args As Object() = {AnimationStep, False}
-        TransientOutputFile.SolverModuleCall("RunAnimationTransient", Args, Nothing)
+        Dim ErrorFlag As Boolean
+        SolverTransient_Mod.RunAnimationTransient(AnimationStep, ErrorFlag)
         ShowProfile()
-        If CBool(Args(1)) OrElse AnimationStep >= ComponentData.TransientControl.TotalTimeSteps Then StopAnimation()
+        If ErrorFlag OrElse AnimationStep >= ComponentData.TransientControl.TotalTimeSteps Then StopAnimation()
     End Sub
 
     ''' <summary>Steps on by itself until the end or Stop.</summary>
