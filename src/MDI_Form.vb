@@ -68,8 +68,7 @@ Partial Public Class MDI_Form
         Controls.Add(ScenarioMgrControl1)
         Controls.Add(MainMenu)
         MainMenuStrip = MainMenu
-        ' Run comes with its own work; until then it stays off.
-        tb_Analysis_Run.Enabled = False
+        AddHandler tb_Analysis_Run.Click, Sub() RunTransient()
         AddHandler tb_Analysis_Setup.Click, Sub() ShowAnalysisSetup()
         AddHandler tb_Output_Graph.Click, Sub() ShowGraphResults()
         AddHandler tb_File_Open.Click, Sub() ChooseAndOpenProject()
