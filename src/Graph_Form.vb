@@ -276,6 +276,10 @@ Public Class Graph_Form
         StopAnimation()
         Chart.Clear()
         If Stations.Count = 0 Then Return
+        If Not PFA_Mod.RuntimePulsationSummaryCriteriaCheck() Then
+            ShowMessage("The transient cannot resolve the frequencies asked for: its time step must be at most 1/(2 × cutoff frequency) and it must run for the minimum number of frequency samples.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
+            Return
+        End If
         Dim View = PFA_Mod.GetPFAFrequencyData(Stations, PressureUnits, FlowUnits)
         If View Is Nothing Then Return
         Chart.Title = If(FlowUnits = "None", "Pressure amplitude (peak to peak)", "Response to the pulse")
@@ -311,6 +315,10 @@ Public Class Graph_Form
         Chart.Clear()
         AnimationType = paramValEnum.paramValAnimateSolver
         AnimationMode = AnimationModeEnum.AnimationOnPushButton
+        ' The transient's steps, as the run sets them before the solver's set-up.
+        With ComponentData.TransientControl
+            .TotalTimeSteps = CommonNumbers.NearLong((.StopTimeSeconds - .StartTimeSeconds) / ComponentData.SectioningData.TimeStep, False)
+        End With
         SolverTransient_Mod.InitializeAnimation()
         AnimationStep = 0
         Animating = True
@@ -368,7 +376,7 @@ Public Class Graph_Form
         Chart.GetRanges(X0, X1, D0, D1)
         Chart.YMin = If(Double.IsNaN(Y0), D0, Math.Min(Y0, D0))
         Chart.YMax = If(Double.IsNaN(Y1), D1, Math.Max(Y1, D1))
-        Dim Time = ComponentData.TransientControl.StartTimeSeconds + AnimationStep * ComponentData.TransientControl.TimeStepSeconds
+        Dim Time = ComponentData.TransientControl.StartTimeSeconds + AnimationStep * ComponentData.SectioningData.TimeStep
         LBL_Status.Text = $"Step {AnimationStep} of {ComponentData.TransientControl.TotalTimeSteps}, time {Time:0.000} s"
         Chart.Refresh()
     End Sub

@@ -11,6 +11,10 @@ Partial Public Class MDI_Form
             ShowMessage("Open a project to run.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
             Exit Sub
         End If
+        ' A pulsation run needs its data whole and its pulse still as applied (licensed module only).
+        If pfaAccess = pfaAccessEnum.pfaAccessUse AndAlso PFAParameters.PulsationFrequencyAnalysisMode <> pulsationFreqAnalysisModeEnum.None Then
+            If Not PFA_Mod.CheckPFADataIsConsistent() Then Exit Sub
+        End If
         RunSolverFlag = True
         AnalysisRunFlag = True
         SolveMod.SolverError = SolveMod.SolverErrorEnum.NO_ERRORS

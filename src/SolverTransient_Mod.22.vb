@@ -697,6 +697,11 @@ Partial Module SolverTransient_Mod
         TransOutFile.WriteWHDesignAlertStatus()
         TransOutFile.WriteForceSetInfo()
 
+        'Check the static pressures collected for the pulsation evaluation against the API 674 limit
+        If FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse AndAlso (ScenarioMgr.ActiveScenario.ReadOnlyScenarioFlag = 1 OrElse PFAParameters.PulsationFrequencyAnalysisMode = pulsationFreqAnalysisModeEnum.SteadyStatePulsation AndAlso PFAParameters.EvaluatingAPI618) Then
+            PFA_Mod.CheckAPI674()
+        End If
+
         ' The execution time is taken after the summary output has been written.
         Trans_Exec_Time = GetElapsedRunTimeSeconds(SolverTimeElapsed)
 

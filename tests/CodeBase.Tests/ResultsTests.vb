@@ -171,6 +171,47 @@ Public Class ResultsTests
     End Sub
 
     <Fact>
+    Public Sub TheAnimationStepsTheValveClosureWithTheSurgeMovingUpThePipe()
+        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "ReservoirPipeValve.imp")
+        File.Copy(Path.Combine(ProgramHarness.Examples, "ReservoirPipeValve.imp"), FileName)
+        ProgramProcess.Run(GetType(ResultsTests), NameOf(Animation), """" & FileName & """")
+    End Sub
+
+    ''' <summary>
+    ''' The valve-closure example: 4000 ft at 4000 ft/s in 10 sections (0.1 s a section), the valve shut
+    ''' from 0.5 to 0.6 s on 5.0 ft/s; the graph window animates it a step at a time.
+    ''' </summary>
+    Public Shared Sub Animation()
+        Using Program As New ProgramHarness
+            Program.Start()
+            FORMMDI.tb_Output_Graph.PerformClick()
+            Dim Controls = FORMMDIControls.MdiControlsGraph1
+            Controls.TabTop.SelectedTab = Controls.TAB_Animation
+            Application.DoEvents()
+            Controls.BTN_Animate.PerformClick()
+            Dim Steady = FORMGraph.Chart.SeriesList(0).Y.ToArray
+            Assert.Equal(4000.0, FORMGraph.Chart.SeriesList(0).X.Last)
+            Dim Profiles As New List(Of Double())
+            Do While FORMGraph.Animating
+                Assert.Equal(AnimationModeEnum.AnimationOnPushButton, FORMGraph.AnimationMode)
+                Controls.BTN_Step.PerformClick()
+                Profiles.Add(FORMGraph.Chart.SeriesList(0).Y.ToArray)
+            Loop
+            Assert.Equal(100, Profiles.Count)
+            Assert.Equal(AnimationModeEnum.AnimationModePlay, FORMGraph.AnimationMode)
+            ' The surge reaches the valve (station 10) at 0.6 s, step 6, and a station further up each step
+            ' after, up to station 1 at step 15; the reservoir (station 0) holds its pressure.
+            For Station = 1 To 10
+                Dim S = Station
+                Assert.Equal(16 - Station, Profiles.FindIndex(Function(P) P(S) > Steady(S) + 100) + 1)
+            Next
+            Assert.All(Profiles, Sub(P) Assert.Equal(Steady(0), P(0), 3))
+            ' The rise is about Joukowsky's ρaΔV: 62.3/32.174 · 4000 · 5.0 ft/s / 144 = 269 psi.
+            Assert.InRange(Profiles(5)(10) - Steady(10), 269 * 0.98, 269 * 1.02)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheFftIsAnUnscaledForwardTransformOfAnyLengthAndFFTDataScalesIt()
         ProgramProcess.Run(GetType(ResultsTests), NameOf(FftRules))
     End Sub
