@@ -213,6 +213,11 @@ Partial Public Class JunctionCommon
         EventStartTime = 0
         EventStartTimeOffset = 0
         TransientDataExtrapolated = False
+        ' An assigned flow's own flow table (the pulsation pulse) is its time-based profile.
+        If JctType = ComponentData.JunctionTypeEnum.jctFlowKnown AndAlso JFlowKnown.TransientData(0).NumDataPoints > 0 Then
+            TransientData0 = JFlowKnown.FlowTableInSolverUnits(rho)
+            TransientExists = True
+        End If
         If Not TransientExists Then TransientExists = TransientData0.NumDataPoints > 0
         Dim NetIn As Double
         For i As Integer = 1 To NumberOfPipes()

@@ -64,3 +64,27 @@ Partial Public Class Pump
         If ClearRepeat Then RepeatTransient(Index) = False
     End Sub
 End Class
+
+Partial Public Class AssignedFlow
+
+    ''' <summary>
+    ''' The flow table TransientData(0) as the solver reads a profile: X in seconds (from the
+    ''' table's XUnits) and the flow in lbm/sec (from its YUnits, a volume flow through Density in
+    ''' lbm/ft3).
+    ''' </summary>
+    Public Function FlowTableInSolverUnits(Density As Double) As RawDataSet
+        Dim Table = TransientData(0)
+        Dim XFactor = Units_Mod.Convert_To_seconds(Table.XUnits)
+        Dim YFactor As Double
+        If FlowType = ComponentData.AssignedFlowTypeEnum.FlowMassRate Then
+            YFactor = Units_Mod.GetConversionFactor(Units_Mod.UnitClassEnum.MassRateClass, Table.YUnits(1), "lbm/sec")
+        Else
+            YFactor = Units_Mod.GetConversionFactor(Units_Mod.UnitClassEnum.VolumeRateClass, Table.YUnits(1), "ft3/sec") * Density
+        End If
+        Dim Result As New RawDataSet
+        Result.CopyMeFrom(Table)
+        Result.Rows = Table.Rows.Select(Function(Row) New Double() {Row(0) * XFactor, Row(1) * YFactor}).ToList
+        Return Result
+    End Function
+
+End Class

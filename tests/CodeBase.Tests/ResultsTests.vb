@@ -12,57 +12,10 @@ Public Class ResultsTests
     ''' frequency pulse at the assigned flow from 0.1 s.
     ''' </summary>
     Private Shared Function OnePipeProject() As String
-        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "AssignedFlowPulse.imp")
-        File.Copy(Path.Combine(ProgramHarness.Examples, "AssignedFlowPulse.imp"), FileName)
+        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "OnePipeNaturalFrequency.imp")
+        File.Copy(Path.Combine(ProgramHarness.Examples, "OnePipeNaturalFrequency.imp"), FileName)
         Return """" & FileName & """"
     End Function
-
-    ''' <summary>
-    ''' The transient of the one-pipe project as a frictionless pipe gives it (method of
-    ''' characteristics on the pipe's own sections, the reservoir held at 200 psia, the assigned
-    ''' flow following its transient table), written to the output file step by step.
-    ''' </summary>
-    Private Shared Sub WriteOnePipeTransient()
-        Const A As Double = 4000, Rho As Double = 62.3
-        Dim N = PipeObj(1).NSections, Dt = TransientControl.TimeStepSeconds
-        Dim Area = Math.PI * 0.25 / 4
-        Dim B = Rho / 32.174 * A / Area / 144 ' psi per ft3/s
-        Dim Table = JctObj(2).JFlowKnown.TransientData(0)
-        Dim Factor = Units_Mod.GetConversionFactor(Units_Mod.UnitClassEnum.VolumeRateClass, "gal/min", "ft3/sec")
-        Dim Flow = Function(t As Double)
-                       If t <= Table.XValue(1) Then Return Table.YValue(1) * Factor
-                       For r = 2 To Table.NumDataPoints
-                           If t <= Table.XValue(r) + 0.000001 Then Return (Table.YValue(r - 1) + (Table.YValue(r) - Table.YValue(r - 1)) * (t - Table.XValue(r - 1)) / (Table.XValue(r) - Table.XValue(r - 1))) * Factor
-                       Next
-                       Return Table.YValue(Table.NumDataPoints) * Factor
-                   End Function
-        Dim P(N), Q(N) As Double
-        For s = 0 To N
-            P(s) = 200 : Q(s) = Flow(0)
-        Next
-        With PipeObj(1)
-            .PStagSecNew = New Double(N) {} : .FlowUpSecNew = New Double(N) {} : .FlowDnSecNew = New Double(N) {}
-        End With
-        TransOutFile.OpenFile(True)
-        For k = 0 To TransientControl.TotalTimeSteps
-            If k > 0 Then
-                Dim P1(N), Q1(N) As Double
-                For s = 1 To N - 1
-                    Dim CP = P(s - 1) + B * Q(s - 1), CM = P(s + 1) - B * Q(s + 1)
-                    P1(s) = (CP + CM) / 2 : Q1(s) = (CP - CM) / (2 * B)
-                Next
-                P1(0) = 200 : Q1(0) = (200 - (P(1) - B * Q(1))) / B
-                Q1(N) = Flow(k * Dt) : P1(N) = P(N - 1) + B * Q(N - 1) - B * Q1(N)
-                P = P1 : Q = Q1
-            End If
-            For s = 0 To N
-                PipeObj(1).PStagSecNew(s) = P(s)
-                PipeObj(1).FlowUpSecNew(s) = Q(s) * Rho : PipeObj(1).FlowDnSecNew(s) = Q(s) * Rho
-            Next
-            TransOutFile.WriteTransWHOutput(k * Dt)
-        Next
-        TransOutFile.CloseFile(False)
-    End Sub
 
     <Fact>
     Public Sub NaturalFrequencyResponsePeaksAtOddMultiplesOfAOver4L()
@@ -78,7 +31,8 @@ Public Class ResultsTests
             Assert.True(PFA_Mod.IsPFADefined())
             Assert.True(PFA_Mod.CheckPFADataIsConsistent())
             Assert.True(PFA_Mod.RuntimePulsationSummaryCriteriaCheck())
-            WriteOnePipeTransient()
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            Assert.StartsWith("Transient run complete", Assert.Single(Program.Messages))
 
             FORMMDI.tb_Output_Graph.PerformClick()
             Dim Controls = FORMMDIControls.MdiControlsGraph1
@@ -91,7 +45,6 @@ Public Class ResultsTests
             ' |P/Q| at the flow end: peaks at a/(4L) = 1 Hz and its odd multiples, troughs between.
             Dim Response = Assert.Single(FORMGraph.Chart.SeriesList)
             Assert.Equal(0.1, Response.X(1), 6)
-            ' (The first echo is half the later ones, which leaves a flat floor between the peaks.)
             Dim Below8Hz = Enumerable.Range(1, 79).OrderByDescending(Function(j) Response.Y(j)).ToList
             Assert.Equal({1.0, 3, 5, 7}, Below8Hz.Take(4).Select(Function(j) Response.X(j)).OrderBy(Function(f) f))
             For Each Trough In {2, 4, 6}
@@ -99,7 +52,7 @@ Public Class ResultsTests
             Next
             Assert.Equal(10.0, FORMGraph.Chart.XMax)
 
-            ' A changed steady flow leaves the pulse stale: the check lists it and refuses the run.
+            ' A changed steady flow leaves the pulse stale: Run lists it and does not run.
             Dim Listed As New List(Of String)
             Using Closer As New Timer With {.Interval = 50}
                 AddHandler Closer.Tick, Sub()
@@ -110,8 +63,10 @@ Public Class ResultsTests
                                         End Sub
                 Closer.Start()
                 JctObj(2).JFlowKnown.Flow = 120
-                Assert.False(PFA_Mod.CheckPFADataIsConsistent())
+                Program.Messages.Clear()
+                FORMMDI.tb_Analysis_Run.PerformClick()
             End Using
+            Assert.Empty(Program.Messages)
             Assert.Contains(Listed, Function(L) L.Contains("no longer a valid pulse"))
         End Using
     End Sub
