@@ -27,7 +27,6 @@ End Module
 
 Partial Public Class Pipe_Cls
 
-    Public bulkMod As Single
     Public PFAMaxPercentOfAPILimit As Single
 
 End Class
@@ -65,31 +64,6 @@ Partial Public Module Pipe_Mod
     End Class
 
 End Module
-
-''' <summary>The pump's slider-crank physics.</summary>
-Public Module Pump_Mod
-
-    Public Sub EstimateValveTimingCrankAngles(FullStrokeFeet As Single, HalfStrokeFeet As Single, RodLengthFeet As Single, PressureRisePsi As Single,
-                                              ClearanceInches As Single, Density As Single, BulkModulus As Single, IsLoopConnection As Boolean,
-                                              ByRef SuctionChamferAngle As Double, ByRef SuctionStartAngle As Double, ByRef SuctionEndAngle As Double, ByRef Guess As Double)
-        Throw New NotSupportedException(NotBuiltYet)
-    End Sub
-
-    Public Function GetMulticylinderVolumetricFlow_Liquid(Arrangement As Pump.cylinderArrangement, NumHeads As Integer, DoubleActing As Boolean, RPM As Single,
-                                                          CrankAngle As Double, BoreFeet As Double, HalfStrokeFeet As Single, RodLengthFeet As Single,
-                                                          IsLoopConnection As Boolean, SuctionChamferAngle As Double, SuctionStartAngle As Double,
-                                                          SuctionEndAngle As Double, Guess As Double, A1 As Double, A2 As Double, A3 As Double, A4 As Double, A5 As Double) As Double
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
-
-End Module
-
-''' <summary>Pump geometry.</summary>
-Public NotInheritable Class Pump
-    Public Enum cylinderArrangement
-        Radial
-    End Enum
-End Class
 
 Partial Public Class TransientOutputFile
 

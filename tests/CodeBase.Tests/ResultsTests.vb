@@ -167,6 +167,53 @@ Public Class ResultsTests
     End Sub
 
     <Fact>
+    Public Sub TheReciprocatingPumpsCycleDeliversItsDisplacementLessTheLiquidsCompression()
+        ProgramProcess.Run(GetType(ResultsTests), NameOf(PumpCycle))
+    End Sub
+
+    ''' <summary>
+    ''' A triplex single-acting plunger pump (junction 2, 4 in bore, 6 in stroke, 24 in rod, 1 in
+    ''' clearance) at 300 RPM from 20 to 1020 psia into a pipe of water (K 319000 psi), dt 1 ms.
+    ''' </summary>
+    Public Shared Sub PumpCycle()
+        SystemData = New SystemDataType With {.BulkModulus = 319000, .BulkModulusUnits = "psia"}
+        MaxPipeIndex = 1 : MaxJctIndex = 2
+        PipeObj = {Nothing, New Pipe_Cls With {.Number = 1, .UpstreamJctIndex = 2, .DownstreamJctIndex = 1, .rho = 62.3}}
+        Dim PumpJct As New JunctionCommon With {.Number = 2, .JctType = JunctionTypeEnum.jctPump}
+        PumpJct.JPump.IsFixedFlowPump = True
+        PumpJct.JPump.PumpType = FixedFlowPumpTypeEnum.LPMassFlowPump
+        PumpJct.JPump.DesignFlowHeadUnits = "gal/min"
+        JctObj = {Nothing, New JunctionCommon With {.Number = 1}, PumpJct}
+        TransientControl.TimeStepSeconds = 0.001
+        With PFAParameters
+            .PFAPulseLocationTag = 2 : .PFAPumpNumHeads = 3
+            .PFAPumpBore = 4 : .PFAPumpBoreUnits = "inches" : .PFAPumpStroke = 6 : .PFAPumpStrokeUnits = "inches"
+            .PFAPumpRodLength = 24 : .PFAPumpRodLengthUnits = "inches" : .PFAPumpClearance = 1 : .PFAPumpClearanceUnits = "inches"
+            .PFAPumpSuctionPress = 20 : .PFAPumpSuctionPressUnits = "psia" : .PFAPumpDischargePress = 1020 : .PFAPumpDischargePressUnits = "psia"
+        End With
+        PFA_Mod.CalcReciprocatingPumpForcingFunction(300)
+
+        ' One turn (0.2 s) in 2·3·(1 + Int(0.2/0.006)) = 204 steps of crank angle, 0 to 360°.
+        Dim Cycle = PumpJct.JPump.TransientData(0)
+        Assert.Equal(205, Cycle.NumDataPoints)
+        Assert.Equal(0.2, Cycle.XValue(205), 6)
+        Assert.Equal(Cycle.YValue(1), PumpJct.JPump.DesignFlowHead, 3)
+        ' The mean delivery: 3 plungers of 0.08727 ft² over 0.5 ft, 5 times a second = 0.6545 ft³/s
+        ' = 293.7 gal/min, less what compressing the liquid takes: (0.5 + 1/12) ft · 1000/319000 of
+        ' each stroke's 0.5 ft, 0.37 %.
+        Dim Mean = Enumerable.Range(1, 204).Sum(Function(r) (Cycle.YValue(r) + Cycle.YValue(r + 1)) / 2 * (Cycle.XValue(r + 1) - Cycle.XValue(r))) / 0.2
+        Assert.Equal(293.7 * (1 - 0.5833 * 1000 / 319000 / 0.5), Mean, 0)
+
+        ' The valves: the discharge opens once the plunger has squeezed the cylinder by Δp/K of its
+        ' length, the suction once the clearance has re-expanded by as much.
+        Dim SO, SC, DO_, DC As Double
+        Pump_Mod.EstimateValveTimingCrankAngles(0.5F, 0.25F, 2.0F, 1000, 1, 62.3F, 319000, False, SO, SC, DO_, DC)
+        Assert.Equal((0.5 + 1 / 12) * 1000 / 319000, Pump_Mod.PistonPositionFeet(180, 0.25, 2) - Pump_Mod.PistonPositionFeet(DO_, 0.25, 2), 9)
+        Assert.Equal(1 / 12 * 1000 / 319000, Pump_Mod.PistonPositionFeet(SO, 0.25, 2), 9)
+        Assert.Equal({180.0, 360.0}, {SC, DC})
+    End Sub
+
+    <Fact>
     Public Sub TheFftIsAnUnscaledForwardTransformOfAnyLengthAndFFTDataScalesIt()
         ProgramProcess.Run(GetType(ResultsTests), NameOf(FftRules))
     End Sub
