@@ -88,3 +88,14 @@ Partial Public Class AssignedFlow
     End Function
 
 End Class
+
+Partial Public Class RawDataSet
+
+    ''' <summary>
+    ''' The table in the solver's units for the run: the junction's set-up converts an assigned
+    ''' flow's table at every run (AssignedFlow.FlowTableInSolverUnits), so no copy is kept here.
+    ''' </summary>
+    Public Sub SetupArraysInSolverUnits(Arg1 As Integer, Arg2 As Integer, Arg3 As Integer, Flag As Boolean, Arg4 As Integer)
+    End Sub
+
+End Class

@@ -1,20 +1,9 @@
-' What PFA_Mod's result functions call (the frequency spectra, the API 674 check, the PFA panel of
-' the graph window, the reciprocating pump's cycle) and that the program does not have yet: the
-' transient output file's readers, the message list, the graph window's controls, the solver's
-' stored pressures and the pump's slider-crank physics. Declared here only so that PFA_Mod
-' compiles; every member that would have to do work says so by throwing. The results come with
-' their own issue, which replaces this file.
+' What PFA_Mod calls that the program does not have yet: the model's force sets (their names, and
+' their forces over the run in the output file), which GetForceVsFrequencyData reads. The model
+' holds no force sets and the solver computes no forces, so these members say so by throwing.
 
 Friend Module PFA_Dependencies
-    Friend Const NotBuiltYet As String = "The results of the pulsation frequency analysis are not built yet."
-End Module
-
-Partial Public Module ComponentData
-
-    Partial Public Class ParameterDataType
-        Public SIDefault As Boolean
-    End Class
-
+    Friend Const NotBuiltYet As String = "The model has no force sets."
 End Module
 
 Partial Public Module Units_Mod
@@ -24,23 +13,6 @@ Partial Public Module Units_Mod
     End Function
 
 End Module
-
-Partial Public Class Pipe_Cls
-
-    Public PFAMaxPercentOfAPILimit As Single
-
-End Class
-
-Partial Public Class RawDataSet
-
-    ''' <summary>
-    ''' Would build the table's copy in the solver's units for the transient run. The solver is not
-    ''' in the program yet, so nothing reads such a copy and none is made.
-    ''' </summary>
-    Public Sub SetupArraysInSolverUnits(Arg1 As Integer, Arg2 As Integer, Arg3 As Integer, Flag As Boolean, Arg4 As Integer)
-    End Sub
-
-End Class
 
 Partial Public Module Pipe_Mod
 

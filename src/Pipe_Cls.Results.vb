@@ -15,3 +15,15 @@ Partial Public Class Pipe_Cls
     End Property
 
 End Class
+
+Partial Public Class Pipe_Cls
+    ''' <summary>The highest percentage of the API 674 limit at any station of the pipe in the last check.</summary>
+    Public PFAMaxPercentOfAPILimit As Single
+End Class
+
+Partial Public Module ComponentData
+    Partial Public Class ParameterDataType
+        ''' <summary>SI units are the user's default (the API 674 messages then give kPa).</summary>
+        Public SIDefault As Boolean
+    End Class
+End Module
