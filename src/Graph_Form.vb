@@ -53,7 +53,12 @@ Partial Public Class MDI_Form
 
         FORMMDIControls.MdiControlsGraph1.LoadStations()
         FORMMDIControls.Visible = True
-        If FORMGraph.MdiParent Is Nothing Then FORMGraph.MdiParent = Me
+        If FORMGraph.MdiParent Is Nothing Then
+            FORMGraph.MdiParent = Me
+            ' The window fills the room the main window leaves inside.
+            Dim Client = Controls.OfType(Of MdiClient).FirstOrDefault
+            If Client IsNot Nothing Then FORMGraph.Size = New Size(Math.Max(Client.ClientSize.Width - 20, 400), Math.Max(Client.ClientSize.Height - 20, 300))
+        End If
         SetActiveForm(FORMGraph)
 
         If pfaAccess = pfaAccessEnum.pfaAccessUse AndAlso
@@ -374,8 +379,9 @@ Public Class Graph_Form
         Chart.YMin = Double.NaN : Chart.YMax = Double.NaN
         Dim X0, X1, D0, D1 As Double
         Chart.GetRanges(X0, X1, D0, D1)
-        Chart.YMin = If(Double.IsNaN(Y0), D0, Math.Min(Y0, D0))
-        Chart.YMax = If(Double.IsNaN(Y1), D1, Math.Max(Y1, D1))
+        Dim Margin = (D1 - D0) * 0.05
+        Chart.YMin = If(Double.IsNaN(Y0), D0 - Margin, Math.Min(Y0, D0 - Margin))
+        Chart.YMax = If(Double.IsNaN(Y1), D1 + Margin, Math.Max(Y1, D1 + Margin))
         Dim Time = ComponentData.TransientControl.StartTimeSeconds + AnimationStep * ComponentData.SectioningData.TimeStep
         LBL_Status.Text = $"Step {AnimationStep} of {ComponentData.TransientControl.TotalTimeSteps}, time {Time:0.000} s"
         Chart.Refresh()
