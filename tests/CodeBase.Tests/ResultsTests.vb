@@ -73,7 +73,8 @@ Public Class ResultsTests
 
     ''' <summary>
     ''' One pipe of ID 6 in with 2 sections; every station's static pressure over 1000 steps of 1 ms
-    ''' is 100 psia plus a sine of Amplitude at 24 Hz; a pump at 300 RPM, cutoff 100 Hz.
+    ''' is 100 psia plus a sine of Amplitude at 24 Hz, as a steady-state pulsation run leaves it in
+    ''' the output file and in the solver's store; a pump at 300 RPM, cutoff 100 Hz.
     ''' </summary>
     Private Shared Sub SinePressures(Amplitude As Double)
         ProjectDir = ProgramProcess.NewUserFolder() : ProjectName = "Sine"
@@ -81,20 +82,27 @@ Public Class ResultsTests
         PipeObj = {Nothing, New Pipe_Cls With {.Number = 1, .NSections = 2, .IDFeet = {0.5, 0.5},
                    .PStagSecNew = {100.0, 100, 100}, .FlowUpSecNew = New Double(2) {}, .FlowDnSecNew = New Double(2) {}}}
         JctObj = {Nothing, New JunctionCommon With {.Number = 1}, New JunctionCommon With {.Number = 2}}
+        TransientControl.StopTimeSeconds = 1
         TransientControl.TotalTimeSteps = 1000
         TransientControl.TimeStepSeconds = 0.001
-        PFAParameters.PulsationFrequencyAnalysisMode = pulsationFreqAnalysisModeEnum.SteadyStatePulsation
-        PFAParameters.PFAPumpSpeed = 300
-        PFAParameters.PFACutoffFrequency = 100
-        ' The output file the check opens.
-        TransOutFile.OpenFile(True)
-        TransOutFile.WriteTransWHOutput(0)
-        TransOutFile.CloseFile(False)
+        SectioningData.TimeStep = 0.001
+        SectioningData.ControllingPipeIndex = 1
+        With PFAParameters
+            .PulsationFrequencyAnalysisMode = pulsationFreqAnalysisModeEnum.SteadyStatePulsation
+            .PFAPumpSpeed = 300
+            .PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypeUser
+            .PFACutoffFrequency = 100
+            .MinNumFequencySamples = 100
+        End With
         SolverTransient_Mod.StaticPressureOfAllSectionsAcrossAllTime.Clear()
-        For k = 1 To 1000
+        TransOutFile.OpenFile(True)
+        For k = 0 To 1000
             Dim p = CSng(100 + Amplitude * Math.Sin(2 * Math.PI * 24 * k * 0.001))
-            SolverTransient_Mod.StaticPressureOfAllSectionsAcrossAllTime.Add(New List(Of List(Of Single)) From {New List(Of Single) From {p, p, p}})
+            PipeObj(1).PStagSecNew = {p, p, p}
+            TransOutFile.WriteTransWHOutput(k * 0.001)
+            If k > 0 Then SolverTransient_Mod.StaticPressureOfAllSectionsAcrossAllTime.Add(New List(Of List(Of Single)) From {New List(Of Single) From {p, p, p}})
         Next
+        TransOutFile.CloseFile(False)
         MessageManager.ClearTransientMessages()
     End Sub
 
@@ -116,6 +124,19 @@ Public Class ResultsTests
             Assert.Equal("Pipe 1 station 0: limit 8.333 psi; at 24 Hz the amplitude is 10 psi, 120% of the limit", Items.Last.Text)
             Assert.Equal(120, PipeObj(1).PFAMaxPercentOfAPILimit, 2)
             Assert.Contains(Messages, Function(M) M.MessageType = MessageMgr.messageTypeEnum.PFAAllVaporPressOK)
+            ' The graph of the amplitudes at station 0 with the limit over it: 10 psi against 8.333 at 24 Hz.
+            FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse
+            FORMMDI.tb_Output_Graph.PerformClick()
+            Dim Controls = FORMMDIControls.MdiControlsGraph1
+            Assert.False(Controls.pnlPFA.Visible)
+            Controls.LST_Stations.SetItemChecked(0, True)
+            Controls.CHK_API674.Checked = True
+            Controls.BTN_Graph.PerformClick()
+            Dim Amplitude = FORMGraph.Chart.SeriesList(0), Limit = FORMGraph.Chart.SeriesList(1)
+            Assert.Equal(24.0, Amplitude.X(24), 4)
+            Assert.Equal(10, Amplitude.Y(24), 2)
+            Assert.Equal("API 674 limit P1", Limit.Name)
+            Assert.Equal(8.333, Limit.Y(Limit.X.IndexOf(24)), 3)
 
             SinePressures(3)
             PFA_Mod.CheckAPI674()
