@@ -184,6 +184,18 @@ Public Class ResultsTests
             Assert.All(Profiles, Sub(P) Assert.Equal(Steady(0), P(0), 3))
             ' The rise is about Joukowsky's ρaΔV: 62.3/32.174 · 4000 · 5.0 ft/s / 144 = 269 psi.
             Assert.InRange(Profiles(5)(10) - Steady(10), 269 * 0.98, 269 * 1.02)
+
+            ' Play steps on by itself to the end, the same steps.
+            Controls.BTN_Play.PerformClick()
+            Assert.Equal(AnimationModeEnum.AnimationContinuous, FORMGraph.AnimationMode)
+            Dim Waited = Stopwatch.StartNew
+            Do While FORMGraph.Animating AndAlso Waited.ElapsedMilliseconds < 30000
+                Application.DoEvents()
+                Threading.Thread.Sleep(5)
+            Loop
+            Assert.Equal(100L, FORMGraph.AnimationStep)
+            Assert.Equal(Profiles.Last, FORMGraph.Chart.SeriesList(0).Y)
+            Assert.Equal(AnimationModeEnum.AnimationModePlay, FORMGraph.AnimationMode)
         End Using
     End Sub
 
