@@ -149,7 +149,7 @@ Public Class MdiControlsGraph
         AddHandler BTN_Stop.Click, Sub() FORMGraph.StopAnimation()
     End Sub
 
-    ''' <summary>Lists the open project's pipe stations (0 to each pipe's section count).</summary>
+    ''' <summary>Lists the open project's pipe stations (0 to each pipe's section count) and enables what the project allows.</summary>
     Public Sub LoadStations()
         LST_Stations.Items.Clear()
         For i = 1 To MaxPipeIndex
@@ -158,8 +158,11 @@ Public Class MdiControlsGraph
                 LST_Stations.Items.Add(New Station With {.PipeNumber = Pipe.Number, .Section = s, .Label = $"P{Pipe.Number} {If(Pipe.Name <> "", "(" & Pipe.Name & ") ", "")}station {s}"})
             Next
         Next
-        ' The frequency content is a licensed result.
+        ' The frequency content is a licensed result; an animation needs a project's pipes.
         BTN_Graph.Enabled = FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse
+        For Each Button In {BTN_Animate, BTN_Step, BTN_Play, BTN_Stop}
+            Button.Enabled = MaxPipeIndex >= 1
+        Next
     End Sub
 
     ''' <summary>The "pipe,station" keys of the checked stations.</summary>
