@@ -178,6 +178,49 @@ Partial Public Module ComponentData
         PFAPulseSourceOther = 1
     End Enum
 
+    ''' <summary>
+    ''' The junction types, as JunctionCommon.JctType holds them (the solver's names and the PFA's
+    ''' jctFlowKnown and jctPump; the pulse's junctions are types 3 and 17). The K... names are the
+    ''' boundary kinds of the solver's infinite-pipe and known-flow calculations, by junction type.
+    ''' </summary>
+    Public Enum JunctionTypeEnum
+        JctTypeBranch = 1
+        JctTypeReservoir = 2
+        JctTypeFlowKnown = 3
+        JctTypeAir = 4
+        JctTypeAreaChange = 5
+        JctTypePressureKnown = 6
+        JctTypeTeeWye = 7
+        JctTypeCheckValve = 8
+        JctTypeControl = 9
+        JctTypeConsumer = 10
+        JctTypeElbow = 11
+        JctTypeGeneralComponent = 12
+        JctTypeLiquidAccumulator = 13
+        JctTypeOrifice = 14
+        JctTypeReliefValve = 15
+        JctTypeScreen = 16
+        JctTypePump = 17
+        JctTypeSprayDevice = 18
+        JctTypeVolumeBalance = 19
+        JctTypeValve = 20
+        JctTypeVenturi = 21
+        JctTypeGasAccumulator = 22
+        JctTypeConnector = 23
+        JctTypeSurgeTank = 24
+        JctTypeWeir = 28
+        JctTypeTurbine = 29
+        jctFlowKnown = 3
+        jctPump = 17
+        KP_Branch = 1
+        KP_Tank = 2
+        KQ_DadtConstant = 3
+        KP_DadtConstant = 6
+        KPI_TeeWye = 7
+        ModifiedPumpNode = 17
+        KP_SurgeTank = 24
+    End Enum
+
     ''' <summary>What an assigned-flow junction's Flow gives.</summary>
     Public Enum AssignedFlowTypeEnum
         FlowVolumeRate = 0
@@ -189,6 +232,13 @@ Partial Public Module ComponentData
         LPMassFlowPump = 1
         HPMassFlowPump = 2
         ReciprocatingCmp = 3
+    End Enum
+
+    Public Enum PumpCategoryEnum
+        flowBasedFourQuadrant = 0
+        pcGenerator = 1
+        PumpCategoryTurbine = 2
+        PumpCategoryPD = 3
     End Enum
 
     ''' <summary>How a positive-displacement pump's flow is given.</summary>

@@ -1,35 +1,9 @@
-' What PFA_Mod's result functions call (the frequency spectra, the API 674 check, the PFA panel of
-' the graph window, the reciprocating pump's cycle) and that the program does not have yet: the
-' transient output file's readers, the message list, the graph window's controls, the solver's
-' stored pressures and the pump's slider-crank physics. Declared here only so that PFA_Mod
-' compiles; every member that would have to do work says so by throwing. The results come with
-' their own issue, which replaces this file.
-
-Partial Public Module GlobalDeclarations
-
-    ''' <summary>The main window's docked controls.</summary>
-    Public FORMMDIControls As MdiControls
-
-End Module
+' What PFA_Mod calls that the program does not have yet: the model's force sets (their names, and
+' their forces over the run in the output file), which GetForceVsFrequencyData reads. The model
+' holds no force sets and the solver computes no forces, so these members say so by throwing.
 
 Friend Module PFA_Dependencies
-    Friend Const NotBuiltYet As String = "The results of the pulsation frequency analysis are not built yet."
-End Module
-
-Partial Public Module ComponentData
-
-    Partial Public Class ParameterDataType
-        Public SIDefault As Boolean
-    End Class
-
-End Module
-
-Partial Public Module CommonNumbers
-
-    Public Function FormatNum(Text As String, Digits As Integer, Style As Integer) As String
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
-
+    Friend Const NotBuiltYet As String = "The model has no force sets."
 End Module
 
 Partial Public Module Units_Mod
@@ -39,46 +13,6 @@ Partial Public Module Units_Mod
     End Function
 
 End Module
-
-Partial Public Class TransientOutputFile
-
-    Public Sub GetRangeForceValues(ByRef StartIndex As Integer, IncludeMomentum As Boolean, IncludeFriction As Boolean, ForceSetID As Integer, ByRef Values() As Single,
-                                   StartTime As Single, StopTime As Single, Flag As Boolean, Progress As Object)
-        Throw New NotSupportedException(NotBuiltYet)
-    End Sub
-
-End Class
-
-Partial Public Class MDI_Form
-    ''' <summary>The PFA panel of the graph window.</summary>
-    Public PulsationMgrControl1 As PulsationMgrControl
-End Class
-
-''' <summary>The PFA panel of the graph window.</summary>
-Public Class PulsationMgrControl
-    Inherits UserControl
-    Public LBL_FreqRes As New Label
-End Class
-
-''' <summary>The main window's docked controls.</summary>
-Public Class MdiControls
-    Public MdiControlsGraph1 As MdiControlsGraph
-End Class
-
-''' <summary>The graph window's controls.</summary>
-Public Class MdiControlsGraph
-    Inherits UserControl
-    Public pnlPFA As New Panel
-    Public Splitter2 As New Splitter
-    Public TabTop As New TabControl
-End Class
-
-Partial Public Class Pipe_Cls
-
-    Public bulkMod As Single
-    Public PFAMaxPercentOfAPILimit As Single
-
-End Class
 
 Partial Public Module Pipe_Mod
 
@@ -103,21 +37,11 @@ Partial Public Module Pipe_Mod
 
 End Module
 
-''' <summary>The pump's slider-crank physics.</summary>
-Public Module Pump_Mod
+Partial Public Class TransientOutputFile
 
-    Public Sub EstimateValveTimingCrankAngles(FullStrokeFeet As Single, HalfStrokeFeet As Single, RodLengthFeet As Single, PressureRisePsi As Single,
-                                              ClearanceInches As Single, Density As Single, BulkModulus As Single, IsLoopConnection As Boolean,
-                                              ByRef SuctionChamferAngle As Double, ByRef SuctionStartAngle As Double, ByRef SuctionEndAngle As Double, ByRef Guess As Double)
+    Public Sub GetRangeForceValues(ByRef StartIndex As Integer, IncludeMomentum As Boolean, IncludeFriction As Boolean, ForceSetID As Integer, ByRef Values() As Single,
+                                   StartTime As Single, StopTime As Single, Flag As Boolean, Progress As Object)
         Throw New NotSupportedException(NotBuiltYet)
     End Sub
 
-    Public Function GetMulticylinderVolumetricFlow_Liquid(Arrangement As Pump.cylinderArrangement, NumHeads As Integer, DoubleActing As Boolean, RPM As Single,
-                                                          CrankAngle As Double, BoreFeet As Double, HalfStrokeFeet As Single, RodLengthFeet As Single,
-                                                          IsLoopConnection As Boolean, SuctionChamferAngle As Double, SuctionStartAngle As Double,
-                                                          SuctionEndAngle As Double, Guess As Double, A1 As Double, A2 As Double, A3 As Double, A4 As Double, A5 As Double) As Double
-        Throw New NotSupportedException(NotBuiltYet)
-    End Function
-
-End Module
-
+End Class

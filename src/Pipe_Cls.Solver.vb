@@ -13,6 +13,7 @@ Partial Public Class Pipe_Cls
     ' Input
     ''' <summary>Inner diameter (ft) by diaChangeEnum: the input and the one the solver uses (the input when not set).</summary>
     Public IDFeet() As Double = {0, 0}
+    ''' <summary>The wave speed the user gave (ft/s); the solver uses the one the sectioning gives, L / (NSections * TimeStep).</summary>
     Public BeginElevation As Double, EndElevation As Double
     ''' <summary>Darcy friction factor, used when the steady flow is zero and no loss can be taken from the steady pressures.</summary>
     Public FrictionFactor As Double = 0.02
@@ -194,7 +195,7 @@ Partial Public Class Pipe_Cls
     End Function
 
     ''' <summary>"Pipe 3 (Name)": the number, and with ShowName the name in brackets.</summary>
-    Public Function NumberAndName(ShowName As Boolean, Style As Integer, Optional Brackets As Boolean = True) As String
+    Public Function NumberAndName(Optional ShowName As Boolean = True, Optional Style As Integer = 1, Optional Brackets As Boolean = True) As String
         If Not ShowName OrElse Name = "" Then Return "Pipe " & Number
         Return "Pipe " & Number & If(Brackets, " (" & Name & ")", " " & Name)
     End Function

@@ -4,12 +4,6 @@
 ''' </summary>
 Partial Public Class RawDataSet
 
-    ''' <summary>
-    ''' Readies the table for the solver. Its rows are kept in the solver's units already, so there
-    ''' is nothing to convert.
-    ''' </summary>
-    Public Sub SetupArraysInSolverUnits(Reserved1 As Integer, Reserved2 As Integer, Reserved3 As Integer, Reserved4 As Boolean, Reserved5 As Integer)
-    End Sub
 
     ''' <summary>The rows sorted by X (the user may give them in any order).</summary>
     Private Function SortedRows() As List(Of Double())

@@ -1,6 +1,6 @@
 ' The enum families the transient solver compares junction types, states, models and codes with.
 ' Families that name the same thing carry the same numbers: a junction's JctType is one code
-' (1 branch, 2 reservoir, 3 assigned flow, 4 air valve, 5 area change, 6 assigned pressure, 7 tee/wye,
+' (1 branch, 2 reservoir, 3 air valve, 4 assigned flow, 5 area change, 6 assigned pressure, 7 tee/wye,
 ' 8 check valve, 9 control valve, 10 dead end, 11 elbow, 12 general component, 13 liquid accumulator,
 ' 14 orifice, 15 relief valve, 16 screen, 17 pump, 18 spray, 19 volume balance, 20 valve, 21 venturi,
 ' 22 gas accumulator, 23 connector, 24 surge tank, 28 weir, 29 turbine), which NumberOfComponentTypes is also indexed by.
@@ -116,8 +116,8 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum JctType_Enum
-        AirValve = 4
-        AsgnFlow = 3
+        AirValve = 3
+        AsgnFlow = 4
         CheckValve = 8
         Pump = 17
     End Enum
@@ -439,8 +439,8 @@ Partial Public Module GlobalDeclarations
 
     Public Enum junctionEnum
         Tank = 2
-        AirValve = 4
-        AssignedFlow = 3
+        AirValve = 3
+        AssignedFlow = 4
         AssignedPressure = 6
         Pump = 17
         SprayDischarge = 18
@@ -556,53 +556,6 @@ End Module
 
 Partial Public Module ComponentData
 
-    Public Enum JunctionTypeEnum
-        JctTypeBranch = 1
-        JctTypeReservoir = 2
-        JctTypeAir = 4
-        JctTypeFlowKnown = 3
-        JctTypeAreaChange = 5
-        JctTypePressureKnown = 6
-        JctTypeTeeWye = 7
-        JctTypeCheckValve = 8
-        JctTypeControl = 9
-        JctTypeConsumer = 10
-        JctTypeElbow = 11
-        JctTypeGeneralComponent = 12
-        JctTypeLiquidAccumulator = 13
-        JctTypeOrifice = 14
-        JctTypeReliefValve = 15
-        JctTypeScreen = 16
-        JctTypePump = 17
-        JctTypeSprayDevice = 18
-        JctTypeVolumeBalance = 19
-        JctTypeValve = 20
-        JctTypeVenturi = 21
-        JctTypeGasAccumulator = 22
-        JctTypeConnector = 23
-        JctTypeSurgeTank = 24
-        JctTypeWeir = 28
-        JctTypeTurbine = 29
-        jctFlowKnown = 3
-        jctPump = 17
-        KP_Branch = 1
-        KP_Tank = 2
-        KQ_DadtConstant = 3
-        KP_DadtConstant = 6
-        KPI_TeeWye = 7
-        ModifiedPumpNode = 17
-        KP_SurgeTank = 24
-    End Enum
-
-
-    Public Enum PumpCategoryEnum
-        flowBasedFourQuadrant = 0
-        pcGenerator = 1
-        PumpCategoryTurbine = 2
-        PumpCategoryPD = 3
-    End Enum
-
-
     Public Enum objtypesEnum
         objtypeJct = 0
         objtypePipe = 1
@@ -616,8 +569,8 @@ Partial Public Module ComponentData
     Public Enum JunctionType
         Branch = 1
         Reservoir = 2
-        AirValve = 4
-        AssignedFlow = 3
+        AirValve = 3
+        AssignedFlow = 4
         AssignedPressure = 6
         CheckValve = 8
         PRV = 9
@@ -630,13 +583,14 @@ Partial Public Module ComponentData
         Weir = 28
         Turbine = 29
         Pipeline = 0
-        iAirValve = 4
+        iAirValve = 3
         iPresKnown = 6
         iBV_FCV = 9
         iReliefValve = 15
         iSpray = 18
         iValve = 20
     End Enum
+
 
 End Module
 

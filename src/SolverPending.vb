@@ -4,6 +4,7 @@
 
 ''' <summary>The pipes' force sets (force work; no force set is defined here).</summary>
 Partial Public Module Pipe_Mod
+
     Partial Public Class ForceSetManagerType
         Public Sub SetAllForceSetFlowPaths()
         End Sub

@@ -25,6 +25,10 @@ Partial Public Module Units_Mod
         Return Kv * 1.1560992
     End Function
 
+    Public Function Convert_To_Feet(Units As String) As Double
+        Return UnitFactor(LengthFactors, Units)
+    End Function
+
     Public Function Convert_From_Feet(Units As String) As Double
         Return 1 / UnitFactor(LengthFactors, Units)
     End Function
@@ -33,6 +37,12 @@ Partial Public Module Units_Mod
         Dim U = If(Units, "").Trim
         If U.EndsWith("2") Then U = U.Substring(0, U.Length - 1)
         Return UnitFactor(LengthFactors, U) ^ 2
+    End Function
+
+    Public Function Convert_To_FPS(Units As String) As Double
+        Dim Parts = If(Units, "").Split("/"c)
+        If Parts.Length <> 2 Then Return 1
+        Return UnitFactor(LengthFactors, Parts(0)) / UnitFactor(TimeFactors, Parts(1))
     End Function
 
     Public Function Convert_From_FPS(Units As String) As Double
