@@ -79,7 +79,7 @@ Partial Public Module ComponentData
 
     ''' <summary>The name of a junction type.</summary>
     Public Function JunctionTypeText(JctType As Integer) As String
-        Return [Enum].GetName(GetType(JunctionTypeEnum), JctType)?.Replace("JctType", "")
+        Return [Enum].GetNames(GetType(JunctionTypeEnum)).FirstOrDefault(Function(Name) Name.StartsWith("JctType") AndAlso CInt([Enum].Parse(GetType(JunctionTypeEnum), Name)) = JctType)?.Replace("JctType", "")
     End Function
 
 End Module
