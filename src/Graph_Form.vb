@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The graph window and its controls: the window itself (FORMGraph) holds the chart and the
 ''' animation's buttons; the controls at the main window's right (FORMMDIControls) choose what the
-''' chart shows: pipe stations, and below them the pulsation panel (FORMMDI.PulsationMgrControl1),
+''' chart shows: pipe stations or force sets, and below them the pulsation panel (FORMMDI.PulsationMgrControl1),
 ''' which PFA_Mod shows and hides.
 ''' </summary>
 Partial Public Module GlobalDeclarations
@@ -103,6 +103,14 @@ Public Class MdiControlsGraph
     Public ReadOnly CHK_API674 As New CheckBox With {.Text = "API 674 limit", .AutoSize = True}
     Public ReadOnly BTN_Graph As New Button With {.Text = "Graph Frequency", .AutoSize = True}
 
+    Public ReadOnly TAB_ForceSets As New TabPage("Force Sets")
+    ''' <summary>The model's force sets; each item is a ForceSetItem.</summary>
+    Public ReadOnly LST_ForceSets As New CheckedListBox With {.Dock = DockStyle.Fill, .CheckOnClick = True, .IntegralHeight = False}
+    Public ReadOnly CMB_ForceUnits As New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}
+    Public ReadOnly CHK_Momentum As New CheckBox With {.Text = "Momentum", .AutoSize = True, .Checked = True}
+    Public ReadOnly CHK_Friction As New CheckBox With {.Text = "Friction", .AutoSize = True, .Checked = True}
+    Public ReadOnly BTN_GraphForces As New Button With {.Text = "Graph Frequency", .AutoSize = True}
+
     Public ReadOnly TAB_Animation As New TabPage("Animation")
     Public ReadOnly BTN_Animate As New Button With {.Text = "Start", .Width = 70}
     Public ReadOnly BTN_Step As New Button With {.Text = "Step", .Width = 70}
@@ -124,6 +132,15 @@ Public Class MdiControlsGraph
         End Function
     End Class
 
+    ''' <summary>A force set as the list shows it.</summary>
+    Public Class ForceSetItem
+        Public ID As Integer
+        Public Label As String
+        Public Overrides Function ToString() As String
+            Return Label
+        End Function
+    End Class
+
     Public Sub New()
         CMB_PressureUnits.Items.AddRange({"psia", "psig", "kPa", "bar"})
         CMB_PressureUnits.SelectedIndex = 0
@@ -132,17 +149,25 @@ Public Class MdiControlsGraph
         TAB_Stations.Controls.Add(LST_Stations)
         TAB_Stations.Controls.Add(Options)
 
+        CMB_ForceUnits.Items.AddRange({"lbf", "N", "kN", "kgf"})
+        CMB_ForceUnits.SelectedIndex = 0
+        Dim ForceOptions As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 64, .FlowDirection = FlowDirection.LeftToRight}
+        ForceOptions.Controls.AddRange({New Label With {.Text = "Force", .AutoSize = True, .Margin = New Padding(3, 6, 0, 0)}, CMB_ForceUnits, CHK_Momentum, CHK_Friction, BTN_GraphForces})
+        TAB_ForceSets.Controls.Add(LST_ForceSets)
+        TAB_ForceSets.Controls.Add(ForceOptions)
+
         Dim Buttons As New FlowLayoutPanel With {.Dock = DockStyle.Fill, .FlowDirection = FlowDirection.TopDown}
         Buttons.Controls.AddRange({BTN_Animate, BTN_Step, BTN_Play, BTN_Stop})
         TAB_Animation.Controls.Add(Buttons)
 
-        TabTop.TabPages.AddRange({TAB_Stations, TAB_Animation})
+        TabTop.TabPages.AddRange({TAB_Stations, TAB_ForceSets, TAB_Animation})
         pnlPFA.Controls.Add(FORMMDI.PulsationMgrControl1)
         Controls.Add(TabTop)
         Controls.Add(Splitter2)
         Controls.Add(pnlPFA)
 
         AddHandler BTN_Graph.Click, Sub() GraphFrequency()
+        AddHandler BTN_GraphForces.Click, Sub() GraphForceFrequency()
         AddHandler BTN_Animate.Click, Sub() FORMGraph.StartAnimation()
         AddHandler BTN_Step.Click, Sub() FORMGraph.StepAnimation()
         AddHandler BTN_Play.Click, Sub() FORMGraph.PlayAnimation()
@@ -158,8 +183,14 @@ Public Class MdiControlsGraph
                 LST_Stations.Items.Add(New Station With {.PipeNumber = Pipe.Number, .Section = s, .Label = $"P{Pipe.Number} {If(Pipe.Name <> "", "(" & Pipe.Name & ") ", "")}station {s}"})
             Next
         Next
+        LST_ForceSets.Items.Clear()
+        For i = 1 To ForceSetManager.Count
+            Dim F = ForceSetManager(i)
+            LST_ForceSets.Items.Add(New ForceSetItem With {.ID = F.ID, .Label = $"F{F.ID} {F.ForceSetName}"})
+        Next
         ' The frequency content is a licensed result; an animation needs a project's pipes.
         BTN_Graph.Enabled = FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse
+        BTN_GraphForces.Enabled = BTN_Graph.Enabled
         For Each Button In {BTN_Animate, BTN_Step, BTN_Play, BTN_Stop}
             Button.Enabled = MaxPipeIndex >= 1
         Next
@@ -179,6 +210,12 @@ Public Class MdiControlsGraph
         Dim FlowUnits As String = "None"
         If pnlPFA.Visible OrElse frmPFAFloat.Visible Then FlowUnits = FORMMDI.PulsationMgrControl1.FlowUnits
         FORMGraph.GraphFrequency(CheckedStations(), CStr(CMB_PressureUnits.SelectedItem), FlowUnits, CHK_API674.Checked)
+        FORMMDI.SetActiveForm(FORMGraph)
+    End Sub
+
+    ''' <summary>Graphs the checked force sets' force amplitudes against frequency.</summary>
+    Public Sub GraphForceFrequency()
+        FORMGraph.GraphForceFrequency(LST_ForceSets.CheckedItems.Cast(Of ForceSetItem).Select(Function(F) F.ID).ToList, CStr(CMB_ForceUnits.SelectedItem), CHK_Momentum.Checked, CHK_Friction.Checked)
         FORMMDI.SetActiveForm(FORMGraph)
     End Sub
 
@@ -312,6 +349,35 @@ Public Class Graph_Form
             Next
         End If
         LBL_Status.Text = FORMMDI.PulsationMgrControl1.LBL_FreqRes.Text
+        Chart.Invalidate()
+    End Sub
+
+    ''' <summary>
+    ''' Charts the force sets' force amplitudes (peak to peak) from PFA_Mod.GetForceVsFrequencyData
+    ''' over the same frequencies as the stations' spectra.
+    ''' </summary>
+    Public Sub GraphForceFrequency(ForceSetIDs As List(Of Integer), ForceUnits As String, IncludeMomentum As Boolean, IncludeFriction As Boolean)
+        StopAnimation()
+        Chart.Clear()
+        If ForceSetIDs.Count = 0 Then Return
+        If Not PFA_Mod.RuntimePulsationSummaryCriteriaCheck() Then
+            ShowMessage("The transient cannot resolve the frequencies asked for: its time step must be at most 1/(2 × cutoff frequency) and it must run for the minimum number of frequency samples.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
+            Return
+        End If
+        Dim View = PFA_Mod.GetForceVsFrequencyData(ForceSetIDs, ForceUnits, IncludeMomentum, IncludeFriction)
+        If View Is Nothing Then Return
+        Chart.Title = "Force amplitude (peak to peak)"
+        Chart.XTitle = "Frequency (Hz)"
+        Chart.YTitle = $"Force ({ForceUnits})"
+        Dim Nyquist = 0.5 / ComponentData.TransientControl.TimeStepSeconds
+        Dim Cutoff = ComponentData.PFAParameters.PFACutoffFrequency
+        Chart.XMin = 1 / (ComponentData.TransientControl.TotalTimeSteps * ComponentData.TransientControl.TimeStepSeconds)
+        Chart.XMax = If(Cutoff > 0 AndAlso Cutoff < Nyquist, Cutoff, Nyquist)
+        For Each ID In ForceSetIDs
+            Dim Name = ForceSetManager(ForceSetManager.GetForceSetIndexFromID(ID)).ForceSetName
+            Dim Rows = View.Cast(Of DataRowView).Where(Function(R) CStr(R("ForceSetName")) = Name).ToList
+            Chart.AddSeries($"F{ID} {Name}", Rows.Select(Function(R) CDbl(R("Argument"))), Rows.Select(Function(R) CDbl(R("Value"))))
+        Next
         Chart.Invalidate()
     End Sub
 

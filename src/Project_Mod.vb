@@ -5,7 +5,8 @@ Imports System.Reflection
 ''' <summary>
 ''' Opening a project file into the model. A project file is INI-like: [SYSTEM], [TRANSIENT CONTROL],
 ''' [SECTIONING] and [PULSATION] set ComponentData's SystemData, TransientControl, SectioningData and
-''' PFAParameters; [PIPE n] and [JUNCTION n] (n = 1, 2, ...) set PipeObj(n) and JctObj(n). Each line is
+''' PFAParameters; [PIPE n] and [JUNCTION n] (n = 1, 2, ...) set PipeObj(n) and JctObj(n), [FORCE SET n]
+''' the force sets (ForceSetManager; "Pipes= 1 2" lists the pipe numbers along the path). Each line is
 ''' "Member= value", named after the member it sets: "JValve.SteadyCv= 50" sets a sub-object's member,
 ''' "TransientData(0).Rows= 0 100; 5 0" an array element's. A list of numbers is written with spaces
 ''' between them; a table is rows of numbers separated by ";". The file holds the steady-state
@@ -46,9 +47,15 @@ Public Module Project_Mod
         Dim Pulsation = ReadSection(New PFAParamsStruct, "[PULSATION]", FileName, False)
         Dim Pipes = ReadObjects(Of Pipe_Cls)("PIPE", FileName)
         Dim Jcts = ReadObjects(Of JunctionCommon)("JUNCTION", FileName)
+        Dim ForceSets = ReadObjects(Of ForceSet)("FORCE SET", FileName)
         For i = 1 To Pipes.Length - 1
             For Each j In {Pipes(i).UpstreamJctIndex, Pipes(i).DownstreamJctIndex}
                 If j < 1 Or j >= Jcts.Length Then Throw New FormatException($"[PIPE {i}] connects to junction {j}, which has no section [JUNCTION {j}].")
+            Next
+        Next
+        For i = 1 To ForceSets.Length - 1
+            For Each p In ForceSets(i).Pipes
+                If Not Pipes.Skip(1).Any(Function(Pipe) Pipe.Number = p) Then Throw New FormatException($"[FORCE SET {i}] lists pipe {p}, which has no section [PIPE n].")
             Next
         Next
         SystemData = System
@@ -57,6 +64,7 @@ Public Module Project_Mod
         PFAParameters = Pulsation
         PipeObj = Pipes
         JctObj = Jcts
+        ForceSetManager.ForceSets = ForceSets
         MaxPipeIndex = Pipes.Length - 1
         MaxJctIndex = Jcts.Length - 1
     End Sub

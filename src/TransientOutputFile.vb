@@ -8,7 +8,9 @@ Imports System.Globalization
 ''' stagnation and static pressure (psia) and the up- and downstream mass flows (lbm/s), and for
 ''' each junction its pressure, net mass flow in, surge tank level (ft), air valve gas volume
 ''' (ft³) and weir upstream liquid height (ft). A BUBBLES row after a step holds the gas bubbles
-''' of that step. WriteWHSummaryOutput adds the maximum and minimum at each station. The Get...
+''' of that step, a FORCES row each force set's ID and the pressure, momentum and friction parts of
+''' its force (lbf). WriteWHSummaryOutput adds the maximum and minimum at each station,
+''' WriteForceSetInfo each force set's largest and smallest force. The Get...
 ''' members read the file back (record index 0 = the first step written).
 ''' </summary>
 Partial Public Class TransientOutputFile
@@ -28,6 +30,8 @@ Partial Public Class TransientOutputFile
     Private ReadOnly Times As New List(Of Double)
     Private ReadOnly Rows As New List(Of Double())
     Private ReadOnly Bubbles As New Dictionary(Of Integer, List(Of String()))
+    ' Each record's force sets: ID to the pressure, momentum and friction parts (lbf)
+    Private ReadOnly Forces As New Dictionary(Of Integer, Dictionary(Of Integer, Double()))
 
     ''' <summary>The file's full name: beside the project, named after it.</summary>
     Public ReadOnly Property FileName As String
@@ -114,6 +118,19 @@ Partial Public Class TransientOutputFile
         Next
         Writer.WriteLine(Line.ToString)
         WriteBubbles(Time)
+        WriteForces(Time)
+    End Sub
+
+    ''' <summary>Writes each force set's force parts at the step the solver holds, when the model has force sets.</summary>
+    Private Sub WriteForces(Time As Double)
+        If ForceSetManager.Count = 0 Then Return
+        Dim Line As New Text.StringBuilder("FORCES" & vbTab & Num(Time))
+        For i = 1 To ForceSetManager.Count
+            With ForceSetManager(i)
+                Line.Append(vbTab).Append(.ID).Append(" "c).Append(Num(.PressureForce)).Append(" "c).Append(Num(.MomentumForce)).Append(" "c).Append(Num(.FrictionForce))
+            End With
+        Next
+        Writer.WriteLine(Line.ToString)
     End Sub
 
     Private Sub WriteHeader()
@@ -181,8 +198,15 @@ Partial Public Class TransientOutputFile
     Public Sub WriteWHDesignAlertStatus()
     End Sub
 
-    ''' <summary>Notes in the file the force sets' results (none are kept in this build).</summary>
+    ''' <summary>Notes in the file each force set's largest and smallest force over the run (lbf) and their times.</summary>
     Public Sub WriteForceSetInfo()
+        If Writer Is Nothing OrElse ForceSetManager.Count = 0 Then Return
+        Writer.WriteLine("FORCESET" & vbTab & "ID" & vbTab & "Name" & vbTab & "Max Force (lbf)" & vbTab & "Time of Max (s)" & vbTab & "Min Force (lbf)" & vbTab & "Time of Min (s)")
+        For i = 1 To ForceSetManager.Count
+            With ForceSetManager(i)
+                Writer.WriteLine(String.Join(vbTab, {"FORCESET", CStr(.ID), .ForceSetName, Num(.MaxForce), Num(.TimeOfMax), Num(.MinForce), Num(.TimeOfMin)}))
+            End With
+        Next
     End Sub
 
     ''' <summary>
@@ -205,8 +229,8 @@ Partial Public Class TransientOutputFile
         Dim Kept As New List(Of String)
         For Each Line In File.ReadAllLines(FileName)
             Dim Parts = Line.Split(vbTab(0))
-            If Parts(0) = "SUMMARY" Then Continue For
-            If (Parts(0) = "STEP" OrElse Parts(0) = "BUBBLES") AndAlso CSng(Double.Parse(Parts(1), Inv)) > CSng(Time) Then Continue For
+            If Parts(0) = "SUMMARY" OrElse Parts(0) = "FORCESET" Then Continue For
+            If (Parts(0) = "STEP" OrElse Parts(0) = "BUBBLES" OrElse Parts(0) = "FORCES") AndAlso CSng(Double.Parse(Parts(1), Inv)) > CSng(Time) Then Continue For
             Kept.Add(Line)
         Next
         File.WriteAllLines(FileName, Kept)
@@ -308,6 +332,23 @@ Partial Public Class TransientOutputFile
         Info = Parts.Skip(2).Select(Function(v) CSng(Double.Parse(v, Inv))).ToList
     End Sub
 
+    ''' <summary>
+    ''' A force set's force (lbf) at the records from StartTime to StopTime, into Values from index 1
+    ''' on (as FFTData takes them): the pressure part, with the momentum and friction parts when
+    ''' asked for. StartIndex becomes the first record's index.
+    ''' </summary>
+    Public Sub GetRangeForceValues(ByRef StartIndex As Integer, IncludeMomentum As Boolean, IncludeFriction As Boolean, ForceSetID As Integer, ByRef Values() As Single,
+                                   StartTime As Single, StopTime As Single, Flag As Boolean, Progress As Object)
+        EnsureLoaded()
+        Dim Records = Enumerable.Range(0, Rows.Count).Where(Function(r) CSng(Times(r)) >= StartTime AndAlso CSng(Times(r)) <= StopTime).ToList
+        StartIndex = If(Records.Count > 0, Records(0), 0)
+        ReDim Values(Records.Count)
+        For k = 0 To Records.Count - 1
+            Dim Parts = Forces(Records(k))(ForceSetID)
+            Values(k + 1) = CSng(Parts(0) + If(IncludeMomentum, Parts(1), 0) + If(IncludeFriction, Parts(2), 0))
+        Next
+    End Sub
+
     Private Function PipeValue(Record As Integer, PipeNumber As Integer, Station As Integer, ValueType As transFilePipeEnum, Units As String) As Double
         Dim Row = Rows(Record)
         Dim Column = PipeStart(PipeNumber) + Station * PipeColumns
@@ -368,7 +409,7 @@ Partial Public Class TransientOutputFile
     Private Sub ClearLoaded()
         Loaded = False
         PipeStart.Clear() : PipeStations.Clear() : JctStart.Clear()
-        Times.Clear() : Rows.Clear() : Bubbles.Clear()
+        Times.Clear() : Rows.Clear() : Bubbles.Clear() : Forces.Clear()
     End Sub
 
     ''' <summary>Reads the file's layout and records.</summary>
@@ -405,6 +446,13 @@ Partial Public Class TransientOutputFile
                             List.Add(Bubble.Split(" "c))
                         Next
                         Bubbles(Rows.Count - 1) = List
+                    Case "FORCES"
+                        Dim Sets As New Dictionary(Of Integer, Double())
+                        For Each Entry In Parts.Skip(2)
+                            Dim Numbers = Entry.Split(" "c)
+                            Sets(CInt(Numbers(0))) = Numbers.Skip(1).Select(Function(v) Double.Parse(v, Inv)).ToArray
+                        Next
+                        Forces(Rows.Count - 1) = Sets
                 End Select
             Loop
         End Using
