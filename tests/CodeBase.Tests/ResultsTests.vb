@@ -247,6 +247,71 @@ Public Class ResultsTests
     End Sub
 
     <Fact>
+    Public Sub ATriplexPumpsSteadyPulsationRunEndsWithTheAPI674Check()
+        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "ReciprocatingPumpPulsation.imp")
+        File.Copy(Path.Combine(ProgramHarness.Examples, "ReciprocatingPumpPulsation.imp"), FileName)
+        ProgramProcess.Run(GetType(ResultsTests), NameOf(ReciprocatingPumpRun), """" & FileName & """")
+    End Sub
+
+    ''' <summary>
+    ''' The reciprocating pump example: a triplex single-acting pump (3 in bore, 4 in stroke, 12 in
+    ''' rod) at 300 RPM from a tank through 20 ft of 6 in pipe into 200 ft of 6 in pipe to a vessel at
+    ''' 500 psig; 2 s in steps of 1 ms, with the API 674 evaluation.
+    ''' </summary>
+    Public Shared Sub ReciprocatingPumpRun()
+        Using Program As New ProgramHarness
+            Program.Start()
+            FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            Assert.StartsWith("Transient run complete", Assert.Single(Program.Messages))
+
+            ' The pump delivers its displacement, 3 x 0.04909 ft² x 1/3 ft, 5 times a second =
+            ' 0.2454 ft³/s (15.29 lbm/s), less 400/319000 of it to squeeze the liquid, in 3 pulses a
+            ' turn: over the last turn (0.2 s), the mean flow into the discharge line; a
+            ' single-acting triplex's delivery dips to cos 30° = 0.87 of its peak, less with a short rod.
+            Dim Flow() As Single = Nothing
+            TransOutFile.GetRangePipeWHValues(transFilePipeEnum.transFilePipeMassFlowUp, 2, 0, 0, Flow, 0, -1, 1801, 2000, "None")
+            Assert.Equal(15.2907 * (1 - 400 / 319000), Flow.Average(Function(F) CDbl(F)), 2)
+            Assert.InRange(Flow.Min / Flow.Max, 0.75, 0.87)
+
+            ' The 15 Hz pulses drive the discharge line, a flow end 80 ft from a fixed pressure:
+            ' p = Z·tan(ωL/a)·Q there, Z = a/(gA) = 4.397 psi per lbm/s, tan(2π·15·80/4000) = -3.078,
+            ' Q the 15 Hz part of the pump's cycle (peak to peak, 4/N of its transform).
+            ' Each discharge valve opens once the plunger has squeezed the liquid by 400 psi.
+            Dim SO, SC, DO_, DC As Double
+            Pump_Mod.EstimateValveTimingCrankAngles(1 / 3.0F, 1 / 6.0F, 1, 400, 0, 62.3F, 319000, False, SO, SC, DO_, DC)
+            Dim Turn = Enumerable.Range(0, 360).Select(Function(Deg) 62.3 * Pump_Mod.GetMulticylinderVolumetricFlow_Liquid(Pump.cylinderArrangement.Radial, 3, False, 300, Deg,
+                                                        0.25, 1 / 6.0F, 1, False, SO, SC, DO_, DC, SO, SC, DO_, DC, 0)).ToList
+            Dim Re = Turn.Select(Function(Q, Deg) Q * Math.Cos(3 * Deg * Math.PI / 180)).Sum, Im = Turn.Select(Function(Q, Deg) Q * Math.Sin(3 * Deg * Math.PI / 180)).Sum
+            Dim Q15 = 4 / 360 * Math.Sqrt(Re * Re + Im * Im)
+            Dim Z = 4000 / (32.174 * Math.PI / 4 * 0.25 * 144)
+            Dim AtPump = PFA_Mod.GetPFAFrequencyData(New List(Of String) From {"2,0"}, "psia", "None")
+            Assert.Equal(15.0, CDbl(AtPump(30)("Argument")), 4)
+            Assert.Equal(Q15 * Z * 3.078, CDbl(AtPump(30)("Value")), 0.3)
+
+            ' The API 674 check ends the run: 100/√(6·15) = 10.54 psi at 15 Hz, so the line is at
+            ' more than 250 % of the limit (most a few stations on); the short suction line is within it.
+            Dim Messages = MessageManager.Messages
+            Assert.Contains(Messages, Function(M) M.MessageType = MessageMgr.messageTypeEnum.PFANumMaxPeakExceeded)
+            Assert.Contains(Messages, Function(M) M.Text.StartsWith("Pipe 2 station 0: limit 10.541 psi; at 15 Hz"))
+            Assert.Contains(Messages, Function(M) M.MessageType = MessageMgr.messageTypeEnum.PFAAllVaporPressOK)
+            Assert.InRange(PipeObj(2).PFAMaxPercentOfAPILimit, CDbl(AtPump(30)("Value")) / 10.541 * 100, 300)
+            Assert.InRange(PipeObj(1).PFAMaxPercentOfAPILimit, 0, 100)
+
+            ' The force set over the discharge line in the graph window: the pump end's pressure
+            ' swing over the pipe's 28.27 in², the tank end holding still.
+            FORMMDI.tb_Output_Graph.PerformClick()
+            Dim Controls = FORMMDIControls.MdiControlsGraph1
+            Controls.TabTop.SelectedTab = Controls.TAB_ForceSets
+            Controls.LST_ForceSets.SetItemChecked(0, True)
+            Controls.BTN_GraphForces.PerformClick()
+            Dim Force = Assert.Single(FORMGraph.Chart.SeriesList)
+            Assert.Equal("F1 Discharge line", Force.Name)
+            Assert.Equal(CDbl(AtPump(30)("Value")) * Math.PI / 4 * 36, Force.Y(30), 0.01 * Force.Y(30))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheFftIsAnUnscaledForwardTransformOfAnyLengthAndFFTDataScalesIt()
         ProgramProcess.Run(GetType(ResultsTests), NameOf(FftRules))
     End Sub
