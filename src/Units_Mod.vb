@@ -17,7 +17,7 @@ Partial Public Module Units_Mod
 
     ' Factors to psia, and to lbm/ft3 and lbm/sec-ft, of the units the program offers.
     Private ReadOnly PressureFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"", 1}, {"psia", 1}, {"psig", 1}, {"lbf/ft2", 1 / 144}, {"lbf/ft2 a", 1 / 144}, {"lbf/ft2 g", 1 / 144},
+        {"", 1}, {"psia", 1}, {"psig", 1}, {"psid", 1}, {"lbf/ft2", 1 / 144}, {"lbf/ft2 a", 1 / 144}, {"lbf/ft2 g", 1 / 144},
         {"atm", 14.695949}, {"bar", 14.503774}, {"barG", 14.503774}, {"kPa", 0.14503774}, {"kPa g", 0.14503774},
         {"MPa", 145.03774}, {"MPa g", 145.03774}, {"Pa", 0.00014503774}, {"kg/cm2", 14.223343}, {"mm Hg", 0.019336778}}
     Private ReadOnly DensityFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {

@@ -143,6 +143,12 @@ Public Class ResultsTests
             Assert.Equal(72, PipeObj(1).PFAMaxPercentOfAPILimit, 2)
             Assert.Contains(MessageManager.Messages, Function(M) M.MessageType = MessageMgr.messageTypeEnum.PFAAllPeakPressOK)
             Assert.DoesNotContain(MessageManager.Messages, Function(M) M.MessageType = MessageMgr.messageTypeEnum.PSItemsPSI)
+
+            ' A swing of ±101 psi takes the pressure to -0.992 psia at its lowest sample, below 110 % of the vapour pressure (0 here).
+            SinePressures(101)
+            PFA_Mod.CheckAPI674()
+            Assert.Equal("Pulsation: the pressure at Pipe 1 station 0 falls to -0.99203 psia, below 110% of the vapor pressure; 2 other stations do too",
+                         MessageManager.Messages.Single(Function(M) M.MessageType = MessageMgr.messageTypeEnum.PFAVaporPress).Text)
         End Using
     End Sub
 
