@@ -59,4 +59,38 @@ Public Class ForceSetTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub APathRunsThroughAPipeDrawnAgainstItAndBalancesInASteadyFlow()
+        ProgramProcess.Run(GetType(ForceSetTests), NameOf(PathDirections))
+    End Sub
+
+    ''' <summary>
+    ''' Two 6 in pipes meeting at junction 2, the second drawn from junction 3 to 2, so the path 1-2-3
+    ''' runs against it; 10 lbm/s along the path, 5 psi of friction in each (R·Q² = 0.05 x 100).
+    ''' </summary>
+    Public Shared Sub PathDirections()
+        MaxPipeIndex = 2
+        PipeObj = {Nothing,
+            New Pipe_Cls With {.Number = 1, .UpstreamJctIndex = 1, .DownstreamJctIndex = 2, .NSections = 1, .IDFeet = {0.5, 0.5}, .rho = 62.3,
+                .PStagSecNew = {100.0, 95}, .FlowUpSecNew = {10.0, 10}, .FlowDnSecNew = {10.0, 10}, .RSec = {0, 0.05}},
+            New Pipe_Cls With {.Number = 2, .UpstreamJctIndex = 3, .DownstreamJctIndex = 2, .NSections = 1, .IDFeet = {0.5, 0.5}, .rho = 62.3,
+                .PStagSecNew = {90.0, 95}, .FlowUpSecNew = {-10.0, -10}, .FlowDnSecNew = {-10.0, -10}, .RSec = {0, 0.05}}}
+        Dim Path As New ForceSet With {.ID = 1, .Pipes = {1, 2}}
+        Path.SetFlowPath()
+        ' Over 28.274 in²: the path's end (pipe 2's station 0) is 10 psi below its start; the
+        ' friction on both walls pushes along the path by as much; the momentum in is the momentum out.
+        Path.CalcForce(0)
+        Assert.Equal(-10 * 28.274, Path.PressureForce, 1)
+        Assert.Equal(10 * 28.274, Path.FrictionForce, 1)
+        Assert.Equal(0, Path.MomentumForce, 9)
+        ' A surge of 20 psi at the end unbalances it by 20 psi over the area.
+        PipeObj(2).PStagSecNew(0) = 110
+        Path.CalcForce(0.1)
+        Assert.Equal(20 * 28.274, Path.PressureForce + Path.FrictionForce + Path.MomentumForce, 1)
+        Path.FinalizeForces()
+        Assert.Equal(20 * 28.274, Path.MaxForce, 1)
+        Assert.Equal({0.1, 0}, {Path.TimeOfMax, Path.TimeOfMin})
+        Assert.Equal(0, Path.MinForce, 6)
+    End Sub
+
 End Class
