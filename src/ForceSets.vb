@@ -85,8 +85,8 @@ Partial Public Module Pipe_Mod
             For k = 0 To N - 1
                 Dim P = PipeObj(PathPipes(k))
                 If k > 0 Then
-                    Dim Shared_ = If(PathDirections(k - 1) > 0, PipeObj(PathPipes(k - 1)).DownstreamJctIndex, PipeObj(PathPipes(k - 1)).UpstreamJctIndex)
-                    PathDirections(k) = If(P.DownstreamJctIndex = Shared_, -1, 1)
+                    Dim Joint = If(PathDirections(k - 1) > 0, PipeObj(PathPipes(k - 1)).DownstreamJctIndex, PipeObj(PathPipes(k - 1)).UpstreamJctIndex)
+                    PathDirections(k) = If(P.DownstreamJctIndex = Joint, -1, 1)
                 ElseIf N > 1 Then
                     Dim [Next] = PipeObj(PathPipes(1))
                     PathDirections(k) = If(P.UpstreamJctIndex = [Next].UpstreamJctIndex OrElse P.UpstreamJctIndex = [Next].DownstreamJctIndex, -1, 1)
