@@ -19,14 +19,45 @@ Public Class BatchManager_Form
         LST_Files.Items.AddRange(Directory.GetFiles(CurDir(), "*.imp").OrderBy(Function(f) f).ToArray)
     End Sub
 
-    ''' <summary>Opens each listed project in turn and logs it.</summary>
+    ''' <summary>
+    ''' Runs each listed project through the main window's Run (its output file beside it) and
+    ''' logs how each ended, with the messages it gave, in BatchRun.log in the current folder.
+    ''' A silent run shows no message boxes: their text goes to the log.
+    ''' </summary>
     Public Sub BTN_Start_Click(sender As Object, e As EventArgs)
         Dim LogFile = Path.Combine(CurDir(), "BatchRun.log")
-        For Each FileName As String In LST_Files.Items
-            ProjectPathName = FileName
-            ProjectName = FileName
-            OldProject()
-            File.AppendAllText(LogFile, $"{Now:s} {FileName}: opened{vbCrLf}")
-        Next
+        Dim BatchFolder = CurDir()
+        BatchMode = True
+        Try
+            For Each FileName As String In LST_Files.Items
+                BatchErrors.Clear()
+                BatchFileError = False
+                FORMMDI.OpenProject(FileName)
+                File.AppendAllText(LogFile, $"{Now:s} {FileName}{vbCrLf}")
+                If ProjectPathName <> FileName Then
+                    BatchFileError = True
+                Else
+                    FORMMDI.RunTransient()
+                    If BatchFlagDebugCreateCheckpointFiles AndAlso SolveMod.SolverError = SolveMod.SolverErrorEnum.CANCEL_SOLVER_KEEP_OUTPUT Then
+                        ' The debug run stopped half way on a checkpoint: the rest of the run continues from it.
+                        AddStringToBatchErrorArray("Checkpoint written at step " & SolverTransient_Mod.CurrentStep & "; continuing from it.")
+                        ContinueFromCheckpoint(Checkpoint.CheckpointFileName(SolverTransient_Mod.CurrentStep), TransientControl.StopTimeSeconds, True)
+                        FORMMDI.RunTransient()
+                    End If
+                    If SolutionStage <> SolutionStageEnum.SolutionDone Then BatchFileError = True
+                    ' The run's last word in the progress window: its end message or its error.
+                    Dim Items = FORMSolutionProgress.LST_Message.Items
+                    If Items.Count > 0 Then AddStringToBatchErrorArray(CStr(Items(Items.Count - 1)))
+                End If
+                For Each Line In BatchErrors
+                    File.AppendAllText(LogFile, "   " & Line.Replace(vbCrLf, " ").Replace(vbLf, " ") & vbCrLf)
+                Next
+                File.AppendAllText(LogFile, If(BatchFileError, "   FAILED", "   OK") & vbCrLf)
+                FORMSolutionProgress?.Close()
+            Next
+        Finally
+            BatchMode = False
+            Environment.CurrentDirectory = BatchFolder
+        End Try
     End Sub
 End Class

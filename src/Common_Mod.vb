@@ -11,6 +11,11 @@ Partial Public Module Common_Mod
     Public Function ShowMessage(Text As Object, Buttons As MessageBoxButtons, Icon As MessageBoxIcon, Optional Owner As Object = Nothing, Optional HelpID As HelpSource.HelpEnum = HelpSource.HelpEnum.None, Optional DefaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1, Optional Caption As String = Nothing, Optional Details As Object = Nothing) As DialogResult
         Dim Msg As String = If(Text Is Nothing, "", Text.ToString)
         If Details IsNot Nothing Then Msg &= vbCrLf & vbCrLf & Details.ToString
+        ' A silent batch run shows no message: its text goes to the batch log, and the default button is taken.
+        If BatchMode AndAlso FormBatchManager IsNot Nothing AndAlso FormBatchManager.CHK_SilentRun.Checked Then
+            AddStringToBatchErrorArray(Msg)
+            Return If(Buttons = MessageBoxButtons.OK, DialogResult.OK, If(Buttons = MessageBoxButtons.YesNo OrElse Buttons = MessageBoxButtons.YesNoCancel, DialogResult.Yes, DialogResult.OK))
+        End If
         Dim Win = TryCast(Owner, IWin32Window)
         If Win IsNot Nothing Then
             Return MessageBox.Show(Win, Msg, If(Caption, RENVEVIAAppName), Buttons, Icon, DefaultButton)

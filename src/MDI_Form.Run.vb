@@ -22,11 +22,14 @@ Partial Public Class MDI_Form
         SetAppEnabled(False)
         Try
             TransOutFile = New TransientOutputFile
-            TransOutFile.OpenFile(True)
+            ' A run continued from a checkpoint in append mode keeps the output file written so far.
+            If Not (CheckpointIsActive AndAlso CheckpointAppendMode) Then TransOutFile.OpenFile(True)
             SolverTransient_Mod.RunSolverTransient()
         Finally
             SetAppEnabled(True)
             RunSolverFlag = False
+            ' A checkpoint is continued from once; the next run starts afresh.
+            CheckpointIsActive = False
         End Try
 
         Dim Message As String
@@ -39,6 +42,11 @@ Partial Public Class MDI_Form
             ShowMessage(Message, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
         ElseIf SolutionStage = SolutionStageEnum.SolutionError OrElse SolutionStage = SolutionStageEnum.SolutionTerminated Then
             ' The solver has shown its message.
+        ElseIf SolveMod.SolverError = SolveMod.SolverErrorEnum.CANCEL_SOLVER OrElse SolveMod.SolverError = SolveMod.SolverErrorEnum.CANCEL_SOLVER_KEEP_OUTPUT Then
+            Message = $"{GetErrorMessage(SolveMod.SolverError)} Time {FormattedNumber(SolverTransient_Mod.CurrentTime)} seconds, step {SolverTransient_Mod.CurrentStep}."
+            FORMSolutionProgress.Text = "Cancelled"
+            Solver3.AddMessageToIterateForm(Message)
+            If Not BatchMode Then ShowMessage(Message, MessageBoxButtons.OK, MessageBoxIcon.Information, Me)
         ElseIf SolveMod.SolverError <> SolveMod.SolverErrorEnum.NO_ERRORS Then
             Message = "The transient run could not start. " & GetErrorMessage(SolveMod.SolverError)
             FORMSolutionProgress.Text = "Error"

@@ -587,6 +587,7 @@ Friend Class Start_Form
                 My.Application.DoEvents()
 
                 Call Application.Exit()
+                Exit Sub
 
             End If
 

@@ -1,0 +1,70 @@
+Imports System.IO
+
+''' <summary>The command-line test battery, and a run continued from its checkpoint.</summary>
+Public Class BatteryTests
+
+    ''' <summary>A new folder holding copies of the named examples.</summary>
+    Private Shared Function FolderOf(ParamArray Names As String()) As String
+        Dim Folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Folder)
+        For Each Name In Names
+            File.Copy(Path.Combine(ProgramHarness.Examples, Name), Path.Combine(Folder, Name))
+        Next
+        Return Folder
+    End Function
+
+    <Fact>
+    Public Sub TheTestBatteryRunsEachProjectOfTheFolderWritesTheirOutputsAndALogAndExits()
+        Dim Folder = FolderOf("ReservoirPipeValve.imp", "AssignedFlowPulse.imp")
+        Dim UserFolder = ProgramProcess.NewUserFolder()
+        Dim Program = New Uri(GetType(Start_Form).Assembly.CodeBase).LocalPath
+        Dim Info As New ProcessStartInfo("mono", $"""{Program}"" -testbattery ""{Folder}""") With {.UseShellExecute = False}
+        Info.EnvironmentVariables("HOME") = UserFolder
+        Info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(UserFolder, ".config")
+        Info.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(UserFolder, ".local", "share")
+        Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using Proc = Process.Start(Info)
+            If Not Proc.WaitForExit(120000) Then Proc.Kill() : Assert.Fail("The battery did not exit.")
+        End Using
+        Dim Log = File.ReadAllLines(Path.Combine(Folder, "BatchRun.log"))
+        For Each Name In {"AssignedFlowPulse", "ReservoirPipeValve"}
+            Assert.True(New FileInfo(Path.Combine(Folder, Name & ".out")).Length > 10000)
+            Dim At = Array.FindIndex(Log, Function(l) l.EndsWith(Name & ".imp"))
+            Assert.StartsWith("   Transient run complete", Log(At + 1))
+            Assert.Equal("   OK", Log(At + 2))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ARunContinuedFromItsCheckpointGivesTheOutputOfTheWholeRun()
+        ProgramProcess.Run(GetType(BatteryTests), NameOf(CheckpointContinuation))
+    End Sub
+
+    ''' <summary>
+    ''' The battery's debug run stops half way on a checkpoint and continues from it; its output
+    ''' is that of the uninterrupted run, step for step.
+    ''' </summary>
+    Public Shared Sub CheckpointContinuation()
+        Using Program As New ProgramHarness
+            Program.Start()
+            Dim Whole = FolderOf("ReservoirPipeValve.imp")
+            Dim Halves = FolderOf("ReservoirPipeValve.imp")
+            FORMMDI.OpenProject(Path.Combine(Whole, "ReservoirPipeValve.imp"))
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            FormBatchManager = New BatchManager_Form
+            FormBatchManager.CHK_SilentRun.Checked = True
+            FormBatchManager.LST_Files.Items.Add(Path.Combine(Halves, "ReservoirPipeValve.imp"))
+            BatchFlagDebugCreateCheckpointFiles = True
+            Environment.CurrentDirectory = Halves
+            FormBatchManager.BTN_Start_Click(Nothing, EventArgs.Empty)
+            Assert.True(File.Exists(Path.Combine(Halves, "ReservoirPipeValve_step 50.chk")))
+            Dim Log = File.ReadAllText(Path.Combine(Halves, "BatchRun.log"))
+            Assert.Contains("Checkpoint written at step 50", Log)
+            Assert.Contains("Transient run complete", Log)
+            Dim Steps = Function(Folder As String) File.ReadAllLines(Path.Combine(Folder, "ReservoirPipeValve.out")).Where(Function(l) l.StartsWith("STEP")).ToArray
+            Assert.Equal(101, Steps(Halves).Length)
+            Assert.Equal(Steps(Whole), Steps(Halves))
+        End Using
+    End Sub
+
+End Class
