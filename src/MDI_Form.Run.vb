@@ -24,10 +24,13 @@ Partial Public Class MDI_Form
             TransOutFile = New TransientOutputFile
             ' A run continued from a checkpoint in append mode keeps the output file written so far.
             If Not (CheckpointIsActive AndAlso CheckpointAppendMode) Then TransOutFile.OpenFile(True)
-            SolverTransient_Mod.RunSolverTransient()
+            RunPreTransientChecks()
+            If SolveMod.SolverError = SolveMod.SolverErrorEnum.NO_ERRORS Then SolverTransient_Mod.RunSolverTransient() Else TransOutFile.CloseAndDeleteFile()
         Finally
             SetAppEnabled(True)
             RunSolverFlag = False
+            ' However the run ended, its output file is left closed for the reader.
+            If Not UseOutputFileOnly Then TransOutFile.CloseFile(False)
             ' A checkpoint is continued from once; the next run starts afresh.
             CheckpointIsActive = False
         End Try
@@ -53,6 +56,7 @@ Partial Public Class MDI_Form
             Solver3.AddMessageToIterateForm(Message)
             ShowMessage(Message, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
         Else
+            RunPostTransientChecks()
             SolutionStage = SolutionStageEnum.SolutionDone
             Message = $"Transient run complete: {FormattedNumber(TransientControl.StopTimeSeconds)} seconds in {TransientControl.TotalTimeSteps} time steps. Output: {TransOutFile.FileName}"
             FORMSolutionProgress.Text = "Done"

@@ -193,10 +193,11 @@ Partial Public Class Pipe_Cls
         Return Math.PI / 4 * DiameterFeet(Dia) ^ 2
     End Function
 
-    ''' <summary>"Pipe 3 (Name)": the number, and with ShowName the name in brackets.</summary>
-    Public Function NumberAndName(ShowName As Boolean, Style As Integer, Optional Brackets As Boolean = True) As String
-        If Not ShowName OrElse Name = "" Then Return "Pipe " & Number
-        Return "Pipe " & Number & If(Brackets, " (" & Name & ")", " " & Name)
+    ''' <summary>"Pipe 3 (Name)": the number, after the word Pipe with WithType (callers write "Pipe " before it otherwise), and with ShowName the name in brackets.</summary>
+    Public Function NumberAndName(WithType As Boolean, Style As Integer, Optional ShowName As Boolean = True) As String
+        Dim Text = If(WithType, "Pipe ", "") & Number
+        If Not ShowName OrElse Name = "" Then Return Text
+        Return Text & " (" & Name & ")"
     End Function
 
     ''' <summary>

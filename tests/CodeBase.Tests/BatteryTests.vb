@@ -67,4 +67,29 @@ Public Class BatteryTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub APipeWithoutSectionsIsRefusedBeforeTheRunWithTheChecksList()
+        ProgramProcess.Run(GetType(BatteryTests), NameOf(PipeWithoutSections))
+    End Sub
+
+    ''' <summary>The check before the run lists the pipe; the batch log gets the list and no output is left.</summary>
+    Public Shared Sub PipeWithoutSections()
+        Using Program As New ProgramHarness
+            Program.Start()
+            Dim Folder = FolderOf("ReservoirPipeValve.imp")
+            Dim Project = Path.Combine(Folder, "ReservoirPipeValve.imp")
+            File.WriteAllText(Project, File.ReadAllText(Project).Replace("NSections= 10", "NSections= 0"))
+            FormBatchManager = New BatchManager_Form
+            FormBatchManager.CHK_SilentRun.Checked = True
+            FormBatchManager.LST_Files.Items.Add(Project)
+            Environment.CurrentDirectory = Folder
+            FormBatchManager.BTN_Start_Click(Nothing, EventArgs.Empty)
+            Dim Log = File.ReadAllText(Path.Combine(Folder, "BatchRun.log"))
+            Assert.Contains("The following pipes have zero sections:", Log)
+            Assert.Contains("Pipe 1 (Supply line) - There are no pipe sections.", Log)
+            Assert.Contains("FAILED", Log)
+            Assert.False(File.Exists(Path.ChangeExtension(Project, ".out")))
+        End Using
+    End Sub
+
 End Class

@@ -1,0 +1,51 @@
+''' <summary>The checks of the model before a transient run and of its results after it.</summary>
+Partial Public Class MDI_Form
+
+    ''' <summary>
+    ''' The checks of the model that only a run can make, before it starts: pipes without
+    ''' sections, control valves that cannot control, partially full pipes; and warnings on the
+    ''' steady state (air valves below cracking, reciprocating pumps). A check that refuses the
+    ''' model sets SolveMod.SolverError.
+    ''' </summary>
+    Friend Sub RunPreTransientChecks()
+        SetOutputRows()
+        SolverTransient_Mod.PipeTransientDataCheck()
+        If SolveMod.SolverError <> SolveMod.SolverErrorEnum.NO_ERRORS Then Return
+        SolverTransient_Mod.ControlValveFailureCheck()
+        If SolveMod.SolverError <> SolveMod.SolverErrorEnum.NO_ERRORS Then Return
+        If PipesSupportPartiallyFull Then SolverTransient_Mod.CheckPartialFullPipeSetup()
+        If SolveMod.SolverError <> SolveMod.SolverErrorEnum.NO_ERRORS Then Return
+        SolverTransient_Mod.ChkAirValveInitialConditions()
+        SolverTransient_Mod.CheckReciprocatingPumps()
+    End Sub
+
+    ''' <summary>
+    ''' The end-of-run checks on the output file and the state the run left: tanks drained or
+    ''' overflowed, weirs overflowing, pipes emptied, cavitation where the model does not allow
+    ''' it, air volumes, pumps' four-quadrant data, assigned flows without a profile, check valve
+    ''' sizes, friction, and junctions with too many messages. Each adds its messages.
+    ''' </summary>
+    Friend Sub RunPostTransientChecks()
+        SolverTransient_Mod.ChkSurgeTankEmpty()
+        SolverTransient_Mod.ChkTankEmptyAndPipeElev()
+        SolverTransient_Mod.CheckWeirOverflowTransient()
+        If PipesSupportPartiallyFull Then SolverTransient_Mod.ChkPartialPipeEmpty()
+        SolverTransient_Mod.ChkPumpFourQuadValid()
+        SolverTransient_Mod.CheckPumpAsTurbineCavitation()
+        SolverTransient_Mod.CheckAirValveCavitation()
+        SolverTransient_Mod.CheckAirValveAirVolumeExceedsPipeVolume()
+        SolverTransient_Mod.CheckInfinitePipeCavitation()
+        SolverTransient_Mod.CheckAssignedFlowJcts()
+        SolverTransient_Mod.CheckDrainedJunctions()
+        SolverTransient_Mod.CheckPipeSizeValidForCheckValveType()
+        SolverTransient_Mod.CheckSteadyResistance()
+        SolverTransient_Mod.CheckForMaxMessages()
+    End Sub
+
+    ''' <summary>The rows of the output's pipe and junction tables: the objects sorted by number.</summary>
+    Private Shared Sub SetOutputRows()
+        PipeIndexFromRow = Enumerable.Range(1, MaxPipeIndex).OrderBy(Function(i) PipeObj(i).Number).Prepend(0).ToArray
+        JctIndexFromRow = Enumerable.Range(1, MaxJctIndex).OrderBy(Function(j) JctObj(j).Number).Prepend(0).ToArray
+    End Sub
+
+End Class
