@@ -239,6 +239,21 @@ Partial Public Class JunctionCommon
         JControlValve.LastCv = JControlValve.SteadyCv
         JPump.LastSpeed = JPump.SteadySpeed
         JPump.LastPumpFlow = NetIn
+        ' The loss and elevation of each pipe at the junction: none where no data were given.
+        Dim N = NumberOfPipes()
+        If JTank.Resistance Is Nothing Then ReDim JTank.Resistance(N, 2)
+        If JSurgeTank.Resistance Is Nothing Then ReDim JSurgeTank.Resistance(N, 2)
+        If JSurgeTank.PipeElevDeltaFt Is Nothing Then ReDim JSurgeTank.PipeElevDeltaFt(N)
+        If JPresKnown.Resistance Is Nothing Then ReDim JPresKnown.Resistance(N, 2)
+        If JPresKnown.PipeElevDeltaFt Is Nothing Then ReDim JPresKnown.PipeElevDeltaFt(N)
+        If JBranch.Resistance Is Nothing Then ReDim JBranch.Resistance(N, 2)
+        If JBranch.PipeElevDeltaFt Is Nothing Then ReDim JBranch.PipeElevDeltaFt(N)
+        If JTeeWye.Resistance Is Nothing Then ReDim JTeeWye.Resistance(N)
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeSurgeTank Then
+            ' The steady level stands over the junction at its steady pressure; no flow in or out.
+            JSurgeTank.LiquidHeightFt = (OutputPressureStag - JSurgeTank.SurfacePressureSolver) / (rho * SolveMod.G / (32.174 * 144))
+            JSurgeTank.FlowRateOut = 0
+        End If
     End Sub
 
     ''' <summary>The status of the partially full pipes at the junction: the lowest status of its pipes (0 full).</summary>

@@ -39,10 +39,10 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum CurveFitTypeEnum
-        CurveFitTypePolynomial = 0
-        CurveFitTypeXYPairs = 1
+        CurveFitTypePolynomial = 1
+        CurveFitTypeXYPairs = 2
         newCurveFitType = 2
-        OLDcurveFitType = 3
+        OLDcurveFitType = 1
     End Enum
 
     Public Enum DP_PerformanceDataSrc
@@ -198,7 +198,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum PumpCurveFitTypes
-        LinearInterpolation = 0
+        LinearInterpolation = 2
         Quadratic = 1
     End Enum
 
@@ -646,11 +646,11 @@ Partial Public Module Common_Mod
         Root = 0
         ROOT_FIND_CONVERGED = 0
         RootUnique = 0
-        RootError = 1
-        RootMultiple = 2
-        RootImaginary = 3
-        No_solution = 4
-        FunctionIncreasing = 5
+        RootMultiple = 1
+        FunctionIncreasing = -1
+        No_solution = -2
+        RootImaginary = -3
+        RootError = -4
     End Enum
 
 End Module

@@ -132,9 +132,13 @@ Partial Public Module GlobalDeclarations
         Return False
     End Function
 
-    ''' <summary>The output flags of a special output group (none is set here).</summary>
-    Public Function GetSpecialOutputFlags(Group As Integer, Transient As Boolean) As Boolean
-        Return False
+    ''' <summary>
+    ''' The value that marks a result of a special output group as no number (not applicable, no
+    ''' solution): far below any real value, each later group below the one before, so that a
+    ''' result above group 0's flag is a real one.
+    ''' </summary>
+    Public Function GetSpecialOutputFlags(Group As Integer, Transient As Boolean) As Double
+        Return -1.0E+29 * (1 + Group)
     End Function
 
     ''' <summary>The unit the user chose to show a unit class in (the preferred one, else the given).</summary>
@@ -381,6 +385,14 @@ Partial Public Class Language
     ''' <summary>The text in the program's language (English: the text itself, with {0}... filled from Args).</summary>
     Public Function GetLangString(Group As LangGroupEnum, Text As String, ParamArray Args() As String) As String
         If Args Is Nothing OrElse Args.All(Function(a) String.IsNullOrEmpty(a)) Then Return Text
+        ' The texts mark their places xxxx, yyyy, zzzz in order (or {0}, {1}...).
+        Dim Marks = {"xxxx", "yyyy", "zzzz"}
+        If Text.Contains(Marks(0)) Then
+            For i = 0 To Math.Min(Args.Length, Marks.Length) - 1
+                Text = Text.Replace(Marks(i), Args(i))
+            Next
+            Return Text
+        End If
         Try
             Return String.Format(Text, Args)
         Catch ex As FormatException
