@@ -249,6 +249,15 @@ Partial Public Class JunctionCommon
         If JBranch.Resistance Is Nothing Then ReDim JBranch.Resistance(N, 2)
         If JBranch.PipeElevDeltaFt Is Nothing Then ReDim JBranch.PipeElevDeltaFt(N)
         If JTeeWye.Resistance Is Nothing Then ReDim JTeeWye.Resistance(N)
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeAir Then JAirValve.SetupTransientData(JctElevation(1))
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator Then
+            ' The gas holds its steady volume at the steady pressure less the liquid head over it.
+            With JGasAccumulator
+                .PressureGas = OutputPressureStag - rho * SolveMod.G * (.ElevChangeFt + If(.TankGeometry = 0, 0, .LiquidHeightFt)) / (32.174 * 144)
+                .PV_N = .PressureGas * .GasVolumeFt3 ^ .Polytropic
+                .FlowRateOut = 0
+            End With
+        End If
         If JctType = ComponentData.JunctionTypeEnum.JctTypeSurgeTank Then
             ' The steady level stands over the junction at its steady pressure; no flow in or out.
             JSurgeTank.LiquidHeightFt = (OutputPressureStag - JSurgeTank.SurfacePressureSolver) / (rho * SolveMod.G / (32.174 * 144))

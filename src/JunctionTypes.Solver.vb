@@ -125,7 +125,7 @@ Partial Public Class Pump
     Public PumpType As Integer
     Public QR As Double
     Public rho As Double
-    Public SlurryFlowMultiplier As Double
+    Public SlurryFlowMultiplier As Double = 1
     Public SpeedSolver As Double
     Public StartIndex As Integer
     Public StartupSpeedType As Integer
@@ -360,7 +360,7 @@ Partial Public Class AssignedFlow
     Public PNSec2TMinus3 As Double
     Public Position As Double
     Public Resistance As Double
-    Public SlurryFlowMultiplier As Double
+    Public SlurryFlowMultiplier As Double = 1
     Public SteadyFlow As Double
     Public TransientSpecialCondition As Integer
     Public VVInfTMinus1 As Double
@@ -475,9 +475,9 @@ End Class
 Partial Public Class GasAccumulator
 
     Public Enum tankGeometryType
-            scalarGeometry_horizontalCircle = 0
-            scalarGeometry_verticalCircle = 1
-            unspecified = 2
+            unspecified = 0
+            scalarGeometry_horizontalCircle = 1
+            scalarGeometry_verticalCircle = 2
             variableGeometry = 3
     End Enum
     Public Acc_ReliefExists As Boolean

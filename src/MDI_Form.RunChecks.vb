@@ -42,10 +42,22 @@ Partial Public Class MDI_Form
         SolverTransient_Mod.CheckForMaxMessages()
     End Sub
 
-    ''' <summary>The rows of the output's pipe and junction tables: the objects sorted by number.</summary>
+    ''' <summary>
+    ''' The rows of the output's pipe and junction tables (the objects sorted by number), and the
+    ''' model's junctions counted by type, with the lists of its pumps, tees and air valves.
+    ''' </summary>
     Private Shared Sub SetOutputRows()
         PipeIndexFromRow = Enumerable.Range(1, MaxPipeIndex).OrderBy(Function(i) PipeObj(i).Number).Prepend(0).ToArray
         JctIndexFromRow = Enumerable.Range(1, MaxJctIndex).OrderBy(Function(j) JctObj(j).Number).Prepend(0).ToArray
+        ReDim ComponentData.NumberOfComponentTypes(29)
+        For j = 1 To MaxJctIndex
+            If JctObj(j).JctType >= 0 AndAlso JctObj(j).JctType <= 29 Then ComponentData.NumberOfComponentTypes(JctObj(j).JctType) += 1
+        Next
+        Dim OfType = Function(T As Integer) Enumerable.Range(1, MaxJctIndex).Where(Function(j) JctObj(j).JctType = T).
+                                                Select(Function(j) New JunctionOfType With {.JctIndex = j}).Prepend(Nothing).ToArray
+        JctPump = OfType(ComponentData.JunctionTypeEnum.JctTypePump)
+        JctTeeWye = OfType(ComponentData.JunctionTypeEnum.JctTypeTeeWye)
+        JcAirtValve = OfType(ComponentData.JunctionTypeEnum.JctTypeAir)
     End Sub
 
 End Class

@@ -31,7 +31,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum ComponentListEnum
-        clsAirValve = 4
+        clsAirValve = 5
     End Enum
 
     Public Enum ControlIfExceededOptions
