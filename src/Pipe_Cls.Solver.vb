@@ -245,6 +245,12 @@ Partial Public Class Pipe_Cls
             RTotal = FrictionFactor * LengthTotalFeet / (2 * Gc * rho * DiameterFeet(diaChangeEnum.diaSolverReduced) * A ^ 2 * 144)
         End If
         If RTotal < 0 Then RTotal = 0
+        ' The gas model's free gas: each section holds the void fraction of its reach at the
+        ' reference pressure, RTM = α0 A Δx (p0 - pv), so that its gas volume is RTM / (p - pv).
+        Dim FreeGas As Double
+        If TransientControl.CavitationModel = cavitationModelEnum.cavitationModelDGCM Then
+            FreeGas = TransientControl.VoidFraction * A * LengthTotalFeet / N * Math.Max(TransientControl.VoidReferencePressurePSIA - vp(1), 0)
+        End If
         For i As Integer = 0 To N
             ZSec(i) = BeginElevation + Rise * i / N
             If i > 0 Then
@@ -254,7 +260,8 @@ Partial Public Class Pipe_Cls
             PStagSecNew(i) = OutputPressureStagIn - (FrictionDrop * i / N) - HToP * (ZSec(i) - BeginElevation)
             FlowUpSecNew(i) = Q
             FlowDnSecNew(i) = Q
-            VVSecNew(i) = 0
+            RTM(i) = FreeGas
+            VVSecNew(i) = If(FreeGas > 0, FreeGas / Math.Max(PStagSecNew(i) - vp(1), 0.000001), 0)
             PInteriorNew(i) = PStagSecNew(i)
         Next
         ResetMaxMinToStepZero()
