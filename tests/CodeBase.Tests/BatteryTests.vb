@@ -15,7 +15,7 @@ Public Class BatteryTests
 
     <Fact>
     Public Sub TheTestBatteryRunsEachProjectOfTheFolderWritesTheirOutputsAndALogAndExits()
-        Dim Folder = FolderOf("ReservoirPipeValve.imp", "AssignedFlowPulse.imp")
+        Dim Folder = FolderOf("ReservoirPipeValve.imp", "PumpTripCheckValve.imp")
         Dim UserFolder = ProgramProcess.NewUserFolder()
         Dim Program = New Uri(GetType(Start_Form).Assembly.CodeBase).LocalPath
         Dim Info As New ProcessStartInfo("mono", $"""{Program}"" -testbattery ""{Folder}""") With {.UseShellExecute = False}
@@ -27,7 +27,7 @@ Public Class BatteryTests
             If Not Proc.WaitForExit(120000) Then Proc.Kill() : Assert.Fail("The battery did not exit.")
         End Using
         Dim Log = File.ReadAllLines(Path.Combine(Folder, "BatchRun.log"))
-        For Each Name In {"AssignedFlowPulse", "ReservoirPipeValve"}
+        For Each Name In {"PumpTripCheckValve", "ReservoirPipeValve"}
             Assert.True(New FileInfo(Path.Combine(Folder, Name & ".out")).Length > 10000)
             Dim At = Array.FindIndex(Log, Function(l) l.EndsWith(Name & ".imp"))
             Assert.StartsWith("   Transient run complete", Log(At + 1))

@@ -1,0 +1,107 @@
+Imports System.IO
+
+''' <summary>The examples, each opened and run from the main window as a user would, against its hand check (examples/README.md).</summary>
+Public Class ExampleTests
+
+    <Fact>
+    Public Sub EachExampleRunsToItsEndAndMatchesItsHandCheck()
+        ProgramProcess.Run(GetType(ExampleTests), NameOf(ExamplesRun))
+    End Sub
+
+    ''' <summary>Opens a copy of the example (in a folder of its own) and runs it: its end message is the run's last.</summary>
+    Private Shared Sub Run(Program As ProgramHarness, Name As String, Optional Edit As Func(Of String, String) = Nothing)
+        Dim Folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(Folder)
+        Dim Text = File.ReadAllText(Path.Combine(ProgramHarness.Examples, Name))
+        File.WriteAllText(Path.Combine(Folder, Name), If(Edit Is Nothing, Text, Edit(Text)))
+        FORMMDI.OpenProject(Path.Combine(Folder, Name))
+        FORMMDI.tb_Analysis_Run.PerformClick()
+        Assert.StartsWith("Transient run complete", Program.Messages.Last)
+    End Sub
+
+    ''' <summary>A pipe station's stagnation pressure (psia) or flow (lbm/s) at each output step.</summary>
+    Private Shared Function Pipe(Value As transFilePipeEnum, Number As Integer, Station As Integer) As Single()
+        Dim Data() As Single = Nothing
+        TransOutFile.GetRangePipeWHValues(Value, Number, Station, 0, Data, 0, 0, 0, 1000000, "None")
+        Return Data
+    End Function
+
+    ''' <summary>A junction's value at each output step.</summary>
+    Private Shared Function Jct(Value As transJctOutEnum, Number As Integer) As Single()
+        Dim Data() As Single = Nothing
+        TransientOutputFile.GetRangeJunctionWHValues(Value, Number, 0, Data, 0, 0, 0, 1000000, "None")
+        Return Data
+    End Function
+
+    Private Shared Function Messages(Jct As Integer) As String
+        Return String.Join("|", JctObj(Jct).TransientMessages.Select(Function(m) m.Item1))
+    End Function
+
+    Public Shared Sub ExamplesRun()
+        Using Program As New ProgramHarness
+            Program.Start()
+            Const PStag = transFilePipeEnum.transFilePipePressureStag
+
+            ' Pump trip (0.025 s steps): the discharge falls by a ΔV/g = 107.6 psi from 146.64 psia
+            ' as the check valve closes; the wave back from the reservoir at 2L/a lifts it to about
+            ' the reservoir's 144.49 psia plus the same 107.6 psi.
+            Run(Program, "PumpTripCheckValve.imp")
+            Dim Discharge = Pipe(PStag, 2, 0)
+            Assert.InRange(Discharge.Min, 146.64F - 107.6F * 1.03F, 146.64F - 107.6F * 0.97F)
+            Assert.InRange(Discharge.Skip(120).Max, 144.49F + 107.6F * 0.95F, 144.49F + 107.6F * 1.05F)
+            Assert.Contains("check valve closed", Messages(2))
+
+            ' Surge tank: the level rises from 92.2 ft to the reservoir's 100 ft plus 17.2 ft.
+            Run(Program, "SurgeTank.imp")
+            Assert.InRange(Jct(transJctOutEnum.eTransSurgeTankLevel, 2).Max, 116.2F, 118.2F)
+
+            ' Relief valve: it opens at 100 psid and holds the branch at about 164.4 psia (313 psia
+            ' without it), passing about 135.9 lbm/s.
+            Run(Program, "ReliefValve.imp")
+            Assert.InRange(Jct(transJctOutEnum.transJctPressure, 2)(40), 164.4F - 3, 164.4F + 3)
+            Assert.InRange(Pipe(transFilePipeEnum.transFilePipeMassFlow, 3, 1)(40), 135.9F * 0.97F, 135.9F * 1.03F)
+            Assert.Contains("opened", Messages(4))
+
+            ' Gas accumulator: the gas's compression and the line's own give a peak of about 181 psia.
+            Run(Program, "GasAccumulator.imp")
+            Assert.InRange(Jct(transJctOutEnum.transJctPressure, 2).Max, 181 * 0.96F, 181 * 1.02F)
+
+            ' Air valve: it holds the high point at the atmosphere and admits about 13.5 ft³ of air.
+            Run(Program, "AirValve.imp")
+            Assert.InRange(Jct(transJctOutEnum.transJctOutAirValveGasVolumeTotal, 2).Max, 13.5F * 0.95F, 13.5F * 1.05F)
+            Assert.InRange(Jct(transJctOutEnum.transJctPressure, 2).Min, 14.5F, 14.7F)
+            Assert.Contains("opened", Messages(2))
+
+            ' Vapour cavitation: the valve's pressure falls to the vapour pressure when the wave
+            ' comes back at 0.6 s + 2L/a = 2.6 s, and never below it.
+            For Each Model In {"CavitationDVCM.imp", "CavitationDGCM.imp"}
+                Run(Program, Model)
+                Dim Valve = Pipe(PStag, 1, 10)
+                Assert.InRange(Valve(26), 0.363F, 0.37F)
+                Assert.True(Valve.Min >= 0.363F - 0.0001F, Model)
+                Assert.InRange(Valve(6) - 44.513F, 268.94F * 0.98F, 268.94F * 1.02F)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARunWithThreadsGivesTheSingleThreadResult()
+        ProgramProcess.Run(GetType(ExampleTests), NameOf(ThreadsRun))
+    End Sub
+
+    ''' <summary>The valve closure in 1250 sections, run with threads and without: the same output, step for step.</summary>
+    Public Shared Sub ThreadsRun()
+        Using Program As New ProgramHarness
+            Program.Start()
+            Dim Outputs As New List(Of String())
+            For Each Threads In {True, False}
+                Run(Program, "ValveClosureThreads.imp", Function(t) t.Replace("UseThreads= True", "UseThreads= " & Threads))
+                Assert.Equal(Threads, SolverTransient_Mod.UseThreads)
+                Outputs.Add(File.ReadAllLines(TransOutFile.FileName).Where(Function(l) l.StartsWith("STEP")).ToArray)
+            Next
+            Assert.Equal(76, Outputs(0).Length)
+            Assert.Equal(Outputs(0), Outputs(1))
+        End Using
+    End Sub
+
+End Class
