@@ -96,7 +96,7 @@ End Class
 Partial Public Class AirValve
     ''' <summary>The valve's CdA (ft²) for venting gas: the outflow orifice when gas leaves (pressure ratio above 1), else the inflow one.</summary>
     Public Function GetCdAForFillingDraining(PressureRatio As Double, GasDensity As Double) As Double
-        Return If(PressureRatio >= 1, OutletCdASolver, InletCdASolver)
+        Return If(PressureRatio >= 1, CdAOutFt2, CdAInFt2)
     End Function
 End Class
 

@@ -264,6 +264,16 @@ Partial Public Class Pipe_Cls
             VVSecNew(i) = If(FreeGas > 0, FreeGas / Math.Max(PStagSecNew(i) - vp(1), 0.000001), 0)
             PInteriorNew(i) = PStagSecNew(i)
         Next
+        ' The gas a filling or draining pipe starts with: at the ambient pressure of its inlet's
+        ' elevation and the liquid's temperature unless the user gave its own.
+        If FillingDrainingInitialState <> pipefillingPhaseEnum.pipefillingPhaseLiquid Then
+            FillingDrainingInitialGasPressure_PSIA = CSng(If(FillingDrainingGasUsesAmbientPressure,
+                GetPAmbientAt(PressureAmbientLocationEnum.UseElevation, 0, 0, BeginElevation, 0),
+                Units_Mod.ConvertPressure(FillingDrainingGasInitialUserSpecifiedPressure, FillingDrainingGasInitialUserSpecifiedPressureUnits, "psia")))
+            FillingDrainingInitialGasTemperature_DEGR = CSng(If(FillingDrainingGasUsesLiquidTemperature,
+                ConvertTemperature(SystemData.Temperature, SystemData.TemperatureUnits, "deg. R"),
+                ConvertTemperature(FillingDrainingGasInitialUserSpecifiedTemperature, FillingDrainingGasInitialUserSpecifiedTemperatureUnits, "deg. R")))
+        End If
         ResetMaxMinToStepZero()
         TransientUpdate()
     End Sub

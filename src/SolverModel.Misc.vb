@@ -187,10 +187,6 @@ Partial Public Class ControlValve
     Public MaxClosingRate As Double, MaxOpeningRate As Double
 End Class
 
-Partial Public Class AirValve
-    Public InletCdASolver As Double, OutletCdASolver As Double
-End Class
-
 Partial Public Class MDI_Form
     Public AnalysisRunFlag As Boolean
 End Class

@@ -72,6 +72,14 @@ Public Class ExampleTests
             Assert.InRange(Jct(transJctOutEnum.transJctPressure, 2).Min, 14.5F, 14.7F)
             Assert.Contains("opened", Messages(2))
 
+            ' Filling: the water enters the empty line at about 5.15 ft/s, pushing the air out of
+            ' the air valve; when it gets there it stops at once: 16.9 + ρ a V / g = 294 psia.
+            Run(Program, "PipeFilling.imp")
+            Dim Id, Segments As Integer, Gas As List(Of Single) = Nothing
+            TransOutFile.GetGasBubbleInfoForTimeStep(200, 1, Id, Segments, Gas)
+            Assert.InRange(Gas(2), 5.15F * 0.98F, 5.15F * 1.02F)
+            Assert.InRange(Jct(transJctOutEnum.transJctPressure, 3).First(Function(p) p > 100), 294.4F * 0.97F, 294.4F * 1.03F)
+
             ' Vapour cavitation: the valve's pressure falls to the vapour pressure when the wave
             ' comes back at 0.6 s + 2L/a = 2.6 s, and never below it.
             For Each Model In {"CavitationDVCM.imp", "CavitationDGCM.imp"}
