@@ -54,6 +54,9 @@ Public Class ExampleTests
             ' Surge tank: the level rises from 92.2 ft to the reservoir's 100 ft plus 17.2 ft.
             Run(Program, "SurgeTank.imp")
             Assert.InRange(Jct(transJctOutEnum.eTransSurgeTankLevel, 2).Max, 116.2F, 118.2F)
+            ' The end-of-run check reports a tank 110 ft high overflowing.
+            Run(Program, "SurgeTank.imp", Function(t) t.Replace("TankHeight= 150", "TankHeight= 110"))
+            Assert.Contains(MessageManager.Messages, Function(m) m.Text.StartsWith("Surge tank J2 overflowed at"))
 
             ' Relief valve: it opens at 100 psid and holds the branch at about 164.4 psia (313 psia
             ' without it), passing about 135.9 lbm/s.
