@@ -64,6 +64,17 @@ Public Class BatteryTests
             Dim Steps = Function(Folder As String) File.ReadAllLines(Path.Combine(Folder, "ReservoirPipeValve.out")).Where(Function(l) l.StartsWith("STEP")).ToArray
             Assert.Equal(101, Steps(Halves).Length)
             Assert.Equal(Steps(Whole), Steps(Halves))
+            ' A run told to keep a checkpoint at step 30; the run continued from it writes the rest again.
+            Dim Again = FolderOf("ReservoirPipeValve.imp")
+            Dim Project = Path.Combine(Again, "ReservoirPipeValve.imp")
+            File.WriteAllText(Project, File.ReadAllText(Project).Replace("Frequency= 1", "Frequency= 1" & vbLf & "CheckpointCreateAtStepOpt= Always" & vbLf & "CheckpointSpecifiedStep= 30"))
+            BatchFlagDebugCreateCheckpointFiles = False
+            FORMMDI.OpenProject(Project)
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            ContinueFromCheckpoint(Path.Combine(Again, "ReservoirPipeValve_step 30.chk"), 10, True)
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            Assert.StartsWith("Transient run complete", Program.Messages.Last)
+            Assert.Equal(Steps(Whole), Steps(Again))
         End Using
     End Sub
 
