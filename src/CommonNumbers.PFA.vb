@@ -11,4 +11,5 @@ Partial Public Module CommonNumbers
         Return CSng(CDouble(Value, Flag1, Flag2))
     End Function
 
+
 End Module

@@ -59,10 +59,11 @@ Partial Public Module ComponentData
 
     ''' <summary>How output is shown.</summary>
     Public Class OutputDataType
+        ''' <summary>1 when there are results to show (the run's output file holds steps), else 0.</summary>
+        Public IsThereOutput As Integer
         Public Digits As Integer = 5
         ''' <summary>-1: no limit on the messages kept per junction.</summary>
         Public MaxMesagesPerJct As Integer = -1
-        Public IsThereOutput As Integer
     End Class
 
     ''' <summary>The design alerts: none are set in a project here, so none is hit.</summary>
@@ -78,7 +79,7 @@ Partial Public Module ComponentData
 
     ''' <summary>The name of a junction type.</summary>
     Public Function JunctionTypeText(JctType As Integer) As String
-        Return [Enum].GetName(GetType(JunctionTypeEnum), JctType)?.Replace("JctType", "")
+        Return [Enum].GetNames(GetType(JunctionTypeEnum)).FirstOrDefault(Function(Name) Name.StartsWith("JctType") AndAlso CInt([Enum].Parse(GetType(JunctionTypeEnum), Name)) = JctType)?.Replace("JctType", "")
     End Function
 
 End Module

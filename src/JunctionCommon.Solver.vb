@@ -190,10 +190,10 @@ Partial Public Class JunctionCommon
         Return Message
     End Function
 
-    ''' <summary>"J2 (Name)": the number and, with ShowName, the name in brackets. Style and the third argument change nothing.</summary>
-    Public Function NumberAndName(Optional ShowName As Boolean = True, Optional Style As Integer = 1, Optional Reserved As Boolean = True) As String
+    ''' <summary>"J2 (Name)": the number and, with ShowName, the name.</summary>
+    Public Function NumberAndName(Optional ShowName As Boolean = True, Optional Style As Integer = 1, Optional Brackets As Boolean = True) As String
         If Not ShowName OrElse Name = "" Then Return "J" & Number
-        Return "J" & Number & " (" & Name & ")"
+        Return "J" & Number & If(Brackets, " (" & Name & ")", " " & Name)
     End Function
 
     ''' <summary>
@@ -213,11 +213,11 @@ Partial Public Class JunctionCommon
         EventStartTime = 0
         EventStartTimeOffset = 0
         TransientDataExtrapolated = False
-        ' A pulse or profile given in the junction type's own table is the one followed.
-        Select Case JctType
-            Case ComponentData.JunctionTypeEnum.jctFlowKnown : If JFlowKnown.TransientData(0).NumDataPoints > 0 Then TransientData0 = JFlowKnown.TransientData(0)
-            Case ComponentData.JunctionTypeEnum.jctPump : If JPump.TransientData(0).NumDataPoints > 0 Then TransientData0 = JPump.TransientData(0)
-        End Select
+        ' An assigned flow's own flow table (the pulsation pulse) is its time-based profile.
+        If JctType = ComponentData.JunctionTypeEnum.jctFlowKnown AndAlso JFlowKnown.TransientData(0).NumDataPoints > 0 Then
+            TransientData0 = JFlowKnown.FlowTableInSolverUnits(rho)
+            TransientExists = True
+        End If
         If Not TransientExists Then TransientExists = TransientData0.NumDataPoints > 0
         Dim NetIn As Double
         For i As Integer = 1 To NumberOfPipes()
@@ -232,7 +232,7 @@ Partial Public Class JunctionCommon
         SpecialConditionSolver = SpecialCondition
         JValve.LastCv = JValve.SteadyCv
         JValve.LastKv = JValve.SteadyKv
-        JTank.LastElevation = JTank.LiquidElevationFt(LiqLevelEnum.LiqLevelAll)
+        If JTank.LiquidElevationFt IsNot Nothing Then JTank.LastElevation = JTank.LiquidElevationFt(LiqLevelEnum.LiqLevelAll)
         JTank.FlowRateOut = -NetIn
         JCheckValve.LastCv = JCheckValve.SteadyCv
         JReliefValve.LastCv = JReliefValve.SteadyCv

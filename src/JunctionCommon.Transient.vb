@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The junction data that a pulse is applied to: the assigned-flow and pump data with their
-''' transient tables, and the junction's label.
+''' transient tables.
 ''' </summary>
 Partial Public Class JunctionCommon
 
@@ -25,7 +25,7 @@ Partial Public Class JunctionCommon
 
 End Class
 
-''' <summary>An assigned-flow junction's input: its steady flow in FlowUnits and its transient tables.</summary>
+''' <summary>The data of an assigned-flow junction.</summary>
 Partial Public Class AssignedFlow
     ''' <summary>The steady flow, in FlowUnits.</summary>
     Public Flow As Single
@@ -47,7 +47,7 @@ Partial Public Class AssignedFlow
     End Sub
 End Class
 
-''' <summary>A pump's input that a pulse is applied to: its design flow and transient tables.</summary>
+''' <summary>The data of a pump junction.</summary>
 Partial Public Class Pump
     ''' <summary>The design flow of a fixed-flow pump, in DesignFlowHeadUnits.</summary>
     Public DesignFlowHead As Single
@@ -63,9 +63,39 @@ Partial Public Class Pump
         TransientData(Index) = New RawDataSet
         If ClearRepeat Then RepeatTransient(Index) = False
     End Sub
+End Class
 
-    ''' <summary>How the cylinders of a reciprocating pump are set around the crank.</summary>
-    Public Enum cylinderArrangement
-        Radial
-    End Enum
+Partial Public Class AssignedFlow
+
+    ''' <summary>
+    ''' The flow table TransientData(0) as the solver reads a profile: X in seconds (from the
+    ''' table's XUnits) and the flow in lbm/sec (from its YUnits, a volume flow through Density in
+    ''' lbm/ft3).
+    ''' </summary>
+    Public Function FlowTableInSolverUnits(Density As Double) As RawDataSet
+        Dim Table = TransientData(0)
+        Dim XFactor = Units_Mod.Convert_To_seconds(Table.XUnits)
+        Dim YFactor As Double
+        If FlowType = ComponentData.AssignedFlowTypeEnum.FlowMassRate Then
+            YFactor = Units_Mod.GetConversionFactor(Units_Mod.UnitClassEnum.MassRateClass, Table.YUnits(1), "lbm/sec")
+        Else
+            YFactor = Units_Mod.GetConversionFactor(Units_Mod.UnitClassEnum.VolumeRateClass, Table.YUnits(1), "ft3/sec") * Density
+        End If
+        Dim Result As New RawDataSet
+        Result.CopyMeFrom(Table)
+        Result.Rows = Table.Rows.Select(Function(Row) New Double() {Row(0) * XFactor, Row(1) * YFactor}).ToList
+        Return Result
+    End Function
+
+End Class
+
+Partial Public Class RawDataSet
+
+    ''' <summary>
+    ''' The table in the solver's units for the run: the junction's set-up converts an assigned
+    ''' flow's table at every run (AssignedFlow.FlowTableInSolverUnits), so no copy is kept here.
+    ''' </summary>
+    Public Sub SetupArraysInSolverUnits(Arg1 As Integer, Arg2 As Integer, Arg3 As Integer, Flag As Boolean, Arg4 As Integer)
+    End Sub
+
 End Class

@@ -556,53 +556,6 @@ End Module
 
 Partial Public Module ComponentData
 
-    Public Enum JunctionTypeEnum
-        JctTypeBranch = 1
-        JctTypeReservoir = 2
-        JctTypeAir = 4
-        JctTypeFlowKnown = 3
-        JctTypeAreaChange = 5
-        JctTypePressureKnown = 6
-        JctTypeTeeWye = 7
-        JctTypeCheckValve = 8
-        JctTypeControl = 9
-        JctTypeConsumer = 10
-        JctTypeElbow = 11
-        JctTypeGeneralComponent = 12
-        JctTypeLiquidAccumulator = 13
-        JctTypeOrifice = 14
-        JctTypeReliefValve = 15
-        JctTypeScreen = 16
-        JctTypePump = 17
-        JctTypeSprayDevice = 18
-        JctTypeVolumeBalance = 19
-        JctTypeValve = 20
-        JctTypeVenturi = 21
-        JctTypeGasAccumulator = 22
-        JctTypeConnector = 23
-        JctTypeSurgeTank = 24
-        JctTypeWeir = 28
-        JctTypeTurbine = 29
-        jctFlowKnown = 3
-        jctPump = 17
-        KP_Branch = 1
-        KP_Tank = 2
-        KQ_DadtConstant = 3
-        KP_DadtConstant = 6
-        KPI_TeeWye = 7
-        ModifiedPumpNode = 17
-        KP_SurgeTank = 24
-    End Enum
-
-
-    Public Enum PumpCategoryEnum
-        flowBasedFourQuadrant = 0
-        pcGenerator = 1
-        PumpCategoryTurbine = 2
-        PumpCategoryPD = 3
-    End Enum
-
-
     Public Enum objtypesEnum
         objtypeJct = 0
         objtypePipe = 1
@@ -637,6 +590,7 @@ Partial Public Module ComponentData
         iSpray = 18
         iValve = 20
     End Enum
+
 
 End Module
 

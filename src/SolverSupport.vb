@@ -37,7 +37,6 @@ Partial Public Module GlobalDeclarations
     Public JctPump() As JunctionOfType = {}
     Public JctTeeWye() As JunctionOfType = {}
     Public JcAirtValve() As JunctionOfType = {}
-    Public FORMGraph As New GraphState
     Public FORMOutput As New OutputState
 
     ''' <summary>A junction of a type: its index, and the junction itself.</summary>
@@ -53,12 +52,6 @@ Partial Public Module GlobalDeclarations
                 Return JctObj(JctIndex).JTeeWye
             End Get
         End Property
-    End Class
-
-    ''' <summary>The graph window's animation state (no animation runs here).</summary>
-    Public Class GraphState
-        Public AnimationMode As AnimationModeEnum
-        Public AnimationType As Integer
     End Class
 
     ''' <summary>The output window's state.</summary>
@@ -331,7 +324,7 @@ Public Class TimeRemainingEstimator
 End Class
 
 ''' <summary>A dialog that lists information (checks of the model) with a header and OK/Cancel.</summary>
-Public Class General_Info_Form
+Partial Public Class General_Info_Form
     Inherits Form
 
     Public ReadOnly LBL_Header As New Label With {.Dock = DockStyle.Top, .Height = 40}
@@ -360,17 +353,6 @@ Public Class General_Info_Form
         BTN_Cancel.Visible = True
         Return ShowDialog()
     End Function
-
-    ''' <summary>The form has no help topic to offer.</summary>
-    Public Sub HideHelp()
-        HelpTopic = HelpSource.HelpEnum.None
-    End Sub
-
-    ''' <summary>Sets the form up to show Lines in its list, with OK only when OKOnly.</summary>
-    Public Sub ShowDataWithList(Reserved1 As Integer, Reserved2 As Integer, Lines As IEnumerable, OKOnly As Boolean, ClearList As Boolean)
-        AddStringArrayToListBox(LST_Info, Lines, ClearList)
-        ShowData(Reserved1, Reserved2, OKOnly)
-    End Sub
 
     ''' <summary>Writes the form's header and list to the batch log.</summary>
     Public Sub PrintFormToBatchLog(WithHeader As Boolean)

@@ -72,7 +72,7 @@ Public Class ComponentDefinitions
 End Class
 
 ''' <summary>Ordering of the model's objects.</summary>
-Public Module CommonSort
+Partial Public Module CommonSort
     Public Enum sortsetEnum
         sortsetAll = 0
     End Enum
@@ -95,13 +95,4 @@ Public Module CommonSort
         If Order = sortEnum.sortDescending Then Array.Reverse(Values, 1, Count)
     End Sub
 
-    ''' <summary>Sorts Keys(1..Count) with Data alongside, descending when asked; equal keys keep their order.</summary>
-    Public Sub Sort_Integer_Array_With_IntegerData(Keys() As Integer, Data() As Integer, Count As Integer, Descending As Boolean)
-        Dim Order = Enumerable.Range(1, Count).Select(Function(i) (Key:=Keys(i), Item:=Data(i)))
-        Dim Sorted = If(Descending, Order.OrderByDescending(Function(p) p.Key), Order.OrderBy(Function(p) p.Key)).ToArray
-        For i = 1 To Count
-            Keys(i) = Sorted(i - 1).Key
-            Data(i) = Sorted(i - 1).Item
-        Next
-    End Sub
 End Module

@@ -30,11 +30,6 @@ Partial Public Module Units_Mod
         Return Factor(Table, FromUnits) / Factor(Table, ToUnits)
     End Function
 
-    ''' <summary>The factor that turns a length in Units into feet.</summary>
-    Public Function Convert_To_Feet(Units As String) As Double
-        Return Factor(LengthFactors, Units)
-    End Function
-
     ''' <summary>The lists of units LoadUnitsInCombo fills a combo with.</summary>
     Public Enum LoadComboOptions
         Pressures

@@ -11,11 +11,6 @@ Partial Public Module Units_Mod
         {"", 1}, {"seconds", 1}, {"sec", 1}, {"s", 1}, {"milliseconds", 0.001}, {"ms", 0.001}, {"minutes", 60}, {"min", 60},
         {"hours", 3600}, {"hr", 3600}, {"days", 86400}}
 
-    ''' <summary>The factor from Units to feet/sec: 1 m/s is 3.2808 ft/s.</summary>
-    Public Function Convert_to_FPS(Units As String) As Double
-        Return Factor(VelocityFactors, Units)
-    End Function
-
     ''' <summary>The factor from Units to seconds ("" and Nothing are seconds): 1 minute is 60 s.</summary>
     Public Function Convert_To_seconds(Units As String) As Double
         Return Factor(TimeFactors, If(Units, ""))

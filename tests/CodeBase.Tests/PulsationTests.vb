@@ -6,30 +6,6 @@ Public Class PulsationTests
 
     Private Shared ReadOnly Example As String = """" & Path.Combine(ProgramHarness.Examples, "AssignedFlowPulse.imp") & """"
 
-    ''' <summary>Opens Analysis Setup from the menu and runs Action on it while it is shown; Action ends with OK or Cancel.</summary>
-    Private Shared Sub WithSetup(Action As Action(Of AnalysisSetup_Form))
-        Dim Ran = False
-        Dim Failure As Exception = Nothing
-        Using Waiter As New Timer With {.Interval = 50}
-            AddHandler Waiter.Tick, Sub()
-                                        Dim Setup = Application.OpenForms.OfType(Of AnalysisSetup_Form).FirstOrDefault
-                                        If Setup Is Nothing OrElse Not Setup.Visible Then Exit Sub
-                                        Waiter.Stop()
-                                        Ran = True
-                                        Try
-                                            Action(Setup)
-                                        Catch ex As Exception
-                                            Failure = ex
-                                        End Try
-                                        If Setup.Visible Then Setup.Close()
-                                    End Sub
-            Waiter.Start()
-            FORMMDI.tb_Analysis_Setup.PerformClick()
-        End Using
-        If Failure IsNot Nothing Then Throw New Exception(Failure.ToString, Failure)
-        Assert.True(Ran, "Analysis Setup did not open.")
-    End Sub
-
     Private Shared Function Flagged(Box As Control) As Boolean
         Dim Icon = UndefinedIcon(Box)
         Return Icon IsNot Nothing AndAlso Icon.Visible
@@ -45,13 +21,13 @@ Public Class PulsationTests
             Program.Start()
             ' The licence stand-in refuses the PFA module, so the window has no pulsation section.
             Assert.NotEqual(pfaAccessEnum.pfaAccessUse, FORMMDI.pfaAccess)
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Assert.DoesNotContain(Setup.Sections, Function(s) TypeOf s.Panel Is AS_Pulsation)
                           Setup.BTN_Cancel.PerformClick()
                       End Sub)
 
             FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse
-            WithSetup(Sub(Setup)
+            ProgramHarness.WithSetup(Sub(Setup)
                           Dim Index = Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is AS_Pulsation)
                           Setup.LST_Sections.SelectedIndex = Index
                           Application.DoEvents()
@@ -62,7 +38,7 @@ Public Class PulsationTests
                           Assert.True(P.OPT_Mode_NaturalFreqEval.Checked)
                           Assert.True(P.FRM_PulseLocation.Visible)
                           Assert.False(P.FRM_PulseSource.Visible)
-                          Assert.Equal({"J2 (Demand)"}, P.CMB_PulseLocation.AFTList.Select(Function(i) i.Text))
+                          Assert.Equal({"J2 Demand"}, P.CMB_PulseLocation.AFTList.Select(Function(i) i.Text))
                           Assert.Equal(2, P.CMB_PulseLocation.AFTListSelectedValue)
                           Assert.True(P.OPT_PulseMagAuto.Checked)
                           Assert.Equal("Peak: 200.00 gal/min", P.LBL_PeakMagValue.Text)
@@ -170,7 +146,7 @@ Public Class PulsationTests
         SetUpModel(AssignedFlow(9, 100, "gal/min"), Pump, New JunctionCommon With {.Number = 2, .Name = "Valve"}, CurvePump, AssignedFlow(3, 5, "lbm/sec"))
         Dim Locations = PFA_Mod.GetListOfPossiblePulseLocations()
         Assert.Equal({5, 2, 1}, Locations.Keys)
-        Assert.Equal({"J3 (Flow)", "J5 (Pump)", "J9 (Flow)"}, Locations.Values)
+        Assert.Equal({"J3 Flow", "J5 Pump", "J9 Flow"}, Locations.Values)
 
         ' The pulse lies on the start time: 0.05 s with 0.01 s steps puts it at 0.05 and 0.06 s.
         Dim Params As New ComponentData.PFAParamsStruct With {.PFAPulseLocationTag = 9, .PFAPulseStartTime = 0.05, .PFAPulseStartTimeUnits = "seconds"}
