@@ -234,6 +234,7 @@ Partial Public Class JunctionCommon
         JValve.LastKv = JValve.SteadyKv
         If JTank.LiquidElevationFt IsNot Nothing Then JTank.LastElevation = JTank.LiquidElevationFt(LiqLevelEnum.LiqLevelAll)
         JTank.FlowRateOut = -NetIn
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeCheckValve AndAlso First > 0 Then JCheckValve.SetupTransientData(PipeObj(First).OutputFlowPipe / (PipeObj(First).rho * PipeObj(First).Area(diaChangeEnum.diaSolverReduced)))
         JCheckValve.LastCv = JCheckValve.SteadyCv
         JReliefValve.LastCv = JReliefValve.SteadyCv
         JControlValve.LastCv = JControlValve.SteadyCv

@@ -46,3 +46,23 @@ Partial Public Class AirValve
     End Sub
 
 End Class
+
+Partial Public Class CheckValve
+
+    ''' <summary>
+    ''' Sets the valve up for a run: open at its steady Cv, and for closing on deceleration the
+    ''' steady velocity (ft/s) the deceleration is measured from, no deceleration seen yet, and its
+    ''' window (s) in time steps (at least one).
+    ''' </summary>
+    Public Sub SetupTransientData(SteadyVelocity As Double)
+        LastCv = SteadyCV
+        SteadyVelForDecel = SteadyVelocity
+        DecelWindowSizeTimeSteps = If(DecelWindowSize < 0, DecelWindowSize, Math.Max(1, Math.Round(DecelWindowSize / SectioningData.TimeStep)))
+        DecelData.Clear()
+        DecelStarted = False
+        Deceleration = 0
+        MaxClosingVelocity = 0
+        ResetCheckValve = 0
+    End Sub
+
+End Class

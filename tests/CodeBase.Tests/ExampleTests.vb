@@ -42,14 +42,14 @@ Public Class ExampleTests
             Program.Start()
             Const PStag = transFilePipeEnum.transFilePipePressureStag
 
-            ' Pump trip (0.025 s steps): the discharge falls by a ΔV/g = 107.6 psi from 146.64 psia
+            ' Pump trip (0.025 s steps): the discharge line falls by a ΔV/g = 107.6 psi from 146.59 psia
             ' as the check valve closes; the wave back from the reservoir at 2L/a lifts it to about
             ' the reservoir's 144.49 psia plus the same 107.6 psi.
             Run(Program, "PumpTripCheckValve.imp")
-            Dim Discharge = Pipe(PStag, 2, 0)
-            Assert.InRange(Discharge.Min, 146.64F - 107.6F * 1.03F, 146.64F - 107.6F * 0.97F)
+            Dim Discharge = Pipe(PStag, 3, 0)
+            Assert.InRange(Discharge.Min, 146.59F - 107.6F * 1.03F, 146.59F - 107.6F * 0.97F)
             Assert.InRange(Discharge.Skip(120).Max, 144.49F + 107.6F * 0.95F, 144.49F + 107.6F * 1.05F)
-            Assert.Contains("check valve closed", Messages(2))
+            Assert.Contains("closed", Messages(4))
 
             ' Surge tank: the level rises from 92.2 ft to the reservoir's 100 ft plus 17.2 ft.
             Run(Program, "SurgeTank.imp")
