@@ -48,17 +48,17 @@ Partial Public Module GlobalDeclarations
     Public Enum DP_PerformanceDataSrc
         Ball_DN200_B = 0
         Dual_Disc_DN200_B = 1
-        Knife_Gate_Moving_Ball_DN100_T = 2
-        Nozzle_Strong_DN300_T = 3
-        Nozzle_Weak_DN300_T = 4
-        Resilient_Hinge_DN200_B = 5
-        Resilient_Hinge_With_Spring_DN200_B = 6
-        Silent_DN200_B = 7
-        Split_Disc_Strong_DN200_T = 8
-        Split_Disc_Weak_DN200_T = 9
-        Swing_DN100_T = 10
-        Swing_DN200_B = 11
-        Tilted_Disc_DN200_B = 12
+        Resilient_Hinge_DN200_B = 2
+        Resilient_Hinge_With_Spring_DN200_B = 3
+        Silent_DN200_B = 4
+        Swing_DN200_B = 5
+        Tilted_Disc_DN200_B = 6
+        Knife_Gate_Moving_Ball_DN100_T = 7
+        Nozzle_Strong_DN300_T = 8
+        Nozzle_Weak_DN300_T = 9
+        Split_Disc_Strong_DN200_T = 10
+        Split_Disc_Weak_DN200_T = 11
+        Swing_DN100_T = 12
     End Enum
 
     Public Enum DataTypeEnum

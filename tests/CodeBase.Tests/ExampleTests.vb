@@ -50,6 +50,8 @@ Public Class ExampleTests
             Assert.InRange(Discharge.Min, 146.59F - 107.6F * 1.03F, 146.59F - 107.6F * 0.97F)
             Assert.InRange(Discharge.Skip(120).Max, 144.49F + 107.6F * 0.95F, 144.49F + 107.6F * 1.05F)
             Assert.Contains("closed", Messages(4))
+            ' The end-of-run check finds the valve type's data are for a 4 inch valve, not a 12 inch one.
+            Assert.Contains(MessageManager.Messages, Function(m) m.Text.StartsWith("Check valve J4: the reference size of its type does not match: Swing DN 100 (T)"))
 
             ' Surge tank: the level rises from 92.2 ft to the reservoir's 100 ft plus 17.2 ft.
             Run(Program, "SurgeTank.imp")
