@@ -94,9 +94,13 @@ Partial Public Class ControlValve
 End Class
 
 Partial Public Class AirValve
-    ''' <summary>The valve's CdA (ft²) for venting gas: the outflow orifice when gas leaves (pressure ratio above 1), else the inflow one.</summary>
+    ''' <summary>
+    ''' The valve's CdA for venting gas, in the units the gas flow equations take it (pressures in
+    ''' psia, densities in lbm/ft³: ft² × √(144 gc)): the outflow orifice when gas leaves (pressure
+    ''' ratio above 1), else the inflow one.
+    ''' </summary>
     Public Function GetCdAForFillingDraining(PressureRatio As Double, GasDensity As Double) As Double
-        Return If(PressureRatio >= 1, CdAOutFt2, CdAInFt2)
+        Return If(PressureRatio >= 1, CdAOutFt2, CdAInFt2) * Math.Sqrt(144 * 32.174)
     End Function
 End Class
 

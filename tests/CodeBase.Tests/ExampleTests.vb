@@ -77,13 +77,22 @@ Public Class ExampleTests
             Assert.InRange(Jct(transJctOutEnum.transJctPressure, 2).Min, 14.5F, 14.7F)
             Assert.Contains("opened", Messages(2))
 
-            ' Filling: the water enters the empty line at about 5.15 ft/s, pushing the air out of
-            ' the air valve; when it gets there it stops at once: 16.9 + ρ a V / g = 294 psia.
+            ' Filling: the water enters the empty line at about 5.31 ft/s at 20 s, pushing the air out
+            ' of the air valve; when it gets there it stops at once: 14.7 + ρ a V / g = 300 psia.
             Run(Program, "PipeFilling.imp")
             Dim Id, Segments As Integer, Gas As List(Of Single) = Nothing
             TransOutFile.GetGasBubbleInfoForTimeStep(200, 1, Id, Segments, Gas)
-            Assert.InRange(Gas(2), 5.15F * 0.98F, 5.15F * 1.02F)
-            Assert.InRange(Jct(transJctOutEnum.transJctPressure, 3).First(Function(p) p > 100), 294.4F * 0.97F, 294.4F * 1.03F)
+            Assert.InRange(Gas(2), 5.31F * 0.98F, 5.31F * 1.02F)
+            Assert.InRange(Jct(transJctOutEnum.transJctPressure, 3).First(Function(p) p > 100), 300 * 0.97F, 300 * 1.03F)
+
+            ' Draining: the air valve lets air in at about the atmosphere; the full pipe drains at
+            ' 3.91 ft/s, and at 3.50 ft/s once its first section holds air.
+            Run(Program, "PipeDraining.imp")
+            Assert.InRange(Jct(transJctOutEnum.transJctPressure, 1).Skip(20).Min, 14.6F, 14.7F)
+            TransOutFile.GetGasBubbleInfoForTimeStep(50, 1, Id, Segments, Gas)
+            Assert.InRange(Gas(4), 3.91F * 0.98F, 3.91F * 1.02F)
+            TransOutFile.GetGasBubbleInfoForTimeStep(170, 1, Id, Segments, Gas)
+            Assert.InRange(Gas(4), 3.5F * 0.98F, 3.5F * 1.02F)
 
             ' Vapour cavitation: the valve's pressure falls to the vapour pressure when the wave
             ' comes back at 0.6 s + 2L/a = 2.6 s, and never below it.
