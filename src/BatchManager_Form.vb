@@ -49,8 +49,9 @@ Public Class BatchManager_Form
                     Dim Items = FORMSolutionProgress.LST_Message.Items
                     If Items.Count > 0 Then AddStringToBatchErrorArray(CStr(Items(Items.Count - 1)))
                 End If
-                For Each Line In BatchErrors
-                    File.AppendAllText(LogFile, "   " & Line.Replace(vbCrLf, " ").Replace(vbLf, " ") & vbCrLf)
+                ' Each line once (an error is both shown and put in the progress window).
+                For Each Line In BatchErrors.Select(Function(l) l.Replace(vbCrLf, " ").Replace(vbLf, " ").Trim).Distinct
+                    File.AppendAllText(LogFile, "   " & Line & vbCrLf)
                 Next
                 File.AppendAllText(LogFile, If(BatchFileError, "   FAILED", "   OK") & vbCrLf)
                 FORMSolutionProgress?.Close()
