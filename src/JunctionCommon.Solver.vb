@@ -234,11 +234,36 @@ Partial Public Class JunctionCommon
         JValve.LastKv = JValve.SteadyKv
         If JTank.LiquidElevationFt IsNot Nothing Then JTank.LastElevation = JTank.LiquidElevationFt(LiqLevelEnum.LiqLevelAll)
         JTank.FlowRateOut = -NetIn
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeCheckValve AndAlso First > 0 Then JCheckValve.SetupTransientData(PipeObj(First).OutputFlowPipe / (PipeObj(First).rho * PipeObj(First).Area(diaChangeEnum.diaSolverReduced)))
         JCheckValve.LastCv = JCheckValve.SteadyCv
         JReliefValve.LastCv = JReliefValve.SteadyCv
         JControlValve.LastCv = JControlValve.SteadyCv
         JPump.LastSpeed = JPump.SteadySpeed
         JPump.LastPumpFlow = NetIn
+        ' The loss and elevation of each pipe at the junction: none where no data were given.
+        Dim N = NumberOfPipes()
+        If JTank.Resistance Is Nothing Then ReDim JTank.Resistance(N, 2)
+        If JSurgeTank.Resistance Is Nothing Then ReDim JSurgeTank.Resistance(N, 2)
+        If JSurgeTank.PipeElevDeltaFt Is Nothing Then ReDim JSurgeTank.PipeElevDeltaFt(N)
+        If JPresKnown.Resistance Is Nothing Then ReDim JPresKnown.Resistance(N, 2)
+        If JPresKnown.PipeElevDeltaFt Is Nothing Then ReDim JPresKnown.PipeElevDeltaFt(N)
+        If JBranch.Resistance Is Nothing Then ReDim JBranch.Resistance(N, 2)
+        If JBranch.PipeElevDeltaFt Is Nothing Then ReDim JBranch.PipeElevDeltaFt(N)
+        If JTeeWye.Resistance Is Nothing Then ReDim JTeeWye.Resistance(N)
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeAir Then JAirValve.SetupTransientData(JctElevation(1))
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator Then
+            ' The gas holds its steady volume at the steady pressure less the liquid head over it.
+            With JGasAccumulator
+                .PressureGas = OutputPressureStag - rho * SolveMod.G * (.ElevChangeFt + If(.TankGeometry = 0, 0, .LiquidHeightFt)) / (32.174 * 144)
+                .PV_N = .PressureGas * .GasVolumeFt3 ^ .Polytropic
+                .FlowRateOut = 0
+            End With
+        End If
+        If JctType = ComponentData.JunctionTypeEnum.JctTypeSurgeTank Then
+            ' The steady level stands over the junction at its steady pressure; no flow in or out.
+            JSurgeTank.LiquidHeightFt = (OutputPressureStag - JSurgeTank.SurfacePressureSolver) / (rho * SolveMod.G / (32.174 * 144))
+            JSurgeTank.FlowRateOut = 0
+        End If
     End Sub
 
     ''' <summary>The status of the partially full pipes at the junction: the lowest status of its pipes (0 full).</summary>

@@ -194,10 +194,11 @@ Partial Public Class Pipe_Cls
         Return Math.PI / 4 * DiameterFeet(Dia) ^ 2
     End Function
 
-    ''' <summary>"Pipe 3 (Name)": the number, and with ShowName the name in brackets.</summary>
-    Public Function NumberAndName(Optional ShowName As Boolean = True, Optional Style As Integer = 1, Optional Brackets As Boolean = True) As String
-        If Not ShowName OrElse Name = "" Then Return "Pipe " & Number
-        Return "Pipe " & Number & If(Brackets, " (" & Name & ")", " " & Name)
+    ''' <summary>"Pipe 3 (Name)": the number, after the word Pipe with WithType (callers write "Pipe " before it otherwise), and with ShowName the name in brackets.</summary>
+    Public Function NumberAndName(Optional WithType As Boolean = True, Optional Style As Integer = 1, Optional ShowName As Boolean = True) As String
+        Dim Text = If(WithType, "Pipe ", "") & Number
+        If Not ShowName OrElse Name = "" Then Return Text
+        Return Text & " (" & Name & ")"
     End Function
 
     ''' <summary>
@@ -245,6 +246,12 @@ Partial Public Class Pipe_Cls
             RTotal = FrictionFactor * LengthTotalFeet / (2 * Gc * rho * DiameterFeet(diaChangeEnum.diaSolverReduced) * A ^ 2 * 144)
         End If
         If RTotal < 0 Then RTotal = 0
+        ' The gas model's free gas: each section holds the void fraction of its reach at the
+        ' reference pressure, RTM = α0 A Δx (p0 - pv), so that its gas volume is RTM / (p - pv).
+        Dim FreeGas As Double
+        If TransientControl.CavitationModel = cavitationModelEnum.cavitationModelDGCM Then
+            FreeGas = TransientControl.VoidFraction * A * LengthTotalFeet / N * Math.Max(TransientControl.VoidReferencePressurePSIA - vp(1), 0)
+        End If
         For i As Integer = 0 To N
             ZSec(i) = BeginElevation + Rise * i / N
             If i > 0 Then
@@ -254,9 +261,20 @@ Partial Public Class Pipe_Cls
             PStagSecNew(i) = OutputPressureStagIn - (FrictionDrop * i / N) - HToP * (ZSec(i) - BeginElevation)
             FlowUpSecNew(i) = Q
             FlowDnSecNew(i) = Q
-            VVSecNew(i) = 0
+            RTM(i) = FreeGas
+            VVSecNew(i) = If(FreeGas > 0, FreeGas / Math.Max(PStagSecNew(i) - vp(1), 0.000001), 0)
             PInteriorNew(i) = PStagSecNew(i)
         Next
+        ' The gas a filling or draining pipe starts with: at the ambient pressure of its inlet's
+        ' elevation and the liquid's temperature unless the user gave its own.
+        If FillingDrainingInitialState <> pipefillingPhaseEnum.pipefillingPhaseLiquid Then
+            FillingDrainingInitialGasPressure_PSIA = CSng(If(FillingDrainingGasUsesAmbientPressure,
+                GetPAmbientAt(PressureAmbientLocationEnum.UseElevation, 0, 0, BeginElevation, 0),
+                Units_Mod.ConvertPressure(FillingDrainingGasInitialUserSpecifiedPressure, FillingDrainingGasInitialUserSpecifiedPressureUnits, "psia")))
+            FillingDrainingInitialGasTemperature_DEGR = CSng(If(FillingDrainingGasUsesLiquidTemperature,
+                ConvertTemperature(SystemData.Temperature, SystemData.TemperatureUnits, "deg. R"),
+                ConvertTemperature(FillingDrainingGasInitialUserSpecifiedTemperature, FillingDrainingGasInitialUserSpecifiedTemperatureUnits, "deg. R")))
+        End If
         ResetMaxMinToStepZero()
         TransientUpdate()
     End Sub

@@ -1,6 +1,6 @@
 ' The enum families the transient solver compares junction types, states, models and codes with.
 ' Families that name the same thing carry the same numbers: a junction's JctType is one code
-' (1 branch, 2 reservoir, 3 air valve, 4 assigned flow, 5 area change, 6 assigned pressure, 7 tee/wye,
+' (1 branch, 2 reservoir, 3 assigned flow, 4 air valve, 5 area change, 6 assigned pressure, 7 tee/wye,
 ' 8 check valve, 9 control valve, 10 dead end, 11 elbow, 12 general component, 13 liquid accumulator,
 ' 14 orifice, 15 relief valve, 16 screen, 17 pump, 18 spray, 19 volume balance, 20 valve, 21 venturi,
 ' 22 gas accumulator, 23 connector, 24 surge tank, 28 weir, 29 turbine), which NumberOfComponentTypes is also indexed by.
@@ -31,7 +31,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum ComponentListEnum
-        clsAirValve = 4
+        clsAirValve = 5
     End Enum
 
     Public Enum ControlIfExceededOptions
@@ -39,26 +39,26 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum CurveFitTypeEnum
-        CurveFitTypePolynomial = 0
-        CurveFitTypeXYPairs = 1
+        CurveFitTypePolynomial = 1
+        CurveFitTypeXYPairs = 2
         newCurveFitType = 2
-        OLDcurveFitType = 3
+        OLDcurveFitType = 1
     End Enum
 
     Public Enum DP_PerformanceDataSrc
         Ball_DN200_B = 0
         Dual_Disc_DN200_B = 1
-        Knife_Gate_Moving_Ball_DN100_T = 2
-        Nozzle_Strong_DN300_T = 3
-        Nozzle_Weak_DN300_T = 4
-        Resilient_Hinge_DN200_B = 5
-        Resilient_Hinge_With_Spring_DN200_B = 6
-        Silent_DN200_B = 7
-        Split_Disc_Strong_DN200_T = 8
-        Split_Disc_Weak_DN200_T = 9
-        Swing_DN100_T = 10
-        Swing_DN200_B = 11
-        Tilted_Disc_DN200_B = 12
+        Resilient_Hinge_DN200_B = 2
+        Resilient_Hinge_With_Spring_DN200_B = 3
+        Silent_DN200_B = 4
+        Swing_DN200_B = 5
+        Tilted_Disc_DN200_B = 6
+        Knife_Gate_Moving_Ball_DN100_T = 7
+        Nozzle_Strong_DN300_T = 8
+        Nozzle_Weak_DN300_T = 9
+        Split_Disc_Strong_DN200_T = 10
+        Split_Disc_Weak_DN200_T = 11
+        Swing_DN100_T = 12
     End Enum
 
     Public Enum DataTypeEnum
@@ -116,8 +116,8 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum JctType_Enum
-        AirValve = 3
-        AsgnFlow = 4
+        AirValve = 4
+        AsgnFlow = 3
         CheckValve = 8
         Pump = 17
     End Enum
@@ -198,7 +198,7 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum PumpCurveFitTypes
-        LinearInterpolation = 0
+        LinearInterpolation = 2
         Quadratic = 1
     End Enum
 
@@ -439,8 +439,8 @@ Partial Public Module GlobalDeclarations
 
     Public Enum junctionEnum
         Tank = 2
-        AirValve = 3
-        AssignedFlow = 4
+        AirValve = 4
+        AssignedFlow = 3
         AssignedPressure = 6
         Pump = 17
         SprayDischarge = 18
@@ -569,8 +569,8 @@ Partial Public Module ComponentData
     Public Enum JunctionType
         Branch = 1
         Reservoir = 2
-        AirValve = 3
-        AssignedFlow = 4
+        AirValve = 4
+        AssignedFlow = 3
         AssignedPressure = 6
         CheckValve = 8
         PRV = 9
@@ -583,7 +583,7 @@ Partial Public Module ComponentData
         Weir = 28
         Turbine = 29
         Pipeline = 0
-        iAirValve = 3
+        iAirValve = 4
         iPresKnown = 6
         iBV_FCV = 9
         iReliefValve = 15
@@ -600,11 +600,11 @@ Partial Public Module Common_Mod
         Root = 0
         ROOT_FIND_CONVERGED = 0
         RootUnique = 0
-        RootError = 1
-        RootMultiple = 2
-        RootImaginary = 3
-        No_solution = 4
-        FunctionIncreasing = 5
+        RootMultiple = 1
+        FunctionIncreasing = -1
+        No_solution = -2
+        RootImaginary = -3
+        RootError = -4
     End Enum
 
 End Module
