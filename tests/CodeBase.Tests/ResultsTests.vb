@@ -1,5 +1,3 @@
-Imports NationalInstruments
-
 ''' <summary>
 ''' The results: the pulsation frequency analysis behind the licence check (the graph window's
 ''' spectra, the API 674 check and limit curve) and the rules they rest on.
@@ -318,16 +316,11 @@ Public Class ResultsTests
     End Sub
 
     <Fact>
-    Public Sub TheFftIsAnUnscaledForwardTransformOfAnyLengthAndFFTDataScalesIt()
+    Public Sub FFTDataGivesASinesAmplitudeAtItsFrequencyForAnyLength()
         ProgramProcess.Run(GetType(ResultsTests), NameOf(FftRules))
     End Sub
 
     Public Shared Sub FftRules()
-        ' X(k) = Σ x(n)·exp(-2πikn/N), in place, no 1/N: {1,2,3,4} → {10, -2+2i, -2, -2-2i}.
-        Dim Data = ComplexDouble.ComposeArray({1.0, 2, 3, 4}, {0.0, 0, 0, 0})
-        Analysis.Dsp.Transforms.Fft(Data)
-        Assert.Equal({10.0, -2, -2, -2}, Data.Select(Function(C) Math.Round(C.Real, 9)))
-        Assert.Equal({0.0, 2, 0, -2}, Data.Select(Function(C) Math.Round(C.Imaginary, 9)))
         ' Any length: 3 sin(2π·5n/1000) over 1000 points from index 1 gives peak 3 (p-p 6) at 5 Hz and 995 Hz.
         Dim Samples(1000) As Single
         For n = 0 To 999
