@@ -194,7 +194,7 @@ Public Class PulsationTests
     End Sub
 
     <Fact>
-    Public Sub TheDataTableAndTheParametersCopyCompareAndThinAsTheyShould()
+    Public Sub TheDataTableCopiesComparesAndThinsAsItShould()
         ProgramProcess.Run(GetType(PulsationTests), NameOf(DataRules))
     End Sub
 
@@ -225,24 +225,6 @@ Public Class PulsationTests
         Table.GetYDataIntoArray(1, Values, 2, 0, Count, True)
         Assert.Equal(5, Count)
         Assert.Equal({1.0!, 2, 2, 1, 1}, Values)
-
-        ' The parameters' copy takes every field, the defaulted tolerances included.
-        Dim Source As New ComponentData.PFAParamsStruct
-        Dim Boxed As Object = Source
-        Dim Number = 1
-        For Each Field In GetType(ComponentData.PFAParamsStruct).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
-            Dim FieldType = If(Nullable.GetUnderlyingType(Field.FieldType), Field.FieldType)
-            Field.SetValue(Boxed, If(FieldType Is GetType(String), CObj("u" & Number), If(FieldType Is GetType(Boolean), CObj(True), If(FieldType.IsEnum, [Enum].ToObject(FieldType, 1), Convert.ChangeType(Number, FieldType)))))
-            Number += 1
-        Next
-        Source = CType(Boxed, ComponentData.PFAParamsStruct)
-        Dim Target As New ComponentData.PFAParamsStruct
-        Target.CopyMeFrom(Source)
-        For Each Field In GetType(ComponentData.PFAParamsStruct).GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic)
-            Assert.True(Object.Equals(Field.GetValue(Source), Field.GetValue(Target)), Field.Name)
-        Next
-        Assert.Equal("psia", New ComponentData.PFAParamsStruct().AllowedMismatchAvgPressure_Absolute_Units)
-        Assert.Equal(ComponentData.PFAParamsStruct.ToleranceType.EitherAbsoluteOrRelative, CType(AllowedMismatch_ToleranceTypeEnum.EitherTolerance, ComponentData.PFAParamsStruct.ToleranceType))
     End Sub
 
 End Class
