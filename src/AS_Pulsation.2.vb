@@ -446,7 +446,7 @@ Partial Public Class AS_Pulsation
         End If
     End Sub
 
-    Private Sub BTN_Pulsation_UpdateSectionsTime_Click(sender As Object, e As EventArgs)
+    Private Sub BTN_Pulsation_UpdateSectionsTime_Click(sender As Object, e As EventArgs) Handles BTN_Pulsation_UpdateSectionsAndDuration.Click
 
     End Sub
 
