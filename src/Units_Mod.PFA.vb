@@ -10,13 +10,13 @@ Partial Public Module Units_Mod
 
     ' Factors to ft3/sec and lbm/sec of the units the program offers.
     Private ReadOnly VolumeRateFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"ft3/sec", 1}, {"ft3/min", 1 / 60}, {"ft3/hr", 1 / 3600},
-        {"gal/sec", 0.133680556}, {"gal/min", 0.133680556 / 60}, {"gal/hr", 0.133680556 / 3600},
+        {"", 1}, {"ft3/sec", 1}, {"ft3/min", 1 / 60}, {"ft3/hr", 1 / 3600},
+        {"gal/sec", 0.133680556}, {"gal/min", 0.133680556 / 60}, {"gpm", 0.133680556 / 60}, {"gal/hr", 0.133680556 / 3600},
         {"m3/sec", 35.3146667}, {"m3/min", 35.3146667 / 60}, {"m3/hr", 35.3146667 / 3600},
         {"L/sec", 0.0353146667}, {"L/min", 0.0353146667 / 60}, {"L/hr", 0.0353146667 / 3600},
         {"barrels/day", 5.61458333 / 86400}}
     Private ReadOnly MassRateFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"lbm/sec", 1}, {"lbm/min", 1 / 60}, {"lbm/hr", 1 / 3600},
+        {"", 1}, {"lbm/sec", 1}, {"lbm/min", 1 / 60}, {"lbm/hr", 1 / 3600},
         {"kg/sec", 2.20462262}, {"kg/min", 2.20462262 / 60}, {"kg/hr", 2.20462262 / 3600}}
 
     ''' <summary>The factor that turns a value in FromUnits into ToUnits, both of UnitClass.</summary>

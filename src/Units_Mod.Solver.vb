@@ -4,18 +4,6 @@
 ''' </summary>
 Partial Public Module Units_Mod
 
-    Private ReadOnly VolFlowFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"", 1}, {"ft3/sec", 1}, {"ft3/min", 1 / 60}, {"gal/min", 1 / 448.83117}, {"gpm", 1 / 448.83117}, {"m3/sec", 35.314667},
-        {"m3/hr", 35.314667 / 3600}, {"L/sec", 0.035314667}, {"L/min", 0.035314667 / 60}}
-    Private ReadOnly MassFlowFactors As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase) From {
-        {"", 1}, {"lbm/sec", 1}, {"lbm/min", 1 / 60}, {"lbm/hr", 1 / 3600}, {"kg/sec", 2.2046226}, {"kg/min", 2.2046226 / 60}, {"kg/hr", 2.2046226 / 3600}}
-
-    Private Function UnitFactor(Table As Dictionary(Of String, Double), Units As String) As Double
-        Dim Value As Double
-        If Table.TryGetValue(If(Units, "").Trim, Value) Then Return Value
-        Throw New ArgumentException($"Unknown units '{Units}'.")
-    End Function
-
     ''' <summary>Kv (m³/hr at 1 bar) of a Cv (gpm at 1 psi).</summary>
     Public Function Cv_To_Kv(Cv As Double) As Double
         Return Cv / 1.1560992
@@ -26,23 +14,23 @@ Partial Public Module Units_Mod
     End Function
 
     Public Function Convert_To_Feet(Units As String) As Double
-        Return UnitFactor(LengthFactors, Units)
+        Return Factor(LengthFactors, If(Units, ""))
     End Function
 
     Public Function Convert_From_Feet(Units As String) As Double
-        Return 1 / UnitFactor(LengthFactors, Units)
+        Return 1 / Factor(LengthFactors, If(Units, ""))
     End Function
 
     Public Function Convert_To_Feet_Squared(Units As String) As Double
         Dim U = If(Units, "").Trim
         If U.EndsWith("2") Then U = U.Substring(0, U.Length - 1)
-        Return UnitFactor(LengthFactors, U) ^ 2
+        Return Factor(LengthFactors, U) ^ 2
     End Function
 
     Public Function Convert_To_FPS(Units As String) As Double
         Dim Parts = If(Units, "").Split("/"c)
         If Parts.Length <> 2 Then Return 1
-        Return UnitFactor(LengthFactors, Parts(0)) / UnitFactor(TimeFactors, Parts(1))
+        Return Factor(LengthFactors, Parts(0)) / Factor(TimeFactors, Parts(1))
     End Function
 
     Public Function Convert_From_FPS(Units As String) As Double
@@ -61,14 +49,14 @@ Partial Public Module Units_Mod
 
     ''' <summary>Volumetric flow to ft³/sec.</summary>
     Public Function Convert_To_CFS(Units As String) As Double
-        Return UnitFactor(VolFlowFactors, Units)
+        Return Factor(VolumeRateFactors, If(Units, ""))
     End Function
 
     ''' <summary>A mass flow's units to lbm/sec; a volumetric flow's with the density (lbm/ft³).</summary>
     Public Function Convert_To_lbm_s(Units As String, Optional Density As Double = -1, Optional Reserved As Double = -1) As Double
         Dim Value As Double
-        If MassFlowFactors.TryGetValue(If(Units, "").Trim, Value) Then Return Value
-        Return UnitFactor(VolFlowFactors, Units) * If(Density > 0, Density, 62.4)
+        If MassRateFactors.TryGetValue(If(Units, "").Trim, Value) Then Return Value
+        Return Factor(VolumeRateFactors, If(Units, "")) * If(Density > 0, Density, 62.4)
     End Function
 
     ''' <summary>A pressure difference's units to psi (no gauge offset).</summary>
