@@ -314,27 +314,15 @@ Public Class Graph_Form
     End Sub
 
     ''' <summary>
-    ''' Charts the stations' spectra from PFA_Mod.GetPFAFrequencyData, from the first frequency
-    ''' above 0 up to the cutoff frequency (or half the sample rate), and the API 674 limit of each of their pipes when asked for.
+    ''' Charts the stations' spectra from PFA_Mod.GetPFAFrequencyData, and the API 674 limit of each
+    ''' of their pipes when asked for.
     ''' </summary>
     Public Sub GraphFrequency(Stations As List(Of String), PressureUnits As String, FlowUnits As String, ShowLimit As Boolean)
-        StopAnimation()
-        Chart.Clear()
-        If Stations.Count = 0 Then Return
-        If Not PFA_Mod.RuntimePulsationSummaryCriteriaCheck() Then
-            ShowMessage("The transient cannot resolve the frequencies asked for: its time step must be at most 1/(2 × cutoff frequency) and it must run for the minimum number of frequency samples.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
-            Return
-        End If
+        If Not BeginFrequencyChart(Stations.Count) Then Return
         Dim View = PFA_Mod.GetPFAFrequencyData(Stations, PressureUnits, FlowUnits)
         If View Is Nothing Then Return
         Chart.Title = If(FlowUnits = "None", "Pressure amplitude (peak to peak)", "Response to the pulse")
-        Chart.XTitle = "Frequency (Hz)"
         Chart.YTitle = If(FlowUnits = "None", $"Pressure ({PressureUnits})", $"Pressure/Flow ({PressureUnits} per {FlowUnits})")
-        Dim Nyquist = 0.5 / ComponentData.TransientControl.TimeStepSeconds
-        Dim Cutoff = ComponentData.PFAParameters.PFACutoffFrequency
-        ' From the first bin above 0 Hz: the mean level at 0 Hz is no pulsation.
-        Chart.XMin = 1 / (ComponentData.TransientControl.TotalTimeSteps * ComponentData.TransientControl.TimeStepSeconds)
-        Chart.XMax = If(Cutoff > 0 AndAlso Cutoff < Nyquist, Cutoff, Nyquist)
         For Each Key In Stations
             Dim Parts = Key.Split(","c)
             Dim Rows = View.Cast(Of DataRowView).Where(Function(R) CInt(R("Pipe")) = CInt(Parts(0)) AndAlso CInt(R("Section")) = CInt(Parts(1))).ToList
@@ -357,22 +345,11 @@ Public Class Graph_Form
     ''' over the same frequencies as the stations' spectra.
     ''' </summary>
     Public Sub GraphForceFrequency(ForceSetIDs As List(Of Integer), ForceUnits As String, IncludeMomentum As Boolean, IncludeFriction As Boolean)
-        StopAnimation()
-        Chart.Clear()
-        If ForceSetIDs.Count = 0 Then Return
-        If Not PFA_Mod.RuntimePulsationSummaryCriteriaCheck() Then
-            ShowMessage("The transient cannot resolve the frequencies asked for: its time step must be at most 1/(2 × cutoff frequency) and it must run for the minimum number of frequency samples.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
-            Return
-        End If
+        If Not BeginFrequencyChart(ForceSetIDs.Count) Then Return
         Dim View = PFA_Mod.GetForceVsFrequencyData(ForceSetIDs, ForceUnits, IncludeMomentum, IncludeFriction)
         If View Is Nothing Then Return
         Chart.Title = "Force amplitude (peak to peak)"
-        Chart.XTitle = "Frequency (Hz)"
         Chart.YTitle = $"Force ({ForceUnits})"
-        Dim Nyquist = 0.5 / ComponentData.TransientControl.TimeStepSeconds
-        Dim Cutoff = ComponentData.PFAParameters.PFACutoffFrequency
-        Chart.XMin = 1 / (ComponentData.TransientControl.TotalTimeSteps * ComponentData.TransientControl.TimeStepSeconds)
-        Chart.XMax = If(Cutoff > 0 AndAlso Cutoff < Nyquist, Cutoff, Nyquist)
         For Each ID In ForceSetIDs
             Dim Name = ForceSetManager(ForceSetManager.GetForceSetIndexFromID(ID)).ForceSetName
             Dim Rows = View.Cast(Of DataRowView).Where(Function(R) CStr(R("ForceSetName")) = Name).ToList
@@ -380,6 +357,28 @@ Public Class Graph_Form
         Next
         Chart.Invalidate()
     End Sub
+
+    ''' <summary>
+    ''' Readies the chart for spectra of Count items over the run's frequencies: from the first
+    ''' frequency above 0 up to the cutoff frequency (or half the sample rate). False when there is
+    ''' nothing to chart or the run cannot resolve the frequencies (said in a message).
+    ''' </summary>
+    Private Function BeginFrequencyChart(Count As Integer) As Boolean
+        StopAnimation()
+        Chart.Clear()
+        If Count = 0 Then Return False
+        If Not PFA_Mod.RuntimePulsationSummaryCriteriaCheck() Then
+            ShowMessage("The transient cannot resolve the frequencies asked for: its time step must be at most 1/(2 × cutoff frequency) and it must run for the minimum number of frequency samples.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
+            Return False
+        End If
+        Chart.XTitle = "Frequency (Hz)"
+        Dim Nyquist = 0.5 / ComponentData.TransientControl.TimeStepSeconds
+        Dim Cutoff = ComponentData.PFAParameters.PFACutoffFrequency
+        ' From the first bin above 0 Hz: the mean level at 0 Hz is no pulsation.
+        Chart.XMin = 1 / (ComponentData.TransientControl.TotalTimeSteps * ComponentData.TransientControl.TimeStepSeconds)
+        Chart.XMax = If(Cutoff > 0 AndAlso Cutoff < Nyquist, Cutoff, Nyquist)
+        Return True
+    End Function
 
 #Region "Animation"
 
