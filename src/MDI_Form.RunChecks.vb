@@ -47,8 +47,8 @@ Partial Public Class MDI_Form
     ''' model's junctions counted by type, with the lists of its pumps, tees and air valves.
     ''' </summary>
     Private Shared Sub SetOutputRows()
-        PipeIndexFromRow = Enumerable.Range(1, MaxPipeIndex).OrderBy(Function(i) PipeObj(i).Number).Prepend(0).ToArray
-        JctIndexFromRow = Enumerable.Range(1, MaxJctIndex).OrderBy(Function(j) JctObj(j).Number).Prepend(0).ToArray
+        SortedObjects(objtypesEnum.objtypePipe, sortsetEnum.sortsetAll, 0, PipeIndexFromRow)
+        SortedObjects(objtypesEnum.objtypeJct, sortsetEnum.sortsetAll, 0, JctIndexFromRow)
         ReDim ComponentData.NumberOfComponentTypes(29)
         For j = 1 To MaxJctIndex
             If JctObj(j).JctType >= 0 AndAlso JctObj(j).JctType <= 29 Then ComponentData.NumberOfComponentTypes(JctObj(j).JctType) += 1
