@@ -74,8 +74,9 @@ Public Module Project_Mod
         Dim Objects As New List(Of T) From {New T}
         Do
             Dim Heading = $"[{Name} {Objects.Count}]"
-            If ReadINISection(Heading, FileName).Count = 0 Then Exit Do
-            Objects.Add(ReadSection(New T, Heading, FileName, True))
+            Dim Values = ReadINISection(Heading, FileName)
+            If Values.Count = 0 Then Exit Do
+            Objects.Add(SetMembers(New T, Heading, Values))
         Loop
         Return Objects.ToArray
     End Function
@@ -84,6 +85,11 @@ Public Module Project_Mod
     Private Function ReadSection(Of T)(Target As T, Heading As String, FileName As String, Required As Boolean) As T
         Dim Values = ReadINISection(Heading, FileName)
         If Required And Values.Count = 0 Then Throw New FormatException($"the section {Heading} is missing.")
+        Return SetMembers(Target, Heading, Values)
+    End Function
+
+    ''' <summary>Sets Target's members from the section's Values.</summary>
+    Private Function SetMembers(Of T)(Target As T, Heading As String, Values As Dictionary(Of String, String)) As T
         Dim Boxed As Object = Target
         For Each Entry In Values
             Try
