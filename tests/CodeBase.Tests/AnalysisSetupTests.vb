@@ -20,11 +20,6 @@ Public Class AnalysisSetupTests
         Return CType(Setup.Sections(Index).Panel, T)
     End Function
 
-    Private Shared Function Flagged(Box As Control) As Boolean
-        Dim Icon = UndefinedIcon(Box)
-        Return Icon IsNot Nothing AndAlso Icon.Visible
-    End Function
-
     <Fact>
     Public Sub TheArtificialTransientPanelShowsEditsAndHandsOnTheProjectsSettings()
         ProgramProcess.Run(GetType(AnalysisSetupTests), NameOf(ArtificialTransientPanel), ProjectWith(
@@ -42,13 +37,13 @@ Public Class AnalysisSetupTests
                           Assert.Equal("3", AT.TXT_TransientFlowCriteria.Text)
                           Assert.Equal("ft3/sec", AT.CMB_TransientFlowCriteriaUnits.Text)
                           Assert.Equal("Impulse &Defaults", AT.BTN_Defaults.Text)
-                          Assert.False(Flagged(AT.TXT_TransientCriteria))
+                          Assert.False(ProgramHarness.Flagged(AT.TXT_TransientCriteria))
                           AT.TXT_TransientCriteria.Text = "-1"
-                          Assert.True(Flagged(AT.TXT_TransientCriteria))
+                          Assert.True(ProgramHarness.Flagged(AT.TXT_TransientCriteria))
                           AT.TXT_TransientCriteria.Text = ""
-                          Assert.True(Flagged(AT.TXT_TransientCriteria))
+                          Assert.True(ProgramHarness.Flagged(AT.TXT_TransientCriteria))
                           AT.TXT_TransientFlowCriteria.Text = "x"
-                          Assert.True(Flagged(AT.TXT_TransientFlowCriteria))
+                          Assert.True(ProgramHarness.Flagged(AT.TXT_TransientFlowCriteria))
                           Setup.BTN_Cancel.PerformClick()
                       End Sub)
             Assert.Equal(2.5!, ComponentData.TransientControl.ArtificialTransientCriteria)
@@ -86,7 +81,7 @@ Public Class AnalysisSetupTests
                           Assert.Equal(AnalysisSetup.Status.Undefined, Setup.SectionStatus(Setup.Sections.FindIndex(Function(s) TypeOf s.Panel Is AS_ArtificialTransientUC)))
                           Dim AT = Panel(Of AS_ArtificialTransientUC)(Setup)
                           Assert.Equal("", AT.TXT_TransientCriteria.Text)
-                          Assert.True(Flagged(AT.TXT_TransientCriteria))
+                          Assert.True(ProgramHarness.Flagged(AT.TXT_TransientCriteria))
                           Setup.BTN_Cancel.PerformClick()
                       End Sub)
             Assert.Empty(Program.Messages)
@@ -114,13 +109,13 @@ Public Class AnalysisSetupTests
                           Assert.Equal("2", Cav.TXT_VoidFractionPressure.Text)
                           Assert.Equal("bar", Cav.CMB_VoidFractionPressureUnits.Text)
                           Cav.TXT_VoidFraction.Text = "1.5"
-                          Assert.True(Flagged(Cav.TXT_VoidFraction))
+                          Assert.True(ProgramHarness.Flagged(Cav.TXT_VoidFraction))
                           Cav.TXT_VoidFraction.Text = "0"
-                          Assert.True(Flagged(Cav.TXT_VoidFraction))
+                          Assert.True(ProgramHarness.Flagged(Cav.TXT_VoidFraction))
                           Cav.TXT_Psi.Text = "0"
-                          Assert.True(Flagged(Cav.TXT_Psi))
+                          Assert.True(ProgramHarness.Flagged(Cav.TXT_Psi))
                           Cav.TXT_VoidFraction.Text = "0.5"
-                          Assert.False(Flagged(Cav.TXT_VoidFraction))
+                          Assert.False(ProgramHarness.Flagged(Cav.TXT_VoidFraction))
                           Setup.BTN_Cancel.PerformClick()
                       End Sub)
             Assert.Equal(0.001!, ComponentData.TransientControl.VoidFraction)
@@ -166,7 +161,7 @@ Public Class AnalysisSetupTests
                           Assert.Equal("Isentropic", Cav.CMB_FillingDraining_CompressionProcess.Text)
                           Cav.OPT_FillingDraining_Other.Checked = True
                           Cav.TXT_FillingDraining_MolecularWeight.Text = "-4"
-                          Assert.True(Flagged(Cav.TXT_FillingDraining_MolecularWeight))
+                          Assert.True(ProgramHarness.Flagged(Cav.TXT_FillingDraining_MolecularWeight))
                           Setup.BTN_Cancel.PerformClick()
                       End Sub)
             Assert.Empty(Program.Messages)

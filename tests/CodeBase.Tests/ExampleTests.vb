@@ -10,11 +10,7 @@ Public Class ExampleTests
 
     ''' <summary>Opens a copy of the example (in a folder of its own) and runs it: its end message is the run's last.</summary>
     Private Shared Sub Run(Program As ProgramHarness, Name As String, Optional Edit As Func(Of String, String) = Nothing)
-        Dim Folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(Folder)
-        Dim Text = File.ReadAllText(Path.Combine(ProgramHarness.Examples, Name))
-        File.WriteAllText(Path.Combine(Folder, Name), If(Edit Is Nothing, Text, Edit(Text)))
-        FORMMDI.OpenProject(Path.Combine(Folder, Name))
+        FORMMDI.OpenProject(ProgramHarness.ExampleCopy(Name, Edit))
         FORMMDI.tb_Analysis_Run.PerformClick()
         Assert.StartsWith("Transient run complete", Program.Messages.Last)
     End Sub

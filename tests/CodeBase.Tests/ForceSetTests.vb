@@ -7,9 +7,7 @@ Public Class ForceSetTests
 
     <Fact>
     Public Sub AForceSetOverTheValveClosurePipeSeesTheSurgesPressureImbalance()
-        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "ReservoirPipeValve.imp")
-        File.Copy(Path.Combine(ProgramHarness.Examples, "ReservoirPipeValve.imp"), FileName)
-        File.AppendAllText(FileName, vbLf & "[FORCE SET 1]" & vbLf & "ID= 7" & vbLf & "ForceSetName= Supply line" & vbLf & "Pipes= 1" & vbLf)
+        Dim FileName = ProgramHarness.ExampleCopy("ReservoirPipeValve.imp", Function(Text) Text & vbLf & "[FORCE SET 1]" & vbLf & "ID= 7" & vbLf & "ForceSetName= Supply line" & vbLf & "Pipes= 1" & vbLf)
         ProgramProcess.Run(GetType(ForceSetTests), NameOf(ValveClosureForce), """" & FileName & """")
     End Sub
 

@@ -18,6 +18,20 @@ Public Class ProgramHarness
         StartupDialogAnswer = Function(Dlg) Dlg.BTN_Workspace
     End Sub
 
+    ''' <summary>A copy of the example Name (edited by Edit when given) in a new folder of its own; its full path.</summary>
+    Public Shared Function ExampleCopy(Name As String, Optional Edit As Func(Of String, String) = Nothing) As String
+        Dim Copy = Path.Combine(ProgramProcess.NewUserFolder(), Name)
+        Dim Text = File.ReadAllText(Path.Combine(Examples, Name))
+        File.WriteAllText(Copy, If(Edit Is Nothing, Text, Edit(Text)))
+        Return Copy
+    End Function
+
+    ''' <summary>Whether the box shows the undefined-input icon.</summary>
+    Friend Shared Function Flagged(Box As Control) As Boolean
+        Dim Icon = UndefinedIcon(Box)
+        Return Icon IsNot Nothing AndAlso Icon.Visible
+    End Function
+
     ''' <summary>Shows the splash as the program does; its Load runs the whole start.</summary>
     Public Sub Start()
         Answerer.Start()

@@ -6,11 +6,6 @@ Public Class PulsationTests
 
     Private Shared ReadOnly Example As String = """" & Path.Combine(ProgramHarness.Examples, "AssignedFlowPulse.imp") & """"
 
-    Private Shared Function Flagged(Box As Control) As Boolean
-        Dim Icon = UndefinedIcon(Box)
-        Return Icon IsNot Nothing AndAlso Icon.Visible
-    End Function
-
     <Fact>
     Public Sub ThePulsationPanelSetsUpANaturalFrequencyPulseOnTheAssignedFlow()
         ProgramProcess.Run(GetType(PulsationTests), NameOf(NaturalFrequencyPulse), Example)
@@ -69,26 +64,26 @@ Public Class PulsationTests
                           Assert.Equal(Color.Red, P.LBL_Pulsation_ReqForMinSamples.ForeColor)
 
                           ' Bad entries are flagged (and give no estimate); good ones are not.
-                          Assert.False(Flagged(P.TXT_CutoffFreqNumHeads))
+                          Assert.False(ProgramHarness.Flagged(P.TXT_CutoffFreqNumHeads))
                           P.TXT_CutoffFreqNumHeads.Text = "x"
-                          Assert.True(Flagged(P.TXT_CutoffFreqNumHeads))
+                          Assert.True(ProgramHarness.Flagged(P.TXT_CutoffFreqNumHeads))
                           Assert.Equal("", P.TXT_CutoffFrequency.Text)
                           P.TXT_CutoffFreqNumHeads.Text = "2.5"
-                          Assert.True(Flagged(P.TXT_CutoffFreqNumHeads))
+                          Assert.True(ProgramHarness.Flagged(P.TXT_CutoffFreqNumHeads))
                           P.TXT_CutoffFreqSpeedBuffer.Text = "120"
-                          Assert.True(Flagged(P.TXT_CutoffFreqSpeedBuffer))
+                          Assert.True(ProgramHarness.Flagged(P.TXT_CutoffFreqSpeedBuffer))
                           P.TXT_CutoffFreqNumHeads.Text = "3"
                           P.TXT_CutoffFreqSpeedBuffer.Text = "10"
-                          Assert.False(Flagged(P.TXT_CutoffFreqNumHeads))
-                          Assert.False(Flagged(P.TXT_CutoffFreqSpeedBuffer))
+                          Assert.False(ProgramHarness.Flagged(P.TXT_CutoffFreqNumHeads))
+                          Assert.False(ProgramHarness.Flagged(P.TXT_CutoffFreqSpeedBuffer))
                           ' The excitation pump's heads are checked as they are typed.
                           P.FRM_ExcitationRPMScenarios.AFTChecked = True
                           P.TXT_ExcitationRPMNumberOfHeads.Text = "0"
-                          Assert.True(Flagged(P.TXT_ExcitationRPMNumberOfHeads))
+                          Assert.True(ProgramHarness.Flagged(P.TXT_ExcitationRPMNumberOfHeads))
                           P.TXT_ExcitationRPMNumberOfHeads.Text = "3"
-                          Assert.False(Flagged(P.TXT_ExcitationRPMNumberOfHeads))
+                          Assert.False(ProgramHarness.Flagged(P.TXT_ExcitationRPMNumberOfHeads))
                           P.FRM_ExcitationRPMScenarios.AFTChecked = False
-                          Assert.False(Flagged(P.TXT_Bore))
+                          Assert.False(ProgramHarness.Flagged(P.TXT_Bore))
 
                           ' Back to the given 10 Hz and 100 samples: green again; OK applies the pulse.
                           P.OPT_CutoffFreqUser.Checked = True

@@ -10,8 +10,7 @@ Public Class ResultsTests
     ''' frequency pulse at the assigned flow from 0.1 s.
     ''' </summary>
     Private Shared Function OnePipeProject() As String
-        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "OnePipeNaturalFrequency.imp")
-        File.Copy(Path.Combine(ProgramHarness.Examples, "OnePipeNaturalFrequency.imp"), FileName)
+        Dim FileName = ProgramHarness.ExampleCopy("OnePipeNaturalFrequency.imp")
         Return """" & FileName & """"
     End Function
 
@@ -152,8 +151,7 @@ Public Class ResultsTests
 
     <Fact>
     Public Sub TheAnimationStepsTheValveClosureWithTheSurgeMovingUpThePipe()
-        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "ReservoirPipeValve.imp")
-        File.Copy(Path.Combine(ProgramHarness.Examples, "ReservoirPipeValve.imp"), FileName)
+        Dim FileName = ProgramHarness.ExampleCopy("ReservoirPipeValve.imp")
         ProgramProcess.Run(GetType(ResultsTests), NameOf(Animation), """" & FileName & """")
     End Sub
 
@@ -252,8 +250,7 @@ Public Class ResultsTests
 
     <Fact>
     Public Sub ATriplexPumpsSteadyPulsationRunEndsWithTheAPI674Check()
-        Dim FileName = Path.Combine(ProgramProcess.NewUserFolder(), "ReciprocatingPumpPulsation.imp")
-        File.Copy(Path.Combine(ProgramHarness.Examples, "ReciprocatingPumpPulsation.imp"), FileName)
+        Dim FileName = ProgramHarness.ExampleCopy("ReciprocatingPumpPulsation.imp")
         ProgramProcess.Run(GetType(ResultsTests), NameOf(ReciprocatingPumpRun), """" & FileName & """")
     End Sub
 

@@ -90,11 +90,6 @@ Public Class SectioningTests
         Answerer.Start()
     End Sub
 
-    Private Shared Function Flagged(Box As Control) As Boolean
-        Dim Icon = UndefinedIcon(Box)
-        Return Icon IsNot Nothing AndAlso Icon.Visible
-    End Function
-
     ''' <summary>A number the panel shows ("0.125 000 000", "25.000%").</summary>
     Private Shared Function Shown(Box As Control) As Double
         Dim Text = Box.Text.Replace(" ", "")
@@ -160,18 +155,18 @@ Public Class SectioningTests
 
                           ' Bad entries are flagged and leave the mode undefined.
                           Sec.TXT_FixedTimeStepTimeStep.Text = "-0.1"
-                          Assert.True(Flagged(Sec.TXT_FixedTimeStepTimeStep))
+                          Assert.True(ProgramHarness.Flagged(Sec.TXT_FixedTimeStepTimeStep))
                           Assert.Equal("TBD", Sec.TXT_FixedTimeStepSectionCount.Text)
                           Assert.False(Sec.IsDefined)
                           Sec.OPT_ModeSpecifiedSectioning.Checked = True
                           Sec.TXT_FixedCountSectionCount.Text = "0"
-                          Assert.True(Flagged(Sec.TXT_FixedCountSectionCount))
+                          Assert.True(ProgramHarness.Flagged(Sec.TXT_FixedCountSectionCount))
                           Assert.Equal("TBD", Sec.TXT_FixedCountTimeStep.Text)
                           Sec.TXT_FixedCountSectionCount.Text = "4"
-                          Assert.False(Flagged(Sec.TXT_FixedCountSectionCount))
+                          Assert.False(ProgramHarness.Flagged(Sec.TXT_FixedCountSectionCount))
                           Sec.OPT_VarianceUserDefined.Checked = True
                           Sec.TXT_MaxAllowedAbsPercentVariance.Text = "0"
-                          Assert.True(Flagged(Sec.TXT_MaxAllowedAbsPercentVariance))
+                          Assert.True(ProgramHarness.Flagged(Sec.TXT_MaxAllowedAbsPercentVariance))
                           Setup.BTN_Cancel.PerformClick()
                       End Sub)
             ' Cancel keeps the project's settings, which closing the window applies.

@@ -9,15 +9,6 @@ Public Class SolverTests
     End Sub
 
     ''' <summary>A copy of an example in a folder of its own (the output file goes beside it), changed by Edit.</summary>
-    Private Shared Function ExampleCopy(Name As String, Optional Edit As Func(Of String, String) = Nothing) As String
-        Dim Folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Directory.CreateDirectory(Folder)
-        Dim Text = File.ReadAllText(Path.Combine(ProgramHarness.Examples, Name))
-        Dim Copy = Path.Combine(Folder, Name)
-        File.WriteAllText(Copy, If(Edit Is Nothing, Text, Edit(Text)))
-        Return Copy
-    End Function
-
     ''' <summary>
     ''' The example's valve closes from 0.5 s to 0.6 s (faster than 2L/a = 2 s): by hand the surge
     ''' at the valve is a ΔV/g = 268.94 psi over its steady 44.51 psia; friction packs the line a
@@ -26,7 +17,7 @@ Public Class SolverTests
     Public Shared Sub ValveClosureRun()
         Using Program As New ProgramHarness
             Program.Start()
-            FORMMDI.OpenProject(ExampleCopy("ReservoirPipeValve.imp"))
+            FORMMDI.OpenProject(ProgramHarness.ExampleCopy("ReservoirPipeValve.imp"))
             FORMMDI.tb_Analysis_Run.PerformClick()
             Assert.Contains(Program.Messages, Function(m) m.StartsWith("Transient run complete"))
             Dim Out = Path.Combine(ProjectDir, ProjectName & ".out")
@@ -57,7 +48,7 @@ Public Class SolverTests
     Public Shared Sub ErrorModelRun()
         Using Program As New ProgramHarness
             Program.Start()
-            FORMMDI.OpenProject(ExampleCopy("ReservoirPipeValve.imp",
+            FORMMDI.OpenProject(ProgramHarness.ExampleCopy("ReservoirPipeValve.imp",
                 Function(t) t.Replace("JctType= 2", "JctType= 6" & vbLf & "JPresKnown.TransientSpecialCondition= 1").
                               Replace("FrictionFactor= 0.02", "FrictionFactor= 0.02" & vbLf & "EndElevation= 10")))
             FORMMDI.tb_Analysis_Run.PerformClick()
