@@ -48,9 +48,4 @@ Partial Public Module CommonControls
         Return Nothing
     End Function
 
-    ''' <summary>Gives a panel (or any control) the program's font.</summary>
-    Public Sub SetFonts(Ctrl As Control)
-        Ctrl.Font = DevExpress.Utils.AppearanceObject.DefaultFont
-    End Sub
-
 End Module

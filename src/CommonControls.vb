@@ -1,9 +1,9 @@
 ''' <summary>Helpers shared by the program's forms and controls.</summary>
 Partial Public Module CommonControls
 
-    ''' <summary>Gives a form the program's standard font.</summary>
-    Public Sub SetFonts(Frm As Form)
-        Frm.Font = DevExpress.Utils.AppearanceObject.DefaultFont
+    ''' <summary>Gives a form or a panel the program's standard font.</summary>
+    Public Sub SetFonts(Ctrl As Control)
+        Ctrl.Font = DevExpress.Utils.AppearanceObject.DefaultFont
     End Sub
 
     ''' <summary>Disposes a control's children and then the control.</summary>

@@ -10,11 +10,12 @@ Partial Public Module CommonNumbers
 
     ''' <summary>
     ''' A value as a Single: text is read in the user's culture and must be a number (an empty or
-    ''' non-numeric text throws); a number is converted.
+    ''' non-numeric text throws); a number is converted, one beyond the Single range giving the
+    ''' Single limit. No caller sets the two flags, which change nothing.
     ''' </summary>
-    Public Function CSingle(Value As Object) As Single
+    Public Function CSingle(Value As Object, Optional Check As Boolean = False, Optional Report As Boolean = False) As Single
         If TypeOf Value Is String Then Return Single.Parse(CStr(Value).Trim, NumberStyles.Float, CultureInfo.CurrentCulture)
-        Return Convert.ToSingle(Value, CultureInfo.CurrentCulture)
+        Return CSng(Math.Max(-Single.MaxValue, Math.Min(Single.MaxValue, Convert.ToDouble(Value, CultureInfo.CurrentCulture))))
     End Function
 
     ''' <summary>A number written in the invariant culture ("28.97"), as the user's culture writes it.</summary>

@@ -52,18 +52,6 @@ Partial Public Module CommonNumbers
         Return Math.Abs(A - B) <= (1 - Closeness) * Big
     End Function
 
-    ''' <summary>The nearest whole number.</summary>
-    Public Function NearLong(X As Double, Optional Reserved As Integer = 0) As Long
-        Return CLng(Math.Round(X))
-    End Function
-
-    ''' <summary>X as Single (the check flags are kept for the callers; an out-of-range value gives the Single limit).</summary>
-    Public Function CSingle(X As Double, Check As Boolean, Report As Boolean) As Single
-        If X > Single.MaxValue Then Return Single.MaxValue
-        If X < -Single.MaxValue Then Return -Single.MaxValue
-        Return CSng(X)
-    End Function
-
     Public Function CDouble(X As Object, Check As Boolean, Report As Boolean) As Double
         Return CDbl(X)
     End Function
