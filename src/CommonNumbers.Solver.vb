@@ -56,8 +56,11 @@ Partial Public Module CommonNumbers
         Return CDbl(X)
     End Function
 
-    ''' <summary>A number for display with Digits significant digits.</summary>
-    Public Function FormattedNumber(Value As Double, Optional Digits As Integer = 5, Optional DigitsSmall As Integer = 5, Optional DigitsLarge As Integer = 5) As String
+    ''' <summary>
+    ''' A number for display with Digits significant digits. The callers' second and third
+    ''' arguments repeat the value or the digit count; the digit count is the fourth.
+    ''' </summary>
+    Public Function FormattedNumber(Value As Double, Optional Reserved1 As Double = 0, Optional Reserved2 As Double = 0, Optional Digits As Integer = 5) As String
         If Digits <= 0 Then Digits = 5
         Return Value.ToString("G" & Digits, Globalization.CultureInfo.InvariantCulture)
     End Function
