@@ -47,10 +47,7 @@ Partial Public Class MDI_Form
     ''' mode, behind the licence check.
     ''' </summary>
     Public Sub ShowGraphResults()
-        TransOutFile.OpenFile(False, -1, True, True)
-        ComponentData.OutputData.IsThereOutput = If(TransOutFile.FileIsOpen AndAlso TransOutFile.RecordCount > 0, 1, 0)
-        TransOutFile.CloseFile(False)
-
+        IsThereOutput()
         FORMMDIControls.MdiControlsGraph1.LoadStations()
         FORMMDIControls.Visible = True
         If FORMGraph.MdiParent Is Nothing Then
@@ -61,13 +58,21 @@ Partial Public Class MDI_Form
         End If
         SetActiveForm(FORMGraph)
 
+        ' ShowFreqSelectPanel leaves the panel as it is where it has nothing to show.
+        PFA_Mod.HideFreqSelectPanel()
         If pfaAccess = pfaAccessEnum.pfaAccessUse AndAlso
            ComponentData.PFAParameters.PulsationFrequencyAnalysisMode <> pulsationFreqAnalysisModeEnum.None Then
             PFA_Mod.ShowFreqSelectPanel()
-        Else
-            PFA_Mod.HideFreqSelectPanel()
         End If
     End Sub
+
+    ''' <summary>Whether the run's output file holds steps; kept in OutputData.IsThereOutput.</summary>
+    Public Function IsThereOutput() As Boolean
+        TransOutFile.OpenFile(False, -1, True, True)
+        ComponentData.OutputData.IsThereOutput = If(TransOutFile.FileIsOpen AndAlso TransOutFile.RecordCount > 0, 1, 0)
+        TransOutFile.CloseFile(False)
+        Return ComponentData.OutputData.IsThereOutput = 1
+    End Function
 
 End Class
 
@@ -361,12 +366,16 @@ Public Class Graph_Form
     ''' <summary>
     ''' Readies the chart for spectra of Count items over the run's frequencies: from the first
     ''' frequency above 0 up to the cutoff frequency (or half the sample rate). False when there is
-    ''' nothing to chart or the run cannot resolve the frequencies (said in a message).
+    ''' nothing to chart, no output, or the run cannot resolve the frequencies (the last two said in a message).
     ''' </summary>
     Private Function BeginFrequencyChart(Count As Integer) As Boolean
         StopAnimation()
         Chart.Clear()
         If Count = 0 Then Return False
+        If Not FORMMDI.IsThereOutput() Then
+            ShowMessage("There is no output to graph: run the project first.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
+            Return False
+        End If
         If Not PFA_Mod.RuntimePulsationSummaryCriteriaCheck() Then
             ShowMessage("The transient cannot resolve the frequencies asked for: its time step must be at most 1/(2 × cutoff frequency) and it must run for the minimum number of frequency samples.", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, Me)
             Return False

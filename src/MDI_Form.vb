@@ -94,6 +94,8 @@ Partial Public Class MDI_Form
         Environment.CurrentDirectory = GetFolderPathOnly(FileName)
         OldProject()
         PrimaryWindowTools.ChangeMenus(1)
+        ' An open graph window follows the project, as Output > Graph Results sets it up.
+        If FORMMDIControls.Visible Then ShowGraphResults()
     End Sub
 
     ''' <summary>Analysis > Analysis Setup: the open project's analysis settings, in a dialog.</summary>

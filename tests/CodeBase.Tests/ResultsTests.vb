@@ -68,6 +68,33 @@ Public Class ResultsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnOpenGraphWindowFollowsTheProjectThatOpens()
+        ProgramProcess.Run(GetType(ResultsTests), NameOf(GraphFollowsProject), OnePipeProject())
+    End Sub
+
+    ''' <summary>The natural-frequency example run and graphed; then the (unrun) reciprocating pump example opens.</summary>
+    Public Shared Sub GraphFollowsProject()
+        Using Program As New ProgramHarness
+            Program.Start()
+            FORMMDI.pfaAccess = pfaAccessEnum.pfaAccessUse
+            PFA_Mod.ApplyPulse(PFAParameters)
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            FORMMDI.tb_Output_Graph.PerformClick()
+            Dim Controls = FORMMDIControls.MdiControlsGraph1
+            Assert.True(Controls.pnlPFA.Visible)
+
+            FORMMDI.OpenProject(ProgramHarness.ExampleCopy("ReciprocatingPumpPulsation.imp"))
+            Assert.Equal("P2 (Discharge line) station 0", Controls.LST_Stations.Items(3).ToString)
+            Assert.Equal("F1 Discharge line", Assert.Single(Controls.LST_ForceSets.Items).ToString)
+            Assert.False(Controls.pnlPFA.Visible)
+            Program.Messages.Clear()
+            Controls.LST_Stations.SetItemChecked(3, True)
+            Controls.BTN_Graph.PerformClick()
+            Assert.Equal("There is no output to graph: run the project first.", Assert.Single(Program.Messages))
+        End Using
+    End Sub
+
     ''' <summary>
     ''' One pipe of ID 6 in with 2 sections; every station's static pressure over 1000 steps of 1 ms
     ''' is 100 psia plus a sine of Amplitude at 24 Hz, as a steady-state pulsation run leaves it in
