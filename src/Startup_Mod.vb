@@ -33,15 +33,18 @@ Public Module Startup_Mod
 
     ''' <summary>
     ''' Reads the command line: "-testbattery folder" runs the projects listed in that folder
-    ''' silently and exits.
+    ''' silently and exits; with "-debugcheckpoints" each of those runs stops half way on a
+    ''' checkpoint and continues from it.
     ''' </summary>
     Public Sub ParseCommandLineArgs()
         Dim Args = Environment.GetCommandLineArgs()
         StartedFromCommandLine = Args.Length > 1
-        For I = 1 To Args.Length - 2
-            If String.Compare(Args(I), "-testbattery", True) = 0 Then
+        For I = 1 To Args.Length - 1
+            If String.Compare(Args(I), "-testbattery", True) = 0 AndAlso I < Args.Length - 1 Then
                 CLTestBatteryMode = True
                 CLTestBatteryPath = Args(I + 1)
+            ElseIf String.Compare(Args(I), "-debugcheckpoints", True) = 0 Then
+                BatchFlagDebugCreateCheckpointFiles = True
             End If
         Next
     End Sub

@@ -13,12 +13,11 @@ Public Class BatteryTests
         Return Folder
     End Function
 
-    <Fact>
-    Public Sub TheTestBatteryRunsEachProjectOfTheFolderWritesTheirOutputsAndALogAndExits()
-        Dim Folder = FolderOf("ReservoirPipeValve.imp", "PumpTripCheckValve.imp")
+    ''' <summary>Runs the program with "-testbattery Folder" (and Switches after it) as a user would, until it exits.</summary>
+    Private Shared Sub Battery(Folder As String, Optional Switches As String = "")
         Dim UserFolder = ProgramProcess.NewUserFolder()
         Dim Program = New Uri(GetType(Start_Form).Assembly.CodeBase).LocalPath
-        Dim Info As New ProcessStartInfo("mono", $"""{Program}"" -testbattery ""{Folder}""") With {.UseShellExecute = False}
+        Dim Info As New ProcessStartInfo("mono", $"""{Program}"" -testbattery ""{Folder}"" {Switches}") With {.UseShellExecute = False}
         Info.EnvironmentVariables("HOME") = UserFolder
         Info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(UserFolder, ".config")
         Info.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(UserFolder, ".local", "share")
@@ -26,6 +25,12 @@ Public Class BatteryTests
         Using Proc = Process.Start(Info)
             If Not Proc.WaitForExit(120000) Then Proc.Kill() : Assert.Fail("The battery did not exit.")
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheTestBatteryRunsEachProjectOfTheFolderWritesTheirOutputsAndALogAndExits()
+        Dim Folder = FolderOf("ReservoirPipeValve.imp", "PumpTripCheckValve.imp")
+        Battery(Folder)
         Dim Log = File.ReadAllLines(Path.Combine(Folder, "BatchRun.log"))
         For Each Name In {"PumpTripCheckValve", "ReservoirPipeValve"}
             Assert.True(New FileInfo(Path.Combine(Folder, Name & ".out")).Length > 10000)
@@ -41,8 +46,8 @@ Public Class BatteryTests
     End Sub
 
     ''' <summary>
-    ''' The battery's debug run stops half way on a checkpoint and continues from it; its output
-    ''' is that of the uninterrupted run, step for step.
+    ''' The battery's debug run (-debugcheckpoints) stops half way on a checkpoint and continues
+    ''' from it; its output is that of the uninterrupted run, step for step.
     ''' </summary>
     Public Shared Sub CheckpointContinuation()
         Using Program As New ProgramHarness
@@ -51,12 +56,7 @@ Public Class BatteryTests
             Dim Halves = FolderOf("ReservoirPipeValve.imp")
             FORMMDI.OpenProject(Path.Combine(Whole, "ReservoirPipeValve.imp"))
             FORMMDI.tb_Analysis_Run.PerformClick()
-            FormBatchManager = New BatchManager_Form
-            FormBatchManager.CHK_SilentRun.Checked = True
-            FormBatchManager.LST_Files.Items.Add(Path.Combine(Halves, "ReservoirPipeValve.imp"))
-            BatchFlagDebugCreateCheckpointFiles = True
-            Environment.CurrentDirectory = Halves
-            FormBatchManager.BTN_Start_Click(Nothing, EventArgs.Empty)
+            Battery(Halves, "-debugcheckpoints")
             Assert.True(File.Exists(Path.Combine(Halves, "ReservoirPipeValve_step 50.chk")))
             Dim Log = File.ReadAllText(Path.Combine(Halves, "BatchRun.log"))
             Assert.Contains("Checkpoint written at step 50", Log)
@@ -68,7 +68,6 @@ Public Class BatteryTests
             Dim Again = FolderOf("ReservoirPipeValve.imp")
             Dim Project = Path.Combine(Again, "ReservoirPipeValve.imp")
             File.WriteAllText(Project, File.ReadAllText(Project).Replace("Frequency= 1", "Frequency= 1" & vbLf & "CheckpointCreateAtStepOpt= Always" & vbLf & "CheckpointSpecifiedStep= 30"))
-            BatchFlagDebugCreateCheckpointFiles = False
             FORMMDI.OpenProject(Project)
             FORMMDI.tb_Analysis_Run.PerformClick()
             ContinueFromCheckpoint(Path.Combine(Again, "ReservoirPipeValve_step 30.chk"), 10, True)
