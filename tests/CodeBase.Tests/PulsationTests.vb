@@ -4,7 +4,7 @@
 ''' </summary>
 Public Class PulsationTests
 
-    Private Shared ReadOnly Example As String = """" & Path.Combine(ProgramHarness.Examples, "AssignedFlowPulse.imp") & """"
+    Private Shared ReadOnly Example As String = """" & Path.Combine(ProgramHarness.Examples, "OnePipeNaturalFrequency.imp") & """"
 
     <Fact>
     Public Sub ThePulsationPanelSetsUpANaturalFrequencyPulseOnTheAssignedFlow()
