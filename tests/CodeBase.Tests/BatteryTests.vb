@@ -15,14 +15,8 @@ Public Class BatteryTests
 
     ''' <summary>Runs the program with "-testbattery Folder" (and Switches after it) as a user would, until it exits.</summary>
     Private Shared Sub Battery(Folder As String, Optional Switches As String = "")
-        Dim UserFolder = ProgramProcess.NewUserFolder()
         Dim Program = New Uri(GetType(Start_Form).Assembly.CodeBase).LocalPath
-        Dim Info As New ProcessStartInfo("mono", $"""{Program}"" -testbattery ""{Folder}"" {Switches}") With {.UseShellExecute = False}
-        Info.EnvironmentVariables("HOME") = UserFolder
-        Info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(UserFolder, ".config")
-        Info.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(UserFolder, ".local", "share")
-        Info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using Proc = Process.Start(Info)
+        Using Proc = Process.Start(ProgramProcess.UserProcess(Program, $"-testbattery ""{Folder}"" {Switches}", ProgramProcess.NewUserFolder()))
             If Not Proc.WaitForExit(120000) Then Proc.Kill() : Assert.Fail("The battery did not exit.")
         End Using
     End Sub

@@ -25,13 +25,10 @@ Public Class ProgramProcess
         UserFolder = If(UserFolder, NewUserFolder())
         ' The test runner may run a shadow copy of this assembly; the process starts the original.
         Dim Executable = New Uri(GetType(ProgramProcess).Assembly.CodeBase).LocalPath
-        Dim Info As New ProcessStartInfo("mono", $"""{Executable}"" {CommandLine}") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Dim Info = UserProcess(Executable, CommandLine, UserFolder)
+        Info.RedirectStandardOutput = True
+        Info.RedirectStandardError = True
         Info.EnvironmentVariables("CODEBASE_SCENARIO") = $"{Owner.FullName}|{Scenario}"
-        Info.EnvironmentVariables("HOME") = UserFolder
-        Info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(UserFolder, ".config")
-        Info.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(UserFolder, ".local", "share")
-        Info.EnvironmentVariables("MONO_IOMAP") = "all"
         Using Proc = Process.Start(Info)
             Dim Output = Proc.StandardOutput.ReadToEndAsync()
             Dim Errors = Proc.StandardError.ReadToEndAsync()
@@ -42,6 +39,16 @@ Public Class ProgramProcess
             Assert.True(Proc.ExitCode = 0, $"{Scenario} failed:{vbLf}{Output.Result}{vbLf}{Errors.Result}")
         End Using
     End Sub
+
+    ''' <summary>Mono running Executable with CommandLine, with UserFolder as the user's home.</summary>
+    Public Shared Function UserProcess(Executable As String, CommandLine As String, UserFolder As String) As ProcessStartInfo
+        Dim Info As New ProcessStartInfo("mono", $"""{Executable}"" {CommandLine}") With {.UseShellExecute = False}
+        Info.EnvironmentVariables("HOME") = UserFolder
+        Info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(UserFolder, ".config")
+        Info.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(UserFolder, ".local", "share")
+        Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Return Info
+    End Function
 
     ''' <summary>A new, empty folder to be the user's home.</summary>
     Public Shared Function NewUserFolder() As String
