@@ -143,11 +143,11 @@ Partial Module SolverTransient_Mod
             ' checkpoint time, minus one: checkpoint step 200 at 2 s gives StartStep 201 and
             ' StopStep 201 + 300 - 1 = 500.
             If CheckpointAppendMode Then
-                StopStep = CLng(Math.Floor((CheckpointStopTimeSeconds - ComponentData.TransientControl.StartTimeSeconds) / ComponentData.TransientControl.TimeStepSeconds))
+                StopStep = NearLong((CheckpointStopTimeSeconds - ComponentData.TransientControl.StartTimeSeconds) / ComponentData.TransientControl.TimeStepSeconds, False)
                 TransOutFile.SetupForCheckpointContinuation()
             Else
                 'Need an additional step to call outfile write routine
-                StopStep = StartStep + Math.Floor((CheckpointStopTimeSeconds - GlobalDeclarations.Checkpoint.AnalysisData.CurrentTime) / ComponentData.TransientControl.TimeStepSeconds) - 1
+                StopStep = StartStep + NearLong((CheckpointStopTimeSeconds - GlobalDeclarations.Checkpoint.AnalysisData.CurrentTime) / ComponentData.TransientControl.TimeStepSeconds, False) - 1
                 TransOutFile.WriteTransWHOutput()
             End If
 

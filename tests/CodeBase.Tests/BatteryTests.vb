@@ -46,18 +46,22 @@ Public Class BatteryTests
     Public Shared Sub CheckpointContinuation()
         Using Program As New ProgramHarness
             Program.Start()
-            Dim Whole = FolderOf("ReservoirPipeValve.imp")
-            Dim Halves = FolderOf("ReservoirPipeValve.imp")
-            FORMMDI.OpenProject(Path.Combine(Whole, "ReservoirPipeValve.imp"))
-            FORMMDI.tb_Analysis_Run.PerformClick()
+            ' The pump's 2 s at 0.001 s steps give a quotient just under 2000 steps.
+            Dim Whole = FolderOf("ReservoirPipeValve.imp", "ReciprocatingPumpPulsation.imp")
+            Dim Halves = FolderOf("ReservoirPipeValve.imp", "ReciprocatingPumpPulsation.imp")
             Battery(Halves, "-debugcheckpoints")
             Assert.True(File.Exists(Path.Combine(Halves, "ReservoirPipeValve_step 50.chk")))
             Dim Log = File.ReadAllText(Path.Combine(Halves, "BatchRun.log"))
             Assert.Contains("Checkpoint written at step 50", Log)
             Assert.Contains("Transient run complete", Log)
-            Dim Steps = Function(Folder As String) File.ReadAllLines(Path.Combine(Folder, "ReservoirPipeValve.out")).Where(Function(l) l.StartsWith("STEP")).ToArray
-            Assert.Equal(101, Steps(Halves).Length)
-            Assert.Equal(Steps(Whole), Steps(Halves))
+            Dim Steps = Function(Folder As String, Name As String) File.ReadAllLines(Path.Combine(Folder, Name & ".out")).Where(Function(l) l.StartsWith("STEP")).ToArray
+            For Each Name In {"ReservoirPipeValve", "ReciprocatingPumpPulsation"}
+                FORMMDI.OpenProject(Path.Combine(Whole, Name & ".imp"))
+                FORMMDI.tb_Analysis_Run.PerformClick()
+                Assert.Equal(Steps(Whole, Name), Steps(Halves, Name))
+            Next
+            Assert.Equal(101, Steps(Halves, "ReservoirPipeValve").Length)
+            Assert.Equal(2001, Steps(Halves, "ReciprocatingPumpPulsation").Length)
             ' A run told to keep a checkpoint at step 30; the run continued from it writes the rest again.
             Dim Again = FolderOf("ReservoirPipeValve.imp")
             Dim Project = Path.Combine(Again, "ReservoirPipeValve.imp")
@@ -67,7 +71,7 @@ Public Class BatteryTests
             ContinueFromCheckpoint(Path.Combine(Again, "ReservoirPipeValve_step 30.chk"), 10, True)
             FORMMDI.tb_Analysis_Run.PerformClick()
             Assert.StartsWith("Transient run complete", Program.Messages.Last)
-            Assert.Equal(Steps(Whole), Steps(Again))
+            Assert.Equal(Steps(Whole, "ReservoirPipeValve"), Steps(Again, "ReservoirPipeValve"))
         End Using
     End Sub
 
