@@ -334,7 +334,7 @@ Partial Public Class AS_Pulsation
         Else
             transName = ""
             If GetAppNumber(transName) = 20 Then
-                Flag_MinNumDurationSecondsOK = PFAMinimumFrequencySamples <> 0
+                Flag_MinNumDurationSecondsOK = PFAMinNumFrequencySamples <> 0
             End If
         End If
 
@@ -528,8 +528,8 @@ Partial Public Class AS_Pulsation
                     If .AFTListGetIndex(jctIndex) <> -1 Then
                         .AFTListSetSelectedItem(jctIndex, True)
                     Else
-                        .SelectedItem = 1
-                        PFAParameters.PFAPulseLocationTag = CInt(.SelectedValue)
+                        If .Items.Count > 0 Then .SelectedIndex = 0
+                        localPFAData.localPFAParameters.PFAPulseLocationTag = If(.SelectedIndex >= 0, JctObj(CInt(.SelectedValue)).Number, 0)
                     End If
                 End With
             End If
