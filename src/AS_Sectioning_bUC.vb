@@ -29,6 +29,7 @@ Public Class AS_Sectioning_bUC
     Private FixedCountSectionTimeStep As Single
     Private FixedCountSectionAvailable As Boolean
     Private FixedCountSectionMaxAbsFracVariance As Single
+    Private FixedCountSectionAllowedVariance As Single
 
     Private FixedTimeStepSectionCount As Integer
     Private FixedTimeStepSectionTimeStep As Single
@@ -192,13 +193,14 @@ Public Class AS_Sectioning_bUC
         If BackgroundSearch.ReadyToSection AndAlso AllowedFractionalVarianceValueOK AndAlso Integer.TryParse(TXT_FixedCountSectionCount.Text, sectionCount) AndAlso sectionCount > 0 Then
 
             'Avoid re-search of same data
-            If sectionCount <> FixedCountSectionCount Then
+            If sectionCount <> FixedCountSectionCount OrElse AllowedFractionalVarianceValue <> FixedCountSectionAllowedVariance Then
 
                 Dim tmpSingleSearchResult = BackgroundSearch.SingleSectionResult(sectionCount, AllowedFractionalVarianceValue)
                 With tmpSingleSearchResult
                     FixedCountSectionCount = .SectionCount
                     FixedCountSectionTimeStep = .TimeStepSeconds
                     FixedCountSectionMaxAbsFracVariance = .MaxAbsFractionalVariance
+                    FixedCountSectionAllowedVariance = AllowedFractionalVarianceValue
                     FixedCountSectionAvailable = True
                 End With
 
@@ -208,6 +210,7 @@ Public Class AS_Sectioning_bUC
             FixedCountSectionCount = -1
             FixedCountSectionTimeStep = -1
             FixedCountSectionMaxAbsFracVariance = -1
+            FixedCountSectionAllowedVariance = -1
             FixedCountSectionAvailable = False
         End If
 
@@ -962,12 +965,16 @@ Public Class AS_Sectioning_bUC
             SetJoinInfo()
             UCSectioningData.ResizeOutputStations()
         End If
+        formJoinPipes.Dispose()
 
         'Update valid sectioning options
         BackgroundSearch = New SectionSearch(PipeObj, MaxPipeIndex, FORMMDI.AnalysisType <> analysisTypeEnum.analysisTypeTransientWH)
         ' The search is rebuilt whether or not the dialog returned OK. Setting -1 makes the next
         ' UpdateDetails recalculate the rows even if the step is unchanged.
         CurrentDetailTimeStep = -1
+        FixedCountSectionCount = -1
+        FixedTimeStepSectionTimeStep = -1
+        UpdateSearchOptions()
 
     End Sub
 
