@@ -137,6 +137,8 @@ Friend Class PulsationData
 
                                 If Not Me.localPFAParameters.PFAPulseMagnitudeType = .localPFAParameters.PFAPulseMagnitudeType Then Return False
                                 If Not Me.localPFAParameters.PFAUserPulseMagnitudeValue = .localPFAParameters.PFAUserPulseMagnitudeValue Then Return False
+                                If Me.localPFAParameters.PFAPulseMagnitudeType = PFAParamsStruct.PulseMagnitudeType.UserSpecified _
+                                    AndAlso Not Me.localPFAParameters.PFAPulseMagnitudeUnits = .localPFAParameters.PFAPulseMagnitudeUnits Then Return False
 
                                 ' Start time value and its units are tested together. A change in
                                 ' either one makes the setups differ.
@@ -254,7 +256,7 @@ Friend Class PulsationData
                                             ' For example, a Bore of 2 on both sides with
                                             ' different units still produces a Bore line.
                                             If Not Me.localPFAParameters.PFAPumpMinRPM = .localPFAParameters.PFAPumpMinRPM _
-                                            Or Not Me.localPFAParameters.PFAPumpMinRPMUnits = .localPFAParameters.PFAPumpMinRPMUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Minimum Pump Speed", .localPFAParameters.PFAPumpMinRPM & " RPM", Me.localPFAParameters.PFAPumpMinRPM & "RPM"))
+                                            Or Not Me.localPFAParameters.PFAPumpMinRPMUnits = .localPFAParameters.PFAPumpMinRPMUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Minimum Pump Speed", .localPFAParameters.PFAPumpMinRPM & " RPM", Me.localPFAParameters.PFAPumpMinRPM & " RPM"))
                                             If Not Me.localPFAParameters.PFAPumpNumHeads = .localPFAParameters.PFAPumpNumHeads Then AsIsString.AppendLine(GetDifferenceStringForInput("Number of Heads", .localPFAParameters.PFAPumpNumHeads, Me.localPFAParameters.PFAPumpNumHeads))
                                             If Not Me.localPFAParameters.PFAPumpBore = .localPFAParameters.PFAPumpBore _
                                             Or Not Me.localPFAParameters.PFAPumpBoreUnits = .localPFAParameters.PFAPumpBoreUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Bore", .localPFAParameters.PFAPumpBore & " " & .localPFAParameters.PFAPumpBoreUnits, Me.localPFAParameters.PFAPumpBore & " " & Me.localPFAParameters.PFAPumpBoreUnits))
