@@ -966,7 +966,7 @@ Friend Class GasBubble
 
     ''' <summary>
     ''' Where an interface has moved to a different station inside the pipe, the station next to it
-    ''' is seeded. Where it reached station 0 or below, or NSections or above, the segment is
+    ''' is seeded. Where it crossed a junction, as in GetCrossedJunctionIndices, the segment is
     ''' grouped under the junction it crossed.
     ''' </summary>
     Private Sub UpdatePipeStationsFromNewGasSegments(ByVal List_MovedGasSegments As List(Of GasBubble.GasSegment), ByVal List_UpdatedDrainedJunctionIndex As List(Of Integer))
@@ -988,10 +988,10 @@ Friend Class GasBubble
                 End If
                 If Not IsGasInterfaceConnectedToJunction Then
                     If Not NewGasInterface.Station = OldGasInterface.Station Then
-                        ' Station NSections counts as crossed here for both interfaces.
-                        ' GetCrossedJunctionIndices needs more than NSections for a downstream
+                        ' Uses the same crossing rules as GetCrossedJunctionIndices for each
                         ' interface.
-                        If NewGasInterface.Station < PipeObj(OldGasInterface.PipeIndex).NSections And NewGasInterface.Station > 0 Then
+                        If (j = 1 AndAlso NewGasInterface.Station < PipeObj(OldGasInterface.PipeIndex).NSections AndAlso NewGasInterface.Station >= 0) _
+                            OrElse (j = 2 AndAlso NewGasInterface.Station <= PipeObj(OldGasInterface.PipeIndex).NSections AndAlso NewGasInterface.Station > 0) Then
                             Call InitializeNewPipeStation(OldGasInterface, NewGasInterface.Station)
                         Else
                             If NewGasInterface.Station <= 0 Then
