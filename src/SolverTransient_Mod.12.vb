@@ -206,6 +206,7 @@ loop1:
                 AnotherCounter = AnotherCounter + 1
 
                 itCount = 0
+                STOP_Renamed = False
 
                 Do
                     itCount = itCount + 1
@@ -351,8 +352,8 @@ loop1:
                             End If
                             If IsSpeedKnown = False Then
                                 Fy = (2.0# * .PR * dAlpha_dt_new * QVK + .PR * TK * dV_dt_new) * .NumberSeriesPumps
-                                Fx = -2.0# * dAlpha_dt_new * Tor + AlphaK * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
-                                Lamv = -2.0# * dV_dt_new * Tor + AlphaK * dAlpha_dt_new
+                                Fx = 2.0# * dAlpha_dt_new * Tor + AlphaK * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
+                                Lamv = 2.0# * dV_dt_new * Tor - AlphaK * dAlpha_dt_new
                             End If
                     End Select
 
@@ -409,13 +410,13 @@ loop1:
 
                         'Determine if the dynamic variables are converged on
                         If System.Math.Abs(dFlowUpSec) < PHerrcontrol Then itv = 1
-                        If FlowUpSecNew = 0 Or System.Math.Abs(dFlowUpSec) / FlowUpSecNew < PHerrcontrol Then itv += 1
+                        If FlowUpSecNew = 0 Or System.Math.Abs(dFlowUpSec) / System.Math.Abs(FlowUpSecNew) < PHerrcontrol Then itv += 1
                         If System.Math.Abs(dFlowDnSec) < PHerrcontrol Then itv += 1
-                        If FlowDnSecNew = 0 Or System.Math.Abs(dFlowDnSec) / FlowDnSecNew < PHerrcontrol Then itv += 1
+                        If FlowDnSecNew = 0 Or System.Math.Abs(dFlowDnSec) / System.Math.Abs(FlowDnSecNew) < PHerrcontrol Then itv += 1
                         If System.Math.Abs(dVelocity) < PHerrcontrol Then itv += 1
-                        If dV_dt_new = 0 Or System.Math.Abs(dVelocity) / dV_dt_new < PHerrcontrol Then itv += 1
+                        If dV_dt_new = 0 Or System.Math.Abs(dVelocity) / System.Math.Abs(dV_dt_new) < PHerrcontrol Then itv += 1
                         If System.Math.Abs(dAlphaSpeed) < PHerrcontrol Then itv += 1
-                        If dAlpha_dt_new = 0 Or System.Math.Abs(dAlphaSpeed) / dAlpha_dt_new < PHerrcontrol Then itv += 1
+                        If dAlpha_dt_new = 0 Or System.Math.Abs(dAlphaSpeed) / System.Math.Abs(dAlpha_dt_new) < PHerrcontrol Then itv += 1
                         If Sumerr10 <= PHerrcontrol Then itv += 1
 
                         If itv = 9 Then
@@ -433,7 +434,7 @@ loop1:
                         ' Closed integral check valve: only the torque equation is solved, with a
                         ' Newton step in speed alone.
                         If stopFCT Then
-                            If Fx <> 0.0# Then
+                            If Fx <> 0.0# And IsSpeedKnown = False Then
                                 QLast = -Lam / Fx
                                 dAlpha_dt_new = dAlpha_dt_new + QLast
                             Else
@@ -559,7 +560,7 @@ loop1:
                     PipeObj(PipeSectionDn).FlowUpSecNew(stepv) = dV_dt_new * .MR * .NumberParallelPumps
                 Else 'Calculate Losslessy
                     JctCalcLosslessDGCM(jct, True, 1.0#)
-                    dV_dt_new = PipeObj(PipeSectionDn).FlowUpSecNew(stepv) / .MR
+                    dV_dt_new = PipeObj(PipeSectionDn).FlowUpSecNew(stepv) / (.MR * .NumberParallelPumps)
                 End If
             End If
 
@@ -730,6 +731,11 @@ loop1:
                             NextJInt = .WH.NumDataPoints
                             jInt = NextJInt - 1
                         End If
+                        ' Angles below the table use the first segment, extended.
+                        If jInt < 1 Then
+                            jInt = 1
+                            NextJInt = 2
+                        End If
                     Else
                         ' Closed gates force zero flow and use the first segment, so only speed is
                         ' solved.
@@ -761,7 +767,7 @@ loop1:
                         Tsolve = .CTorque * (dAlpha_dt_new - .Alpha) - .BETA - Fourder * GValue
                         f1 = -.PR * AngularSpeedK * dV_dt_new + 2.0# * .PR * dAlpha_dt_new * BetaValue
                         K1 = -2.0# * dAlpha_dt_new * GValue + TorqueK * dV_dt_new + .CTorque
-                        K2 = 2.0# * dV_dt_new * GValue + TorqueK * dAlpha_dt_new
+                        K2 = -2.0# * dV_dt_new * GValue - TorqueK * dAlpha_dt_new
 
                         If f1 * K2 - K1 * dHdV <> 0.0# Then
                             ' Cramer's rule for the speed step. A zero determinant gives no speed
@@ -830,6 +836,7 @@ loop1:
                 Q = 180.0# / 3.1415927 * TA
 
                 r = VB.Int(Q / RotationIncrement) + 1
+                If r < 1 Then r = 1
 
                 ' Same segment consistency check as the pump: a one-segment move by under 0.001
                 ' degrees is accepted.
