@@ -261,6 +261,8 @@ Partial Module SolverTransient_Mod
                             ElseIf gajunc.MinVolume > 0 And NearRealNumbers(GAVolFt3, gajunc.MinVolumeFt3, 0.99999) Then
                                 GAVolFt3New = gajunc.MinVolumeFt3
                                 Call BranchVaporCalculations(jct, 0, FlowRateOut, SumFlowCa, SumFlow, 0)
+                            Else
+                                GAVolFt3New = GAVolFt3
                             End If
                             JctP = JctObj(jct).TransientJctPressure
                             FlowRateOutNew = 0
