@@ -167,9 +167,9 @@ Partial Module SolverTransient_Mod
                     If FlowRateOut * FlowRateIn > 0 And Area_Orifice > 0 Then
                         If (Abs(CdIn - CdOut) > 0.005) Then
                             If FlowRateOut >= 0 Then
-                                TempCD = CdIn
-                            Else
                                 TempCD = CdOut
+                            Else
+                                TempCD = CdIn
                             End If
                             OrificeTerm = Cm2_Term + Abs(FlowRateIn) / rho / (TempCD * Area_Orifice) ^ 2 * 0.0002158399718807119
                             Zterm = -(OrificeTerm + Gterm + 1 / B)
