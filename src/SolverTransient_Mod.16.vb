@@ -509,6 +509,8 @@ Partial Module SolverTransient_Mod
                             .FlowUpSecNew(SectionNumber) = .FlowDnSecNew(SectionNumber)
                         End If
                     End With
+                    .PressureLocalPrevious = PressureLocalPrevious_n
+                    .FlowLocalPrevious = FlowLocalPrevious_n
                 End If
             End With
         End If
