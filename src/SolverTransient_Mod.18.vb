@@ -189,6 +189,7 @@ Partial Module SolverTransient_Mod
                         Else
                             ' if the reservoir is specified pressure tank then model the reservoir pressure
                             p = JctPressureSolution
+                            pInt = PInterior
                         End If
                     Case 28
                         ' No resistance occurs at weir
