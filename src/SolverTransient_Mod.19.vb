@@ -67,6 +67,7 @@ Partial Module SolverTransient_Mod
                         ' A zero junction flow under DGCM is handled by the closed-junction
                         ' calculation instead of the characteristic update.
                         If JctFlowSolution = 0.0# Then
+                            SectionOfCalc = GetPipeSectionAtEnd(jct, Math.Abs(CurrentPipeIndex), -1)
                             ClosedJctDGCMCalc(jct, Math.Abs(CurrentPipeIndex))
                         Else
                             If CurrentPipeIndex > 0 Then
@@ -247,7 +248,7 @@ Partial Module SolverTransient_Mod
 
 
         '2)
-        If m - a_Local ^ 2 <= 0.0# Then
+        If m ^ 2 - a_Local ^ 2 <= 0.0# Then
             g = 0.0#
         Else
             g = CommonNumbers.Sqrt(m ^ 2 - a_Local ^ 2)
@@ -278,6 +279,7 @@ Partial Module SolverTransient_Mod
 
             With PipeObj(PipeIndex)
 
+                SectionIncrement = 1
                 If .PartialPipeStatus <= 2 Then
                     SectionStart = 1
                     SectionStop = .NSections - 1
