@@ -126,7 +126,7 @@ Partial Module SolverTransient_Mod
 
                     Case cvValveTypeEnum.cvValvePSV
                         'Valve in transition from controlling to not controlling - PSV
-                        If .OverrideStagnation = 1 Then
+                        If .Stagnation = 1 Then
                             HCV = GetStaticPressure(JInPipe, JInSect, 0, True)
                         Else
                             HCV = PipeObj(JInPipe).PStagSecNew(JInSect)
@@ -514,11 +514,11 @@ Partial Module SolverTransient_Mod
                 Else
                     Dim PreviousPipeIndex As Integer = CurrentPipeIndex
                     With JctObj(NextJctIndex)
-                        ' The first connected pipe other than the one just left becomes the next
-                        ' pipe to walk. Every later one goes onto the branch queue with its signed
-                        ' index, so its entry direction is kept.
+                        ' The first connected pipe that is neither the one just left nor already in
+                        ' the bubble becomes the next pipe to walk. Every later one goes onto the
+                        ' branch queue with its signed index, so its entry direction is kept.
                         For p As Integer = 1 To .NumberOfPipes
-                            If Not .PipeIndex(p) = PreviousPipeIndex Then
+                            If Not .PipeIndex(p) = PreviousPipeIndex AndAlso Not BubblePipeIndices.Contains(.PipeIndex(p)) Then
                                 If CurrentPipeIndex = PreviousPipeIndex Then
                                     CurrentPipeIndex = .PipeIndexSigned(p)
                                 Else
@@ -527,6 +527,7 @@ Partial Module SolverTransient_Mod
                             End If
                         Next
                     End With
+                    If CurrentPipeIndex = PreviousPipeIndex Then EndOfBranch = True
                 End If
             Else
                 ' A junction with only one pipe is a dead end for this branch.
