@@ -280,7 +280,7 @@ Partial Module SolverTransient_Mod
                 ElseIf RJL <= 0 And RJS > 0 Then
                     ' solve small leg alone to model a check valve,
                     ' negative flow
-                    If System.Math.Sign(SolnError) < 0 Then
+                    If System.Math.Sign(SolnError) < 0 And Math.Abs(SolnError) > EPS Then
                         ' solving small leg only, negative solution with positive error
                         ' check valve- no negative flow allowed
                         rootStat = Common_Mod.rootEnum.RootError
@@ -313,8 +313,9 @@ Partial Module SolverTransient_Mod
             Pipe_Renamed.PStagSecNew(nSec) = PStag
 
         ElseIf SolnMultiple <> 0 Then
-            Pipe_Renamed.FlowDnSecNew(nSec) = SolnZero
-            Pipe_Renamed.FlowUpSecNew(nSec) = SolnZero
+            PStag = PP(SolnMultiple, Pipe, nSec)
+            Pipe_Renamed.FlowDnSecNew(nSec) = SolnMultiple
+            Pipe_Renamed.FlowUpSecNew(nSec) = SolnMultiple
             Pipe_Renamed.PStagSecNew(nSec) = PStag
         Else
             Debug.Assert(False)
@@ -448,7 +449,7 @@ Partial Module SolverTransient_Mod
                 ElseIf RJL <= 0 And RJS > 0 Then
                     ' solve small leg alone to model a check valve,
                     ' negative flow
-                    If System.Math.Sign(SolnError) > 0 Then rootStat = Common_Mod.rootEnum.RootError
+                    If System.Math.Sign(SolnError) > 0 And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 Else
                     ' solving both legs, negative flow
                     If SolnZero > 0 Then
@@ -478,7 +479,7 @@ Partial Module SolverTransient_Mod
                 ElseIf RJL <= 0 And RJS > 0 Then
                     ' solving small leg only to model a check valve, positive flow
                     ' positive error is good, no negative flow
-                    If System.Math.Sign(SolnError) > 0 Then rootStat = Common_Mod.rootEnum.RootError
+                    If System.Math.Sign(SolnError) > 0 And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 Else
                     ' solving both legs, positive flow
                     If SolnZero > 0 Then
