@@ -7,6 +7,8 @@ Partial Module SolverTransient_Mod
 
     Friend Sub RunSolverTransient()
 
+        Dim haltedOnException As Boolean = False
+
         Try
             RunSolverTransient_Internal()
         Catch ex As Exception
@@ -18,6 +20,7 @@ Partial Module SolverTransient_Mod
                 WriteLog(EX_trunc)
             End Try
             HaltingTransientError = SolverErrorEnum.GENERAL_ERROR
+            haltedOnException = True
             ' Clearing this makes the Finally block skip both the end-on-event report and the
             ' error report, so the halt is reported only once below. The reason stays in
             ' HaltingTransientError.
@@ -41,7 +44,7 @@ Partial Module SolverTransient_Mod
                 SimulationEndMessage()
             ElseIf TransientSolverError <> SolverErrorEnum.NO_ERRORS Then
                 RunSolverTransient_Error()
-            ElseIf TransientSolverError = SolverErrorEnum.NO_ERRORS Then
+            ElseIf TransientSolverError = SolverErrorEnum.NO_ERRORS AndAlso Not haltedOnException Then
                 Select Case TransientControl.SimulationEndType
                     Case simEndTypeEnum.EventEncountered,
                          simEndTypeEnum.DesignAlertReached
