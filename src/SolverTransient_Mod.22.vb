@@ -458,7 +458,7 @@ Partial Module SolverTransient_Mod
                     ' AndAlso binds tighter than OrElse here too, so read-only scenarios always
                     ' collect static pressures, while the other case also needs EvaluatingAPI618.
                     If ScenarioMgr.ActiveScenario.ReadOnlyScenarioFlag = 1 OrElse PFAParameters.PulsationFrequencyAnalysisMode = pulsationFreqAnalysisModeEnum.SteadyStatePulsation AndAlso PFAParameters.EvaluatingAPI618 Then
-                        If CurrentStep = StartStep Then StaticPressureOfAllSectionsAcrossAllTime.Clear()
+                        If CurrentStep - StartStep < Math.Max(TransientControl.Frequency, 1) Then StaticPressureOfAllSectionsAcrossAllTime.Clear()
                         StaticPressuresOfAllPipesSections.Clear()
                         For iPipe As Integer = 1 To MaxPipeIndex
                             StaticPressuresOf1PipesSections.Clear()
