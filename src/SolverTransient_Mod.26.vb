@@ -177,9 +177,9 @@ Partial Module SolverTransient_Mod
                                 ' In this state, if the Cv was limited then the control was lost.
                                 ' Otherwise, the algorithm continues in state 1 & checks that pressures are reasonable
                                 If CvOutOfBounds Then
-                                    ' An exact match with MaxCv means the clamp went to the upper
+                                    ' A Cv near MaxCv means the clamp went to the upper
                                     ' bound. Any other clamp counts as failed closed.
-                                    If ControlledCv = MaxCv Then CVState = GlobalDeclarations.cvStateEnum.cvStateFailedOpen Else CVState = GlobalDeclarations.cvStateEnum.cvStateFailedClosed
+                                    If CommonNumbers.NearRealNumbers(ControlledCv, MaxCv, 0.99999) Then CVState = GlobalDeclarations.cvStateEnum.cvStateFailedOpen Else CVState = GlobalDeclarations.cvStateEnum.cvStateFailedClosed
                                     ' A message is logged only when the state changes, not on
                                     ' every limited step.
                                     GlobalDeclarations.JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "could not maintain control"), CurrentTime)
