@@ -370,7 +370,7 @@ Partial Module SolverTransient_Mod
 
 
             'If no restriction, or if component has cvk = 0, or cvk > 0 if not closed (counters underflow on last sngl test)
-            If (CV >= 0.0#) Or (K_Incr = 0) Then
+            If (K_Incr >= 0.0#) AndAlso ((CV >= 0.0#) Or (K_Incr = 0)) Then
                 If JctObj(jct).JGenComp.IsConstantDP Or (K_Incr = 0) Then              'if not restricted, Q as for pipe flow, flag cv = 0 for optional cvfree
                     QValve = InteriorPipeFlow(ChrConst1, ChrConst2, ChrConst4, ChrConst5, DPValve + DP_JctHydro(jct))
                     ' Cv = -1 marks unrestricted flow for ValveVaporCalculations. With K = 0 on a
