@@ -40,6 +40,8 @@ Partial Module SolverTransient_Mod
 
             ' Stored negated, so the pump sign convention sees turbine flow as reverse flow.
             JctObj(jct).JPump.LastPumpFlow = -FVS
+            .LastTurbineFlow = FVS
+            .LastTurbineSpeed = DPS
 
         End With
 
