@@ -304,14 +304,14 @@ Partial Module SolverTransient_Mod
                         AccumulatorPressureNew = JctObj(jct).VaporPressure
                         UpdateData_KnownPressure(jct, AccumulatorPressureNew, False, 0, True, False, False, 0, 0, 0, 0, Nothing)
                         FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
-                        UpdateData_JctVaporVolumes(jct, CDouble(FlowRateOut, False, False), CDouble(FlowRateIn_Present, False, False), 0)
+                        UpdateData_JctVaporVolumes(jct, CDouble(-FlowRateOut, False, False), CDouble(-FlowRateIn_Present, False, False), 0)
                     End If
                 Else
                     'A VAPOR REGION EXISTS AT THE ACCUMULATOR AT THE BEGINNING OF THE STEP
                     'First, see if the vapor can be forced to zero volume
                     AccumulatorPressureNew = JctObj(jct).VaporPressure
                     UpdateData_KnownPressure(jct, AccumulatorPressureNew, False, 0, True, False, False, 0, 0, 0, 0, Nothing)
-                    FlowRateIn_Present = (AccumulatorPressureOld - AccumulatorPressureNew) * HallCoefficient - FlowRateOut
+                    FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
                     UpdateData_JctVaporVolumes(jct, -FlowRateOut, -FlowRateIn_Present, 0)
                     'Now see if a vapor region still exists at the accumulator
                     VaporIsPresent = VaporExistsAtJct(jct, 0, True)
