@@ -27,6 +27,7 @@ Partial Module SolverTransient_Mod
             Dim First As Boolean
             Dim tol As Single
             Dim Delay As Boolean
+            Dim WasOpen As Boolean
 
             Dim f19 As Double
             Dim MaxSolverIters As Long
@@ -172,9 +173,10 @@ Partial Module SolverTransient_Mod
                             First = False
                             ' Trapezoidal gas volume at the new time.
                             Outer = Vol_Old + (DeltaTime / 2) * (qnew + qprev) / rho
-                            ' Pressure is still on the closed side of crack, so the pocket acts as
-                            ' an accumulator for this step and nothing below runs.
-                            If (.ValveType = 1 And Ptemp > .CrackPressurePSIA) Or (.ValveType = 2 And Ptemp < .CrackPressurePSIA) Then
+                            ' Pressure is still on the closed side of crack, or a type 1 valve's delay
+                            ' has not passed, so the pocket acts as an accumulator for this step and
+                            ' nothing below runs.
+                            If (.ValveType = 1 And (Ptemp > .CrackPressurePSIA Or (.DelayTimer <= .DelaySetpoint And Outer > 0))) Or (.ValveType = 2 And Ptemp < .CrackPressurePSIA) Then
                                 Call UpdateData_KnownPressure(jct, Ptemp, True, 0, First, False, False, 0, 0, 0, 0, Nothing)
                                 .GasPressure = Ptemp
                                 .LastLiquidFlowOut = qnew
@@ -669,6 +671,7 @@ Partial Module SolverTransient_Mod
 nogas:
                         'Gas mass is zero, valve remains closed
 
+                        WasOpen = (.Zone <> 0)
                         .Zone = 0
                         .GasMass = 0
                         .GasVolume = 0
@@ -696,7 +699,9 @@ nogas:
                             JctObj(jct).GasPocketExists = False
                         End If
 
-                        JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "closed"), CurrentTime)
+                        If WasOpen Then
+                            JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "closed"), CurrentTime)
+                        End If
 
                     End If
 
