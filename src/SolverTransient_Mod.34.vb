@@ -461,8 +461,8 @@ Partial Module SolverTransient_Mod
 
                                                     Cv = (Slope * PipeObj(pipe1).PStagSecNew(End1)) + Intercept
 
-                                                    If Cv > JctObj(jct).JReliefValve.MaxCv Then
-                                                        Cv = JctObj(jct).JReliefValve.MaxCv
+                                                    If Cv > (JctObj(jct).JReliefValve.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
+                                                        Cv = (JctObj(jct).JReliefValve.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
                                                     ElseIf Cv < 0.0 Then
                                                         Cv = 0
                                                     End If
@@ -522,7 +522,7 @@ Partial Module SolverTransient_Mod
                                         ' Otherwise the solved junction pressure is imposed with
                                         ' the exit flow leaving the junction (negative), and only
                                         ' this path runs the DVCM vapour calculation.
-                                        If ValveClosed = True Or RateControlled = True Or Cv >= .MaxCv Then
+                                        If ValveClosed = True Or RateControlled = True Or Cv >= CSng(.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
                                             UpdateData_KnownReliefValveCv(jct, Cv, NewExitFlow, K1, K2, FlowIn, FlowOut, BackPressure)
                                         Else
 
