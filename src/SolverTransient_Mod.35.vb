@@ -318,8 +318,9 @@ Partial Module SolverTransient_Mod
                             End If
                         End If
 
-                        CV_target = RawDataManager(RV.RDSetIndexCV).YValueSolverUnits(CInt(cp1i), 1)
+                        CV_target = RawDataManager(RV.RDSetIndexCV).GetInterpolatedValueSolverUnits(CSng(cp1i), 1, False, 0, False, False, False)
                         CV_target /= (JctObj(jct).DesignFactor ^ 0.5)  'correct Cv if resistance factor used
+                        If RV.LossType = ReliefValveLossTypeEnum.CvVolCap Or RV.LossType = ReliefValveLossTypeEnum.KvVolCap Then CV_target = Kv_To_Cv(CV_target)
                         ' The error is relative unless the target Cv is zero, in which case it
                         ' is absolute.
                         If CV_target <> 0.0# Then
@@ -339,10 +340,10 @@ Partial Module SolverTransient_Mod
                             ' The relaxation factor is cut once, on the tenth pass. For
                             ' example, 0.5 becomes 0.05.
                             If ITERATIONS = 10 Then R = CSng((R * 0.1))
-                            ' Relaxation pushes the guess beyond the new value, away from the
-                            ' previous guess X rather than back toward it. For example, X =
-                            ' 100, cp1i = 110 and R = 0.5 give 115.
-                            cp1i = (cp1i + (R * (cp1i - X)))
+                            ' Relaxation moves the guess from the previous guess X toward the
+                            ' new value. For example, X = 100, cp1i = 110 and R = 0.5 give
+                            ' 105.
+                            cp1i = (X + (R * (cp1i - X)))
                         End If
                     End If
                 Loop
@@ -507,7 +508,11 @@ Partial Module SolverTransient_Mod
                 pcpOverPress_Dept = cp1 - (CpFlowCheck_x * BP1) - CM2 - (BM2 * CpFlowCheck_x)
                 Dim FlowTerm As Double = CpFlowCheck_x / JctObj(jct).rho / 0.00222801
                 Dim DensityTerm As Double = JctObj(jct).rho / 62.375
-                ValveCv = CSng(FlowTerm * Math.Sqrt(DensityTerm / pcpOverPress_Dept))
+                If pcpOverPress_Dept > 0 Then
+                    ValveCv = CSng(FlowTerm * Math.Sqrt(DensityTerm / pcpOverPress_Dept))
+                Else
+                    ValveCv = 0
+                End If
             End If
         Catch ex As Exception
             ' ValveFlow and ValveCv are not reset here.
