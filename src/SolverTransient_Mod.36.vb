@@ -319,7 +319,11 @@ Partial Module SolverTransient_Mod
                 densityLbFt3 = GlobalDeclarations.JctObj(jct).rho / 62.375
                 JctPressureDiffFt = JctPressure - BackPressure
 
-                ValveCv = ValveArea * Math.Sqrt(densityLbFt3 / JctPressureDiffFt)
+                If JctPressureDiffFt > 0 Then
+                    ValveCv = ValveArea * Math.Sqrt(densityLbFt3 / JctPressureDiffFt)
+                Else
+                    ValveCv = 0
+                End If
 
                 If VelNumIterations > VelMaxIterations Then
                     If Not IsValidDouble(VelError) OrElse VelError > VelErrorSpec * 10 Then
