@@ -369,8 +369,8 @@ Partial Module SolverTransient_Mod
             InitObjFunct = 1000
             mflow = ValveFlowCalc(cim3, cim4, dF30, dF40, Cv, rho, DpHydro)
             'Set the inital pressures at both sides of the valve
-            PipeObj(I3).PInteriorNew(N3) = cim3 - dF30 / mflow
-            PipeObj(I4).PInteriorNew(N4) = cim4 + dF40 / mflow
+            PipeObj(I3).PInteriorNew(N3) = cim3 - dF30 * mflow
+            PipeObj(I4).PInteriorNew(N4) = cim4 + dF40 * mflow
 
             JctCalcLosslessDGCM(jct, True, mDotEstimate)
 
@@ -449,7 +449,7 @@ Partial Module SolverTransient_Mod
                     Rerunflag = False
                     NIterations = NIterations + 1
                     'computes e^1/2 preserving the sign
-                    VelHeadSolver = CommonNumbers.Sqrt(Abs(Ap3)) * Abs(Ap3) / Ap3
+                    VelHeadSolver = CommonNumbers.Sqrt(Abs(Ap3)) * Math.Sign(Ap3)
                     With PipeObj(I3)
                         B1 = TermDiffAr * VelHeadSolver + F1p4 * Ap2 + F1n3 - .RTM(N3) / (Ap2 - .vp(1))
                         C14 = F1p4 + .RTM(N3) / (.vp(1) - Ap2) ^ 2
@@ -457,7 +457,7 @@ Partial Module SolverTransient_Mod
                     End With
                     With PipeObj(I4)
                         B2 = F2p3 * (Ap2 - Ap3) - TermDiffAr * VelHeadSolver + F2n3 - .RTM(N4) / (Ap2 - Ap3 - .vp(1))
-                        C23 = F2p3 + .RTM(N4) / (Ap3 - Ap2 + .vp(1))
+                        C23 = F2p3 + .RTM(N4) / (Ap3 - Ap2 + .vp(1)) ^ 2
                         If VelHeadSolver <> 0 Then CmpAr = -F2p3 - TermDiffAr / (2.0 * VelHeadSolver) - .RTM(N4) / (Ap3 - Ap2 + .vp(1)) ^ 2 Else CmpAr = 0
                     End With
                     ' The best point is saved only when the residual sum drops and both sides stay
@@ -500,13 +500,17 @@ Partial Module SolverTransient_Mod
                 End If
             Next
             ' Results come from the best saved point, not from the last iterate.
+            If P3save = 0 Then
+                P3save = PipeObj(I3).PStagSecOld(N3)
+                P4save = P3save - PipeObj(I4).PStagSecOld(N4)
+            End If
             DP43 = P3save - P4save
             SubVpCheck(P3save, PipeObj(I3).PStagSecOld(N3), PipeObj(I3).vp(1), DeltaTime, jct, False)
             SubVpCheck(DP43, PipeObj(I4).PStagSecOld(N4), PipeObj(I4).vp(1), DeltaTime, jct, False)
             'Convergence has been achieved now compute all the implied flows and velocities
             F1n4 = (cim3 - P3save) / dF30
             F2n4 = (DP43 - cim4) / dF40
-            VelHeadSolver = CommonNumbers.Sqrt(Abs(P4save)) * Abs(P4save) / P4save
+            VelHeadSolver = CommonNumbers.Sqrt(Abs(P4save)) * Math.Sign(P4save)
             ' A signed square root, so a negative drop gives reverse flow.
             mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * VelHeadSolver
             With PipeObj(I3)
