@@ -145,7 +145,7 @@ Partial Module SolverTransient_Mod
 
                         With PipeObj(PipeNum2)
                             Denominator8 = Denominator5 * (PStagOld - (m + DpHydro)) - Denominator2 * DpValve1 + Denominator4 - .RTM(NodeVal2) / (PStagOld - (m + DpHydro) - .vp(1))
-                            Denominator9 = Denominator5 + .RTM(NodeVal2) / (m + DpHydro - PStagOld + .vp(1))
+                            Denominator9 = Denominator5 + .RTM(NodeVal2) / (m + DpHydro - PStagOld + .vp(1)) ^ 2
                             If DpValve1 <> 0 Then
                                 Denominator10 = -Denominator5 - Denominator2 / (2.0# * DpValve1) - .RTM(NodeVal2) / (m + DpHydro - PStagOld + .vp(1)) ^ 2
                             Else
@@ -173,7 +173,7 @@ Partial Module SolverTransient_Mod
                                 ' A converged point is accepted only if the pressures on both
                                 ' sides stay above vp(1). Otherwise, except on the last iteration,
                                 ' it is sent to the bracketing path.
-                                If PStagOld > PipeObj(PipeNum1).vp(1) And PStagOld - DpValve * n1 > PipeObj(PipeNum2).vp(1) Then
+                                If PStagOld > PipeObj(PipeNum1).vp(1) And PStagOld - DpValve * n1 - DpHydro > PipeObj(PipeNum2).vp(1) Then
                                     ValveQuit = True
                                     Exit For
                                 ElseIf IterationLimit1 < IterationLimit Then
@@ -190,7 +190,7 @@ Partial Module SolverTransient_Mod
                         ' its sign.
                         If DpValve < 0.0# Then DpValve = 0.0#
 
-                        If PStagOld < PipeObj(PipeNum1).vp(1) Or (PStagOld - DpValve * n1) < PipeObj(PipeNum2).vp(1) Then
+                        If PStagOld < PipeObj(PipeNum1).vp(1) Or (PStagOld - DpValve * n1 - DpHydro) < PipeObj(PipeNum2).vp(1) Then
                             PressureFlag = True
                         End If
 
@@ -418,8 +418,8 @@ Partial Module SolverTransient_Mod
 
                 Dim FValve2 As Double = ValveFlowCalc(momentumConstant1, momentumConstant2, velocityConstant1, velocityConstant2, Cv, rho, DpHydro)
 
-                PipeObj(PipeNum1).PInteriorNew(NodeVal1) = momentumConstant1 - velocityConstant1 / FValve2
-                PipeObj(PipeNum2).PInteriorNew(NodeVal2) = momentumConstant2 + velocityConstant2 / FValve2
+                PipeObj(PipeNum1).PInteriorNew(NodeVal1) = momentumConstant1 - velocityConstant1 * FValve2
+                PipeObj(PipeNum2).PInteriorNew(NodeVal2) = momentumConstant2 + velocityConstant2 * FValve2
 
                 JctCalcLosslessDGCM(jct, True, FlowValveOld)
 
@@ -501,7 +501,7 @@ Partial Module SolverTransient_Mod
                         ValveQuit = False
                         iq7 += 1
                         ' This is the signed square root of the drop, so DpValve = -9 gives -3.
-                        DisAreaRatioSqrd = CommonNumbers.Sqrt(Abs(DpValve)) * Abs(DpValve) / DpValve
+                        DisAreaRatioSqrd = CommonNumbers.Sqrt(Abs(DpValve)) * Math.Sign(DpValve)
 
                         With PipeObj(PipeNum1)
                             ' The residuals are multiplied through by the distance to vp(1), so no
@@ -540,8 +540,13 @@ Partial Module SolverTransient_Mod
                         ' iterations pass with no improvement.
                         If iq7 > i1 Then i = tol
 
-                        PStagOldRatio = (Denominator8 * Denominator7 - Denominator6 * Denominator10) / (Denominator11 * Denominator10 - Denominator7 * Denominator9)
-                        Ds21 = (Denominator8 * Denominator11 - Denominator6 * Denominator9) / (Denominator7 * Denominator9 - Denominator11 * Denominator10)
+                        If Denominator7 <> 0 And Denominator10 <> 0 Then
+                            PStagOldRatio = (Denominator8 * Denominator7 - Denominator6 * Denominator10) / (Denominator11 * Denominator10 - Denominator7 * Denominator9)
+                            Ds21 = (Denominator8 * Denominator11 - Denominator6 * Denominator9) / (Denominator7 * Denominator9 - Denominator11 * Denominator10)
+                        Else
+                            PStagOldRatio = 0.0#
+                            Ds21 = 0.0#
+                        End If
 
                         If Abs(PStagOldRatio) / Abs(PStagOld) < EndCriteria1 And Abs(Ds21) / Abs(DpValve) < EndCriteria1 Then
                             If Abs(Denominator6) < EndCriteria1 And Abs(Denominator8) < EndCriteria1 Then
@@ -565,6 +570,10 @@ Partial Module SolverTransient_Mod
 
                 ' The outputs use the best stored point, not the last iterate. Unlike the routine
                 ' above, DpHydro is not applied here.
+                If ValvePressureIn = 0 Then
+                    ValvePressureIn = PipeObj(PipeNum1).PStagSecOld(NodeVal1)
+                    ValvePressureOut = ValvePressureIn - PipeObj(PipeNum2).PStagSecOld(NodeVal2)
+                End If
                 StagParamDns = ValvePressureIn - ValvePressureOut
 
                 Call SubVpCheck(ValvePressureIn, PipeObj(PipeNum1).PStagSecOld(NodeVal1), PipeObj(PipeNum1).vp(1), DeltaTime, jct, False)
@@ -573,7 +582,7 @@ Partial Module SolverTransient_Mod
                 FlowUpNew = (momentumConstant1 - ValvePressureIn) / velocityConstant1
                 FlowDnNew = (StagParamDns - momentumConstant2) / velocityConstant2
 
-                DisAreaRatioSqrd = CommonNumbers.Sqrt(Abs(ValvePressureOut)) * Abs(ValvePressureOut) / ValvePressureOut
+                DisAreaRatioSqrd = CommonNumbers.Sqrt(Abs(ValvePressureOut)) * Math.Sign(ValvePressureOut)
                 mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * DisAreaRatioSqrd
 
                 With PipeObj(PipeNum1)
