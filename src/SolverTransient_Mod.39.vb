@@ -72,8 +72,8 @@ Partial Module SolverTransient_Mod
                         ' lossless calculation. That calculation supplies mDotLossless for
                         ' NearZeroFlowHelper.
                         Dim ValveFlowEst As Double = ValveFlowCalc(Cs, Cp, Fs, Fp, Cv, Rho, DpHydro)
-                        PipeObj(pipeSF).PInteriorNew(secNumSF) = Cs - Fs / ValveFlowEst
-                        PipeObj(pipeEF).PInteriorNew(secNumEF) = Cp + Fp / ValveFlowEst
+                        PipeObj(pipeSF).PInteriorNew(secNumSF) = Cs - Fs * ValveFlowEst
+                        PipeObj(pipeEF).PInteriorNew(secNumEF) = Cp + Fp * ValveFlowEst
                         JctCalcLosslessDGCM(jct, True, mDotLossless)
 
                         ' Relief valves use a looser tolerance. A negative incoming flow returns
@@ -742,7 +742,7 @@ Partial Module SolverTransient_Mod
                         ' After the reversed attempt, restore the first direction's drop and sign
                         ' when the reversed residual is larger than the first attempt's best.
                         If IsReversed Then
-                            If Residual > BestResidual Then
+                            If Abs(Residual) > BestResidual Then
                                 DeltaPValve = BestDeltaP
                                 FlowSign = -FlowSign
                             End If
