@@ -160,6 +160,9 @@ Partial Module SolverTransient_Mod
                     JctObj(jct).SpecialConditionSolver = 1
                     .MaxClosingVelocity = 0
                     .CloseFlowrateSolver = 0
+                    .ResetCheckValve = False
+                    .DecelData.Clear()
+                    .DecelStarted = False
                 ElseIf (.ValveInertiaModel = CheckValve.checkvalveInertiaType.CloseOnDeceleration And
                       Not (.ResetCheckValve)) Then
                     ' DP_Check holds the upstream velocity here: mass flow divided by density and
@@ -447,7 +450,7 @@ Partial Module SolverTransient_Mod
                     JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "started to reopen"), CurrentTime)
                 Else
                     JctStatus = jctstatusEnum.jctstatusOpen
-                    BaseKV = JctObj(jct).JCheckValve.SteadyCV
+                    BaseKV = JctObj(jct).JCheckValve.SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
                     KV = Cv_To_Kv(BaseKV)
 
                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
