@@ -335,7 +335,7 @@ Skip1:
                     Reversed = True
                     GoTo NewtonLoop
                 Else
-                    If Residual > ResidOld Then
+                    If Abs(Residual) > ResidOld Then
                         f = fOld
                         sgn = -sgn
                     End If
@@ -685,7 +685,7 @@ Skip1:
                 residual = fdx + DeltaTime / Density * (PSI * (ExitFlowNew + ((fx - D) / E) - ((B - fx) / C)) + (1 - PSI) * (ExitFlowOld + f1 - f)) - (fprime / (fx - pv))
 
                 'slope of residual
-                MYSLOPE = fprime / ((fx - pv) ^ 2) + (PSI * DeltaTime / Density * ((1 / E) + (1 / C) + (0.0022280100000000003 * Cv * Sqrt(Density * 62.375) / (2 * Sqrt(dsOld) * Delta))))
+                MYSLOPE = fprime / ((fx - pv) ^ 2) + (PSI * DeltaTime / Density * ((1 / E) + (1 / C) + (0.0022280100000000003 * Cv * Sqrt(Density * 62.375) / (2 * Sqrt(dsOld)))))
 
                 solver.AddEvaluation(fx, residual, MYSLOPE)
             Catch ex As Exception
