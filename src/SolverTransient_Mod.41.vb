@@ -151,16 +151,16 @@ Partial Module SolverTransient_Mod
 			Next
 		End With
 
-		' The iterated pressure is adopted only if the loop stopped before the iteration limit.
+		' The iterated pressure is adopted only if the iteration converged.
 		' Otherwise P_New keeps its incoming value.
-		If loopCounter < MaxIterations Then
+		If f_P_Converged Then
 			P_New = P_New_old
 		End If
 
 		VVSecNew = RTM / (P_New - PipeObj(Pipe).vp(1))
 
-		FlowUpNew = (QPH - P_New_old) / BH
-		FlowDnNew = (P_New_old - K_UpH) / BUP
+		FlowUpNew = (QPH - P_New) / BH
+		FlowDnNew = (P_New - K_UpH) / BUP
 
 	End Sub
 
@@ -393,7 +393,7 @@ Partial Module SolverTransient_Mod
 			'Updating Downstream Pipe Pressure Variables
 			With PipeObj(PipeDn)
 				.PInteriorNew(CrossDn) = P + pOpenJctDeltaP
-				.PStagSecNew(CrossDn) = PTestUp
+				.PStagSecNew(CrossDn) = PTestUp + pOpenJctDeltaP
 				.FlowDnSecNew(CrossDn) = newFlowDn
 				If Up_Dn_MidFlow = True Then
 					.FlowUpSecNew(CrossDn) = MidFlow
@@ -545,6 +545,7 @@ Partial Module SolverTransient_Mod
 		' stalls the time step.
 		For Each e As ManualResetEvent In eventobjects
 			e.WaitOne()
+			e.Dispose()
 		Next
 
 	End Sub
@@ -561,6 +562,7 @@ Partial Module SolverTransient_Mod
 
 		For Each e As ManualResetEvent In eventobjects
 			e.WaitOne()
+			e.Dispose()
 		Next
 
 
@@ -621,6 +623,7 @@ Partial Module SolverTransient_Mod
 
 				For Each jctNum As Integer In BubbleAddedByAirValve
 					GasBubbleObject.Add(New GasBubble(NextAvailableBubbleID, jctNum))
+					NextAvailableBubbleID += 1
 
 				Next
 
