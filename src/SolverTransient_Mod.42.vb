@@ -202,7 +202,7 @@ Partial Module SolverTransient_Mod
                 For i = 0 To AggregateResults.Count - 1
                     SinglePipeResults = New List(Of Double)
                     For j = 0 To AggregateResults(i).Count - 1
-                        SinglePipeResults.Add(AggregateResults(i)(j) / NumberOfSteadyStateIterationsInSettlingBlock)
+                        SinglePipeResults.Add(AggregateResults(i)(j) / (NumberOfSteadyStateIterationsInSettlingBlock + 1))
                     Next
                     PreviousBlockResults.Add(SinglePipeResults)
                     CurrentBlockResultsSum.Add(New List(Of Double)(SinglePipeResults))
@@ -210,7 +210,7 @@ Partial Module SolverTransient_Mod
             Else
                 For i = 0 To AggregateResults.Count - 1
                     For j = 0 To AggregateResults(i).Count - 1
-                        CurrentBlockResultsSum(i)(j) = AggregateResults(i)(j) / NumberOfSteadyStateIterationsInSettlingBlock
+                        CurrentBlockResultsSum(i)(j) = AggregateResults(i)(j) / (NumberOfSteadyStateIterationsInSettlingBlock + 1)
                         dP = Math.Abs(CurrentBlockResultsSum(i)(j) - PreviousBlockResults(i)(j))
                         If dP > dPMax Then
                             dPMax = dP
@@ -313,7 +313,7 @@ Partial Module SolverTransient_Mod
         Message = ""
         AddMessageToIterateForm(Message)
 
-        If ATRIteration >= ComponentData.PFAParameters.MaximumSettlingBlocks Then
+        If Not IsArtificialTransientResolutionMet Then
             Message = "WARNING: Block iteration limit reached, continuing with potentially unsteady results"
             AddMessageToIterateForm(Message)
             Message = "It is recommended to stop the solution and diagnose with Artificial Transient Resolution disabled"
@@ -566,7 +566,7 @@ Partial Module SolverTransient_Mod
         Message = ""
         AddMessageToIterateForm(Message)
 
-        If ATRBlockCount >= ComponentData.TransientControl.FillingATRMaxNumberBlocks Then
+        If Not ATRMetFlag Then
             Message = "WARNING: Block iteration limit reached, continuing with potentially unsteady results"
             AddMessageToIterateForm(Message)
             ' Reaching the limit stops the solution only when FillingATRHaltIfNoSteadyFound is
@@ -579,7 +579,7 @@ Partial Module SolverTransient_Mod
 
         Dim TimeDisplay As String
 
-        If ATRStopwatch_OverallTime.ElapsedMilliseconds / 1000 > 60 Then
+        If ATRStopwatch_OverallTime.ElapsedMilliseconds / 1000 < 60 Then
             TimeDisplay = String.Format("{0:F2}", ATRStopwatch_OverallTime.ElapsedMilliseconds / 1000)
         Else
             TimeDisplay = TimeElapsedDisplay(ATRStopwatch_OverallTime.ElapsedMilliseconds / 1000)

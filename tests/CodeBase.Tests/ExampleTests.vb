@@ -89,6 +89,8 @@ Public Class ExampleTests
             Assert.InRange(Gas(4), 3.91F * 0.98F, 3.91F * 1.02F)
             TransOutFile.GetGasBubbleInfoForTimeStep(170, 1, Id, Segments, Gas)
             Assert.InRange(Gas(4), 3.5F * 0.98F, 3.5F * 1.02F)
+            ' Its start settles within two blocks, the most it is allowed, and the run goes on.
+            Run(Program, "PipeDraining.imp", Function(t) t.Replace("FillingATRMaxNumberBlocks= 10", "FillingATRMaxNumberBlocks= 2"))
 
             ' Vapour cavitation: the valve's pressure falls to the vapour pressure when the wave
             ' comes back at 0.6 s + 2L/a = 2.6 s, and never below it.
