@@ -311,7 +311,7 @@ Partial Module SolverTransient_Mod
 
         If ValveCount > 0 Then
             frmTemp.Text = "Incorrect or Missing Required Data"
-            frmTemp.LBL_Header.Text = "These junctions have problems with input data:"
+            If JCount = 0 Then frmTemp.LBL_Header.Text = "These junctions have problems with input data:"
 
             ' In batch mode the list goes to the batch log and BatchFileError is set instead of
             ' showing a modal dialog, so an unattended run does not wait for input.
@@ -323,6 +323,7 @@ Partial Module SolverTransient_Mod
                 BatchFileError = True
             End If
         End If
+        frmTemp.Dispose()
         frmTemp = Nothing
 
     End Sub
