@@ -73,12 +73,13 @@ Partial Module SolverTransient_Mod
                         If TransientSolverError <> SolverErrorEnum.TRANSIENT_NONE Then Return
                         Dim Norm As Double = 0
                         For Each P As Double In Funct
+                            If Double.IsNaN(P) Then Norm = Double.NaN : Exit For
                             If Abs(P) > Norm Then Norm = Abs(P)
                         Next
                         If Norm < NewtonEPS Then
                             NewtonFlag = True
                             Exit Do
-                        ElseIf Iteration > MaxIteration Then
+                        ElseIf Double.IsNaN(Norm) OrElse Iteration > MaxIteration Then
                             NewtonFlag = False
                             Exit Do
                         End If
@@ -107,7 +108,10 @@ Partial Module SolverTransient_Mod
                         Try
                             ' Column NumberOfVariables of JAC holds the right-hand side. After the
                             ' solve it holds the step dx.
-                            SolveAugmentedMatrix(JAC)
+                            If Not SolveAugmentedMatrix(JAC) Then
+                                NewtonFlag = False
+                                Exit Do
+                            End If
                         Catch ex As Exception
                             Debugger.Break()
                             Throw ex
@@ -224,7 +228,7 @@ Done:
                     i_max += 1
                 End While
 
-                If M(i_max, k) <> 0 Then
+                If i_max < n AndAlso M(i_max, k) <> 0 Then
                     ' swap rows i_max and i
                     Dim temp() As Double = New Double(n) {}
                     For i As Integer = 0 To n
