@@ -433,6 +433,7 @@ Partial Module SolverTransient_Mod
         ' Hard cap on passes. The bisection starting at pass 101 normally ends the loop well
         ' before it.
         IterMaxCount = 1000
+        LastFlow2 = LastFlow
 
         Do
             IterCount = IterCount + 1
