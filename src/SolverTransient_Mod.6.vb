@@ -166,12 +166,12 @@ Partial Module SolverTransient_Mod
                 If FlowOld + FlowNew > 0.0 Then
                     FlowOld = FlowOld + FlowNew
                 Else
-                    FlowOld = Abs(PrintNum) / 2.0
+                    FlowOld = Abs(FlowOld) / 2.0
                 End If
             ElseIf (FlowOld + FlowNew < 0.0) Then
                 FlowOld = FlowOld + FlowNew
             Else
-                FlowOld = -Abs(PrintNum) / 2.0
+                FlowOld = -Abs(FlowOld) / 2.0
             End If
 
 
@@ -240,9 +240,9 @@ Partial Module SolverTransient_Mod
                         Exit For
                     Else
                         If Ftot > 0.0 Then
-                            XMax = PrevXPos
-                        Else
                             XMin = PrevXPos
+                        Else
+                            XMax = PrevXPos
                         End If
                     End If
                 Next
