@@ -360,7 +360,7 @@ ItsDone:
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                 ' pipeNum still holds the last pipe visited, so its density is used.
                 With PipeObj(pipeNum)
-                    NewVV = vvOldOld + DeltaTime * (sumVVndtOnJct - DeltaTime / 2 * (PSI * FlowInLast) / .rho + (1 - PSI) * FlowInNew / .rho)
+                    NewVV = vvOldOld + (sumVVndtOnJct - DeltaTime / 2 * (PSI * FlowInNew / .rho + (1 - PSI) * FlowInLast / .rho))
                 End With
             Else : NewVV = vvOldOld + DeltaTime * (sumVVndtOnJct - 1 / jctRho * ((1 - PSI) * FlowInLast + PSI * FlowInNew))
             End If
@@ -520,7 +520,7 @@ ItsDone:
 
                 If end1 Then
                     .GasPocketExists = True
-                Else
+                ElseIf kPipe = 1 Then
                     .GasPocketExists = False
                 End If
 
