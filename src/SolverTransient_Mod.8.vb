@@ -102,7 +102,11 @@ Partial Module SolverTransient_Mod
 
                 ' With pressure held at vapor pressure, the tank relation is solved for Q directly
                 ' instead of using D / C.
-                Qcalc = (NA / SumB - D - PrevPhi) / Phi
+                If Phi = 0 Then
+                    Qcalc = PrevPhi * SumB - NA
+                Else
+                    Qcalc = (NA / SumB - D - PrevPhi) / Phi
+                End If
                 BranchVaporCalculations(jct, Qcalc, TotalInflowFlowRate, NA, SumB, 0)
 
                 'Regular calculations follow only once the vapor is gone
@@ -147,7 +151,11 @@ Partial Module SolverTransient_Mod
                         PrevPhi = JctObj(jct).VaporPressure
                         ' Same inversion as the vapor branch above, with pressure fixed at vapor
                         ' pressure.
-                        Qcalc = (NA / SumB - D - PrevPhi) / Phi
+                        If Phi = 0 Then
+                            Qcalc = PrevPhi * SumB - NA
+                        Else
+                            Qcalc = (NA / SumB - D - PrevPhi) / Phi
+                        End If
 
                         'Eliminate numerical cavitation
                         BranchVaporCalculations(jct, Qcalc, TotalInflowFlowRate, NA, SumB, 0)
@@ -421,7 +429,7 @@ Partial Module SolverTransient_Mod
                 ' reset.
                 If .LiquidDownHeightFt < 0 Then
                     .LiquidDownHeightFt = 0
-                    A2 = K - J / QP
+                    A2 = -K - J / QP
 
                 End If
                 .DownstreamTankMassAccRate = A2
