@@ -486,7 +486,8 @@ Partial Module SolverTransient_Mod
                     If .SpargerHoles > 0 Then Cda *= .SpargerHoles
                 Case 1 ' 1 Sprinkler
                     If .TransientExists = False Then
-                        Cda = CSng(.SteadyCdA * .SpargerHoles / JctObj(jct).DesignFactor ^ 0.5)
+                        Cda = CSng(.SteadyCdA / JctObj(jct).DesignFactor ^ 0.5)
+                        If .SpargerHoles > 0 Then Cda *= .SpargerHoles
                     Else
                         Dim Kttt As Single = GetControlParameterValue(jct, CurrentTime, .SteadyKFire, -1, -1, False, False, False, 1, 0)
                         Cda = CSng(Kttt * CommonNumbers.Sqrt(0.006731509123029702) * .KFireFactor / JctObj(jct).DesignFactor ^ 0.5)
