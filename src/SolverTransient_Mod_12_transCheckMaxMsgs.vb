@@ -50,9 +50,8 @@ Partial Module SolverTransient_Mod
         ' Sorted by junction number so messages come out in number order.
         Sort_Integer_Array_With_IntegerData(JTagArray, JctIndexArray, MaxMsgJCount, False)
 
-        ListOfMessages = New List(Of String)
-
         For JctIndex = 1 To MaxMsgJCount
+            ListOfMessages = New List(Of String)
             ListOfMessages.Add(JctObj(JctIndexArray(JctIndex)).NumberAndName(False, 1, False))
             MessageManager.addMessage(MessageMgr.messageTypeEnum.JctMaxMsgs, ListOfMessages, JctObj(JctIndexArray(JctIndex)).Number, False)
         Next
