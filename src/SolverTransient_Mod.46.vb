@@ -220,13 +220,12 @@ Partial Module SolverTransient_Mod
             Dim C1, C2, CC, DD As Double
             Dim BV, BB, dtrp, A, B As Double
 
-            ' SecIncrement is declared outside the pipe loop, so once a pipe sets it to 2 it stays
-            ' 2 for every later pipe in this range.
             Dim SecIncrement As Long = 1
             Dim bSolutionStartPoint As Long
             Dim bSolutionEndPoint As Long
             For iPipe = startpipe To endpipe
                 Dim pPipe As Pipe_Cls = PipeObj(iPipe)
+                SecIncrement = 1
                 If pPipe.PartialPipeStatus <= PropCurveEndPostionEnum.NOPartialSectionInPlay Then
                     'first do interior nodes all pipe sections
                     bSolutionStartPoint = 1
