@@ -349,10 +349,9 @@ Partial Public Class General_Info_Form
         BTN_Cancel.Visible = Not OKOnly
     End Sub
 
-    Public Function ShowOKCancel() As DialogResult
+    Public Sub ShowOKCancel()
         BTN_Cancel.Visible = True
-        Return ShowDialog()
-    End Function
+    End Sub
 
     ''' <summary>Writes the form's header and list to the batch log.</summary>
     Public Sub PrintFormToBatchLog(WithHeader As Boolean)
