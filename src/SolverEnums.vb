@@ -511,9 +511,9 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     Public Enum specialJuncConditionEnum
-        specialClosedEnd = 0
-        specialFreeEnd = 1
-        specialNoConditions = 2
+        specialNoConditions = 0
+        specialClosedEnd = 1
+        specialFreeEnd = 2
     End Enum
 
     Public Enum tankBaseTypeEnum

@@ -33,6 +33,16 @@ Public Class SolverTests
             Dim Surge = Valve.Skip(6).Take(20).Max - 44.513
             Assert.InRange(Surge, 268.94, 268.94 + 15)
             Assert.True(Valve(26) < 44.5)
+
+            ' The valve made a constant-dp general component at a closed end: from the first step
+            ' no flow passes it, and the line's end rises by the same ΔV/g.
+            FORMMDI.OpenProject(ProgramHarness.ExampleCopy("ReservoirPipeValve.imp", Function(t) t.Replace("JctType= 20", "JctType= 12" & vbLf & "SpecialCondition= 1" & vbLf & "JGenComp.IsConstantDP= True")))
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            Dim Flow() As Single = Nothing
+            TransOutFile.GetRangePipeWHValues(transFilePipeEnum.transFilePipeMassFlow, 1, 10, 0, Flow, 0, 0, 0, 1000, "None")
+            TransOutFile.GetRangePipeWHValues(transFilePipeEnum.transFilePipePressureStag, 1, 10, 0, Valve, 0, 0, 0, 1000, "None")
+            Assert.True(Flow.Skip(1).All(Function(q) Math.Abs(q) < 0.001))
+            Assert.InRange(Valve(1) - 44.513, 268.94 * 0.98, 268.94 * 1.02)
         End Using
     End Sub
 
