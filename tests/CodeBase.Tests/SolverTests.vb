@@ -8,7 +8,6 @@ Public Class SolverTests
         ProgramProcess.Run(GetType(SolverTests), NameOf(ValveClosureRun))
     End Sub
 
-    ''' <summary>A copy of an example in a folder of its own (the output file goes beside it), changed by Edit.</summary>
     ''' <summary>
     ''' The example's valve closes from 0.5 s to 0.6 s (faster than 2L/a = 2 s): by hand the surge
     ''' at the valve is a ΔV/g = 268.94 psi over its steady 44.51 psia; friction packs the line a
