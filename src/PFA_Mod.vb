@@ -178,7 +178,7 @@ Module PFA_Mod
         Dim JctIndex As Integer
         Dim TransientCt As Integer = 0
         Dim TempDataSet As New RawDataSet
-        Dim strToReturn As String
+        Dim PulseUnits As String
 
 
         ' ShowForcingFunctionApplicationMessage keeps its incoming value on these two early exits.
@@ -243,11 +243,11 @@ Module PFA_Mod
                     .AbsoluteTime = ComponentData.AssumeTimeEnum.FromTransientStart
 
                     'y units
-                    strToReturn = LocalPFAParams.PFAPulseMagnitudeUnits
+                    PulseUnits = LocalPFAParams.PFAPulseMagnitudeUnits
                     ' Units that are not recognized are stored as "None" rather than left as
                     ' given.
-                    If CommonStrings.UnitsExist(strToReturn) Then
-                        .TransientData(TransientCt).YUnits(1) = strToReturn
+                    If CommonStrings.UnitsExist(PulseUnits) Then
+                        .TransientData(TransientCt).YUnits(1) = PulseUnits
                     Else
                         .TransientData(TransientCt).YUnits(1) = "None"
                     End If
@@ -293,9 +293,9 @@ Module PFA_Mod
                         .TransientModel = ComponentData.JctPumpModelEnum.TimeDependent
 
                         'y units
-                        strToReturn = ComponentData.PFAParameters.PFAPulseMagnitudeUnits
-                        If CommonStrings.UnitsExist(strToReturn) Then
-                            .TransientData(TransientCt).YUnits(1) = strToReturn
+                        PulseUnits = ComponentData.PFAParameters.PFAPulseMagnitudeUnits
+                        If CommonStrings.UnitsExist(PulseUnits) Then
+                            .TransientData(TransientCt).YUnits(1) = PulseUnits
                         Else
                             .TransientData(TransientCt).YUnits(1) = "None"
                         End If
@@ -329,7 +329,7 @@ Module PFA_Mod
         Dim InitialTime As Double
         Dim InitialFlow As Double
         Dim PulseFlow As Double
-        Dim TempPulse As Decimal
+        Dim StepTime As Decimal
         Dim TimeIndex As Integer
         Dim StartTime_S As Single
         ' The count of 2 makes the pulse exactly two time steps wide.
@@ -484,9 +484,9 @@ Module PFA_Mod
                             ' Worked example: TimeStep 0.01 and start 0.05 give the steady level
                             ' at 0 through 0.04, the pulse at 0.05 and 0.06, and the steady level
                             ' from 0.07 on.
-                            TempPulse = CDec(TimeIndex) * CDec(.TimeStep)
+                            StepTime = CDec(TimeIndex) * CDec(.TimeStep)
 
-                            Select Case TempPulse
+                            Select Case StepTime
                                 Case Is < InitialTime
 
                                     'initial flow before the pulse
@@ -589,30 +589,28 @@ Module PFA_Mod
                     Optional ByVal forFRF As Boolean = False, _
                     Optional ByVal makeAmplitudePeakToPeak As Boolean = False)
 
-        Dim ComplexNumberValue As Double
+        Dim BinMagnitude As Double
         ' All work arrays hold exactly BlockSize elements, so only the first BlockSize samples
         ' after the offset are transformed.
         Dim ComplexData(BlockSize - 1) As ComplexDouble
         Dim RealValues(BlockSize - 1) As Double
-        Dim TestData(BlockSize - 1) As Double
+        Dim InputValues(BlockSize - 1) As Double
         Dim ImagValues(BlockSize - 1) As Double
-        Dim TestDataFloat() As Single
 
         'converting single precision input to double precision inputs
-        TestDataFloat = DataToFFT
         ' Going through the string keeps the decimal digits the Single shows. For example, 0.1F
         ' becomes 0.1 rather than 0.100000001490116.
-        TestData = Array.ConvertAll(Of Single, Double)(TestDataFloat, Function(ByVal f As Single) Double.Parse(CStr(f)))
+        InputValues = Array.ConvertAll(Of Single, Double)(DataToFFT, Function(ByVal f As Single) Double.Parse(CStr(f)))
 
         ' Arrays filled from index 1 leave element 0 unused, which is what the offset skips. With
         ' forFRF False, DataToFFT must hold at least BlockSize + 1 elements, or Array.Copy throws.
         If forFRF = True Then
             'copy BlockSize elements starting from index 0
-            Array.Copy(TestData, 0, RealValues, 0, BlockSize)
+            Array.Copy(InputValues, 0, RealValues, 0, BlockSize)
 
         Else
             'copy BlockSize elements starting from index 1
-            Array.Copy(TestData, 1, RealValues, 0, BlockSize)
+            Array.Copy(InputValues, 1, RealValues, 0, BlockSize)
         End If
 
         'there is no imaginary data
@@ -631,15 +629,15 @@ Module PFA_Mod
             ' 999.5 Hz. For real input, bins above 500 Hz mirror those below.
             FrequencyList.Add(j * SampleRate / BlockSize)
 
-            ComplexNumberValue = ComplexData(j).Magnitude
+            BinMagnitude = ComplexData(j).Magnitude
 
             If makeAmplitudePeakToPeak = True Then
-                MagnitudeList.Add((4 / BlockSize) * ComplexNumberValue)
+                MagnitudeList.Add((4 / BlockSize) * BinMagnitude)
             Else
                 ' Scaling by 2 / BlockSize turns a bin into the peak amplitude of a sine. A sine
                 ' of amplitude 3 over 1000 points gives a magnitude of 1500, and 1500 * 2 / 1000 =
                 ' 3. The peak-to-peak branch above gives 6.
-                MagnitudeList.Add((2 / BlockSize) * ComplexNumberValue)
+                MagnitudeList.Add((2 / BlockSize) * BinMagnitude)
             End If
 
         Next 'j
@@ -877,7 +875,7 @@ Module PFA_Mod
                                                ByVal PressureUnits As String, _
                                                ByVal FlowUnits As String)
 
-        Dim LongestFreq As Double
+        Dim FrequencyResolution As Double
         Dim PressureArrayOut() As Single
         Dim EndSectionNumber As Integer
         Dim NumPulsePoints As Integer
@@ -887,8 +885,6 @@ Module PFA_Mod
         Dim RowIndex As Integer = 0
         Dim CurrentPipeSection As String
         Dim PipeSectionSplit() As String
-        Dim XValue As Double
-        Dim YValue As Double
 
 
         'First get all of the pipe numbers and section numbers into lists.
@@ -906,12 +902,12 @@ Module PFA_Mod
         ' The file stays open for the whole loop and is closed once after it.
         TransOutFile.OpenFile(False, -1, False, False)
 
-        For PipeCount As Integer = 0 To PipeNumbers.Count - 1
+        For StationIndex As Integer = 0 To PipeNumbers.Count - 1
 
             ' This converts the pipe number to an array index for the pipe object. The table rows
             ' still store the pipe number.
-            Dim PipeIndex As Integer = PipeIndexFromTag(PipeNumbers.Item(PipeCount))
-            Dim PipeSectionNumber As Integer = PipeSectionNumbers.Item(PipeCount)
+            Dim PipeIndex As Integer = PipeIndexFromTag(PipeNumbers.Item(StationIndex))
+            Dim PipeSectionNumber As Integer = PipeSectionNumbers.Item(StationIndex)
             Dim FrequencyList As New List(Of Double)
             Dim MagnitudeList As New List(Of Double)
             Dim PulseFrequencyList As New List(Of Double)
@@ -947,9 +943,7 @@ Module PFA_Mod
                 Case "None"
 
                     For FreqIndex As Integer = 0 To FrequencyList.Count - 1
-                        XValue = FrequencyList(FreqIndex)
-                        YValue = MagnitudeList(FreqIndex)
-                        AddRowToFrequencyResponseDataTable(PipeNumbers(PipeCount), PipeSectionNumber, RowIndex, XValue, YValue)
+                        AddRowToFrequencyResponseDataTable(PipeNumbers(StationIndex), PipeSectionNumber, RowIndex, FrequencyList(FreqIndex), MagnitudeList(FreqIndex))
                         RowIndex = RowIndex + 1
                     Next
 
@@ -1018,7 +1012,7 @@ Module PFA_Mod
                         ' transforms use the same BlockSize and SampleRate, so bin j means the
                         ' same frequency in each.
                         Dim ResponseRatio As ComplexDouble = PressureComplexData(PointIndex) / PulseComplexData(PointIndex)
-                        AddRowToFrequencyResponseDataTable(PipeNumbers(PipeCount), PipeSectionNumber, RowIndex, FrequencyList(PointIndex), ResponseRatio.Magnitude)
+                        AddRowToFrequencyResponseDataTable(PipeNumbers(StationIndex), PipeSectionNumber, RowIndex, FrequencyList(PointIndex), ResponseRatio.Magnitude)
                         RowIndex = RowIndex + 1
                     Next
 
@@ -1028,20 +1022,20 @@ Module PFA_Mod
                 ' Bin 1 holds the frequency step SampleRate / BlockSize, which is the same for
                 ' every pipe, so it is taken once. For example, 4000 steps of 0.0005 s give 0.5
                 ' Hz. BlockSize must be at least 2 for bin 1 to exist.
-                If LongestFreq = 0 Then LongestFreq = FrequencyList(1)
+                If FrequencyResolution = 0 Then FrequencyResolution = FrequencyList(1)
             End If
 
-        Next PipeCount
+        Next StationIndex
 
         TransOutFile.CloseFile(False)
 
-        ' If no stations were processed, LongestFreq is still 0 here, and 0 is shown.
+        ' If no stations were processed, FrequencyResolution is still 0 here, and 0 is shown.
         If ComponentData.PFAParameters.PFAPulseSource = ComponentData.PFAPulseSourceEnum.PFAPulseSourcePDPump Then
 
             ' Digits 4 gives "0.000E+00", so 0.5 Hz shows as 5.000E-01.
             Dim NumberFormatToUse As String = "0." & New String("0"c, ComponentData.OutputData.Digits - 1) & "E+00"
 
-            Dim formatedFrequencyResolution As String = LongestFreq.ToString(NumberFormatToUse)
+            Dim formatedFrequencyResolution As String = FrequencyResolution.ToString(NumberFormatToUse)
 
             FORMMDI.PulsationMgrControl1.LBL_FreqRes.Text = "Frequency Resolution: " & formatedFrequencyResolution & " Hz"
 
@@ -1102,9 +1096,7 @@ Module PFA_Mod
             ForceSetName = ForceSetManager(ForceSetManager.GetForceSetIndexFromID(ForceSetIDs(counter))).ForceSetName
 
             For index As Integer = 0 To Freq.Count - 1
-                Dim Value As Double = Freq(index)
-                Dim Value2 As Double = Mag(index)
-                AddRowToForceVsFrequencyTable(ForceSetName, PointIndex, Value, Value2)
+                AddRowToForceVsFrequencyTable(ForceSetName, PointIndex, Freq(index), Mag(index))
                 PointIndex = PointIndex + 1
             Next
 
@@ -1288,7 +1280,7 @@ Module PFA_Mod
     ''' <returns>Boolean indicating whether Summary Table processing can proceed</returns>
     Public Function RuntimePulsationSummaryCriteriaCheck() As Boolean
 
-        Dim FLastAsked As Double
+        Dim CutoffFrequency As Double
         Dim NumSections As Integer
         Dim MaxResolvedFreq As Double
         Dim SectionsNeeded As Integer
@@ -1303,7 +1295,7 @@ Module PFA_Mod
         Select Case ComponentData.PFAParameters.PFACutoffFequencyType
 
             Case ComponentData.pfacutofftypeEnum.pfacutofftypeUser
-                FLastAsked = ComponentData.PFAParameters.PFACutoffFrequency
+                CutoffFrequency = ComponentData.PFAParameters.PFACutoffFrequency
 
             Case ComponentData.pfacutofftypeEnum.pfacutofftypePDPump
 
@@ -1312,19 +1304,19 @@ Module PFA_Mod
                 If ComponentData.PFAParameters.PulsationFrequencyAnalysisMode = GlobalDeclarations.pulsationFreqAnalysisModeEnum.NaturalFrequencyEvaluation AndAlso _
                 ComponentData.ScenarioMgr.ActiveScenario.ReadOnlyScenarioFlag = ComponentData.SolverScenarioNameManager.ReadOnlyFlagEnum.ReadOnly Then
 
-                    FLastAsked = PFA_Mod.EstimateCutoffFrequency(ComponentData.PFAParameters.PFAPumpNumHeads, _
+                    CutoffFrequency = PFA_Mod.EstimateCutoffFrequency(ComponentData.PFAParameters.PFAPumpNumHeads, _
                                                                  ComponentData.PFAParameters.PFAScenarioRPM, _
                                                                  ComponentData.PFAParameters.PFAPumpSpeedBuffer)
 
                 Else
 
-                    FLastAsked = PFA_Mod.EstimateCutoffFrequency(ComponentData.PFAParameters.PFANumHeads_CutoffFreq, _
+                    CutoffFrequency = PFA_Mod.EstimateCutoffFrequency(ComponentData.PFAParameters.PFANumHeads_CutoffFreq, _
                                                              ComponentData.PFAParameters.PFAPumpSpeed_CutoffFreq, _
                                                              ComponentData.PFAParameters.PFAPumpSpeedBuffer)
                 End If
 
                 ' EstimateCutoffFrequency returns -1 for invalid inputs, and that fails here.
-                If FLastAsked <= 0 Then Return False
+                If CutoffFrequency <= 0 Then Return False
 
             Case Else
                 'Catches every other possibility
@@ -1342,8 +1334,8 @@ Module PFA_Mod
         If SectioningTimeStep <= 0 Then Return False
 
         'are there enough sections to resolve the cutoff frequency?
-        SectionsNeeded = Convert.ToInt32(Math.Ceiling(FLastAsked * 2 * NumSections * SectioningTimeStep))
-        ' NumSections is a whole number, so this passes exactly when FLastAsked <= 1 / (2 *
+        SectionsNeeded = Convert.ToInt32(Math.Ceiling(CutoffFrequency * 2 * NumSections * SectioningTimeStep))
+        ' NumSections is a whole number, so this passes exactly when CutoffFrequency <= 1 / (2 *
         ' SectioningTimeStep), whatever the section count. For example, a 0.001 s step allows
         ' cutoffs up to 500 Hz.
         If NumSections < SectionsNeeded Then Return False
@@ -1735,11 +1727,11 @@ Module PFA_Mod
         Dim DischargePressurePSIa As Double
         Dim PumpInletDensity As Double
         Dim PumpInletBulkModulus As Double
-        Dim PumpFreqEnum_Boolean_IsPipeLoopConnectionMemory As Boolean
-        Dim SuctionChamferSectionAngle As Double
-        Dim SuctionStartTimeAngle As Double
-        Dim SuctionEndTimeAngle As Double
-        Dim MakeVMguess As Double
+        Dim IsSuctionSide As Boolean
+        Dim SuctionOpeningAngle As Double
+        Dim SuctionClosingAngle As Double
+        Dim DischargeOpeningAngle As Double
+        Dim DischargeClosingAngle As Double
         Dim PumpFlowrateHistoryArray_ft3_per_sec() As Double
         Dim FlowConversionFactor As Double
         Dim ArrayRowIndex As Integer
@@ -1767,10 +1759,10 @@ Module PFA_Mod
 
                     ' If PipeIndexSigned(1) is 0, neither branch runs and PipeIndex stays 0.
                     If .PipeIndexSigned(1) > 0 Then
-                        PumpFreqEnum_Boolean_IsPipeLoopConnectionMemory = True
+                        IsSuctionSide = True
                         PipeIndex = .PipeIndex(1)
                     ElseIf .PipeIndexSigned(1) < 0 Then
-                        PumpFreqEnum_Boolean_IsPipeLoopConnectionMemory = False
+                        IsSuctionSide = False
                         PipeIndex = .PipeIndex(1)
                     End If
 
@@ -1796,7 +1788,7 @@ Module PFA_Mod
                 Case ComponentData.JunctionTypeEnum.jctPump
 
                     ' A pump always uses its downstream pipe and the False flag.
-                    PumpFreqEnum_Boolean_IsPipeLoopConnectionMemory = False
+                    IsSuctionSide = False
                     PipeIndex = .GetDownstreamPipeIndex
                     PumpInletDensity = PipeObj(PipeIndex).rho
                     PumpInletBulkModulus = PipeObj(PipeIndex).bulkMod
@@ -1846,11 +1838,11 @@ Module PFA_Mod
                                        CSng(CompressorClearanceLengthInches), _
                                        CSng(PumpInletDensity), _
                                        CSng(PumpInletBulkModulus), _
-                                       PumpFreqEnum_Boolean_IsPipeLoopConnectionMemory, _
-                                       SuctionChamferSectionAngle, _
-                                       SuctionStartTimeAngle, _
-                                       SuctionEndTimeAngle, _
-                                       MakeVMguess)
+                                       IsSuctionSide, _
+                                       SuctionOpeningAngle, _
+                                       SuctionClosingAngle, _
+                                       DischargeOpeningAngle, _
+                                       DischargeClosingAngle)
 
         'one revolution
         Time_Sec = 60 / RPM
@@ -1878,11 +1870,11 @@ Module PFA_Mod
                 CompressorPistonBoreFeet, _
                 CSng(CompressorPistonHalfStrokeLengthFeet), _
                 CSng(CompressorPistonRodLengthFeet), _
-                PumpFreqEnum_Boolean_IsPipeLoopConnectionMemory, _
-                SuctionChamferSectionAngle, _
-                SuctionStartTimeAngle, _
-                SuctionEndTimeAngle, _
-                MakeVMguess, _
+                IsSuctionSide, _
+                SuctionOpeningAngle, _
+                SuctionClosingAngle, _
+                DischargeOpeningAngle, _
+                DischargeClosingAngle, _
                 0, 180, 180, 360, 0)
 
 
@@ -1998,7 +1990,7 @@ Module PFA_Mod
 
         Dim PipeIndex As Integer
         Dim PipeSectionIndex As Integer
-        Dim MinPressure1st As Single
+        Dim StationMinPressure As Single
         Dim MinPressureNeeded As Single
         Dim NumPtsMinPressure As Integer
         Dim PipeIndexAtPressureBelowMinNeeded As Integer
@@ -2051,7 +2043,7 @@ Module PFA_Mod
             ' stations.
             For PipeSectionIndex = 0 To PipeObj(PipeIndex).NSections
 
-                MinPressure1st = 1.0E+30
+                StationMinPressure = 1.0E+30
 
                 ' Element 0 stays 0 and FFTData starts at index 1, so exactly TotalTimeSteps
                 ' samples are transformed.
@@ -2063,25 +2055,25 @@ Module PFA_Mod
                     ' station.
                     PressureArray(counter) = SolverTransient_Mod.StaticPressureOfAllSectionsAcrossAllTime(counter - 1)(PipeIndex - 1)(PipeSectionIndex)
 
-                    If PressureArray(counter) < MinPressure1st Then
-                        MinPressure1st = PressureArray(counter)
+                    If PressureArray(counter) < StationMinPressure Then
+                        StationMinPressure = PressureArray(counter)
                     End If
 
                 Next
 
                 ' For example, a vapor pressure of 2 gives a required minimum of 2.2.
-                If MinPressure1st < MinPressureNeeded Then
+                If StationMinPressure < MinPressureNeeded Then
 
                     NumPtsMinPressure += 1
 
                     ' PressureBelowMinNeededAtPipe starts at 0. The first station found must
                     ' therefore be taken unconditionally, or a positive pressure would never
                     ' replace the 0.
-                    If NumPtsMinPressure = 1 Or MinPressure1st < PressureBelowMinNeededAtPipe Then
+                    If NumPtsMinPressure = 1 Or StationMinPressure < PressureBelowMinNeededAtPipe Then
 
                         PipeIndexAtPressureBelowMinNeeded = PipeIndex
                         PipeSectionIndexAtPressureBelowMinNeeded = PipeSectionIndex
-                        PressureBelowMinNeededAtPipe = MinPressure1st
+                        PressureBelowMinNeededAtPipe = StationMinPressure
 
                     End If
 

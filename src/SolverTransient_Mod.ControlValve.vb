@@ -15,15 +15,15 @@ Partial Module SolverTransient_Mod
     ''' state only moves forward when UpdateLastStepVals is set.
     ''' </summary>
     Private Sub ControlValveCalc(ByRef jct As Integer, ByRef CurrentTime As Single)
-        Dim Cgv As Double, Bgv As Double, Cgm As Double, Bgm As Double, Jct_m As Double
+        Dim CP1 As Double, CM2 As Double, BP1 As Double, BM2 As Double, PressureOutJct As Double
         Dim TargetPressure As Double, CVState As GlobalDeclarations.cvStateEnum
         Dim ControlledCv As Single, MaxCv As Double, MinCv As Double
         Dim FlowControlValue As Double
         Dim UpstrmPipe As Integer, DnStrmPipe As Integer
-        Dim InSectionType As Long, OutSectionType As Long
+        Dim UpstrmSection As Long, DnStrmSection As Long
         Dim Q_flow As Double, PressureInJct As Double, CvOutOfBounds As Boolean
-        GetConnectingPipeSectionNums(jct, UpstrmPipe, InSectionType, DnStrmPipe, OutSectionType)
-        GetCharacteristicConstants(UpstrmPipe, InSectionType, DnStrmPipe, OutSectionType, Cgv, Bgv, Cgm, Bgm)
+        GetConnectingPipeSectionNums(jct, UpstrmPipe, UpstrmSection, DnStrmPipe, DnStrmSection)
+        GetCharacteristicConstants(UpstrmPipe, UpstrmSection, DnStrmPipe, DnStrmSection, CP1, CM2, BP1, BM2)
         With GlobalDeclarations.JctObj(jct).JControlValve
             Select Case .ValveType
                 Case GlobalDeclarations.valveLocationTypeEnum.valveLocationUpstream
@@ -88,42 +88,42 @@ Partial Module SolverTransient_Mod
                             Q_flow = FlowControlValue
                             ' The flow is known, so each side's pressure comes from its pipe
                             ' characteristic.
-                            PressureInJct = PP(Q_flow, UpstrmPipe, InSectionType)
-                            Jct_m = PM(Q_flow, DnStrmPipe, OutSectionType)
+                            PressureInJct = PP(Q_flow, UpstrmPipe, UpstrmSection)
+                            PressureOutJct = PM(Q_flow, DnStrmPipe, DnStrmSection)
                             If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then ValveCalcKnownFLowDGCM(jct, Q_flow, 0, 0, 0, 0, 0, False, 0)
                         Case GlobalDeclarations.valveLocationTypeEnum.valveLocationUpstream
                             PressureInJct = TargetPressure
                             ' The upstream pressure is fixed at the target, so the flow follows
                             ' from the upstream characteristic and then sets the downstream
                             ' pressure.
-                            Q_flow = MP(PressureInJct, UpstrmPipe, InSectionType, False, 0)
-                            Jct_m = PM(Q_flow, DnStrmPipe, OutSectionType)
+                            Q_flow = MP(PressureInJct, UpstrmPipe, UpstrmSection, False, 0)
+                            PressureOutJct = PM(Q_flow, DnStrmPipe, DnStrmSection)
                             If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then ValveCalcKnownPressureDGCM(jct, PressureInJct, 0, 0, Q_flow, 0, 0, GlobalDeclarations.StagStaticTypeEnum.StagnationType)
                         Case GlobalDeclarations.valveLocationTypeEnum.valveLocationDnstream
-                            Jct_m = TargetPressure
+                            PressureOutJct = TargetPressure
                             ' The downstream pressure is fixed at the target, so the flow comes
                             ' from the downstream characteristic and then sets the upstream
                             ' pressure.
-                            Q_flow = MM(Jct_m, DnStrmPipe, OutSectionType, False, 0)
-                            PressureInJct = PP(Q_flow, UpstrmPipe, InSectionType)
-                            If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then ValveCalcKnownPressureDGCM(jct, 0, Jct_m, 0, Q_flow, 0, 0, GlobalDeclarations.StagStaticTypeEnum.StagnationType)
+                            Q_flow = MM(PressureOutJct, DnStrmPipe, DnStrmSection, False, 0)
+                            PressureInJct = PP(Q_flow, UpstrmPipe, UpstrmSection)
+                            If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then ValveCalcKnownPressureDGCM(jct, 0, PressureOutJct, 0, Q_flow, 0, 0, GlobalDeclarations.StagStaticTypeEnum.StagnationType)
                     End Select
                     ' Checking for vapor conditions at the junction
                     If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDVCM And VaporExistsAtJct(jct, 0, False) Then
                         ' Vapor pressure replaces a side's computed pressure only if that side
                         ' already had a cavity in the previous step.
-                        If GlobalDeclarations.PipeObj(UpstrmPipe).VVSecOld(InSectionType, True) > 0 And GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(OutSectionType, True) > 0 Then
+                        If GlobalDeclarations.PipeObj(UpstrmPipe).VVSecOld(UpstrmSection, True) > 0 And GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(DnStrmSection, True) > 0 Then
                             ' Vapor cavity existed either in the branch pipes from previous time step, put vapor pressure on both sides of the junction
                             ' Temporarily setting vapor pressure on both sides of the junction making sure the Q provided from the curve matches the Q calculated here.
                             PressureInJct = GlobalDeclarations.PipeObj(UpstrmPipe).vp(1)
-                            Jct_m = PressureInJct
+                            PressureOutJct = PressureInJct
                             Q_flow = 0                                 'for a closed valve, the flow in pipes will become zero when a vapor cavity forms
-                        ElseIf GlobalDeclarations.PipeObj(UpstrmPipe).VVSecOld(InSectionType, True) > 0 And Jct_m > GlobalDeclarations.PipeObj(DnStrmPipe).vp(1) Then
+                        ElseIf GlobalDeclarations.PipeObj(UpstrmPipe).VVSecOld(UpstrmSection, True) > 0 And PressureOutJct > GlobalDeclarations.PipeObj(DnStrmPipe).vp(1) Then
                             ' Vapor cavity existed in the upstream branch from the previous time step, put vapor pressure on the upstream side of the junction
                             PressureInJct = GlobalDeclarations.PipeObj(UpstrmPipe).vp(1)
-                        ElseIf GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(OutSectionType, True) > 0 And PressureInJct > GlobalDeclarations.PipeObj(UpstrmPipe).vp(1) Then
+                        ElseIf GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(DnStrmSection, True) > 0 And PressureInJct > GlobalDeclarations.PipeObj(UpstrmPipe).vp(1) Then
                             ' Vapor cavity existed in the dnstream branch from the previous time step, put vapor pressure on the dnstream side of the junction
-                            Jct_m = GlobalDeclarations.PipeObj(DnStrmPipe).vp(1)
+                            PressureOutJct = GlobalDeclarations.PipeObj(DnStrmPipe).vp(1)
                         End If
                     End If
                     If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDVCM Then
@@ -131,39 +131,39 @@ Partial Module SolverTransient_Mod
                         ' drop is kept, so a reversed drop gives a negative Cv, which
                         ' CheckCvBounds treats as out of range. For example, with Q_flow = 2 and a
                         ' drop of 4, the root holds 1 / (rho*62.375*0.00222801^2).
-                        ControlledCv = PressureInJct - (Jct_m + DP_JctHydro(jct))
+                        ControlledCv = PressureInJct - (PressureOutJct + DP_JctHydro(jct))
                         ControlledCv = CommonNumbers.Sign(ControlledCv, True) * CommonNumbers.Sqrt(Q_flow ^ 2 / Abs(ControlledCv) / (GlobalDeclarations.JctObj(jct).rho * 62.375) / (0.00222801 ^ 2))         '7/27/99
-                        CheckCvBounds(ControlledCv, MaxCv, MinCv, CvOutOfBounds, TargetPressure, Cgv, Bgv, PressureInJct, Jct_m, jct)        '7/18/07
+                        CheckCvBounds(ControlledCv, MaxCv, MinCv, CvOutOfBounds, TargetPressure, CP1, CM2, PressureInJct, PressureOutJct, jct)        '7/18/07
                         ' Once the Cv is clamped, the target flow no longer holds. The flow is
                         ' solved again from the clamped Cv and the characteristics before it is
                         ' stored.
                         If CvOutOfBounds Then                                                                                                        '7/18/07
-                            Q_flow = ValveFlowCalc(Cgv, Bgv, Cgm, Bgm, ControlledCv, GlobalDeclarations.JctObj(jct).rho, DP_JctHydro(jct))
+                            Q_flow = ValveFlowCalc(CP1, CM2, BP1, BM2, ControlledCv, GlobalDeclarations.JctObj(jct).rho, DP_JctHydro(jct))
                             UpdateData_KnownFlow(jct, Q_flow, False, 0, 0, False, False)                                         '7-18-07 move the update to theg global variables here
-                            ValveVaporCalculations(jct, ControlledCv, UpstrmPipe, DnStrmPipe, Cgv, Bgv, Cgm, Bgm)    '7-18-07 after the bounds are checked
+                            ValveVaporCalculations(jct, ControlledCv, UpstrmPipe, DnStrmPipe, CP1, CM2, BP1, BM2)    '7-18-07 after the bounds are checked
                         Else
                             UpdateData_KnownFlow(jct, Q_flow, False, 0, 0, False, False)
-                            ValveVaporCalculations(jct, ControlledCv, UpstrmPipe, DnStrmPipe, Cgv, Bgv, Cgm, Bgm)    '3-31-08
+                            ValveVaporCalculations(jct, ControlledCv, UpstrmPipe, DnStrmPipe, CP1, CM2, BP1, BM2)    '3-31-08
                         End If
                     ElseIf ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then
                         ' The flow and stagnation pressures are read back from the pipe ends after
                         ' the DGCM calls above, instead of from the local values.
-                        Q_flow = GlobalDeclarations.PipeObj(UpstrmPipe).FlowDnSecNew(InSectionType)
-                        PressureInJct = GlobalDeclarations.PipeObj(UpstrmPipe).PStagSecNew(InSectionType)
-                        Jct_m = GlobalDeclarations.PipeObj(DnStrmPipe).PStagSecNew(OutSectionType)
-                        ControlledCv = PressureInJct - (Jct_m + DP_JctHydro(jct))
+                        Q_flow = GlobalDeclarations.PipeObj(UpstrmPipe).FlowDnSecNew(UpstrmSection)
+                        PressureInJct = GlobalDeclarations.PipeObj(UpstrmPipe).PStagSecNew(UpstrmSection)
+                        PressureOutJct = GlobalDeclarations.PipeObj(DnStrmPipe).PStagSecNew(DnStrmSection)
+                        ControlledCv = PressureInJct - (PressureOutJct + DP_JctHydro(jct))
                         ControlledCv = CommonNumbers.Sign(ControlledCv, True) * CommonNumbers.Sqrt(Q_flow ^ 2 / Abs(ControlledCv) / (GlobalDeclarations.JctObj(jct).rho * 62.375) / (0.00222801 ^ 2))         '7/27/99
-                        CheckCvBounds(ControlledCv, MaxCv, MinCv, CvOutOfBounds, TargetPressure, Cgv, Bgv, PressureInJct, Jct_m, jct)        '7/18/07
+                        CheckCvBounds(ControlledCv, MaxCv, MinCv, CvOutOfBounds, TargetPressure, CP1, CM2, PressureInJct, PressureOutJct, jct)        '7/18/07
                         If CvOutOfBounds Then                                                                                                        '7/18/07
                             ' Only a clamped Cv needs a new DGCM valve solve.
                             ValveCalcDGCM(jct, ControlledCv, Q_flow, 0.0#, DP_JctHydro(jct), False)
                         End If
                     Else
-                        ControlledCv = PressureInJct - (Jct_m + DP_JctHydro(jct))
+                        ControlledCv = PressureInJct - (PressureOutJct + DP_JctHydro(jct))
                         ControlledCv = CommonNumbers.Sign(ControlledCv, True) * CommonNumbers.Sqrt(Q_flow ^ 2 / Abs(ControlledCv) / (GlobalDeclarations.JctObj(jct).rho * 62.375) / (0.00222801 ^ 2))         '7/27/99
-                        CheckCvBounds(ControlledCv, MaxCv, MinCv, CvOutOfBounds, TargetPressure, Cgv, Bgv, PressureInJct, Jct_m, jct)        '7/18/07
+                        CheckCvBounds(ControlledCv, MaxCv, MinCv, CvOutOfBounds, TargetPressure, CP1, CM2, PressureInJct, PressureOutJct, jct)        '7/18/07
                         If CvOutOfBounds Then                                                                                                        '7/18/07
-                            Q_flow = ValveFlowCalc(Cgv, Bgv, Cgm, Bgm, ControlledCv, GlobalDeclarations.JctObj(jct).rho, DP_JctHydro(jct))
+                            Q_flow = ValveFlowCalc(CP1, CM2, BP1, BM2, ControlledCv, GlobalDeclarations.JctObj(jct).rho, DP_JctHydro(jct))
                             UpdateData_KnownFlow(jct, Q_flow, False, 0, 0, False, False)                                         '7-18-07 move the update to the global variables here
                                                                                                      ' v11.7 not setting local Junction variables for Cv or its control
                         Else
@@ -204,7 +204,7 @@ Partial Module SolverTransient_Mod
                         .LastCv = ControlledCv
                         ' The stored flow is the upstream pipe's end flow, not Q_flow. It feeds
                         ' the static term of the next target pressure.
-                        .LastFlow = GlobalDeclarations.PipeObj(UpstrmPipe).FlowDnSecNew(InSectionType)
+                        .LastFlow = GlobalDeclarations.PipeObj(UpstrmPipe).FlowDnSecNew(UpstrmSection)
                         .TransientState = CVState
                     End If
             End Select
@@ -218,7 +218,7 @@ Partial Module SolverTransient_Mod
     ''' </summary>
     Private Sub CheckCvBounds(ByRef ControlledCv As Double, MaxCv As Double, MinCv As Double, ByRef CvOutOfBounds As Boolean, ControlPressure As Double, CP As Double, CM As Double, P_up As Double, P_Down As Double, jct As Integer)
         '7/18/07
-        Dim UpstrmPipe As Integer, DnStrmPipe As Integer, InSectionType As Long, OutSectionType As Long
+        Dim UpstrmPipe As Integer, DnStrmPipe As Integer, UpstrmSection As Long, DnStrmSection As Long
         Dim flow As Object
 
         ' The upstream pipe is read from the outlet port index.
@@ -226,9 +226,9 @@ Partial Module SolverTransient_Mod
         DnStrmPipe = GlobalDeclarations.JctObj(jct).PipeIndex(GlobalDeclarations.jctPortEnum.JunctionInlet)
         ' The upstream pipe's last section and the downstream pipe's first section meet at the
         ' junction.
-        InSectionType = GlobalDeclarations.PipeObj(UpstrmPipe).NSections
-        OutSectionType = 0
-        flow = GlobalDeclarations.PipeObj(UpstrmPipe).FlowDnSecNew(InSectionType)
+        UpstrmSection = GlobalDeclarations.PipeObj(UpstrmPipe).NSections
+        DnStrmSection = 0
+        flow = GlobalDeclarations.PipeObj(UpstrmPipe).FlowDnSecNew(UpstrmSection)
         ' A valve already in a failed state stays clamped to zero or to fully open, whatever Cv
         ' was computed. The rate limits are not applied here.
         Select Case GlobalDeclarations.JctObj(jct).JControlValve.TransientState
@@ -264,7 +264,7 @@ Partial Module SolverTransient_Mod
                         ' the setpoint uses the inlet failure action. An outlet-side value above
                         ' the setpoint uses the outlet failure action, but only when the
                         ' downstream section had no vapor.
-                        If CP < CM And ControlPressure < CM And CP < ControlPressure And GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(OutSectionType, True) <= 0 Then
+                        If CP < CM And ControlPressure < CM And CP < ControlPressure And GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(DnStrmSection, True) <= 0 Then
                             If .FailureActionInlet = GlobalDeclarations.secondaryFailureActionEnum.valveSecFailActionClose Then
                                 ControlledCv = MinCv
                             Else
@@ -278,7 +278,7 @@ Partial Module SolverTransient_Mod
                                 ControlledCv = MaxCv
                             End If
                             CvOutOfBounds = True
-                        ElseIf CM > ControlPressure And GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(OutSectionType, True) <= 0 Then
+                        ElseIf CM > ControlPressure And GlobalDeclarations.PipeObj(DnStrmPipe).VVSecOld(DnStrmSection, True) <= 0 Then
                             If .FailureActionOutlet = GlobalDeclarations.secondaryFailureActionEnum.valveSecFailActionClose Then
                                 ControlledCv = MinCv
                             Else

@@ -28,17 +28,17 @@ Partial Module SolverTransient_Mod
 		Dim MaxError As Double = 0.0001
 
 		Dim k As Double
-		Dim f As Double, f_t As Double
-		Dim a As Double ' NZM - bounding and center points
+		Dim BracketWidth As Double, UpperBound As Double
+		Dim LowerBound As Double ' NZM - bounding and center points
 		Dim Cv_New As Double
 
 		Dim phi As Double = 1.6180339887
-		a = 0.0
-		f_t = mDotLossless * 5.0
-		f = f_t - a
+		LowerBound = 0.0
+		UpperBound = mDotLossless * 5.0
+		BracketWidth = UpperBound - LowerBound
 		mDotTest = mDotLossless / phi
-		' Golden-section search on trial flow between a lower bound a (starts at 0) and an upper
-		' bound f_t (starts at five times the lossless flow). With mDotLossless = 10 the bracket
+		' Golden-section search on trial flow between the lower bound LowerBound (starts at 0) and
+		' UpperBound (starts at five times the lossless flow). With mDotLossless = 10 the bracket
 		' is 0..50 and the first trial is 10 / 1.618 = 6.18.
 		For loopCounter = 1 To MaxIterations
 
@@ -50,14 +50,14 @@ Partial Module SolverTransient_Mod
 				Exit For
 
 			ElseIf (Cv_New > Cv Or Cv_New < 0.0) Then
-				f_t = mDotTest
+				UpperBound = mDotTest
 			Else
-				a = mDotTest
+				LowerBound = mDotTest
 			End If
-			f = f_t - a
+			BracketWidth = UpperBound - LowerBound
 			' The next trial sits at 1/phi (about 0.618) of the remaining bracket, measured from
 			' the lower bound.
-			mDotTest = a + f / phi
+			mDotTest = LowerBound + BracketWidth / phi
 			' When the search lands on the lossless flow, the junction is solved as lossless
 			' instead. DejaVu = -1 tells the caller that this happened.
 			If Math.Abs(mDotLossless - mDotTest) <= 1.0E-12 Then
@@ -99,10 +99,10 @@ Partial Module SolverTransient_Mod
 		Dim f_P_Converged As Boolean
 		Dim rho As Single
 
-		Dim QPH As Double
-		Dim K_UpH As Double
-		Dim BH As Double
-		Dim BUP As Double
+		Dim CP1 As Double
+		Dim CM2 As Double
+		Dim BP1 As Double
+		Dim BM2 As Double
 		Dim RTM As Double
 
 
@@ -119,10 +119,10 @@ Partial Module SolverTransient_Mod
 		' A DnPipe of 0 means a single section, so both characteristics come from the same pipe
 		' and section. With two pipes, RTM is the mean of both sections.
 		If (DnPipe = 0) Then
-			GetCharacteristicConstants(Pipe, nSec, Pipe, nSec, QPH, K_UpH, BH, BUP)
+			GetCharacteristicConstants(Pipe, nSec, Pipe, nSec, CP1, CM2, BP1, BM2)
 			RTM = PipeObj(Pipe).RTM(nSec)
 		Else
-			GetCharacteristicConstants(Pipe, nSec, DnPipe, nSecDown, QPH, K_UpH, BH, BUP)
+			GetCharacteristicConstants(Pipe, nSec, DnPipe, nSecDown, CP1, CM2, BP1, BM2)
 			RTM = (PipeObj(Pipe).RTM(nSec) + PipeObj(DnPipe).RTM(nSecDown)) / 2.0
 		End If
 
@@ -132,14 +132,14 @@ Partial Module SolverTransient_Mod
 
 		With PipeObj(Pipe)
 			For loopCounter = 1 To MaxIterations
-				FlowUpNew = (QPH - P_New_old) / BH
-				FlowDnNew = (P_New_old - K_UpH) / BUP
+				FlowUpNew = (CP1 - P_New_old) / BP1
+				FlowDnNew = (P_New_old - CM2) / BM2
 
 				' Residual of the cavity-volume balance: old volume plus the PSI-weighted net
 				' inflow over the step, minus the gas-law volume RTM / (P - vp).
 				f_P = .VVSecOld(nSec, True) + (PSI * (FlowDnNew - FlowUpNew) + (1 - PSI) * (.FlowDnSecOld(nSec) - .FlowUpSecOld(nSec))) * DeltaTime / .rho - RTM / (P_New_old - .vp(1))
 				' dFdP does not depend on P, so every Newton step divides by the same slope.
-				dFdP = PSI * DeltaTime * (BUP + BH) / (BUP * BH * .rho)
+				dFdP = PSI * DeltaTime * (BM2 + BP1) / (BM2 * BP1 * .rho)
 
 
 				If Abs(f_P) < MaxError Then
@@ -159,8 +159,8 @@ Partial Module SolverTransient_Mod
 
 		VVSecNew = RTM / (P_New - PipeObj(Pipe).vp(1))
 
-		FlowUpNew = (QPH - P_New) / BH
-		FlowDnNew = (P_New - K_UpH) / BUP
+		FlowUpNew = (CP1 - P_New) / BP1
+		FlowDnNew = (P_New - CM2) / BM2
 
 	End Sub
 
@@ -248,8 +248,8 @@ Partial Module SolverTransient_Mod
 		Dim PipeDn As Integer
 		Dim CrossDn As Long
 
-		Dim ZetaUp As Double
-		Dim GammaUp As Double
+		Dim CPUp As Double
+		Dim CMDn As Double
 		Dim BUp As Double
 		Dim BDn As Double
 
@@ -262,8 +262,8 @@ Partial Module SolverTransient_Mod
 		Dim PTestUp As Double
 		Dim PStagOldAvg As Double
 		Dim P As Double
-		Dim junctionPressure As Double
-		Dim vap_conval_up As Double
+		Dim PInteriorOldAvg As Double
+		Dim OldVV As Double
 		Dim NewVV As Double
 		Dim RTMSum As Double
 		Dim oldFlowUp As Double
@@ -286,7 +286,7 @@ Partial Module SolverTransient_Mod
 
 
 		GetConnectingPipeSectionNums(jct, PipeUp, CrossUp, PipeDn, CrossDn)
-		GetCharacteristicConstants(PipeUp, CrossUp, PipeDn, CrossDn, ZetaUp, GammaUp, BUp, BDn)
+		GetCharacteristicConstants(PipeUp, CrossUp, PipeDn, CrossDn, CPUp, CMDn, BUp, BDn)
 
 		' With no downstream pipe, the outflow at the section is recovered from the volume balance
 		' solved for FlowDn. PSI must be non-zero here.
@@ -325,11 +325,11 @@ Partial Module SolverTransient_Mod
 			' half.
 			If Up_Dn_MidFlow = True Then
 
-				vap_conval_up = (PipeObj(PipeUp).VVSecOld(CrossUp, True) + PipeObj(PipeDn).VVSecOld(CrossDn, True)) / 2.0
+				OldVV = (PipeObj(PipeUp).VVSecOld(CrossUp, True) + PipeObj(PipeDn).VVSecOld(CrossDn, True)) / 2.0
 
 			Else
 
-				vap_conval_up = PipeObj(PipeUp).VVSecOld(CrossUp, True) + PipeObj(PipeDn).VVSecOld(CrossDn, True)
+				OldVV = PipeObj(PipeUp).VVSecOld(CrossUp, True) + PipeObj(PipeDn).VVSecOld(CrossDn, True)
 
 			End If
 
@@ -340,14 +340,14 @@ Partial Module SolverTransient_Mod
 
 			' The downstream side is shifted by the junction head loss so that both sides compare
 			' on one pressure level.
-			junctionPressure = CommonNumbers.Avg_D(PipeObj(PipeUp).PInteriorOld(CrossUp), PipeObj(PipeDn).PInteriorOld(CrossDn) + pOpenJctDeltaP)
+			PInteriorOldAvg = CommonNumbers.Avg_D(PipeObj(PipeUp).PInteriorOld(CrossUp), PipeObj(PipeDn).PInteriorOld(CrossDn) + pOpenJctDeltaP)
 			PStagOldAvg = CommonNumbers.Avg_D(PipeObj(PipeUp).PStagSecOld(CrossUp), PipeObj(PipeDn).PStagSecOld(CrossDn) + pOpenJctDeltaP)
 
 
 			'InteriorPipePressure
-			P = InteriorPipePressure(ZetaUp, GammaUp, BUp, BDn, pOpenJctDeltaP)
+			P = InteriorPipePressure(CPUp, CMDn, BUp, BDn, pOpenJctDeltaP)
 			'BVCalc
-			BVDn = BVCalc(vap_conval_up, jctRho, oldFlowDn - oldFlowUp)
+			BVDn = BVCalc(OldVV, jctRho, oldFlowDn - oldFlowUp)
 
 			PressCoeff_B = BUp * BDn * BVUp * BVDn - vaporPressure - P
 
@@ -364,11 +364,11 @@ Partial Module SolverTransient_Mod
 
 			' Same vapour-crossing rule as UpdateVV_DGCM: only the part of the step after the
 			' crossing counts.
-			If (P < vaporPressure And junctionPressure > vaporPressure) Then
+			If (P < vaporPressure And PInteriorOldAvg > vaporPressure) Then
 				dPdT = (vaporPressure - P) / (PStagOldAvg - P) * DeltaTime
-				NewVV = vap_conval_up + dPdT * PSI / jctRho * (newFlowDn - newFlowUp)
+				NewVV = OldVV + dPdT * PSI / jctRho * (newFlowDn - newFlowUp)
 			Else
-				NewVV = vap_conval_up + DeltaTime / jctRho * (PSI * (newFlowDn - newFlowUp) + (1 - PSI) * (oldFlowDn - oldFlowUp))
+				NewVV = OldVV + DeltaTime / jctRho * (PSI * (newFlowDn - newFlowUp) + (1 - PSI) * (oldFlowDn - oldFlowUp))
 			End If
 			'Trap negative new VVs
 			If (NewVV <= 0.0) Then
@@ -419,8 +419,8 @@ Partial Module SolverTransient_Mod
 		Dim PipeDown As Integer
 		Dim SecDown As Long
 
-		Dim Q As Double
-		Dim K_up_sum As Double
+		Dim CP_up As Double
+		Dim CM_down As Double
 		Dim B_up As Double
 		Dim B_down As Double
 
@@ -436,10 +436,10 @@ Partial Module SolverTransient_Mod
 
 			GetConnectingPipeSectionNums(jct, PipeUp, SecUp, PipeDown, SecDown)
 
-			GetCharacteristicConstants(PipeUp, SecUp, PipeDown, SecDown, Q, K_up_sum, B_up, B_down)
+			GetCharacteristicConstants(PipeUp, SecUp, PipeDown, SecDown, CP_up, CM_down, B_up, B_down)
 
 			UpdateData_KnownFlow(jct, 0.0, False, 0, 0.0F, False, False)
-			ValveVaporCalculations(jct, 0.0F, PipeUp, PipeDown, Q, K_up_sum, B_up, B_down)
+			ValveVaporCalculations(jct, 0.0F, PipeUp, PipeDown, CP_up, CM_down, B_up, B_down)
 		Else
 			UpdateData_KnownFlow(jct, 0.0, False, 0, 0.0F, False, False)
 		End If
@@ -450,12 +450,12 @@ Partial Module SolverTransient_Mod
 	End Sub
 
 	Private Sub ClosedJctDGCMCalc(ByVal jct As Integer, ByVal Pipe As Integer)
-		Dim VVSumNew As Double
+		Dim ClosedFaceFlow As Double
 		Dim dPdT As Double
 		Dim B As Double
 		Dim BUp As Double
-		Dim QH As Double
-		Dim KH As Double
+		Dim CP1 As Double
+		Dim CM2 As Double
 		Dim PressCoeff_B As Double
 		Dim PressCoeff_A As Double
 		Dim nSec As Long
@@ -469,27 +469,27 @@ Partial Module SolverTransient_Mod
 
 		' Zero flow through the closed face. It becomes the flow on the closed side of the
 		' section.
-		VVSumNew = 0.0
+		ClosedFaceFlow = 0.0
 
 		Dim junctionPressure As Double
 
 		nSec = GetPipeSectionAtEnd(jct, Pipe, -1)
 
 		With PipeObj(Pipe)
-			GetCharacteristicConstants(Pipe, nSec, Pipe, nSec, QH, KH, BUp, B)
+			GetCharacteristicConstants(Pipe, nSec, Pipe, nSec, CP1, CM2, BUp, B)
 
 			dPdT = BVCalc(.VVSecOld(nSec, True), .rho, .FlowDnSecOld(nSec) - .FlowUpSecOld(nSec))
 
 			' Section 0 is the pipe's upstream end, so the downstream characteristic applies
 			' there. Any other section is the downstream end.
 			If (nSec = 0) Then
-				.PInteriorNew(nSec) = PM(VVSumNew, Pipe, nSec)
-				PressCoeff_B = B * dPdT - VVSumNew * B - .vp(1) - KH    'Pressure b coeff
-				PressCoeff_A = B * (-dPdT * .vp(1) + VVSumNew * .vp(1) - .RTM(nSec) * .rho / (DeltaTime * PSI)) + .vp(1) * KH   'Pressure a coeff
+				.PInteriorNew(nSec) = PM(ClosedFaceFlow, Pipe, nSec)
+				PressCoeff_B = B * dPdT - ClosedFaceFlow * B - .vp(1) - CM2    'Pressure b coeff
+				PressCoeff_A = B * (-dPdT * .vp(1) + ClosedFaceFlow * .vp(1) - .RTM(nSec) * .rho / (DeltaTime * PSI)) + .vp(1) * CM2   'Pressure a coeff
 			Else
-				.PInteriorNew(nSec) = PP(VVSumNew, Pipe, nSec)
-				PressCoeff_B = BUp * dPdT + VVSumNew * BUp - .vp(1) - QH   'Pressure b coeff
-				PressCoeff_A = BUp * (-dPdT * .vp(1) - VVSumNew * .vp(1) - .RTM(nSec) * .rho / (DeltaTime * PSI)) + .vp(1) * QH   'Pressure a coeff
+				.PInteriorNew(nSec) = PP(ClosedFaceFlow, Pipe, nSec)
+				PressCoeff_B = BUp * dPdT + ClosedFaceFlow * BUp - .vp(1) - CP1   'Pressure b coeff
+				PressCoeff_A = BUp * (-dPdT * .vp(1) - ClosedFaceFlow * .vp(1) - .RTM(nSec) * .rho / (DeltaTime * PSI)) + .vp(1) * CP1   'Pressure a coeff
 			End If
 
 
@@ -501,10 +501,10 @@ Partial Module SolverTransient_Mod
 
 			If (nSec = 0) Then
 				.FlowDnSecNew(nSec) = MM(.PStagSecNew(nSec), Pipe, nSec, False, 0.0)
-				.FlowUpSecNew(nSec) = VVSumNew
+				.FlowUpSecNew(nSec) = ClosedFaceFlow
 			Else
 				.FlowUpSecNew(nSec) = MP(.PStagSecNew(nSec), Pipe, nSec, False, 0.0)
-				.FlowDnSecNew(nSec) = VVSumNew
+				.FlowDnSecNew(nSec) = ClosedFaceFlow
 			End If
 
 			If (.PInteriorNew(nSec) < .vp(1) And .PInteriorOld(nSec) > .vp(1)) Then

@@ -7,12 +7,12 @@ Partial Module SolverTransient_Mod
 
         Dim Phi As Double
         Dim C As Double, D As Double, Qcalc As Double
-        Dim Tankh As Double, LastTankh As Single, LastTankVolFt3 As Double, Tanka As Single, TotalInflowFlowRate As Double
+        Dim Tankh As Double, MaxTankh As Single, LastTankVolFt3 As Double, Tanka As Single, LastFlowRateOut As Double
         Dim TransientJctPres As Double
-        Dim PrevPhi As Double
+        Dim NewJctPres As Double
         Dim rho As Single
         Dim PCtrlJctPres As Double
-        Dim CondenserIndex As Boolean
+        Dim MustBeAtUpperElev As Boolean
         Dim RegularCalcFlag As Boolean = True
 
         Dim ReservoirPipeEmptyFlag As Boolean
@@ -22,12 +22,12 @@ Partial Module SolverTransient_Mod
         With JctObj(jct).JTank
             'Get BC for the first loop
             Tankh = .LiquidHeightFt(LiqLevelEnum.LiqLevelHydro)
-            TotalInflowFlowRate = .FlowRateOut
+            LastFlowRateOut = .FlowRateOut
 
             Tanka = .TankAreaFt2
             LastTankVolFt3 = JctObj(jct).JTank.TankVolumeData.GetInterpolatedValueSolverUnits(Tankh, 1, AllowExtrapolation)
 
-            LastTankh = .TankHeightFt
+            MaxTankh = .TankHeightFt
 
             rho = JctObj(jct).rho
 
@@ -42,10 +42,10 @@ Partial Module SolverTransient_Mod
 
         TransientJctPres = JctObj(jct).TransientJctPressure
 
-        CondenserIndex = False
+        MustBeAtUpperElev = False
         ChokedBranchID = True
 
-        ReservoirPipeEmptyFlag = EmptyPipeConnectedToJct(jct, CondenserIndex, ChokedBranchID)
+        ReservoirPipeEmptyFlag = EmptyPipeConnectedToJct(jct, MustBeAtUpperElev, ChokedBranchID)
 
         If ReservoirPipeEmptyFlag = True Then
 
@@ -54,12 +54,12 @@ Partial Module SolverTransient_Mod
             JctCalcEmptyPipe(jct, ChokedBranchID,)
             ' With an empty pipe the pressure comes from the moving boundary of the partial pipe,
             ' and Q follows from the junction relation.
-            PrevPhi = PipeObj(JctObj(jct).PartialPipeIndex).PressureAtMovingBoundary
-            'Now with previous value of PrevPhi, calculate Q
-            Qcalc = PrevPhi * SumB - NA
+            NewJctPres = PipeObj(JctObj(jct).PartialPipeIndex).PressureAtMovingBoundary
+            'Now with NewJctPres, calculate Q
+            Qcalc = NewJctPres * SumB - NA
 
             'Next update data for that junction
-            UpdateData_KnownPressure(jct, PrevPhi, False, 0, 0, 0, False, 0, 0, 0, 0)
+            UpdateData_KnownPressure(jct, NewJctPres, False, 0, 0, 0, False, 0, 0, 0, 0)
 
         Else
             'Regular reservoir calculations
@@ -76,19 +76,19 @@ Partial Module SolverTransient_Mod
                 Dim NewTankh As Double
                 ' The volume after a full step is estimated from the old outflow, and the matching
                 ' level is read back from the volume table.
-                LiquidVolumeFt3 = LastTankVolFt3 - DeltaTime * TotalInflowFlowRate
+                LiquidVolumeFt3 = LastTankVolFt3 - DeltaTime * LastFlowRateOut
                 NewTankh = JctObj(jct).JTank.TankVolumeData.GetInterpolatedXValueFromY(LiquidVolumeFt3, 1, AllowExtrapolation)
 
                 ' With zero outflow Phi is set to 0 to avoid dividing by zero.
-                If TotalInflowFlowRate = 0 Then
+                If LastFlowRateOut = 0 Then
                     Phi = 0
                 Else
-                    Phi = G * (Tankh - NewTankh) * 0.0002158399718807119 / TotalInflowFlowRate
+                    Phi = G * (Tankh - NewTankh) * 0.0002158399718807119 / LastFlowRateOut
                 End If
             End If
 
             'Calculate D, the first partial derivative of the function = 0
-            D = NA / SumB - PCtrlJctPres - rho * G * Tankh * 0.0002158399718807119 + TotalInflowFlowRate * Phi
+            D = NA / SumB - PCtrlJctPres - rho * G * Tankh * 0.0002158399718807119 + LastFlowRateOut * Phi
 
             'Calculate C, the partial in the direction opposite to flow
             C = -(Phi + 1 / SumB)
@@ -98,16 +98,16 @@ Partial Module SolverTransient_Mod
             If VaporExistsAtJct(jct, 0) Then
 
                 'Set Pressure = VaporPressure and calculate Q
-                PrevPhi = JctObj(jct).VaporPressure
+                NewJctPres = JctObj(jct).VaporPressure
 
                 ' With pressure held at vapor pressure, the tank relation is solved for Q directly
                 ' instead of using D / C.
                 If Phi = 0 Then
-                    Qcalc = PrevPhi * SumB - NA
+                    Qcalc = NewJctPres * SumB - NA
                 Else
-                    Qcalc = (NA / SumB - D - PrevPhi) / Phi
+                    Qcalc = (NA / SumB - D - NewJctPres) / Phi
                 End If
-                BranchVaporCalculations(jct, Qcalc, TotalInflowFlowRate, NA, SumB, 0)
+                BranchVaporCalculations(jct, Qcalc, LastFlowRateOut, NA, SumB, 0)
 
                 'Regular calculations follow only once the vapor is gone
                 RegularCalcFlag = Not VaporExistsAtJct(jct, 0, True)
@@ -122,13 +122,13 @@ Partial Module SolverTransient_Mod
                 Qcalc = D / C
 
                 'Calculate Phi(New) given Q(new)
-                PrevPhi = (NA + Qcalc) / SumB
+                NewJctPres = (NA + Qcalc) / SumB
 
                 'Reset phi for cavtry first
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                     ' Under DGCM the computed pressure is applied without the vapor pressure check
                     ' below.
-                    UpdateData_KnownPressure(jct, PrevPhi, False, 0, False, False, False, 0, 0, 0, 0)
+                    UpdateData_KnownPressure(jct, NewJctPres, False, 0, False, False, False, 0, 0, 0, 0)
 
 
                 Else
@@ -138,8 +138,8 @@ Partial Module SolverTransient_Mod
                     ' If yes, then there is no cavitation. If no
                     '(i.e. Head < vapor pressure) then there is cavitation.
 
-                    If PrevPhi > JctObj(jct).VaporPressure Or ModelCavitation = False Then
-                        UpdateData_KnownPressure(jct, PrevPhi, False, 0, 0, 0, False, 0, 0, 0, 0)
+                    If NewJctPres > JctObj(jct).VaporPressure Or ModelCavitation = False Then
+                        UpdateData_KnownPressure(jct, NewJctPres, False, 0, 0, 0, False, 0, 0, 0, 0)
 
                     Else
                         'Do not actually give head to reservoir. Rather give the negative head (more negative
@@ -148,17 +148,17 @@ Partial Module SolverTransient_Mod
                         ' However, it is removed if discriminant >65% of maximum value
 
                         'Set Pressure = VaporPressure and calculate Q
-                        PrevPhi = JctObj(jct).VaporPressure
+                        NewJctPres = JctObj(jct).VaporPressure
                         ' Same inversion as the vapor branch above, with pressure fixed at vapor
                         ' pressure.
                         If Phi = 0 Then
-                            Qcalc = PrevPhi * SumB - NA
+                            Qcalc = NewJctPres * SumB - NA
                         Else
-                            Qcalc = (NA / SumB - D - PrevPhi) / Phi
+                            Qcalc = (NA / SumB - D - NewJctPres) / Phi
                         End If
 
                         'Eliminate numerical cavitation
-                        BranchVaporCalculations(jct, Qcalc, TotalInflowFlowRate, NA, SumB, 0)
+                        BranchVaporCalculations(jct, Qcalc, LastFlowRateOut, NA, SumB, 0)
                     End If
                 End If
 
@@ -173,14 +173,14 @@ Partial Module SolverTransient_Mod
             ' Trapezoidal update using the mean of the old and new outflow. Example: DeltaTime
             ' 0.01, Qcalc 10, old 6, Tanka 2, rho 62.4 gives a drop of 0.005 * 16 / 124.8 =
             ' 0.000641.
-            Tankh = Tankh - DeltaTime / 2 * (Qcalc + TotalInflowFlowRate) / (Tanka * rho)
+            Tankh = Tankh - DeltaTime / 2 * (Qcalc + LastFlowRateOut) / (Tanka * rho)
 
         Else
             'Calculate phi (Change in phi = dphi=0.5*L*dt*(Q0+Q1)/A
             Dim LiquidVolumeFt3 As Double
             ' Same trapezoidal step in volume form, then converted back to a level through the
             ' table.
-            LiquidVolumeFt3 = LastTankVolFt3 - DeltaTime / 2 * (Qcalc + TotalInflowFlowRate) / rho
+            LiquidVolumeFt3 = LastTankVolFt3 - DeltaTime / 2 * (Qcalc + LastFlowRateOut) / rho
             Tankh = JctObj(jct).JTank.TankVolumeData.GetInterpolatedXValueFromY(LiquidVolumeFt3, 1, AllowExtrapolation)
         End If
 
@@ -206,8 +206,8 @@ Partial Module SolverTransient_Mod
 
         ' A positive tank height caps the level at the top of the tank; a height of zero or less
         ' turns the cap off.
-        If LastTankh > 0 And Tankh > LastTankh Then
-            Tankh = LastTankh
+        If MaxTankh > 0 And Tankh > MaxTankh Then
+            Tankh = MaxTankh
         End If
 
         With JctObj(jct).JTank
@@ -228,7 +228,7 @@ Partial Module SolverTransient_Mod
         End With
         ' This holds the pressure chosen above, which is vapor pressure when the cavitation
         ' branches ran.
-        JctObj(jct).TransientJctPressure = PrevPhi
+        JctObj(jct).TransientJctPressure = NewJctPres
     End Sub
 
     Friend Sub WeirCalc(ByRef jct As Integer, ByRef CurrentTime As Single, ByVal DeltaTime As Single, ByVal AllowExtrapolation As Boolean)

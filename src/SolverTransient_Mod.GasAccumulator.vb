@@ -39,8 +39,8 @@ Partial Module SolverTransient_Mod
 
 		Dim LiquidHeight As Double
 		Dim NewLiquidHeight As Double
-		Dim VaporVolFt3 As Double
-		Dim VaporVolTemp As Double
+		Dim LiquidVolFt3 As Double
+		Dim NewLiquidVolFt3 As Double
 		Dim FlowRateOut As Double
 		Dim FlowRateOutNew As Double
 		Dim PGas As Double
@@ -53,7 +53,7 @@ Partial Module SolverTransient_Mod
 		Dim VC0 As Double
 		Dim FlowTest As Boolean
 		Dim IterationConverged As Boolean
-		Dim T_Sum As Single
+		Dim ZeroGasVolume As Single
 
 		Dim j As Integer
 		Dim NR As Integer
@@ -61,41 +61,41 @@ Partial Module SolverTransient_Mod
 		Dim Pipe As Pipe_Cls
 
 		Dim rho As Single = JctObj(jct).rho
-		Dim TankTypeEnum As Integer
+		Dim TankJctType As Integer
 
-        Dim Vor As GasAccumulator
+        Dim Accumulator As GasAccumulator
         Dim SurgeTank As SurgeTank
 
-        TankTypeEnum = JctObj(jct).JctType
-        Select Case TankTypeEnum
-            Case 22 'Gas Accumulator
-                Vor = JctObj(jct).JGasAccumulator
-                GAVolFt3 = Vor.GasVolumeFt3
-                PGas = Vor.PressureGas
-                polytropic = Vor.Polytropic
-                PVN = Vor.PV_N
-                FlowRateOut = Vor.FlowRateOut
+        TankJctType = JctObj(jct).JctType
+        Select Case TankJctType
+            Case ComponentData.JunctionTypeEnum.JctTypeGasAccumulator 'Gas Accumulator
+                Accumulator = JctObj(jct).JGasAccumulator
+                GAVolFt3 = Accumulator.GasVolumeFt3
+                PGas = Accumulator.PressureGas
+                polytropic = Accumulator.Polytropic
+                PVN = Accumulator.PV_N
+                FlowRateOut = Accumulator.FlowRateOut
                 TankArea = 10 ^ 31
-                If Vor.TankGeometry = GasAccumulator.tankGeometryType.unspecified Then
+                If Accumulator.TankGeometry = GasAccumulator.tankGeometryType.unspecified Then
                     LiquidHeight = ElevChange
                 Else
-                    LiquidHeight = Vor.LiquidHeightFt
-                    TankHeight = Vor.tankTotalLengthFt
+                    LiquidHeight = Accumulator.LiquidHeightFt
+                    TankHeight = Accumulator.tankTotalLengthFt
                 End If
-                If Vor.TankGeometry <> 0 Then
-                    ' VaporVolFt3 holds the tank volume not taken by gas; the geometry tables map
+                If Accumulator.TankGeometry <> GasAccumulator.tankGeometryType.unspecified Then
+                    ' LiquidVolFt3 holds the tank volume not taken by gas; the geometry tables map
                     ' it to a liquid height.
-                    VaporVolFt3 = Vor.TankTotalVolumeFt3 - GAVolFt3
+                    LiquidVolFt3 = Accumulator.TankTotalVolumeFt3 - GAVolFt3
                 End If
-                PipeD1 = Vor.PipeDiameterFt
-                PipeA1 = Vor.PipeAreaFt2
-                PipeL1 = Vor.PipeLengthFt
-                ElevChange = Vor.ElevChangeFt
-                F1 = Vor.FrictionFactor
-                CD1 = Vor.Cd_In
-                CD2 = Vor.Cd_Out
-                OA = Vor.OrificeAreaFt2
-            Case 24 'Surge tank type
+                PipeD1 = Accumulator.PipeDiameterFt
+                PipeA1 = Accumulator.PipeAreaFt2
+                PipeL1 = Accumulator.PipeLengthFt
+                ElevChange = Accumulator.ElevChangeFt
+                F1 = Accumulator.FrictionFactor
+                CD1 = Accumulator.Cd_In
+                CD2 = Accumulator.Cd_Out
+                OA = Accumulator.OrificeAreaFt2
+            Case ComponentData.JunctionTypeEnum.JctTypeSurgeTank 'Surge tank type
                 SurgeTank = JctObj(jct).JSurgeTank
                 PGas = SurgeTank.PressureGas
                 polytropic = SurgeTank.Polytropic
@@ -118,10 +118,10 @@ Partial Module SolverTransient_Mod
                 Else
                     ' Gas volume is the accumulated volume at the top less that at the liquid
                     ' level.
-                    VaporVolFt3 = SurgeTank.TankAccVolData.GetInterpolatedValueSolverUnits(LiquidHeight, 1,
+                    LiquidVolFt3 = SurgeTank.TankAccVolData.GetInterpolatedValueSolverUnits(LiquidHeight, 1,
                     	AllowExtrapolation)
                     GAVolFt3 = SurgeTank.TankAccVolData.GetInterpolatedValueSolverUnits(TankHeight, 1,
-                    	AllowExtrapolation) - VaporVolFt3
+                    	AllowExtrapolation) - LiquidVolFt3
                     ' The floor keeps the gas volume positive so PVN is nonzero.
                     If GAVolFt3 <= 0 Then GAVolFt3 = 0.0001
                 End If
@@ -130,17 +130,17 @@ Partial Module SolverTransient_Mod
                 PVN = PGas * GAVolFt3 ^ polytropic
         End Select
 
-        T_Sum = 0
-	If JctObj(jct).JctType = 22 Then
-		If Vor.Acc_ReliefExists And Vor.GAIsVenting Then
+        ZeroGasVolume = 0
+	If JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator Then
+		If Accumulator.Acc_ReliefExists And Accumulator.GAIsVenting Then
         ' If one step at the current outflow would take the gas volume to zero or below, the tank
         ' counts as fully vented. Example: 0.005 ft3 of gas, FlowRateOut -40, DeltaTime 0.01 and
         ' rho 62.4 give 0.005 - 0.0064 < 0.
         If GAVolFt3 + FlowRateOut * DeltaTime / rho <= 0 Then
-            GAVolFt3 = T_Sum
-            Vor.GACompletelyVented = True 'Has stopped venting tank.
+            GAVolFt3 = ZeroGasVolume
+            Accumulator.GACompletelyVented = True 'Has stopped venting tank.
             FlowRateOutNew = 0
-            If Vor.TankGeometry = GasAccumulator.tankGeometryType.unspecified Then
+            If Accumulator.TankGeometry = GasAccumulator.tankGeometryType.unspecified Then
                 ' Junction pressure is gas pressure plus liquid head; with a geometry the full
                 ' tank height counts as liquid.
                 JctP = PGas + rho * G * ElevChange * PressureConversion
@@ -151,10 +151,10 @@ Partial Module SolverTransient_Mod
             Call UpdateData_KnownPressure(jct, JctP, False, 0, FlowTest)
 
             ' GAVolFt3New is not assigned on this path, so it stores its initial 0.
-            Vor.GasVolumeFt3 = GAVolFt3New
-            Vor.FlowRateOut = FlowRateOutNew
-            Vor.PressureGas = PGas
-            Vor.GAIsVenting = False
+            Accumulator.GasVolumeFt3 = GAVolFt3New
+            Accumulator.FlowRateOut = FlowRateOutNew
+            Accumulator.PressureGas = PGas
+            Accumulator.GAIsVenting = False
             JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "relieved all gas"), CurrentTime)
 
             ' Returning here skips the solve and the shared store at the end.
@@ -169,7 +169,7 @@ Partial Module SolverTransient_Mod
 		OldJctP = JctObj(jct).TransientJctPressure
 
 	Select Case JctObj(jct).JctType
-		Case 22
+		Case ComponentData.JunctionTypeEnum.JctTypeGasAccumulator
 			If JctObj(jct).JGasAccumulator.TankGeometry = GasAccumulator.tankGeometryType.unspecified Then
 				' Without tank geometry no liquid head is added above the gas.
 				VC0 = PGas
@@ -177,7 +177,7 @@ Partial Module SolverTransient_Mod
 				VC0 = PGas + rho * G * LiquidHeight * PressureConversion
 			End If
 
-		Case 24
+		Case ComponentData.JunctionTypeEnum.JctTypeSurgeTank
 			VC0 = PGas + rho * G * LiquidHeight * PressureConversion
 	End Select
 
@@ -188,15 +188,15 @@ Partial Module SolverTransient_Mod
 				                           rho, -1, Sum_Num, Sum_Denom, FrictionCombo)
 		End If
 
-		If JctObj(jct).JctType = 24 Then
+		If JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeSurgeTank Then
 			If JctObj(jct).JSurgeTank.UseTankAccumulatedVolData = 0 Then
 				Sum_Num = Sum_Num + G * DeltaTime * FlowRateOut / (2 * TankArea) * PressureConversion - LiquidHeight * G * rho * PressureConversion
 				Sum_Denom = Sum_Denom + G * DeltaTime / (2 * rho * TankArea) * PressureConversion
 			Else
 				' Liquid height after moving one step's volume at the current outflow; the head
 				' change becomes a per unit flow term.
-				VaporVolTemp = VaporVolFt3 - DeltaTime * FlowRateOut / rho
-				NewLiquidHeight = JctObj(jct).JSurgeTank.TankAccVolData.GetInterpolatedXValueFromY(VaporVolTemp, 1, _
+				NewLiquidVolFt3 = LiquidVolFt3 - DeltaTime * FlowRateOut / rho
+				NewLiquidHeight = JctObj(jct).JSurgeTank.TankAccVolData.GetInterpolatedXValueFromY(NewLiquidVolFt3, 1, _
 				  AllowExtrapolation)
 				Sum_Num = Sum_Num + G * (LiquidHeight - NewLiquidHeight) * PressureConversion - LiquidHeight * G * rho * PressureConversion
 				' Skipped at zero flow to avoid dividing by zero, leaving only the Sum_Num part.
@@ -204,15 +204,15 @@ Partial Module SolverTransient_Mod
 					Sum_Denom = Sum_Denom + G * (LiquidHeight - NewLiquidHeight) / (FlowRateOut * rho) * PressureConversion
 				End If
 			End If
-		ElseIf JctObj(jct).JctType = 22 AndAlso JctObj(jct).JGasAccumulator.TankGeometry <> 0 Then
+		ElseIf JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator AndAlso JctObj(jct).JGasAccumulator.TankGeometry <> GasAccumulator.tankGeometryType.unspecified Then
 			Dim GasAcc As GasAccumulator = JctObj(jct).JGasAccumulator
-			VaporVolTemp = VaporVolFt3 - DeltaTime * FlowRateOut / rho
+			NewLiquidVolFt3 = LiquidVolFt3 - DeltaTime * FlowRateOut / rho
 			Select Case GasAcc.TankGeometry
 				Case GasAccumulator.tankGeometryType.scalarGeometry_horizontalCircle, GasAccumulator.tankGeometryType.scalarGeometry_verticalCircle
-					NewLiquidHeight = GasAcc.liquidHeightVsSubmergedVolume.GetInterpolatedValueSolverUnits(VaporVolTemp, 1,
+					NewLiquidHeight = GasAcc.liquidHeightVsSubmergedVolume.GetInterpolatedValueSolverUnits(NewLiquidVolFt3, 1,
 						True)
 				Case GasAccumulator.tankGeometryType.variableGeometry
-					NewLiquidHeight = GasAcc.TankVariableGeometryData.GetInterpolatedXValueFromY(VaporVolTemp, 1, AllowExtrapolation)
+					NewLiquidHeight = GasAcc.TankVariableGeometryData.GetInterpolatedXValueFromY(NewLiquidVolFt3, 1, AllowExtrapolation)
 			End Select
 		Sum_Num += G * (LiquidHeight - NewLiquidHeight) * PressureConversion - LiquidHeight * G * rho * PressureConversion
         If FlowRateOut <> 0 Then Sum_Denom = Sum_Denom + G * (LiquidHeight - NewLiquidHeight) / (FlowRateOut * rho) * PressureConversion
@@ -228,11 +228,11 @@ Partial Module SolverTransient_Mod
 			' Trapezoidal volume update. Example: 10 ft3, DeltaTime 0.01, flows 100 and 80, rho
 			' 62.4 give 10 + 0.005 * 180 / 62.4, about 10.0144 ft3.
 			GAVolFt3New = GAVolFt3 + DeltaTime / 2 * (FlowRateOutNew + FlowRateOut) / rho
-            If GAVolFt3New < T_Sum Then GAVolFt3New = T_Sum
+            If GAVolFt3New < ZeroGasVolume Then GAVolFt3New = ZeroGasVolume
         Else
             ' When the gas volume is exactly zero this solve is skipped; for a gas accumulator
             ' with relief the relief test below also acts on zero volume.
-            If GAVolFt3 <> T_Sum Then
+            If GAVolFt3 <> ZeroGasVolume Then
                     ' Gas pressure is linear in the new outflow Q: PGas = AddConstant + AddFactor
                     ' * Q, which equals JctP + Sum_Num + Sum_Denom * Q once the junction balance
                     ' is substituted.
@@ -243,18 +243,18 @@ Partial Module SolverTransient_Mod
                     NewConstant = GAVolFt3 + FlowRateOut * DeltaTime / (2 * rho)
                     NewFactor = DeltaTime / (2 * rho)
             End If
-            If GAVolFt3 <> T_Sum Then
-                    If JctObj(jct).JctType = 22 Then
+            If GAVolFt3 <> ZeroGasVolume Then
+                    If JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator Then
                         Dim gajunc As GasAccumulator = JctObj(jct).JGasAccumulator
                         If VaporExistsAtJct(jct, 0, False) AndAlso (CommonStrings.UnitsExist(gajunc.MaxMinGasVolumeUnits) Or _
-                                                   gajunc.TankGeometry <> 0) Then
+                                                   gajunc.TankGeometry <> GasAccumulator.tankGeometryType.unspecified) Then
                             ' With vapor at the junction and the gas volume at a limit
                             ' (NearRealNumbers with 0.99999), the volume is held there and
                             ' BranchVaporCalculations handles the junction.
                             If gajunc.MaxVolume > 0 And NearRealNumbers(GAVolFt3, gajunc.MaxVolumeFt3, 0.99999) Then
                                 GAVolFt3New = gajunc.MaxVolumeFt3
                                 Call BranchVaporCalculations(jct, 0, FlowRateOut, SumFlowCa, SumFlow, 0)
-                            ElseIf gajunc.TankGeometry <> 0 AndAlso _
+                            ElseIf gajunc.TankGeometry <> GasAccumulator.tankGeometryType.unspecified AndAlso _
                                     NearRealNumbers(GAVolFt3, gajunc.TankTotalVolumeFt3, 0.99999) Then
                                 GAVolFt3New = gajunc.TankTotalVolumeFt3
                                 Call BranchVaporCalculations(jct, 0, FlowRateOut, SumFlowCa, SumFlow, 0)
@@ -270,14 +270,14 @@ Partial Module SolverTransient_Mod
                             If gajunc.TankGeometry = GasAccumulator.tankGeometryType.unspecified Then
                                 PGas = JctP - rho * G * ElevChange * PressureConversion
                             Else
-                                VaporVolTemp = gajunc.TankTotalVolumeFt3 - GAVolFt3New
+                                NewLiquidVolFt3 = gajunc.TankTotalVolumeFt3 - GAVolFt3New
                                 Select Case gajunc.TankGeometry
                                 Case GasAccumulator.tankGeometryType.scalarGeometry_horizontalCircle, _
                                      GasAccumulator.tankGeometryType.scalarGeometry_verticalCircle
                                      NewLiquidHeight = gajunc.liquidHeightVsSubmergedVolume.GetInterpolatedValueSolverUnits( _
-                                      VaporVolTemp, 1, True)
+                                      NewLiquidVolFt3, 1, True)
                                 Case GasAccumulator.tankGeometryType.variableGeometry
-                                    NewLiquidHeight = gajunc.TankVariableGeometryData.GetInterpolatedXValueFromY(VaporVolTemp, 1, AllowExtrapolation)
+                                    NewLiquidHeight = gajunc.TankVariableGeometryData.GetInterpolatedXValueFromY(NewLiquidVolFt3, 1, AllowExtrapolation)
                                 End Select
                                 PGas = JctP - rho * G * (NewLiquidHeight + ElevChange) * PressureConversion
                             End If
@@ -318,19 +318,19 @@ Partial Module SolverTransient_Mod
                     End If
 
 				    GAVolFt3New = GAVolFt3 + DeltaTime / 2 * (FlowRateOutNew + FlowRateOut) / rho
-				    If GAVolFt3New < T_Sum Then GAVolFt3New = T_Sum
+				    If GAVolFt3New < ZeroGasVolume Then GAVolFt3New = ZeroGasVolume
                 PGas = AddConstant + AddFactor * FlowRateOutNew
             End If
 
         'Now perform your testing for relief valve exceedence (before proceeding further) ========================================
         'As of 11/2003, this pertains to Gas Accumulators Only ====================================================================
-		If JctObj(jct).JctType = 22 Then
+		If JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator Then
 		    With JctObj(jct)
 			If .JGasAccumulator.Acc_ReliefExists Then
 				' Relief acts when gas pressure passes the set pressure or no gas is left; the gas
 				' is then held at Max_Pressure_Acc_Solver.
 				If PGas > .JGasAccumulator.Max_Pressure_Acc_Solver OrElse _
-				   GAVolFt3 = T_Sum Then 'Accumulator is relieving
+				   GAVolFt3 = ZeroGasVolume Then 'Accumulator is relieving
 					If .JGasAccumulator.GAIsVenting = False Then
 						.JGasAccumulator.GAIsVenting = True
 						JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "started relieving"), CurrentTime)
@@ -365,8 +365,8 @@ Partial Module SolverTransient_Mod
 					' Explicit update with the full step and the new flow only, unlike the
 					' trapezoidal update used elsewhere.
 					GAVolFt3New = GAVolFt3 + DeltaTime * FlowRateOutNew / rho
-					If GAVolFt3New < T_Sum Then
-						GAVolFt3New = T_Sum
+					If GAVolFt3New < ZeroGasVolume Then
+						GAVolFt3New = ZeroGasVolume
 					End If
 					If .JGasAccumulator.MinVolume > 0 And GAVolFt3New <= .JGasAccumulator.MinVolumeFt3 Then GAVolFt3New = .JGasAccumulator.MinVolumeFt3
 
@@ -387,7 +387,7 @@ Partial Module SolverTransient_Mod
         'Test for gas accumulator exceeding maximum or minimum volume
         'The gas volume should stay constant until the pressure decreases below the vapor pressure,
         'in which case the pressure should remain constant at pv.
-    If JctObj(jct).JctType = 22 Then
+    If JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator Then
         Dim GAJunc As GasAccumulator = JctObj(jct).JGasAccumulator
         Dim SetValueEvent As Boolean
         SetValueEvent = False
@@ -396,7 +396,7 @@ Partial Module SolverTransient_Mod
             'Volume is greater than maximum volume. Set to maximum volume.
             GAVolFt3New = GAJunc.MaxVolumeFt3
             SetValueEvent = True
-        ElseIf GAJunc.TankGeometry <> 0 AndAlso _
+        ElseIf GAJunc.TankGeometry <> GasAccumulator.tankGeometryType.unspecified AndAlso _
             GAVolFt3New > GAJunc.TankTotalVolumeFt3 Then
            'Volume is greater than Total tank volume. Set to Total Tank Volume.
            GAVolFt3New = GAJunc.TankTotalVolumeFt3
@@ -423,7 +423,7 @@ Partial Module SolverTransient_Mod
                 ' Gas pressure from the polytropic law at the limit volume. Example: PVN 792.4,
                 ' volume 8 and polytropic 1.2 give 792.4 / 12.13, about 65.3.
                 PGas = PVN / GAJunc.MaxVolumeFt3 ^ GAJunc.Polytropic
-            ElseIf GAJunc.TankGeometry <> 0 AndAlso _
+            ElseIf GAJunc.TankGeometry <> GasAccumulator.tankGeometryType.unspecified AndAlso _
                     GAVolFt3New = GAJunc.TankTotalVolumeFt3 Then
                 PGas = PVN / GAJunc.TankTotalVolumeFt3 ^ GAJunc.Polytropic
             Else
@@ -435,14 +435,14 @@ Partial Module SolverTransient_Mod
             If GAJunc.TankGeometry = GasAccumulator.tankGeometryType.unspecified Then
                 JctP = PGas + rho * G * ElevChange * PressureConversion
             Else
-                VaporVolTemp = GAJunc.TankTotalVolumeFt3 - GAVolFt3New
+                NewLiquidVolFt3 = GAJunc.TankTotalVolumeFt3 - GAVolFt3New
                 Select Case GAJunc.TankGeometry
                 Case GasAccumulator.tankGeometryType.scalarGeometry_horizontalCircle, _
                      GasAccumulator.tankGeometryType.scalarGeometry_verticalCircle
                      NewLiquidHeight = GAJunc.liquidHeightVsSubmergedVolume.GetInterpolatedValueSolverUnits( _
-                      VaporVolTemp, 1, True)
+                      NewLiquidVolFt3, 1, True)
                 Case GasAccumulator.tankGeometryType.variableGeometry
-                    NewLiquidHeight = GAJunc.TankVariableGeometryData.GetInterpolatedXValueFromY(VaporVolTemp, 1, AllowExtrapolation)
+                    NewLiquidHeight = GAJunc.TankVariableGeometryData.GetInterpolatedXValueFromY(NewLiquidVolFt3, 1, AllowExtrapolation)
                 End Select
                 JctP = PGas + rho * G * (NewLiquidHeight + ElevChange) * PressureConversion
             End If
@@ -451,20 +451,20 @@ Partial Module SolverTransient_Mod
         End If
 GoToNewEnergyLevelReentryPoint:
         Select Case JctObj(jct).JctType
-            Case 22
+            Case ComponentData.JunctionTypeEnum.JctTypeGasAccumulator
                 Dim GasAcc As GasAccumulator = JctObj(jct).JGasAccumulator
                 GasAcc.GasVolumeFt3 = GAVolFt3New
                 GasAcc.FlowRateOut = FlowRateOutNew
                 GasAcc.PressureGas = PGas
 
-                If GasAcc.TankGeometry <> 0 Then
-                    VaporVolTemp = GasAcc.TankTotalVolumeFt3 - GAVolFt3New
+                If GasAcc.TankGeometry <> GasAccumulator.tankGeometryType.unspecified Then
+                    NewLiquidVolFt3 = GasAcc.TankTotalVolumeFt3 - GAVolFt3New
                     Select Case GasAcc.TankGeometry
                         Case GasAccumulator.tankGeometryType.scalarGeometry_horizontalCircle, GasAccumulator.tankGeometryType.scalarGeometry_verticalCircle
-                            NewLiquidHeight = GasAcc.liquidHeightVsSubmergedVolume.GetInterpolatedValueSolverUnits(VaporVolTemp, _
+                            NewLiquidHeight = GasAcc.liquidHeightVsSubmergedVolume.GetInterpolatedValueSolverUnits(NewLiquidVolFt3, _
                               1, True)
                         Case GasAccumulator.tankGeometryType.variableGeometry
-                            NewLiquidHeight = GasAcc.TankVariableGeometryData.GetInterpolatedXValueFromY(VaporVolTemp, _
+                            NewLiquidHeight = GasAcc.TankVariableGeometryData.GetInterpolatedXValueFromY(NewLiquidVolFt3, _
                                                                                                         1, _
                                                                                                         AllowExtrapolation)
                     End Select
@@ -475,15 +475,15 @@ GoToNewEnergyLevelReentryPoint:
                         GasAcc.LiquidHeightFt = NewLiquidHeight
                     End If
                 End If
-            Case 24
+            Case ComponentData.JunctionTypeEnum.JctTypeSurgeTank
                 SurgeTank = JctObj(jct).JSurgeTank
                 If JctObj(jct).JSurgeTank.UseTankAccumulatedVolData = 0 Then
                     ' Level falls by gas volume growth over area. Example: 2 ft3 growth with area
                     ' 5 lowers it 0.4 ft.
                     SurgeTank.LiquidHeightFt = SurgeTank.LiquidHeightFt - (GAVolFt3New - GAVolFt3) / TankArea
                 Else
-                    VaporVolTemp = SurgeTank.TankAccVolData.GetInterpolatedValueSolverUnits(TankHeight, 1, AllowExtrapolation) - GAVolFt3New
-                    NewLiquidHeight = JctObj(jct).JSurgeTank.TankAccVolData.GetInterpolatedXValueFromY(VaporVolTemp, _
+                    NewLiquidVolFt3 = SurgeTank.TankAccVolData.GetInterpolatedValueSolverUnits(TankHeight, 1, AllowExtrapolation) - GAVolFt3New
+                    NewLiquidHeight = JctObj(jct).JSurgeTank.TankAccVolData.GetInterpolatedXValueFromY(NewLiquidVolFt3, _
                       1, AllowExtrapolation)
                     If NewLiquidHeight < 0 Then
                         SurgeTank.LiquidHeightFt = 0

@@ -120,10 +120,8 @@ Partial Module SolverTransient_Mod
     Private Sub PumpControlPressureCalc(ByRef jct As Integer, ByRef CurrentTime As Single, ByRef cp1 As Double, ByRef CM2 As Double,
                                                                                       ByRef BP1 As Double, ByRef BM2 As Double, ByRef mdotpump As Double)
 
-        ' GetConnectingPipeSectionNums fills its slots as pipe, section, pipe, section, so
-        ' SctNmUpstrm holds a pipe index and ElCrv a section index. Later code indexes PipeObj
-        ' with SctNmUpstrm for that reason.
-        Dim typPipeNum As Integer, SctNmDnstrm As Long, SctNmUpstrm As Integer, ElCrv As Long, AscndPipe As Integer
+        ' GetConnectingPipeSectionNums fills its slots as pipe, section, pipe, section.
+        Dim PipeNum1 As Integer, SectNum1 As Long, PipeNum2 As Integer, SectNum2 As Long, AscndPipe As Integer
         Dim DoubPSetpoint As Double, DoubPressure As Double, VolDiff As Double, SngDeltaP As Single, SngPStag As Single
         Dim DoubPAtmos As Double, ElevHead As Double, AscndSect As Long, ElevSect As Long, DescndSect As Long, DescndPipe As Integer
 
@@ -131,7 +129,7 @@ Partial Module SolverTransient_Mod
         If Not JctObj(jct).JctType = ComponentData.junctionTypeEnum.ModifiedPumpNode Then Exit Sub
 
         ' Pump: get pipes, sections, and data; initialize static outputs
-        GetConnectingPipeSectionNums(jct, typPipeNum, SctNmDnstrm, SctNmUpstrm, ElCrv)
+        GetConnectingPipeSectionNums(jct, PipeNum1, SectNum1, PipeNum2, SectNum2)
         With JctObj(jct).JPump
             ' Get mounting elevation of suction (control) or discharge (booster) leg of the pump, and
             ' adjust for system elevation changes if dp control signal restricts flow to < 0 psi differential
@@ -142,16 +140,16 @@ Partial Module SolverTransient_Mod
             Select Case .ControlType
                 Case GlobalDeclarations.pumpControlTypeEnum.deltaPressureGageControl, GlobalDeclarations.pumpControlTypeEnum.deltaPressureStgntnControl
                     ControlCond = 2
-                    AscndPipe = SctNmUpstrm
-                    AscndSect = ElCrv
-                    DescndPipe = typPipeNum
-                    DescndSect = SctNmDnstrm
+                    AscndPipe = PipeNum2
+                    AscndSect = SectNum2
+                    DescndPipe = PipeNum1
+                    DescndSect = SectNum1
                 Case GlobalDeclarations.pumpControlTypeEnum.suctionGageControl, GlobalDeclarations.pumpControlTypeEnum.suctionStgntnControl
                     ControlCond = 1
-                    AscndPipe = typPipeNum
-                    AscndSect = SctNmDnstrm
-                    DescndPipe = SctNmUpstrm
-                    DescndSect = ElCrv
+                    AscndPipe = PipeNum1
+                    AscndSect = SectNum1
+                    DescndPipe = PipeNum2
+                    DescndSect = SectNum2
             End Select
 
             ' Get control value:  static pressure if rqd by input criteria, dp-controls keep same value; stagnation if rdq'd by dialog entry
@@ -198,7 +196,7 @@ Partial Module SolverTransient_Mod
             UpdateData_KnownFlow(jct, mdotpump, False, DescndPipe, 0, False, True)
 
             ' Check if pump can lift to desired head or if integral check valve is closed and adjust speed on/off accordingly
-            If PipeObj(typPipeNum).get_PStagSecNew(SctNmDnstrm) > PipeObj(SctNmUpstrm).get_PStagSecNew(ElCrv) + DP_JctHydro(jct) And Not .IntegralCheckValveClosed Then
+            If PipeObj(PipeNum1).get_PStagSecNew(SectNum1) > PipeObj(PipeNum2).get_PStagSecNew(SectNum2) + DP_JctHydro(jct) And Not .IntegralCheckValveClosed Then
                 ' Can't lift to desired pressure; speed on and solve energy to compute flow (no change to pressure)
                 If .PumpIsControllingTransient Then JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "pump lost control"), CurrentTime)
                 If EmptyPipeConnectedToJct(jct) Then            ' another empty pipe calc
@@ -207,7 +205,7 @@ Partial Module SolverTransient_Mod
                     mdotpump = PumpFlowCalcKnownSpeed(jct, cp1, CM2, BP1, BM2, 0, CurrentTime, False, 0)
                     UpdateData_KnownFlow(jct, mdotpump, False, 0, 0, False, False)
                 End If
-                If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDVCM Then PumpVaporCalculations(jct, 0, typPipeNum, SctNmUpstrm, cp1, CM2, BP1, BM2, CurrentTime)
+                If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDVCM Then PumpVaporCalculations(jct, 0, PipeNum1, PipeNum2, cp1, CM2, BP1, BM2, CurrentTime)
                 .LastSpeed = 0.0#
 
             Else        'not empty, can lift to desired head, speed on, normal calculation
@@ -254,7 +252,7 @@ Partial Module SolverTransient_Mod
                     ' reopens the valve only if DeltaPressureSolver is below 15. The flow for this
                     ' step stays zero; reopening only changes the branch taken on the next call.
                     SngPStag = CSng(cp1 + PumpPressureRiseCalcKnownSpeedAndFlow(jct, .LastSpeed, mdotpump) - DP_JctHydro(jct))
-                    SngDeltaP = CSng(SngPStag - PipeObj(SctNmUpstrm).get_PStagSecNew(ElCrv))   'rv and cp = same stagnation pressure
+                    SngDeltaP = CSng(SngPStag - PipeObj(PipeNum2).get_PStagSecNew(SectNum2))   'rv and cp = same stagnation pressure
                     If SngDeltaP > .DeltaPressureSolver Then ' Pump can produce d(P) > that it is currently producing
                         .IntegralCheckValveClosed = False
                         JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "check valve re-opened"), CurrentTime)

@@ -83,7 +83,7 @@ Partial Module SolverTransient_Mod
 
         Dim FullFlowrate As Double
         Dim MinFlow, MaxFlow As Double
-        Dim SystemFrictionFactor As Double
+        Dim ExtremeFlowrate As Double
 
 
         Dim TimeOfMax As Long
@@ -163,9 +163,9 @@ Partial Module SolverTransient_Mod
 
                         ' Holds a flowrate: the largest flow magnitude in either direction
                         ' over the run.
-                        SystemFrictionFactor = Maximum(MaxFlow, Abs(MinFlow))
+                        ExtremeFlowrate = Maximum(MaxFlow, Abs(MinFlow))
 
-                        ExtremeFrictionFactor = f_factor(PipeIndex, SystemFrictionFactor, -1, False, -1, False, -1)
+                        ExtremeFrictionFactor = f_factor(PipeIndex, ExtremeFlowrate, -1, False, -1, False, -1)
 
                         '   Check if the ratio of ExtremeFrictionFactor to SSfactor is
                         '       extreme.
@@ -178,7 +178,7 @@ Partial Module SolverTransient_Mod
 
                         ' Average velocity is mass flow divided by area times rho. For
                         ' example, 0.02 / (0.5 × 62.4) ≈ 0.00064, which is above the limit.
-                        If UsingWave And (SystemFrictionFactor / (.Area(diaChangeEnum.diaSolverReduced) * .rho)) > AverageVelLimit Then
+                        If UsingWave And (ExtremeFlowrate / (.Area(diaChangeEnum.diaSolverReduced) * .rho)) > AverageVelLimit Then
                             WaveFlowIsSignificant = True
                         End If
 

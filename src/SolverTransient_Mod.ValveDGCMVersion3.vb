@@ -12,21 +12,21 @@ Partial Module SolverTransient_Mod
     Private Sub ValveCalcDGCM_Version2b(jct As Integer, Cv As Single, ByRef mDotValve As Double, Optional BackPressure As Double = 0, Optional ByRef DpHydro As Double = 0, Optional isReliefValve As Boolean = False)
 
         Dim PipeNum1, PipeNum2 As Integer, NodeVal1, NodeVal2 As Long
-        Dim Denominator1, Denominator2, Denominator3, Denominator4, Denominator5, Denominator6, Denominator7 As Double
-        Dim Denominator8, Denominator9, Denominator10, Denominator11 As Double
-        Dim m As Double
-        Dim EndLoop1, ValveQuit, PinExitClosed As Boolean
-        Dim FlowValveGuess, i2, i2Inc, IterationLimit, IterationLimit1 As Double
+        Dim UpVolumeConst, ValveVolumeCoef, UpPressureCoef, DnVolumeConst, DnPressureCoef, ResUp, dResUp_dDp As Double
+        Dim ResDn, dResDn_dP, dResDn_dDp, dResUp_dP As Double
+        Dim SignedDp As Double
+        Dim EndLoop1, ValveQuit, KnownPressureSolved As Boolean
+        Dim FlowValveGuess, BracketWidth, GoldenRatio, IterationLimit, Iteration As Double
         Dim n1 As Integer
         Dim rho, VVOld, VV2, PStag1 As Double
-        Dim momentumConstant1, momentumConstant2, velocityConstant1, velocityConstant2 As Double
-        Dim FluidSpeedOfSound, DeltaTime1 As Double
-        Dim FUpOld, FDownOld, PStagOld, DValveOld, FlowValveOld, StagParamDns, AreaRatio, AreaRatio1 As Double
-        Dim PStagOldRatio, Ds21, EndCriteria1 As Double
-        Dim DpValve, DpValve1, FValve, PressureElev, ResidualOld As Double
+        Dim CP1, CM2, BP1, BM2 As Double
+        Dim PVapor, DeltaTime1 As Double
+        Dim FUpOld, FDownOld, PStagUp, DValveOld, FlowValveOld, PStagDn, TrialCv, TrialCvTrue As Double
+        Dim PStagStep, DpValveStep, EndCriteria1 As Double
+        Dim DpValve, SignedRootDp, FValve, PressureElev, ResidualOld As Double
         Dim deviationFactor As Object
         Dim PressureFlag, AreaRatioFlag, BreakFlag As Boolean
-        Dim FlowValveMin, FlowValveMax, FlowValveEst, FlowValveEst1, FlowValveEst2, FlowValveEst3 As Double
+        Dim FlowValveMin, FlowValveMax, FlowValveEst, SavedPStagUp, SavedPStagDn, SavedDpValve As Double
         Dim MassFlowValveMin, MassFlowValveMax, MassFlowValveEst As Double
         Dim FlowUpNew, FlowDnNew As Double
         Dim StagType As StagStaticTypeEnum
@@ -39,7 +39,7 @@ Partial Module SolverTransient_Mod
         End If
 
         Call GetConnectingPipeSectionNums(jct, PipeNum1, NodeVal1, PipeNum2, NodeVal2)
-        Call GetCharacteristicConstants(PipeNum1, NodeVal1, PipeNum2, NodeVal2, momentumConstant1, momentumConstant2, velocityConstant1, velocityConstant2)
+        Call GetCharacteristicConstants(PipeNum1, NodeVal1, PipeNum2, NodeVal2, CP1, CM2, BP1, BM2)
 
         ' The Single.IsNaN test is needed because every comparison with NaN is false, so a NaN Cv
         ' would otherwise fall through to the open-valve branch.
@@ -64,7 +64,7 @@ Partial Module SolverTransient_Mod
                 ' direction.
                 Call JctCalcLosslessDGCM(jct, True, FlowValveOld)
 
-                FValve = ValveFlowCalc(momentumConstant1, momentumConstant2, velocityConstant1, velocityConstant2, Cv, JctObj(jct).rho, DpHydro)
+                FValve = ValveFlowCalc(CP1, CM2, BP1, BM2, Cv, JctObj(jct).rho, DpHydro)
                 PipeObj(PipeNum1).PInteriorNew(NodeVal1) = PP(FValve, PipeNum1, NodeVal1)
                 PipeObj(PipeNum2).PInteriorNew(NodeVal2) = PM(FValve, PipeNum2, NodeVal2)
 
@@ -80,7 +80,7 @@ Partial Module SolverTransient_Mod
                 ' branch.
                 Do
                     ValveQuit = False
-                    PinExitClosed = False
+                    KnownPressureSolved = False
                     BreakFlag = False
 
                     ' All state is reloaded from the old time step on each pass, so the second
@@ -94,89 +94,89 @@ Partial Module SolverTransient_Mod
                         FUpOld = .FlowUpSecOld(NodeVal1)
                         FDownOld = .FlowDnSecOld(NodeVal1)
                         VVOld = .VVSecOld(NodeVal1, True)
-                        PStagOld = .PStagSecOld(NodeVal1)
+                        PStagUp = .PStagSecOld(NodeVal1)
                     End With
 
                     With PipeObj(PipeNum2)
                         DValveOld = .FlowDnSecOld(NodeVal2)
                         VV2 = .VVSecOld(NodeVal2, True)
-                        DpValve = Abs(PStagOld - (.PStagSecOld(NodeVal2) + DpHydro))
+                        DpValve = Abs(PStagUp - (.PStagSecOld(NodeVal2) + DpHydro))
                     End With
 
                     ' These coefficients depend only on old-step values, PSI, Cv and rho, so they
                     ' are constant over the inner iterations. PSI weights the new step and 1 - PSI
                     ' weights the old flows.
-                    Denominator1 = (1.0F - PSI) * DeltaTime1 * (FDownOld - FUpOld) / rho + VVOld - PSI * DeltaTime1 * momentumConstant1 / (rho * velocityConstant1)
-                    Denominator2 = PSI * DeltaTime1 * 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(62.375 / rho)
-                    Denominator3 = PSI * DeltaTime1 / (velocityConstant1 * rho)
-                    Denominator4 = (1.0F - PSI) * (DValveOld - FDownOld) * DeltaTime1 / rho + VV2 - DeltaTime1 * PSI * momentumConstant2 / (rho * velocityConstant2)
-                    Denominator5 = DeltaTime1 * PSI / (rho * velocityConstant2)
+                    UpVolumeConst = (1.0F - PSI) * DeltaTime1 * (FDownOld - FUpOld) / rho + VVOld - PSI * DeltaTime1 * CP1 / (rho * BP1)
+                    ValveVolumeCoef = PSI * DeltaTime1 * 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(62.375 / rho)
+                    UpPressureCoef = PSI * DeltaTime1 / (BP1 * rho)
+                    DnVolumeConst = (1.0F - PSI) * (DValveOld - FDownOld) * DeltaTime1 / rho + VV2 - DeltaTime1 * PSI * CM2 / (rho * BM2)
+                    DnPressureCoef = DeltaTime1 * PSI / (rho * BM2)
 
                     ' Initalise iterations
                     FlowValveMin = 0.0#
                     ' The bracket is [0, max(10, 10*|FlowValveOld|)]. With FlowValveOld = 3 it is
-                    ' [0, 30], and dividing by i2Inc = 1.62 puts the first guess at about 18.5 in
+                    ' [0, 30], and dividing by GoldenRatio = 1.62 puts the first guess at about 18.5 in
                     ' direction n1.
                     FlowValveMax = Abs(FlowValveOld * 10)
                     If FlowValveMax < 10 Then FlowValveMax = 10
-                    i2 = FlowValveMax - FlowValveMin
-                    i2Inc = 1.62
-                    FlowValveGuess = (FlowValveMin + (i2 / i2Inc)) * n1
-                    For IterationLimit1 = 1 To IterationLimit
-                        DpValve1 = CommonNumbers.Sqrt(Abs(DpValve)) * n1
-                        m = DpValve * n1
+                    BracketWidth = FlowValveMax - FlowValveMin
+                    GoldenRatio = 1.62
+                    FlowValveGuess = (FlowValveMin + (BracketWidth / GoldenRatio)) * n1
+                    For Iteration = 1 To IterationLimit
+                        SignedRootDp = CommonNumbers.Sqrt(Abs(DpValve)) * n1
+                        SignedDp = DpValve * n1
                         AreaRatioFlag = False
 
                         With PipeObj(PipeNum1)
-                            ' Denominator6 and Denominator8 are the upstream and downstream
+                            ' ResUp and ResDn are the upstream and downstream
                             ' residuals. The other terms are the coefficients of a 2x2 linear
                             ' system in the pressure and drop corrections.
-                            Denominator6 = Denominator2 * DpValve1 + Denominator3 * PStagOld + Denominator1 - .RTM(NodeVal1) / (PStagOld - .vp(1))
-                            Denominator11 = Denominator3 + .RTM(NodeVal1) / (.vp(1) - PStagOld) ^ 2
+                            ResUp = ValveVolumeCoef * SignedRootDp + UpPressureCoef * PStagUp + UpVolumeConst - .RTM(NodeVal1) / (PStagUp - .vp(1))
+                            dResUp_dP = UpPressureCoef + .RTM(NodeVal1) / (.vp(1) - PStagUp) ^ 2
                             ' A zero drop would divide by zero. The coefficient is set to 0
                             ' instead, which makes both corrections zero and sends control to the
                             ' small-flow probe at the zero-step branch.
-                            If DpValve1 <> 0 Then
-                                Denominator7 = Denominator2 / (2.0# * DpValve1)
+                            If SignedRootDp <> 0 Then
+                                dResUp_dDp = ValveVolumeCoef / (2.0# * SignedRootDp)
                             Else
-                                Denominator7 = 0.0#
+                                dResUp_dDp = 0.0#
                             End If
                         End With
 
                         With PipeObj(PipeNum2)
-                            Denominator8 = Denominator5 * (PStagOld - (m + DpHydro)) - Denominator2 * DpValve1 + Denominator4 - .RTM(NodeVal2) / (PStagOld - (m + DpHydro) - .vp(1))
-                            Denominator9 = Denominator5 + .RTM(NodeVal2) / (m + DpHydro - PStagOld + .vp(1)) ^ 2
-                            If DpValve1 <> 0 Then
-                                Denominator10 = -Denominator5 - Denominator2 / (2.0# * DpValve1) - .RTM(NodeVal2) / (m + DpHydro - PStagOld + .vp(1)) ^ 2
+                            ResDn = DnPressureCoef * (PStagUp - (SignedDp + DpHydro)) - ValveVolumeCoef * SignedRootDp + DnVolumeConst - .RTM(NodeVal2) / (PStagUp - (SignedDp + DpHydro) - .vp(1))
+                            dResDn_dP = DnPressureCoef + .RTM(NodeVal2) / (SignedDp + DpHydro - PStagUp + .vp(1)) ^ 2
+                            If SignedRootDp <> 0 Then
+                                dResDn_dDp = -DnPressureCoef - ValveVolumeCoef / (2.0# * SignedRootDp) - .RTM(NodeVal2) / (SignedDp + DpHydro - PStagUp + .vp(1)) ^ 2
                             Else
-                                Denominator10 = 0.0#
+                                dResDn_dDp = 0.0#
                             End If
                         End With
 
-                        If Denominator7 <> 0 And Denominator10 <> 0 Then
-                            ' This is Cramer's rule for Denominator11*x + Denominator7*y =
-                            ' -Denominator6 and Denominator9*x + Denominator10*y = -Denominator8.
-                            PStagOldRatio = (Denominator8 * Denominator7 - Denominator6 * Denominator10) / (Denominator11 * Denominator10 - Denominator7 * Denominator9)
-                            Ds21 = (Denominator8 * Denominator11 - Denominator6 * Denominator9) / (Denominator7 * Denominator9 - Denominator11 * Denominator10)
+                        If dResUp_dDp <> 0 And dResDn_dDp <> 0 Then
+                            ' This is Cramer's rule for dResUp_dP*x + dResUp_dDp*y =
+                            ' -ResUp and dResDn_dP*x + dResDn_dDp*y = -ResDn.
+                            PStagStep = (ResDn * dResUp_dDp - ResUp * dResDn_dDp) / (dResUp_dP * dResDn_dDp - dResUp_dDp * dResDn_dP)
+                            DpValveStep = (ResDn * dResUp_dP - ResUp * dResDn_dP) / (dResUp_dDp * dResDn_dP - dResUp_dP * dResDn_dDp)
                         Else
-                            PStagOldRatio = 0.0#
-                            Ds21 = 0.0#
+                            PStagStep = 0.0#
+                            DpValveStep = 0.0#
                         End If
 
                         ' The relative change in both unknowns must fall below 1e-8. The second
                         ' clause lets a drop at or near zero pass, where the division by |DpValve|
                         ' is not usable.
-                        If Abs(PStagOldRatio) / Abs(PStagOld) < EndCriteria1 And _
-                            (Abs(Ds21) / Abs(DpValve) < EndCriteria1 Or (DpValve < 0.000000001 And Ds21 < EndCriteria1)) Then
+                        If Abs(PStagStep) / Abs(PStagUp) < EndCriteria1 And _
+                            (Abs(DpValveStep) / Abs(DpValve) < EndCriteria1 Or (DpValve < 0.000000001 And DpValveStep < EndCriteria1)) Then
 
-                            If Abs(Denominator6) < EndCriteria1 And Abs(Denominator8) < EndCriteria1 Then
+                            If Abs(ResUp) < EndCriteria1 And Abs(ResDn) < EndCriteria1 Then
                                 ' A converged point is accepted only if the pressures on both
                                 ' sides stay above vp(1). Otherwise, except on the last iteration,
                                 ' it is sent to the bracketing path.
-                                If PStagOld > PipeObj(PipeNum1).vp(1) And PStagOld - DpValve * n1 - DpHydro > PipeObj(PipeNum2).vp(1) Then
+                                If PStagUp > PipeObj(PipeNum1).vp(1) And PStagUp - DpValve * n1 - DpHydro > PipeObj(PipeNum2).vp(1) Then
                                     ValveQuit = True
                                     Exit For
-                                ElseIf IterationLimit1 < IterationLimit Then
+                                ElseIf Iteration < IterationLimit Then
                                     PressureFlag = True
                                     AreaRatioFlag = True
                                 End If
@@ -184,20 +184,20 @@ Partial Module SolverTransient_Mod
                         End If
 
                         ' Iterate next variable estimates
-                        PStagOld = PStagOld + PStagOldRatio
-                        DpValve = DpValve + Ds21
+                        PStagUp = PStagUp + PStagStep
+                        DpValve = DpValve + DpValveStep
                         ' The drop is clamped at zero because its direction lives in n1, not in
                         ' its sign.
                         If DpValve < 0.0# Then DpValve = 0.0#
 
-                        If PStagOld < PipeObj(PipeNum1).vp(1) Or (PStagOld - DpValve * n1 - DpHydro) < PipeObj(PipeNum2).vp(1) Then
+                        If PStagUp < PipeObj(PipeNum1).vp(1) Or (PStagUp - DpValve * n1 - DpHydro) < PipeObj(PipeNum2).vp(1) Then
                             PressureFlag = True
                         End If
 
                         ' On the first zero step, a small trial flow of 0.001 is probed. A second
                         ' zero step in the same pass switches to the bracketing path through
                         ' BreakFlag.
-                        If Ds21 = 0.0# And PStagOldRatio = 0.0# Then
+                        If DpValveStep = 0.0# And PStagStep = 0.0# Then
                             If BreakFlag Then
                                 AreaRatioFlag = True
                             Else
@@ -205,7 +205,7 @@ Partial Module SolverTransient_Mod
                                 MassFlowValveEst = FlowValveEst * n1
                                 MassFlowValveMin = 0.0#
                                 MassFlowValveMax = 0.0#
-                                Call ValveCalcKnownFLowDGCM(jct, MassFlowValveEst, MassFlowValveMin, PStag1, MassFlowValveMax, StagParamDns, AreaRatio, PressureFlag, AreaRatio1)
+                                Call ValveCalcKnownFLowDGCM(jct, MassFlowValveEst, MassFlowValveMin, PStag1, MassFlowValveMax, PStagDn, TrialCv, PressureFlag, TrialCvTrue)
                                 BreakFlag = True
                             End If
                         Else
@@ -215,85 +215,85 @@ Partial Module SolverTransient_Mod
                             MassFlowValveMax = FlowValveEst * n1
                             MassFlowValveMin = 0.0#
                             MassFlowValveEst = 0.0#
-                            Call ValveCalcKnownFLowDGCM(jct, MassFlowValveMax, MassFlowValveMin, PStag1, MassFlowValveEst, StagParamDns, AreaRatio, PressureFlag, AreaRatio1)
+                            Call ValveCalcKnownFLowDGCM(jct, MassFlowValveMax, MassFlowValveMin, PStag1, MassFlowValveEst, PStagDn, TrialCv, PressureFlag, TrialCvTrue)
 
                             ' During the first 9 iterations the estimate may fall 1% outside the
                             ' bracket before bracketing is forced. After that, any excursion
                             ' forces it.
-                            If IterationLimit1 < 10 Then
+                            If Iteration < 10 Then
                                 If FlowValveEst < (FlowValveMin * 0.99) Or FlowValveEst > (FlowValveMax * 1.01) Then AreaRatioFlag = True
                             Else
                                 If FlowValveEst < FlowValveMin Or FlowValveEst > FlowValveMax Then AreaRatioFlag = True
                             End If
                         End If
 
-                        ' The next flow is placed i2/1.62 above the lower bound, so [0, 30] gives
+                        ' The next flow is placed BracketWidth/1.62 above the lower bound, so [0, 30] gives
                         ' 18.5. The drop is then recomputed by inverting the valve relation, so
                         ' the next Newton step starts from a drop consistent with that flow.
                         If AreaRatioFlag Then
-                            i2 = FlowValveMax - FlowValveMin
-                            FlowValveEst = FlowValveMin + (i2 / i2Inc)
+                            BracketWidth = FlowValveMax - FlowValveMin
+                            FlowValveEst = FlowValveMin + (BracketWidth / GoldenRatio)
                             MassFlowValveEst = FlowValveEst * n1
                             MassFlowValveMin = 0.0#
                             MassFlowValveMax = 0.0#
-                            Call ValveCalcKnownFLowDGCM(jct, MassFlowValveEst, MassFlowValveMin, PStag1, MassFlowValveMax, StagParamDns, AreaRatio, PressureFlag, AreaRatio1)
+                            Call ValveCalcKnownFLowDGCM(jct, MassFlowValveEst, MassFlowValveMin, PStag1, MassFlowValveMax, PStagDn, TrialCv, PressureFlag, TrialCvTrue)
                             DpValve = (FlowValveEst / (0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375))) ^ 2
-                            PStagOld = PStag1
+                            PStagUp = PStag1
                         End If
 
-                        ' PinExitClosed limits the known-pressure solve to once per pass.
+                        ' KnownPressureSolved limits the known-pressure solve to once per pass.
                         If PressureFlag Then
-                            AreaRatio = AreaRatio1
-                            If PinExitClosed = False Then
+                            TrialCv = TrialCvTrue
+                            If KnownPressureSolved = False Then
                                 If n1 > 0 Then
-                                    FluidSpeedOfSound = PipeObj(PipeNum2).vp(1)
+                                    PVapor = PipeObj(PipeNum2).vp(1)
                                     MassFlowValveMax = 0.0#
                                     MassFlowValveMin = 0.0#
                                     MassFlowValveEst = 0.0#
                                     PressureElev = 0.0#
                                     StagType = StagStaticTypeEnum.StagnationType
-                                    Call ValveCalcKnownPressureDGCM(jct, MassFlowValveMax, FluidSpeedOfSound, MassFlowValveMin, FlowValveGuess, MassFlowValveEst, PressureElev, StagType)
+                                    Call ValveCalcKnownPressureDGCM(jct, MassFlowValveMax, PVapor, MassFlowValveMin, FlowValveGuess, MassFlowValveEst, PressureElev, StagType)
                                 Else
-                                    FluidSpeedOfSound = PipeObj(PipeNum1).vp(1)
+                                    PVapor = PipeObj(PipeNum1).vp(1)
                                     PressureElev = 0.0#
                                     MassFlowValveEst = 0.0#
                                     MassFlowValveMin = 0.0#
                                     MassFlowValveMax = 0.0#
                                     StagType = StagStaticTypeEnum.StagnationType
-                                    Call ValveCalcKnownPressureDGCM(jct, FluidSpeedOfSound, PressureElev, MassFlowValveEst, FlowValveGuess, MassFlowValveMin, MassFlowValveMax, StagType)
+                                    Call ValveCalcKnownPressureDGCM(jct, PVapor, PressureElev, MassFlowValveEst, FlowValveGuess, MassFlowValveMin, MassFlowValveMax, StagType)
                                 End If
 
                                 ' The known-pressure flow is used only if it lies strictly inside
-                                ' the bracket and has direction n1. Zeroing AreaRatio then makes
+                                ' the bracket and has direction n1. Zeroing TrialCv then makes
                                 ' it raise the lower bound, since Cv is positive in this branch.
                                 If (FlowValveMin < Abs(FlowValveGuess) And Abs(FlowValveGuess) < FlowValveMax) And CommonNumbers.Sign(FlowValveGuess, True) = n1 Then
-                                    AreaRatio = 0.0#
+                                    TrialCv = 0.0#
                                     FlowValveEst = Abs(FlowValveGuess)
                                 End If
 
-                                PinExitClosed = True
+                                KnownPressureSolved = True
                             End If
                         End If
 
-                        ' An AreaRatio in [0, Cv) raises the lower bound. Otherwise the upper
+                        ' A TrialCv in [0, Cv) raises the lower bound. Otherwise the upper
                         ' bound drops, but only when the estimate is above the lower bound, so the
                         ' bracket never inverts.
-                        If AreaRatio < Cv And AreaRatio >= 0.0# And FlowValveEst < FlowValveMax Then
+                        If TrialCv < Cv And TrialCv >= 0.0# And FlowValveEst < FlowValveMax Then
                             FlowValveMin = FlowValveEst
                         ElseIf FlowValveEst > FlowValveMin Then
                             FlowValveMax = FlowValveEst
                         End If
 
-                        i2 = FlowValveMax - FlowValveMin
+                        BracketWidth = FlowValveMax - FlowValveMin
 
                         ' Check for convergence limit
-                        If i2 < 0.00000001 And AreaRatioFlag Then
+                        If BracketWidth < 0.00000001 And AreaRatioFlag Then
                             ValveQuit = True
                             Exit For
                         End If
 
                         ' If we reached the max number of iterations, quit
-                        If IterationLimit1 > IterationLimit Then
+                        If Iteration > IterationLimit Then
                             Debug.Assert(False)
                         End If
                     Next
@@ -301,57 +301,57 @@ Partial Module SolverTransient_Mod
                     If Not AreaRatioFlag Then
                         ' The downstream pressure follows from the upstream pressure, the signed
                         ' drop and DpHydro.
-                        StagParamDns = PStagOld - DpValve * n1 - DpHydro
+                        PStagDn = PStagUp - DpValve * n1 - DpHydro
                         Exit Do
-                    ElseIf Not (Abs(Denominator6) > EndCriteria1 Or Abs(Denominator8) > EndCriteria1) Then
+                    ElseIf Not (Abs(ResUp) > EndCriteria1 Or Abs(ResDn) > EndCriteria1) Then
                         Exit Do
                     ElseIf EndLoop1 Then
                         ' The second pass is kept only if its residual is no worse and the
                         ' pressure order agrees with n1. Otherwise the first pass's saved values
                         ' and its direction are restored.
-                        If ResidualOld < Abs(Denominator6) + Abs(Denominator8) Or CommonNumbers.Sign(PStagOld - StagParamDns, True) <> CommonNumbers.Sign(n1, True) Then
-                            PStagOld = FlowValveEst1
-                            StagParamDns = FlowValveEst2
-                            DpValve = FlowValveEst3
+                        If ResidualOld < Abs(ResUp) + Abs(ResDn) Or CommonNumbers.Sign(PStagUp - PStagDn, True) <> CommonNumbers.Sign(n1, True) Then
+                            PStagUp = SavedPStagUp
+                            PStagDn = SavedPStagDn
+                            DpValve = SavedDpValve
                             n1 = CommonNumbers.Sign(FValve, True)
                         End If
                         Exit Do
-                    ElseIf CommonNumbers.Sign(FValve, True) <> CommonNumbers.Sign(FlowValveOld, True) Or (Abs(Denominator6) + Abs(Denominator8)) > deviationFactor Then
+                    ElseIf CommonNumbers.Sign(FValve, True) <> CommonNumbers.Sign(FlowValveOld, True) Or (Abs(ResUp) + Abs(ResDn)) > deviationFactor Then
                         n1 = -n1
-                        ResidualOld = Abs(Denominator6) + Abs(Denominator8)
-                        FlowValveEst1 = PStagOld
-                        FlowValveEst2 = StagParamDns
-                        FlowValveEst3 = DpValve
+                        ResidualOld = Abs(ResUp) + Abs(ResDn)
+                        SavedPStagUp = PStagUp
+                        SavedPStagDn = PStagDn
+                        SavedDpValve = DpValve
                         EndLoop1 = True
                     Else
                         Exit Do
                     End If
                 Loop
 
-                Call SubVpCheck(PStagOld, PipeObj(PipeNum1).PStagSecOld(NodeVal1), PipeObj(PipeNum1).vp(1), DeltaTime, jct, False)
-                Call SubVpCheck(StagParamDns, PipeObj(PipeNum2).PStagSecOld(NodeVal2), PipeObj(PipeNum2).vp(1), DeltaTime, jct, False)
+                Call SubVpCheck(PStagUp, PipeObj(PipeNum1).PStagSecOld(NodeVal1), PipeObj(PipeNum1).vp(1), DeltaTime, jct, False)
+                Call SubVpCheck(PStagDn, PipeObj(PipeNum2).PStagSecOld(NodeVal2), PipeObj(PipeNum2).vp(1), DeltaTime, jct, False)
 
                 ' These lines invert the characteristic lines to get flow from pressure. Upstream
                 ' uses (C - P)/B and downstream uses (P - C)/B.
-                FlowUpNew = (momentumConstant1 - PStagOld) / velocityConstant1
-                FlowDnNew = (StagParamDns - momentumConstant2) / velocityConstant2
+                FlowUpNew = (CP1 - PStagUp) / BP1
+                FlowDnNew = (PStagDn - CM2) / BM2
 
-                DpValve1 = CommonNumbers.Sqrt(Abs(DpValve)) * n1
-                ' The flow grows with the square root of the drop: DpValve = 4 gives DpValve1 =
+                SignedRootDp = CommonNumbers.Sqrt(Abs(DpValve)) * n1
+                ' The flow grows with the square root of the drop: DpValve = 4 gives SignedRootDp =
                 ' 2*n1, so four times the drop doubles the flow.
-                mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * DpValve1
+                mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * SignedRootDp
 
                 ' The same mDotValve is written as pipe 1's downstream flow and pipe 2's upstream
                 ' flow, so mass balances across the valve. These are set before UpdateVV_DGCM is
                 ' called.
                 With PipeObj(PipeNum1)
-                    .PStagSecNew(NodeVal1) = PStagOld
+                    .PStagSecNew(NodeVal1) = PStagUp
                     .FlowUpSecNew(NodeVal1) = FlowUpNew
                     .FlowDnSecNew(NodeVal1) = mDotValve
                 End With
 
                 With PipeObj(PipeNum2)
-                    .PStagSecNew(NodeVal2) = StagParamDns
+                    .PStagSecNew(NodeVal2) = PStagDn
                     .FlowUpSecNew(NodeVal2) = mDotValve
                     .FlowDnSecNew(NodeVal2) = FlowDnNew
                 End With
@@ -366,18 +366,18 @@ Partial Module SolverTransient_Mod
     Private Sub ValveCalcDGCM_Version3(jct As Integer, Cv As Single, ByRef mDotValve As Double, Optional BackPressure As Double = 0, Optional ByRef DpHydro As Double = 0, Optional isReliefValve As Boolean = False)
 
         Dim PipeNum1, PipeNum2 As Integer, NodeVal1, NodeVal2 As Long
-        Dim Denominator1, Denominator2, Denominator3, Denominator4, Denominator5, Denominator6, Denominator7 As Double
-        Dim Denominator8, Denominator9, Denominator10, Denominator11 As Double
+        Dim UpVolumeConst, ValveVolumeCoef, UpPressureCoef, DnVolumeConst, DnPressureCoef, ResUp, dResUp_dDp As Double
+        Dim ResDn, dResDn_dP, dResDn_dDp, dResUp_dP As Double
         Dim ValveQuit As Boolean
-        Dim i, iq7, tol, deviationFactor, EndCriteria1 As Double
-        Dim IterationLimit, IterationLimit1 As Integer
+        Dim i, StallCount, MaxIterations, DampingFactor, EndCriteria1 As Double
+        Dim Pass, LastPass As Integer
         Dim rho, VVOld, VV2 As Double
-        Dim momentumConstant1, momentumConstant2, velocityConstant1, velocityConstant2 As Double
+        Dim CP1, CM2, BP1, BM2 As Double
         Dim DeltaTime1 As Double
-        Dim FUpOld, FDownOld, PStagOld, DValveOld, FlowValveOld, StagParamDns As Double
-        Dim ValvePressureIn, ValvePressureOut As Double
-        Dim PStagOldRatio, Ds21 As Double
-        Dim DpValve, DisAreaRatioSqrd, FlowUpNew, FlowDnNew As Double
+        Dim FUpOld, FDownOld, PStagUp, DValveOld, FlowValveOld, PStagDn As Double
+        Dim BestPStagUp, BestDpValve As Double
+        Dim PStagStep, DpValveStep As Double
+        Dim DpValve, SignedRootDp, FlowUpNew, FlowDnNew As Double
 
         If Not ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
             Debug.Assert(False)
@@ -385,7 +385,7 @@ Partial Module SolverTransient_Mod
         End If
 
         Call GetConnectingPipeSectionNums(jct, PipeNum1, NodeVal1, PipeNum2, NodeVal2)
-        Call GetCharacteristicConstants(PipeNum1, NodeVal1, PipeNum2, NodeVal2, momentumConstant1, momentumConstant2, velocityConstant1, velocityConstant2)
+        Call GetCharacteristicConstants(PipeNum1, NodeVal1, PipeNum2, NodeVal2, CP1, CM2, BP1, BM2)
 
         If Cv < 0.0F Then
             'this means its a check valve and at check valves we get false as argument if there is no reversed flow- so no check valve resistence is taken into account
@@ -404,22 +404,22 @@ Partial Module SolverTransient_Mod
             Else
 
                 ValveQuit = False
-                tol = 100.0
-                IterationLimit1 = 5
-                deviationFactor = 1.0F
+                MaxIterations = 100.0
+                LastPass = 5
+                DampingFactor = 1.0F
 
                 rho = JctObj(jct).rho
                 DeltaTime1 = DeltaTime
 
-                ' i1 caps how many iterations may pass without a better point. ValvePressureOutMax
+                ' StallLimit caps how many iterations may pass without a better point. BestResidualSum
                 ' is the best residual sum so far, starting at 1000.
-                Dim i1 As Double = 500
-                Dim ValvePressureOutMax As Double = 1000
+                Dim StallLimit As Double = 500
+                Dim BestResidualSum As Double = 1000
 
-                Dim FValve2 As Double = ValveFlowCalc(momentumConstant1, momentumConstant2, velocityConstant1, velocityConstant2, Cv, rho, DpHydro)
+                Dim FValve2 As Double = ValveFlowCalc(CP1, CM2, BP1, BM2, Cv, rho, DpHydro)
 
-                PipeObj(PipeNum1).PInteriorNew(NodeVal1) = momentumConstant1 - velocityConstant1 * FValve2
-                PipeObj(PipeNum2).PInteriorNew(NodeVal2) = momentumConstant2 + velocityConstant2 * FValve2
+                PipeObj(PipeNum1).PInteriorNew(NodeVal1) = CP1 - BP1 * FValve2
+                PipeObj(PipeNum2).PInteriorNew(NodeVal2) = CM2 + BM2 * FValve2
 
                 JctCalcLosslessDGCM(jct, True, FlowValveOld)
 
@@ -440,28 +440,28 @@ Partial Module SolverTransient_Mod
                 ' There are six passes, from 0 to 5, each with stronger damping and a higher
                 ' iteration cap. Pass 0 uses factor 1 for 100 iterations, and pass 5 uses 0.001
                 ' for up to 1e6 iterations with a stall limit of 200.
-                For IterationLimit = 0 To IterationLimit1
+                For Pass = 0 To LastPass
 
-                    Select Case IterationLimit
+                    Select Case Pass
                         Case Is = 1
-                            deviationFactor = 0.5
-                            tol = 1000
+                            DampingFactor = 0.5
+                            MaxIterations = 1000
                         Case Is = 2
-                            deviationFactor = 0.1
-                            tol = 1000
+                            DampingFactor = 0.1
+                            MaxIterations = 1000
                         Case Is = 3
-                            deviationFactor = 0.05
-                            tol = 5000
+                            DampingFactor = 0.05
+                            MaxIterations = 5000
                         Case Is = 4
-                            deviationFactor = 0.01
-                            tol = 20000
+                            DampingFactor = 0.01
+                            MaxIterations = 20000
                         Case Is = 5
-                            deviationFactor = 0.001
-                            tol = 1000000
-                            i1 = 200
+                            DampingFactor = 0.001
+                            MaxIterations = 1000000
+                            StallLimit = 200
                     End Select
 
-                    iq7 = 0
+                    StallCount = 0
 
                     With PipeObj(PipeNum1)
                         'Get boundary conditions for previous timestep
@@ -471,10 +471,10 @@ Partial Module SolverTransient_Mod
 
                         ' Each pass restarts from the best point found so far. Zero means no point
                         ' has been accepted yet, so the old-step value is used.
-                        If ValvePressureIn = 0 Then
-                            PStagOld = .PStagSecOld(NodeVal1)
+                        If BestPStagUp = 0 Then
+                            PStagUp = .PStagSecOld(NodeVal1)
                         Else
-                            PStagOld = ValvePressureIn
+                            PStagUp = BestPStagUp
                         End If
                     End With
 
@@ -483,76 +483,76 @@ Partial Module SolverTransient_Mod
                         DValveOld = .FlowDnSecOld(NodeVal2)
                         VV2 = .VVSecOld(NodeVal2, True)
 
-                        If ValvePressureOut = 0 Then
-                            DpValve = PStagOld - .PStagSecOld(NodeVal2)
+                        If BestDpValve = 0 Then
+                            DpValve = PStagUp - .PStagSecOld(NodeVal2)
                         Else
-                            DpValve = ValvePressureOut
+                            DpValve = BestDpValve
                         End If
                     End With
 
-                    Denominator1 = (1.0F - PSI) * DeltaTime1 * (FDownOld - FUpOld) / rho + VVOld - PSI * DeltaTime1 * momentumConstant1 / (rho * velocityConstant1)
-                    Denominator2 = PSI * DeltaTime1 * 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(62.375 / rho)
-                    Denominator3 = PSI * DeltaTime1 / (velocityConstant1 * rho)
-                    Denominator4 = (1.0F - PSI) * (DValveOld - FDownOld) * DeltaTime1 / rho + VV2 - DeltaTime1 * PSI * momentumConstant2 / (rho * velocityConstant2)
-                    Denominator5 = DeltaTime1 * PSI / (rho * velocityConstant2)
+                    UpVolumeConst = (1.0F - PSI) * DeltaTime1 * (FDownOld - FUpOld) / rho + VVOld - PSI * DeltaTime1 * CP1 / (rho * BP1)
+                    ValveVolumeCoef = PSI * DeltaTime1 * 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(62.375 / rho)
+                    UpPressureCoef = PSI * DeltaTime1 / (BP1 * rho)
+                    DnVolumeConst = (1.0F - PSI) * (DValveOld - FDownOld) * DeltaTime1 / rho + VV2 - DeltaTime1 * PSI * CM2 / (rho * BM2)
+                    DnPressureCoef = DeltaTime1 * PSI / (rho * BM2)
 
-                    For i = 1 To tol
+                    For i = 1 To MaxIterations
 
                         ValveQuit = False
-                        iq7 += 1
+                        StallCount += 1
                         ' This is the signed square root of the drop, so DpValve = -9 gives -3.
-                        DisAreaRatioSqrd = CommonNumbers.Sqrt(Abs(DpValve)) * Math.Sign(DpValve)
+                        SignedRootDp = CommonNumbers.Sqrt(Abs(DpValve)) * Math.Sign(DpValve)
 
                         With PipeObj(PipeNum1)
                             ' The residuals are multiplied through by the distance to vp(1), so no
                             ' division by that distance occurs.
-                            Denominator6 = (Denominator2 * DisAreaRatioSqrd + Denominator3 * PStagOld + Denominator1) * (PStagOld - .vp(1)) - .RTM(NodeVal1)
-                            Denominator11 = Denominator1 + Denominator2 * DisAreaRatioSqrd + Denominator3 * PStagOld - Denominator3 * (.vp(1) - PStagOld)
-                            If DisAreaRatioSqrd <> 0 Then
-                                Denominator7 = -Denominator2 * (.vp(1) - PStagOld) / (2.0# * DisAreaRatioSqrd)
+                            ResUp = (ValveVolumeCoef * SignedRootDp + UpPressureCoef * PStagUp + UpVolumeConst) * (PStagUp - .vp(1)) - .RTM(NodeVal1)
+                            dResUp_dP = UpVolumeConst + ValveVolumeCoef * SignedRootDp + UpPressureCoef * PStagUp - UpPressureCoef * (.vp(1) - PStagUp)
+                            If SignedRootDp <> 0 Then
+                                dResUp_dDp = -ValveVolumeCoef * (.vp(1) - PStagUp) / (2.0# * SignedRootDp)
                             Else
-                                Denominator7 = 0.0#
+                                dResUp_dDp = 0.0#
                             End If
                         End With
 
                         With PipeObj(PipeNum2)
-                            Denominator8 = (Denominator5 * (PStagOld - DpValve) - Denominator2 * DisAreaRatioSqrd + Denominator4) * (PStagOld - DpValve - .vp(1)) - .RTM(NodeVal2)
-                            Denominator9 = Denominator4 - Denominator2 * DisAreaRatioSqrd - Denominator5 * (DpValve - PStagOld - .vp(1)) - Denominator5 * (DpValve - PStagOld)
-                            If DisAreaRatioSqrd <> 0 Then
-                                Denominator10 = Denominator2 * DisAreaRatioSqrd - Denominator4 + (Denominator5 + Denominator2 / (2.0# * DisAreaRatioSqrd)) * (DpValve - PStagOld + .vp(1)) + Denominator5 * (DpValve - PStagOld)
+                            ResDn = (DnPressureCoef * (PStagUp - DpValve) - ValveVolumeCoef * SignedRootDp + DnVolumeConst) * (PStagUp - DpValve - .vp(1)) - .RTM(NodeVal2)
+                            dResDn_dP = DnVolumeConst - ValveVolumeCoef * SignedRootDp - DnPressureCoef * (DpValve - PStagUp - .vp(1)) - DnPressureCoef * (DpValve - PStagUp)
+                            If SignedRootDp <> 0 Then
+                                dResDn_dDp = ValveVolumeCoef * SignedRootDp - DnVolumeConst + (DnPressureCoef + ValveVolumeCoef / (2.0# * SignedRootDp)) * (DpValve - PStagUp + .vp(1)) + DnPressureCoef * (DpValve - PStagUp)
                             Else
-                                Denominator10 = 0.0#
+                                dResDn_dDp = 0.0#
                             End If
                         End With
 
                         ' A point is stored only if it lowers the best residual sum and keeps both
                         ' sides above vp(1). Storing one resets the stall counter.
-                        If Abs(Denominator6) + Abs(Denominator8) < ValvePressureOutMax And PStagOld > PipeObj(PipeNum1).vp(1) And PStagOld - DpValve > PipeObj(PipeNum2).vp(1) Then
-                            ValvePressureIn = PStagOld
-                            ValvePressureOut = DpValve
-                            ValvePressureOutMax = Abs(Denominator6) + Abs(Denominator8)
-                            iq7 = 0
-                        ElseIf Abs(Denominator6) + Abs(Denominator8) > 10000000000.0 Or PStagOld > 10000000000.0 Or DpValve > 10000000000.0 Then
+                        If Abs(ResUp) + Abs(ResDn) < BestResidualSum And PStagUp > PipeObj(PipeNum1).vp(1) And PStagUp - DpValve > PipeObj(PipeNum2).vp(1) Then
+                            BestPStagUp = PStagUp
+                            BestDpValve = DpValve
+                            BestResidualSum = Abs(ResUp) + Abs(ResDn)
+                            StallCount = 0
+                        ElseIf Abs(ResUp) + Abs(ResDn) > 10000000000.0 Or PStagUp > 10000000000.0 Or DpValve > 10000000000.0 Then
                             Exit For
                         End If
 
-                        ' Setting i to tol ends the loop after this iteration's update, once i1
+                        ' Setting i to MaxIterations ends the loop after this iteration's update, once StallLimit
                         ' iterations pass with no improvement.
-                        If iq7 > i1 Then i = tol
+                        If StallCount > StallLimit Then i = MaxIterations
 
-                        If Denominator7 <> 0 And Denominator10 <> 0 Then
-                            PStagOldRatio = (Denominator8 * Denominator7 - Denominator6 * Denominator10) / (Denominator11 * Denominator10 - Denominator7 * Denominator9)
-                            Ds21 = (Denominator8 * Denominator11 - Denominator6 * Denominator9) / (Denominator7 * Denominator9 - Denominator11 * Denominator10)
+                        If dResUp_dDp <> 0 And dResDn_dDp <> 0 Then
+                            PStagStep = (ResDn * dResUp_dDp - ResUp * dResDn_dDp) / (dResUp_dP * dResDn_dDp - dResUp_dDp * dResDn_dP)
+                            DpValveStep = (ResDn * dResUp_dP - ResUp * dResDn_dP) / (dResUp_dDp * dResDn_dP - dResUp_dP * dResDn_dDp)
                         Else
-                            PStagOldRatio = 0.0#
-                            Ds21 = 0.0#
+                            PStagStep = 0.0#
+                            DpValveStep = 0.0#
                         End If
 
-                        If Abs(PStagOldRatio) / Abs(PStagOld) < EndCriteria1 And Abs(Ds21) / Abs(DpValve) < EndCriteria1 Then
-                            If Abs(Denominator6) < EndCriteria1 And Abs(Denominator8) < EndCriteria1 Then
+                        If Abs(PStagStep) / Abs(PStagUp) < EndCriteria1 And Abs(DpValveStep) / Abs(DpValve) < EndCriteria1 Then
+                            If Abs(ResUp) < EndCriteria1 And Abs(ResDn) < EndCriteria1 Then
                                 ' Full convergence also needs positive new velocities on both
                                 ' sides. Only this exit stops the outer passes.
-                                If PStagOld > PipeObj(PipeNum1).vp(1) And PStagOld - DpValve > PipeObj(PipeNum2).vp(1) And (PipeObj(PipeNum1).VVSecNew(NodeVal1) > 0 And PipeObj(PipeNum2).VVSecNew(NodeVal2) > 0) Then
+                                If PStagUp > PipeObj(PipeNum1).vp(1) And PStagUp - DpValve > PipeObj(PipeNum2).vp(1) And (PipeObj(PipeNum1).VVSecNew(NodeVal1) > 0 And PipeObj(PipeNum2).VVSecNew(NodeVal2) > 0) Then
                                     ValveQuit = True
                                     Exit For
                                 End If
@@ -560,8 +560,8 @@ Partial Module SolverTransient_Mod
                         End If
 
                         ' This is a damped Newton step, using the factor of the current pass.
-                        PStagOld = PStagOld + PStagOldRatio * deviationFactor
-                        DpValve = DpValve + Ds21 * deviationFactor
+                        PStagUp = PStagUp + PStagStep * DampingFactor
+                        DpValve = DpValve + DpValveStep * DampingFactor
 
                     Next i
 
@@ -570,29 +570,29 @@ Partial Module SolverTransient_Mod
 
                 ' The outputs use the best stored point, not the last iterate. Unlike the routine
                 ' above, DpHydro is not applied here.
-                If ValvePressureIn = 0 Then
-                    ValvePressureIn = PipeObj(PipeNum1).PStagSecOld(NodeVal1)
-                    ValvePressureOut = ValvePressureIn - PipeObj(PipeNum2).PStagSecOld(NodeVal2)
+                If BestPStagUp = 0 Then
+                    BestPStagUp = PipeObj(PipeNum1).PStagSecOld(NodeVal1)
+                    BestDpValve = BestPStagUp - PipeObj(PipeNum2).PStagSecOld(NodeVal2)
                 End If
-                StagParamDns = ValvePressureIn - ValvePressureOut
+                PStagDn = BestPStagUp - BestDpValve
 
-                Call SubVpCheck(ValvePressureIn, PipeObj(PipeNum1).PStagSecOld(NodeVal1), PipeObj(PipeNum1).vp(1), DeltaTime, jct, False)
-                Call SubVpCheck(StagParamDns, PipeObj(PipeNum2).PStagSecOld(NodeVal2), PipeObj(PipeNum2).vp(1), DeltaTime, jct, False)
+                Call SubVpCheck(BestPStagUp, PipeObj(PipeNum1).PStagSecOld(NodeVal1), PipeObj(PipeNum1).vp(1), DeltaTime, jct, False)
+                Call SubVpCheck(PStagDn, PipeObj(PipeNum2).PStagSecOld(NodeVal2), PipeObj(PipeNum2).vp(1), DeltaTime, jct, False)
 
-                FlowUpNew = (momentumConstant1 - ValvePressureIn) / velocityConstant1
-                FlowDnNew = (StagParamDns - momentumConstant2) / velocityConstant2
+                FlowUpNew = (CP1 - BestPStagUp) / BP1
+                FlowDnNew = (PStagDn - CM2) / BM2
 
-                DisAreaRatioSqrd = CommonNumbers.Sqrt(Abs(ValvePressureOut)) * Math.Sign(ValvePressureOut)
-                mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * DisAreaRatioSqrd
+                SignedRootDp = CommonNumbers.Sqrt(Abs(BestDpValve)) * Math.Sign(BestDpValve)
+                mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * SignedRootDp
 
                 With PipeObj(PipeNum1)
-                    .PStagSecNew(NodeVal1) = ValvePressureIn
+                    .PStagSecNew(NodeVal1) = BestPStagUp
                     .FlowUpSecNew(NodeVal1) = FlowUpNew
                     .FlowDnSecNew(NodeVal1) = mDotValve
                 End With
 
                 With PipeObj(PipeNum2)
-                    .PStagSecNew(NodeVal2) = StagParamDns
+                    .PStagSecNew(NodeVal2) = PStagDn
                     .FlowUpSecNew(NodeVal2) = mDotValve
                     .FlowDnSecNew(NodeVal2) = FlowDnNew
                 End With
