@@ -23,8 +23,8 @@ Partial Public Class AS_Pulsation
                         ' JctIndexFromTag.
                         .PFAPulseLocationTag = JctObj(jctIndex).Number
                     Else
-                        ' A tag of 0 means no pulse location. The automatic-magnitude branch then
-                        ' skips the junction lookup at 133.
+                        ' A tag of 0 means no pulse location. The automatic-magnitude branch below
+                        ' then skips the junction lookup.
                         .PFAPulseLocationTag = 0
                     End If
 
@@ -242,14 +242,14 @@ Partial Public Class AS_Pulsation
     Private Sub Check_Pulsation_Parameters()
 
         'The following logical checks are performed. Primary objective is to check all items within pulsation sections for user entries that have invalid values (as judged by numerical value comparisons) and 
-        'provide meaningful error messages so those users can identify the error in analysis setup(s) and correct them as mentioned in PCAI-168
+        'provide meaningful error messages so those users can identify the error in analysis setup(s) and correct them
 
         'Declarations and Inits
         Dim flagError As Boolean = False
         ' ValidateInput runs before any label is recomputed, including in steady-only mode.
         ValidateInput()
 
-        Dim flag_PFANumSectionsOK As Boolean
+        Dim flag_PFATimeStepOK As Boolean
         Dim Flag_MinSampleFreqsOK As Boolean
         Dim PFAnumSections As Integer
         Dim PFADurationInSeconds As Single
@@ -260,7 +260,7 @@ Partial Public Class AS_Pulsation
         Dim PFAActualCalculatedFrequencySamples As Integer
         Dim PFAMaxFrequencyBasedValuesCalculable As Boolean
         Dim PFACutOffFreqBasedValuesCalculable As Boolean
-        Dim PFADurationMeetsRequired As Boolean
+        Dim PFASectionsMeetCutoffRequired As Boolean
         Dim PFAMinSamplesDurationMeetsRequired As Boolean
         Dim PFANumSectionsMeetsRequired As Boolean
         Dim Flag_MinNumDurationSecondsOK As Boolean
@@ -316,12 +316,12 @@ Partial Public Class AS_Pulsation
             Flag_MinSampleFreqsOK = Integer.TryParse(TXT_Pulsation_MinSamples.Text, PFAMinNumFrequencySamples)
         End If
 
-        ' PFATimeStep holds 1 until after the gate at 310, so flag_PFANumSectionsOK is True at
-        ' 306. The real step from the sectioning data is read only inside that gate.
+        ' PFATimeStep holds 1 until the gate below, so flag_PFATimeStepOK is always True. The
+        ' real step from the sectioning data is read only inside that gate.
         PFATimeStep = 1
 
         ' An index of 0 means no controlling pipe. PFAnumSections then stays 0, so the section
-        ' gate at 310 fails.
+        ' gate below fails.
         If localPipeSectioningData.LocalSectioningData.ControllingPipeIndex <> 0 Then
             PFAnumSections = PipeObj(localPipeSectioningData.LocalSectioningData.ControllingPipeIndex).NSections
         End If
@@ -338,11 +338,11 @@ Partial Public Class AS_Pulsation
             End If
         End If
 
-        flag_PFANumSectionsOK = PFATimeStep > 0
+        flag_PFATimeStepOK = PFATimeStep > 0
         PFANumSectionsMeetsRequired = PFAnumSections > 0
         LBL_Pulsation_CurrentSections.Text = String.Format("Current Number of Sections: {0}", PFAnumSections)
 
-        If Flag_MinNumDurationSecondsOK AndAlso flag_PFANumSectionsOK AndAlso PFANumSectionsMeetsRequired Then
+        If Flag_MinNumDurationSecondsOK AndAlso flag_PFATimeStepOK AndAlso PFANumSectionsMeetsRequired Then
             PFATimeStep = CDec(localPipeSectioningData.LocalSectioningData.TimeStep) ' its decimal digits, so 0.025 s needs exactly 5 sections for 10 Hz over 10 sections
             If PFATimeStep > 0 Then
                 ' The highest resolvable frequency is half the sampling rate. For example, a 0.001
@@ -359,15 +359,14 @@ Partial Public Class AS_Pulsation
             If PFACutOffFreqBasedValuesCalculable Then
                 ' Minimum section count is ceil(cutoff × 2 × sections × time step). For example,
                 ' 50 Hz × 2 × 100 sections × 0.001 s = 10, so 100 current sections pass. The
-                ' result is stored in PFADurationMeetsRequired even though it is a section-count
-                ' test.
+                ' result is stored in PFASectionsMeetCutoffRequired.
                 localPFAData.MinSectionCount = Convert.ToInt32(Math.Ceiling(PFACutoffFrequency * 2 * PFAnumSections * (PFATimeStep)))
                 LBL_Pulsation_ReqForCutoff.Text = String.Format("Required For Cutoff Frequency: {0}", localPFAData.MinSectionCount)
                 If PFAnumSections >= localPFAData.MinSectionCount Then
-                    PFADurationMeetsRequired = True
+                    PFASectionsMeetCutoffRequired = True
                     LBL_Pulsation_ReqForCutoff.ForeColor = Color.DarkGreen
                 Else
-                    PFADurationMeetsRequired = False
+                    PFASectionsMeetCutoffRequired = False
                     LBL_Pulsation_ReqForCutoff.ForeColor = Color.Red
                 End If
             Else
@@ -376,7 +375,7 @@ Partial Public Class AS_Pulsation
         Else
             LBL_Pulsation_ReqForCutoff.Text = "Required For Cutoff Frequency: ---"
             LBL_Pulsation_ReqForCutoff.ForeColor = Color.Red
-            PFADurationMeetsRequired = False
+            PFASectionsMeetCutoffRequired = False
         End If
 
         'Duration in seconds
@@ -393,7 +392,7 @@ Partial Public Class AS_Pulsation
 
         LBL_Pulsation_CurrentDuration.Text = String.Format("Current Duration: {0} {1}", PFADurationInSeconds * Convert_From_seconds(PFATimeUnits), PFATimeUnits)
 
-        If PFACutOffFreqBasedValuesCalculable AndAlso Flag_MinSampleFreqsOK AndAlso Flag_MinNumDurationSecondsOK AndAlso flag_PFANumSectionsOK AndAlso PFANumSectionsMeetsRequired Then
+        If PFACutOffFreqBasedValuesCalculable AndAlso Flag_MinSampleFreqsOK AndAlso Flag_MinNumDurationSecondsOK AndAlso flag_PFATimeStepOK AndAlso PFANumSectionsMeetsRequired Then
             ' Sample count is duration × max frequency, rounded down. For example, 2 s × 500 Hz =
             ' 1000. Math.Floor returns a Double, which Option Strict Off narrows to Integer.
             PFAActualCalculatedFrequencySamples = Math.Floor(PFADurationInSeconds * PFAMaxDetectableFrequency)
@@ -424,7 +423,7 @@ Partial Public Class AS_Pulsation
         End If
 
         ' When both requirements are met there is nothing to update, so the button is disabled.
-        If PFADurationMeetsRequired AndAlso PFAMinSamplesDurationMeetsRequired Then
+        If PFASectionsMeetCutoffRequired AndAlso PFAMinSamplesDurationMeetsRequired Then
             flagError = True
             BTN_Pulsation_UpdateSectionsAndDuration.Enabled = False
             LBL_Pulsation_UpdateSummaryInfo.Visible = False
@@ -433,7 +432,7 @@ Partial Public Class AS_Pulsation
             ' The button is enabled only when every input could be evaluated but a requirement
             ' failed. Otherwise it is disabled, and the summary hint is shown only for app number
             ' 20.
-            If PFACutOffFreqBasedValuesCalculable AndAlso Flag_MinNumDurationSecondsOK AndAlso flag_PFANumSectionsOK AndAlso PFACutOffFreqBasedValuesCalculable AndAlso Flag_MinSampleFreqsOK AndAlso PFANumSectionsMeetsRequired Then
+            If PFACutOffFreqBasedValuesCalculable AndAlso Flag_MinNumDurationSecondsOK AndAlso flag_PFATimeStepOK AndAlso PFACutOffFreqBasedValuesCalculable AndAlso Flag_MinSampleFreqsOK AndAlso PFANumSectionsMeetsRequired Then
                 BTN_Pulsation_UpdateSectionsAndDuration.Enabled = True
                 LBL_Pulsation_UpdateSummaryInfo.Visible = False
             Else
@@ -549,11 +548,11 @@ Partial Public Class AS_Pulsation
         End If
         ' This uses the stored junction index, not the pulse location tag. Zero or a negative
         ' index means no junction is ready.
-        Dim branchIndex As Integer = localPFAData.localPFAParameters.PFAPulseLocationJctIndex
-        If branchIndex <= 0 Then
+        Dim jctIndex As Integer = localPFAData.localPFAParameters.PFAPulseLocationJctIndex
+        If jctIndex <= 0 Then
             Exit Sub 'Ignore, we are not ready to fire
         End If
-        If Not JctObj(branchIndex).Defined Then
+        If Not JctObj(jctIndex).Defined Then
             Exit Sub 'Ignore, we are not ready to fire
         End If
         If localPFAData.Status(AnalysisSetup.Section.ALL_SECTIONS_IN_GROUP) <> AnalysisSetup.Status.Undefined Then
@@ -563,7 +562,7 @@ Partial Public Class AS_Pulsation
                 Dim resultApplyPulse As Boolean
                 ApplyPulse(localPFAData.localPFAParameters, -1, resultApplyPulse)
                 If resultApplyPulse Then
-                    ShowMessage("The PFA Module has placed the forcing function onto the junction you selected (" & JctObj(branchIndex).NumberAndName & ") as transient data.", MessageBoxButtons.OK, MessageBoxIcon.Information, Me)
+                    ShowMessage("The PFA Module has placed the forcing function onto the junction you selected (" & JctObj(jctIndex).NumberAndName & ") as transient data.", MessageBoxButtons.OK, MessageBoxIcon.Information, Me)
                 End If
             Catch ex As Exception
                 WriteLog(ex)

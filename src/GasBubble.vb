@@ -1028,8 +1028,8 @@ Friend Class GasBubble
                 Dim NewFlowRate As Double
                 Dim FirstStation As Integer
                 Dim LastStation As Integer
-                Dim TotalFlowRadius As Double = 0
-                Dim NonFlowArea As Double = 0
+                Dim TotalCrossingFlow As Double = 0
+                Dim NonCrossingArea As Double = 0
                 For n As Integer = 1 To JctObj(JctIndex).NumberOfPipes
                     PipeIndex = JctObj(JctIndex).PipeIndex(n)
                     ' FirstStation is the pipe's end at this junction, and LastStation is its
@@ -1054,11 +1054,11 @@ Friend Class GasBubble
                     Else
                         If List_CrossedGasSegmentPipeIndices.Contains(PipeIndex) Then
                             NewFlowRate = PipeObj(PipeIndex).FlowDnSecNew(LastStation)
-                            TotalFlowRadius += Math.Abs(NewFlowRate)
+                            TotalCrossingFlow += Math.Abs(NewFlowRate)
                             PipeObj(PipeIndex).FlowDnSecNew(FirstStation) = NewFlowRate
                             PipeObj(PipeIndex).FlowUpSecNew(FirstStation) = NewFlowRate
                         Else
-                            NonFlowArea += PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced)
+                            NonCrossingArea += PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced)
                         End If
                     End If
                 Next
@@ -1072,13 +1072,13 @@ Friend Class GasBubble
                                 ' Area-weighted share of the total. For example, a total of 2 with
                                 ' areas 0.1 and 0.3 gives 0.5 and 1.5. The sign is negative for
                                 ' pipes whose downstream end is this junction. This loop only
-                                ' reaches non-crossing pipes, so NonFlowArea is non-zero whenever
+                                ' reaches non-crossing pipes, so NonCrossingArea is non-zero whenever
                                 ' it divides.
-                                NewFlowRate = -TotalFlowRadius * PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) / NonFlowArea
+                                NewFlowRate = -TotalCrossingFlow * PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) / NonCrossingArea
                             Else
                                 FirstStation = 0
                                 LastStation = 1
-                                NewFlowRate = TotalFlowRadius * PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) / NonFlowArea
+                                NewFlowRate = TotalCrossingFlow * PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) / NonCrossingArea
                             End If
 
                             PipeObj(PipeIndex).FlowDnSecNew(FirstStation) = NewFlowRate
@@ -1278,7 +1278,7 @@ Friend Class GasBubble
             Dim List_GasSegmentIDs = Dictionary_CrossedJunction(CrossedJctIndex)
             Dim List_IncomingPipeIndices = (From TempGasSegment As GasBubble.GasSegment In List_MovedGasSegments Where List_GasSegmentIDs.Contains(TempGasSegment.GasSegmentID) Select TempGasSegment.PipeIndex).ToList
             Dim List_FillDrainTwoPhasePipes As New List(Of Integer) 'To output flagging pipes in case exception is thrown
-            Dim TotalGasInflowVolume As Single = 0
+            Dim TotalInflowMass As Single = 0
             ' Only filled junctions with more than two pipes can be flagged. If it fires, the
             ' incoming pipes are reported as gas inflow and the flagged pipes as liquid inflow.
             If CheckJunction_FillDrainTwoPhaseCondition(CrossedJctIndex, List_IncomingPipeIndices, List_FillDrainTwoPhasePipes) Then
@@ -1290,7 +1290,7 @@ Friend Class GasBubble
             With JctObj(CrossedJctIndex)
                 For Each GasSegmentID In Dictionary_CrossedJunction(CrossedJctIndex)
                     Dim GasSegment = (From TempGasSegment As GasBubble.GasSegment In List_MovedGasSegments Where TempGasSegment.GasSegmentID = GasSegmentID).First
-                    Dim IncomingVolume As Double = 0
+                    Dim OvershootFeet As Double = 0
                     Dim PipeIndex = GasSegment.PipeIndex
                     ' At a junction that is already drained, the arriving segment is closed,
                     ' because liquid has pushed its whole gas column out of the pipe. The
@@ -1299,25 +1299,25 @@ Friend Class GasBubble
                     If .FillingDrainingIsJunctionDrained Then
                         List_ClosedGasSegments.Add(GasSegment.GasSegmentID)
                         If GasSegment.DownstreamJctIndex = CrossedJctIndex AndAlso GasSegment.GasInterface_Upstream.LocationFeet > PipeObj(PipeIndex).LengthTotalFeet Then
-                            IncomingVolume = GasSegment.GasInterface_Upstream.LocationFeet - PipeObj(PipeIndex).LengthTotalFeet
+                            OvershootFeet = GasSegment.GasInterface_Upstream.LocationFeet - PipeObj(PipeIndex).LengthTotalFeet
                         ElseIf GasSegment.UpstreamJctIndex = CrossedJctIndex AndAlso GasSegment.GasInterface_Downstream.LocationFeet < 0 Then
-                            IncomingVolume = -GasSegment.GasInterface_Downstream.LocationFeet
+                            OvershootFeet = -GasSegment.GasInterface_Downstream.LocationFeet
                         End If
                     Else
                         ' At a filled junction, the gas-side interface has passed the pipe end.
                         ' The overshoot is gas entering the junction, and that end of the segment
                         ' is now marked as connected to the junction.
                         If GasSegment.DownstreamJctIndex = CrossedJctIndex AndAlso GasSegment.GasInterface_Downstream.LocationFeet > PipeObj(PipeIndex).LengthTotalFeet Then
-                            IncomingVolume = GasSegment.GasInterface_Downstream.LocationFeet - PipeObj(PipeIndex).LengthTotalFeet
+                            OvershootFeet = GasSegment.GasInterface_Downstream.LocationFeet - PipeObj(PipeIndex).LengthTotalFeet
                             List_UpdatedGasSegments(List_MovedGasSegments.IndexOf(GasSegment)).DownstreamConnectedToJct = True
                         ElseIf GasSegment.UpstreamJctIndex = CrossedJctIndex AndAlso GasSegment.GasInterface_Upstream.LocationFeet < 0 Then
-                            IncomingVolume = -GasSegment.GasInterface_Upstream.LocationFeet
+                            OvershootFeet = -GasSegment.GasInterface_Upstream.LocationFeet
                             List_UpdatedGasSegments(List_MovedGasSegments.IndexOf(GasSegment)).UpstreamConnectedToJct = True
                         End If
                     End If
                     ' The sum is a mass: overshoot feet times rho times area. For example, 0.5 ft
                     ' in a pipe of 0.2 ft² with rho 62.4 gives 6.24.
-                    TotalGasInflowVolume += IncomingVolume * PipeObj(PipeIndex).rho * PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced)
+                    TotalInflowMass += OvershootFeet * PipeObj(PipeIndex).rho * PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced)
                 Next
                 ' The junction's drained state flips. A filled junction becomes drained and a
                 ' drained one becomes filled. It is applied later in UpdateDrainedJunctionList.
@@ -1325,11 +1325,11 @@ Friend Class GasBubble
                 ' The inflow is split equally by pipe count, not by area. For example, 6.24 across
                 ' 2 non-incoming pipes gives 3.12 per pipe, and 0 pipes gives 0.
                 Dim NumNonIncomingPipes As Integer = .NumberOfPipes - Dictionary_CrossedJunction(CrossedJctIndex).Count
-                Dim OutgoingVelocityRadius As Double
+                Dim OutgoingMassPerPipe As Double
                 If NumNonIncomingPipes > 0 Then
-                    OutgoingVelocityRadius = TotalGasInflowVolume / NumNonIncomingPipes
+                    OutgoingMassPerPipe = TotalInflowMass / NumNonIncomingPipes
                 Else
-                    OutgoingVelocityRadius = 0
+                    OutgoingMassPerPipe = 0
                 End If
                 If Not .FillingDrainingIsJunctionDrained Then
                     For k As Integer = 1 To .NumberOfPipes
@@ -1342,11 +1342,11 @@ Friend Class GasBubble
                                 ' 3.12 / (0.2 ft² × 62.4 × 0.01 s) = 25 ft/s, so the new interface
                                 ' starts 0.25 ft from the junction end. The sign makes the
                                 ' interface move away from the junction into the pipe.
-                                NewVelocity = (-OutgoingVelocityRadius) / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
+                                NewVelocity = (-OutgoingMassPerPipe) / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
                                 NewInterfaceLengthForward = PipeObj(PipeIndex).LengthTotalFeet + NewVelocity * SectioningData.TimeStep
                                 List_NewGasSegments.Add(New GasBubble.GasSegment(PipeIndex, False, PipeObj(PipeIndex).UpstreamJctIndex, True, PipeObj(PipeIndex).DownstreamJctIndex, NewInterfaceLengthForward, -1, NewVelocity, 0))
                             Else
-                                NewVelocity = OutgoingVelocityRadius / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
+                                NewVelocity = OutgoingMassPerPipe / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
                                 NewInterfaceLengthForward = NewVelocity * SectioningData.TimeStep
                                 List_NewGasSegments.Add(New GasBubble.GasSegment(PipeIndex, True, PipeObj(PipeIndex).UpstreamJctIndex, False, PipeObj(PipeIndex).DownstreamJctIndex, -1, NewInterfaceLengthForward, 0, NewVelocity))
                             End If
@@ -1359,7 +1359,7 @@ Friend Class GasBubble
                             Dim NewVelocity As Double
                             Dim NewInterfaceLengthForward As Double
                             If .PipeIndexSigned(k) > 0 Then
-                                NewVelocity = (-OutgoingVelocityRadius) / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
+                                NewVelocity = (-OutgoingMassPerPipe) / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
                                 NewInterfaceLengthForward = PipeObj(PipeIndex).LengthTotalFeet + NewVelocity * SectioningData.TimeStep
                                 Dim IndexToChange As Integer
                                 ' Takes the first segment in this pipe whose downstream end is at
@@ -1369,7 +1369,7 @@ Friend Class GasBubble
                                 List_UpdatedGasSegments(IndexToChange).DownstreamConnectedToJct = False
                                 List_UpdatedGasSegments(IndexToChange).SetDownstreamGasInterfaceProperties(NewInterfaceLengthForward, NewVelocity)
                             Else
-                                NewVelocity = OutgoingVelocityRadius / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
+                                NewVelocity = OutgoingMassPerPipe / (PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced) * PipeObj(PipeIndex).rho * SectioningData.TimeStep)
                                 NewInterfaceLengthForward = NewVelocity * SectioningData.TimeStep
                                 Dim IndexToChange As Integer
                                 IndexToChange = List_MovedGasSegments.FindIndex(Function(GasSegment) GasSegment.UpstreamConnectedToJct = True And GasSegment.PipeIndex = PipeIndex)
@@ -1656,18 +1656,18 @@ Friend Class GasBubble
     Private Function GetVentPressureSetpoint(ByVal VentIndex As Integer) As Single
         Dim AtmosphericPressure As Single
         ' Set-points are read at the previous time level.
-        Dim EstimatedTime As Single = CurrentTime - SectioningData.TimeStep
+        Dim PreviousTime As Single = CurrentTime - SectioningData.TimeStep
         Select Case JctObj(VentIndex).JctType
             Case JunctionType.iAirValve
                 AtmosphericPressure = JctObj(VentIndex).JAirValve.GasExternalPressurePSIA
             Case JunctionType.iPresKnown
                 Select Case JctObj(VentIndex).JPresKnown.Stagnation
                     Case 0 'No
-                        AtmosphericPressure = GetControlParameterValue(VentIndex, EstimatedTime, JctObj(VentIndex).JPresKnown.PressureSolver)
+                        AtmosphericPressure = GetControlParameterValue(VentIndex, PreviousTime, JctObj(VentIndex).JPresKnown.PressureSolver)
                     Case 1 'Upstream
                         Dim PipeIndex = JctObj(VentIndex).PipeIndex(1)
                         Dim nSec = If(JctObj(VentIndex).PipeIndexSigned(1) > 0, PipeObj(PipeIndex).NSections, 0)
-                        AtmosphericPressure = GetStagnationPressure(GetControlParameterValue(VentIndex, EstimatedTime, JctObj(VentIndex).JPresKnown.PressureSolver), PipeIndex, nSec)
+                        AtmosphericPressure = GetStagnationPressure(GetControlParameterValue(VentIndex, PreviousTime, JctObj(VentIndex).JPresKnown.PressureSolver), PipeIndex, nSec)
                     Case Else
                 End Select
             Case JunctionType.iValve, JunctionType.iBV_FCV, JunctionType.iReliefValve
@@ -1680,8 +1680,8 @@ Friend Class GasBubble
     End Function
 
     Private Function GetVentCdA(ByVal VentIndex As Integer, ByVal PressureRatio As Single, ByVal GasDensity As Single) As Single
-        Dim EstimatedTime As Single = CurrentTime - SectioningData.TimeStep
-        Dim VentCdAPipeSignedScale As Single
+        Dim PreviousTime As Single = CurrentTime - SectioningData.TimeStep
+        Dim OpenPercent As Single
         Dim V As Single
         Select Case JctObj(VentIndex).JctType
             Case JunctionType.iAirValve
@@ -1698,8 +1698,8 @@ Friend Class GasBubble
                     End Select
                     ' The ×100 and the later /100 cancel, so the solver CdA is scaled by the
                     ' control value itself. For example, 0.4 gives 40 %.
-                    VentCdAPipeSignedScale = GetControlParameterValue(VentIndex, CurrentTime, JctObj(VentIndex).JValve.GetOpenPctFromCV(V) / 100) * 100
-                    Return JctObj(VentIndex).JValve.FillingDrainingCdASolver * VentCdAPipeSignedScale / 100
+                    OpenPercent = GetControlParameterValue(VentIndex, CurrentTime, JctObj(VentIndex).JValve.GetOpenPctFromCV(V) / 100) * 100
+                    Return JctObj(VentIndex).JValve.FillingDrainingCdASolver * OpenPercent / 100
                 Else
                     Return JctObj(VentIndex).JValve.FillingDrainingCdASolver
                 End If

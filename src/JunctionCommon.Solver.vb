@@ -254,14 +254,14 @@ Partial Public Class JunctionCommon
         If JctType = ComponentData.JunctionTypeEnum.JctTypeGasAccumulator Then
             ' The gas holds its steady volume at the steady pressure less the liquid head over it.
             With JGasAccumulator
-                .PressureGas = OutputPressureStag - rho * SolveMod.G * (.ElevChangeFt + If(.TankGeometry = 0, 0, .LiquidHeightFt)) / (32.174 * 144)
+                .PressureGas = OutputPressureStag - rho * SolveMod.G * (.ElevChangeFt + If(.TankGeometry = 0, 0, .LiquidHeightFt)) / (Gc * 144)
                 .PV_N = .PressureGas * .GasVolumeFt3 ^ .Polytropic
                 .FlowRateOut = 0
             End With
         End If
         If JctType = ComponentData.JunctionTypeEnum.JctTypeSurgeTank Then
             ' The steady level stands over the junction at its steady pressure; no flow in or out.
-            JSurgeTank.LiquidHeightFt = (OutputPressureStag - JSurgeTank.SurfacePressureSolver) / (rho * SolveMod.G / (32.174 * 144))
+            JSurgeTank.LiquidHeightFt = (OutputPressureStag - JSurgeTank.SurfacePressureSolver) / (rho * SolveMod.G / (Gc * 144))
             JSurgeTank.FlowRateOut = 0
         End If
     End Sub

@@ -204,20 +204,20 @@ Friend Class SectionSearch
 
         Results.Clear()
         _halt = False
-        Dim members As Integer = 1
+        Dim controlSectionCount As Integer = 1
         Dim found = False
         ' The section count of the controlling pipe rises from 1 until the variance falls strictly
         ' below the allowed value, HaltSearch is called, or the limit is hit.
-        While members <= _searchLimit AndAlso Not _halt AndAlso Not found
+        While controlSectionCount <= _searchLimit AndAlso Not _halt AndAlso Not found
             Dim result As SectionSearchResult = SearchForLowestModelVarianceForSectionCount(maxAllowedAbsFractionalVariance,
-                                                                                            members,
+                                                                                            controlSectionCount,
                                                                                             _minimumWaveTimeSeconds,
                                                                                             _numberOfTimestepTrialsPerCycle)
             Results.Add(result)
 
             If result.MaxAbsFractionalVariance < maxAllowedAbsFractionalVariance Then found = True
 
-            members += 1
+            controlSectionCount += 1
         End While
 
         ' The last result is returned even when the limit or a halt ended the loop. In that case
@@ -297,15 +297,12 @@ Friend Class SectionSearch
         ' spacing on each side of the best coarse time step. With the example range and 500
         ' trials, that spacing is about 0.000127 s. The lower end may fall below
         ' strictLowTimeStep.
-        Dim subranceTimeStepStep As Single = (strictHighTimeStep - strictLowTimeStep) / (trials - 1)
-        Dim subrangeLowerTimeStep As Single = intermediateResult.TimeStepSeconds - subranceTimeStepStep
-        Dim subrangeUpperTimeStep As Single = intermediateResult.TimeStepSeconds + subranceTimeStepStep
+        Dim coarseTimeStepSpacing As Single = (strictHighTimeStep - strictLowTimeStep) / (trials - 1)
+        Dim subrangeLowerTimeStep As Single = intermediateResult.TimeStepSeconds - coarseTimeStepSpacing
+        Dim subrangeUpperTimeStep As Single = intermediateResult.TimeStepSeconds + coarseTimeStepSpacing
 
 
-        Dim trueResult = SearchForLowestModelVarianceInTimeStepRange(subrangeLowerTimeStep, subrangeUpperTimeStep, controlSectionCount, trials, maxAllowedAbsFractionalVariance)
-
-
-        Return trueResult
+        Return SearchForLowestModelVarianceInTimeStepRange(subrangeLowerTimeStep, subrangeUpperTimeStep, controlSectionCount, trials, maxAllowedAbsFractionalVariance)
     End Function
 
     Private Function SearchForLowestModelVarianceInTimeStepRange(minTimeStepSeconds As Single,
@@ -316,7 +313,7 @@ Friend Class SectionSearch
 
         Dim TimeStepStep = (maxTimeStepSeconds - minTimeStepSeconds) / (trials - 1)
 
-        Dim minModelVarianceSeconds As Single = Single.PositiveInfinity
+        Dim lowModelVariance As Single = Single.PositiveInfinity
 
         Dim lowModelVarianceTimeStepSeconds As Single = 0
 
@@ -333,8 +330,8 @@ Friend Class SectionSearch
                                         Dim localVariance = CalcModelVarianceForTimestep(localTestTimeStep)
                                         ' The trials run at once, so the best so far is tested and replaced under a lock.
                                         SyncLock bestLock
-                                            If Math.Abs(localVariance.MaxAbsFractionalVariance) < minModelVarianceSeconds Then
-                                                minModelVarianceSeconds = Math.Abs(localVariance.MaxAbsFractionalVariance)
+                                            If Math.Abs(localVariance.MaxAbsFractionalVariance) < lowModelVariance Then
+                                                lowModelVariance = Math.Abs(localVariance.MaxAbsFractionalVariance)
                                                 lowModelVarianceTimeStepSeconds = localTestTimeStep
                                                 lowModelVariancePipeTag = localVariance.MaxAbsFractionalVariancePipeTag
                                                 lowAvgModelVariance = localVariance.AvgAbsFractionalVariance
@@ -344,7 +341,7 @@ Friend Class SectionSearch
                                     End Sub)
 
         Return New SectionSearchResult(lowModelVarianceTimeStepSeconds,
-                                          minModelVarianceSeconds,
+                                          lowModelVariance,
                                           lowAvgModelVariance,
                                           sectionCount,
                                           lowModelVariancePipeTag,
@@ -352,11 +349,11 @@ Friend Class SectionSearch
     End Function
 
     Private Function CalcModelVarianceForTimestep(timeStepSeconds As Single) As ModelVarianceInfo
-        Dim maxModelVarianceSeconds As Single = Single.NegativeInfinity
-        Dim avgModelVarianceSeconds As Single = 0
+        Dim maxModelVariance As Single = Single.NegativeInfinity
+        Dim sumAbsModelVariance As Single = 0
 
         Dim elementCount As Integer = 0
-        Dim controllingPipeTag As Integer = -1
+        Dim maxVariancePipeTag As Integer = -1
 
         For i = 0 To _pipeTag.Length - 1
 
@@ -364,7 +361,7 @@ Friend Class SectionSearch
             Dim wavetimeDivTimeInteger As Integer
 
             Dim modelBasedWavespeed As Single
-            Dim modelVarianceSeconds As Single
+            Dim modelVariance As Single
 
             ' Pipes excluded from sectioning count toward neither the maximum nor the average.
             If _pipeIgnoreVariance(i) Then Continue For
@@ -379,21 +376,21 @@ Friend Class SectionSearch
             If wavetimeDivTimeInteger <= 0 Then wavetimeDivTimeInteger = 1
 
             modelBasedWavespeed = (_pipeLengthFeet(i) / (wavetimeDivTimeInteger * timeStepSeconds))
-            modelVarianceSeconds = (modelBasedWavespeed / _pipeWavespeedFeetPerSecond(i) - 1)
+            modelVariance = (modelBasedWavespeed / _pipeWavespeedFeetPerSecond(i) - 1)
 
-            avgModelVarianceSeconds += Math.Abs(modelVarianceSeconds)
+            sumAbsModelVariance += Math.Abs(modelVariance)
 
-            If Math.Abs(modelVarianceSeconds) > maxModelVarianceSeconds Then
-                maxModelVarianceSeconds = Math.Abs(modelVarianceSeconds)
-                controllingPipeTag = _pipeTag(i)
+            If Math.Abs(modelVariance) > maxModelVariance Then
+                maxModelVariance = Math.Abs(modelVariance)
+                maxVariancePipeTag = _pipeTag(i)
             End If
         Next
 
         ' If no pipe is counted, the average is 0/0, which is NaN, the maximum stays -Infinity and
         ' the tag stays -1.
-        Return New ModelVarianceInfo(maxModelVarianceSeconds,
-                                         avgModelVarianceSeconds / elementCount,
-                                         controllingPipeTag)
+        Return New ModelVarianceInfo(maxModelVariance,
+                                         sumAbsModelVariance / elementCount,
+                                         maxVariancePipeTag)
     End Function
 
     ''' <summary>

@@ -18,23 +18,23 @@ Partial Module SolverTransient_Mod
         Try
 
             Dim Flow As Double
-            Dim UpCV, DnCV As Single
-            Dim RelaxLast As Double
+            Dim UpRho, DnRho As Single
+            Dim dResidual_dPRatio As Double
             Dim Ptemp As Double
-            Dim H3, H4 As Double
+            Dim UpFlowOld, DnFlowOld As Double
             Dim rho As Single
             Dim C1, C2, C3, C4 As Double
             Dim First As Boolean
             Dim tol As Single
-            Dim Delay As Boolean
+            Dim ValveOpen As Boolean
             Dim WasOpen As Boolean
 
-            Dim f19 As Double
+            Dim Residual As Double
             Dim MaxSolverIters As Long
             Dim dP_Iter As Double
 
             Dim MinAllowedPressureRatio As Double
-            Dim Outer, CurrentValveFlow As Double
+            Dim NewGasVolume, CurrentValveFlow As Double
 
             Dim NumOuterLoops As Long
             Dim UseIntOrificeLast As Boolean
@@ -97,10 +97,10 @@ Partial Module SolverTransient_Mod
                             'at the new time
 
                             rho = JctObj(jct).rho
-                            Dim d1 As Double
+                            Dim Vol_Half As Double
                             Dim Vol_Old As Double
                             Dim P_Old_Gas As Double
-                            Dim Pmid As Single
+                            Dim PV_m As Single
                             Dim qprev As Double
                             Dim qnew As Double
                             Dim m As Single
@@ -114,7 +114,7 @@ Partial Module SolverTransient_Mod
                             m = 1
 
                             ' Polytropic constant P·V^m. With m = 1 the gas behaves isothermally.
-                            Pmid = P_Old_Gas * (Vol_Old ^ m)
+                            PV_m = P_Old_Gas * (Vol_Old ^ m)
 
                             Call SumJct(jct, SumC, SumCV)
                             C3 = SumCV / SumC
@@ -122,14 +122,14 @@ Partial Module SolverTransient_Mod
 
                             ' Gas volume at the half step, using last step's liquid flow. For
                             ' example, 0.5 + (−100·0.01)/(2·62.4) ≈ 0.492.
-                            d1 = Vol_Old + qprev * DeltaTime / (2 * rho)
+                            Vol_Half = Vol_Old + qprev * DeltaTime / (2 * rho)
 
                             qnew = qprev
 
                             ' If the pocket would empty while liquid is still flowing in, the flow
                             ' sign is flipped for the iteration. The warning is stored only once
                             ' per run, guarded by VacValveMgsShown.
-                            If d1 < 0 AndAlso qnew < 0 Then
+                            If Vol_Half < 0 AndAlso qnew < 0 Then
                                 qnew = System.Math.Abs(qnew)
 
                                 If Not (VacValveMgsShown) Then
@@ -156,7 +156,7 @@ Partial Module SolverTransient_Mod
 
                             ' If the accumulator iteration fails, the step is aborted with an
                             ' error.
-                            If Not GasAccumulatorIteration(C3, C4, d1, DeltaTime / (2 * rho), Pmid, m, qnew) Then
+                            If Not GasAccumulatorIteration(C3, C4, Vol_Half, DeltaTime / (2 * rho), PV_m, m, qnew) Then
                                 TransientSolverError = SolverErrorEnum.AIR_VALVE_ITERATION_ERROR
                                 TransientSolverErrorObjID = jct
                                 Return
@@ -172,15 +172,15 @@ Partial Module SolverTransient_Mod
                             End If
                             First = False
                             ' Trapezoidal gas volume at the new time.
-                            Outer = Vol_Old + (DeltaTime / 2) * (qnew + qprev) / rho
+                            NewGasVolume = Vol_Old + (DeltaTime / 2) * (qnew + qprev) / rho
                             ' Pressure is still on the closed side of crack, or a type 1 valve's delay
                             ' has not passed, so the pocket acts as an accumulator for this step and
                             ' nothing below runs.
-                            If (.ValveType = 1 And (Ptemp > .CrackPressurePSIA Or (.DelayTimer <= .DelaySetpoint And Outer > 0))) Or (.ValveType = 2 And Ptemp < .CrackPressurePSIA) Then
+                            If (.ValveType = 1 And (Ptemp > .CrackPressurePSIA Or (.DelayTimer <= .DelaySetpoint And NewGasVolume > 0))) Or (.ValveType = 2 And Ptemp < .CrackPressurePSIA) Then
                                 Call UpdateData_KnownPressure(jct, Ptemp, True, 0, First, False, False, 0, 0, 0, 0, Nothing)
                                 .GasPressure = Ptemp
                                 .LastLiquidFlowOut = qnew
-                                .GasVolume = Outer
+                                .GasVolume = NewGasVolume
                                 If PartiallyFullPipeConnectedToJct(jct, True, False) Then
                                     If UpPipe > 0 Then
                                         PipeObj(UpPipe).PressureAtMovingBoundary = .GasPressure
@@ -192,8 +192,8 @@ Partial Module SolverTransient_Mod
                                 Return
 
                             Else
-                                If Outer > 0 Then
-                                    ' The valve may open, and the Delay logic below decides.
+                                If NewGasVolume > 0 Then
+                                    ' The valve may open, and the ValveOpen logic below decides.
                                     JctObj(jct).TransientJctPressure = Ptemp
                                 Else
                                     ' The pocket collapsed. A tiny volume keeps the ideal-gas
@@ -247,24 +247,24 @@ Partial Module SolverTransient_Mod
 
             With JctObj(jct).JAirValve
 
-                Delay = False
+                ValveOpen = False
 
                 ' Solve the gas pocket if the valve is already open. A non-type-2 valve opens once
                 ' the crack-pressure timer passes DelaySetpoint. A type 2 valve opens only when
                 ' pressure is at or above crack pressure and gas is present.
                 If (.Zone <> 0) Then
-                    Delay = True
+                    ValveOpen = True
                 ElseIf (.ValveType <> 2) And (.DelayTimer > .DelaySetpoint) Then
-                    Delay = True
+                    ValveOpen = True
                 ElseIf .ValveType = 2 Then
                     If JctObj(jct).TransientJctPressure >= .CrackPressurePSIA Then
                         If .GasMass > 0 Then
-                            Delay = True
+                            ValveOpen = True
                         End If
                     End If
                 End If
 
-                If (Delay) Then
+                If (ValveOpen) Then
 
                     ' If both effective areas are zero, no gas can pass, so the closed-valve
                     ' branch is taken.
@@ -273,7 +273,7 @@ Partial Module SolverTransient_Mod
                         tol = 0.000001
                         MaxSolverIters = 10000
 
-                        Dim newPres As Double
+                        Dim newPRatio As Double
                         Dim GasMass_New As Double
                         Dim Done As Boolean
                         Dim nIterations As Long
@@ -281,16 +281,15 @@ Partial Module SolverTransient_Mod
                         Done = False
                         nIterations = 0
 
-                        Dim Att As Single
                         Dim rhoext As Double
-                        Dim Relax2 As Single
+                        Dim RelaxFactor As Single
 
                         ' Settings replace the defaults only when valid: relaxation in (0, 1], and
                         ' positive iteration count and tolerance.
                         If ComponentData.TransientControl.AirValveRelax > 0 And ComponentData.TransientControl.AirValveRelax <= 1 Then
-                            Relax2 = ComponentData.TransientControl.AirValveRelax
+                            RelaxFactor = ComponentData.TransientControl.AirValveRelax
                         Else
-                            Relax2 = 0.1 'default
+                            RelaxFactor = 0.1 'default
                         End If
 
                         If ComponentData.TransientControl.AirValveMaxIter > 0 Then
@@ -309,28 +308,28 @@ Partial Module SolverTransient_Mod
                         'constants
                         If JctObj(jct).NumberOfPipes = 2 Then
 
-                            H3 = PipeObj(UpPipe).FlowDnSecOld(WhichEndUp)
-                            H4 = PipeObj(DnPipe).FlowUpSecOld(WhichEndDn)
+                            UpFlowOld = PipeObj(UpPipe).FlowDnSecOld(WhichEndUp)
+                            DnFlowOld = PipeObj(DnPipe).FlowUpSecOld(WhichEndDn)
 
-                            UpCV = PipeObj(UpPipe).rho  'lb/cuft
-                            DnCV = PipeObj(DnPipe).rho  'lb/cuft
+                            UpRho = PipeObj(UpPipe).rho  'lb/cuft
+                            DnRho = PipeObj(DnPipe).rho  'lb/cuft
 
                         Else
                             If PipeObj(UpPipe).DownstreamJctIndex = jct Then
 
-                                H3 = PipeObj(UpPipe).FlowDnSecOld(WhichEndUp)
-                                H4 = 0
+                                UpFlowOld = PipeObj(UpPipe).FlowDnSecOld(WhichEndUp)
+                                DnFlowOld = 0
 
-                                UpCV = PipeObj(UpPipe).rho  'lb/cuft
-                                DnCV = UpCV
+                                UpRho = PipeObj(UpPipe).rho  'lb/cuft
+                                DnRho = UpRho
 
                             Else
 
-                                H3 = 0
-                                H4 = PipeObj(UpPipe).FlowUpSecOld(WhichEndUp)
+                                UpFlowOld = 0
+                                DnFlowOld = PipeObj(UpPipe).FlowUpSecOld(WhichEndUp)
 
-                                DnCV = PipeObj(UpPipe).rho  'lb/cuft
-                                UpCV = DnCV
+                                DnRho = PipeObj(UpPipe).rho  'lb/cuft
+                                UpRho = DnRho
 
                             End If
                         End If
@@ -349,67 +348,65 @@ Partial Module SolverTransient_Mod
                             MinAllowedPressureRatio = 0.0000000001
                         End If
 
-                        Att = DeltaTime
-
                         ' A characteristic term is included only for a connected pipe that is not
                         ' empty and whose C or D is nonzero, which also avoids division by zero.
-                        ' With no such pipe C1 = 0 and f19 becomes linear in the ratio.
+                        ' With no such pipe C1 = 0 and Residual becomes linear in the ratio.
                         If JctObj(jct).NumberOfPipes = 2 Then
                             'Junction has two pipes connected
                             If (EmptyPipeConnectedToJct(jct, True, False) = False) And (D <> 0) And (C <> 0) Then
-                                C1 = .GasExternalPressurePSIA * ((1 / (D * DnCV)) + (1 / (C * UpCV)))
-                                C2 = (2 * .GasVolume / Att) + (H4 / DnCV) - (H3 / UpCV) - (B / (D * DnCV)) - (A / (C * UpCV))
+                                C1 = .GasExternalPressurePSIA * ((1 / (D * DnRho)) + (1 / (C * UpRho)))
+                                C2 = (2 * .GasVolume / DeltaTime) + (DnFlowOld / DnRho) - (UpFlowOld / UpRho) - (B / (D * DnRho)) - (A / (C * UpRho))
 
                             ElseIf (PipeObj(UpPipe).PartialPipeStatus <> 5) And (C <> 0) Then
-                                C1 = .GasExternalPressurePSIA * ((1 / (C * UpCV)))
-                                C2 = (2 * .GasVolume / Att) + (H4 / DnCV) - (H3 / UpCV) - (A / (C * UpCV))
+                                C1 = .GasExternalPressurePSIA * ((1 / (C * UpRho)))
+                                C2 = (2 * .GasVolume / DeltaTime) + (DnFlowOld / DnRho) - (UpFlowOld / UpRho) - (A / (C * UpRho))
 
                             ElseIf (PipeObj(DnPipe).PartialPipeStatus <> 5) And (D <> 0) Then
-                                C1 = .GasExternalPressurePSIA * ((1 / (D * DnCV)))
-                                C2 = (2 * .GasVolume / Att) + (H4 / DnCV) - (H3 / UpCV) - (B / (D * DnCV))
+                                C1 = .GasExternalPressurePSIA * ((1 / (D * DnRho)))
+                                C2 = (2 * .GasVolume / DeltaTime) + (DnFlowOld / DnRho) - (UpFlowOld / UpRho) - (B / (D * DnRho))
 
                             Else
                                 C1 = 0
-                                C2 = (2 * .GasVolume / Att) + (H4 / DnCV) - (H3 / UpCV)
+                                C2 = (2 * .GasVolume / DeltaTime) + (DnFlowOld / DnRho) - (UpFlowOld / UpRho)
                             End If
                         Else
                             'Junction has one pipe connected
                             If PipeObj(UpPipe).DownstreamJctIndex = jct Then
                                 'Pipe is upstream of junction
                                 If (EmptyPipeConnectedToJct(jct, True, False) = False) And (C <> 0) Then
-                                    C1 = .GasExternalPressurePSIA * ((1 / (C * UpCV)))
-                                    C2 = (2 * .GasVolume / Att) - (H3 / UpCV) - (A / (C * UpCV))
+                                    C1 = .GasExternalPressurePSIA * ((1 / (C * UpRho)))
+                                    C2 = (2 * .GasVolume / DeltaTime) - (UpFlowOld / UpRho) - (A / (C * UpRho))
 
                                 Else
                                     C1 = 0
-                                    C2 = (2 * .GasVolume / Att) - (H3 / UpCV)
+                                    C2 = (2 * .GasVolume / DeltaTime) - (UpFlowOld / UpRho)
 
                                 End If
                             Else
                                 'Pipe is downstream of junction
                                 If (EmptyPipeConnectedToJct(jct, True, False) = False) And (D <> 0) Then
-                                    C1 = .GasExternalPressurePSIA * ((1 / (D * DnCV)))
-                                    C2 = (2 * .GasVolume / Att) + (H4 / DnCV) - (B / (D * DnCV))
+                                    C1 = .GasExternalPressurePSIA * ((1 / (D * DnRho)))
+                                    C2 = (2 * .GasVolume / DeltaTime) + (DnFlowOld / DnRho) - (B / (D * DnRho))
 
                                 Else
                                     C1 = 0
-                                    C2 = (2 * .GasVolume / Att) + (H4 / DnCV)
+                                    C2 = (2 * .GasVolume / DeltaTime) + (DnFlowOld / DnRho)
 
                                 End If
                             End If
                         End If
                         C3 = -.CMult
-                        C4 = -.CMult * ((2 * .GasMass / Att) + .LastFlowIn)
+                        C4 = -.CMult * ((2 * .GasMass / DeltaTime) + .LastFlowIn)
                         ' Start from last step's ratio. Zero means no earlier solve, so type 2
                         ' starts from junction pressure over crack pressure and other types from
                         ' 1.
-                        newPres = .PRatio
+                        newPRatio = .PRatio
 
-                        If newPres = 0 Then
+                        If newPRatio = 0 Then
                             If .ValveType = 2 Then
-                                newPres = JctObj(jct).TransientJctPressure / .CrackPressurePSIA   'PRATIO
+                                newPRatio = JctObj(jct).TransientJctPressure / .CrackPressurePSIA   'PRATIO
                             Else
-                                newPres = 1                 'PRATIO
+                                newPRatio = 1                 'PRATIO
                             End If
                         End If
 
@@ -423,8 +420,8 @@ Partial Module SolverTransient_Mod
                                 nIterations = nIterations + 1
 
                                 'Ensure PRatio does not drop below minimum allowed pressure ratio
-                                If (newPres < MinAllowedPressureRatio) Then
-                                    newPres = MinAllowedPressureRatio
+                                If (newPRatio < MinAllowedPressureRatio) Then
+                                    newPRatio = MinAllowedPressureRatio
                                 End If
 
                                 ' UseIntOrifice is recomputed on every iteration. The messages
@@ -436,8 +433,8 @@ Partial Module SolverTransient_Mod
                                     If (.Zone >= 3) Then
 
                                         ' Density of the gas at the valve, at pressure
-                                        ' newPres·GasExternalPressurePSIA.
-                                        rhoext = newPres * .GasExternalPressurePSIA / (.GasTemperature * .GasConstant * 0.0069444438888889) 'UNITS: lb/ft^3
+                                        ' newPRatio·GasExternalPressurePSIA.
+                                        rhoext = newPRatio * .GasExternalPressurePSIA / (.GasTemperature * .GasConstant * 0.0069444438888889) 'UNITS: lb/ft^3
 
                                         'Check if secondary orifice should be activated based on ratio of internal to external pressure
                                         Select Case .IntermediateOrificeTriggerType
@@ -445,7 +442,7 @@ Partial Module SolverTransient_Mod
                                             Case 0 'Based on pressure ratio
                                                 ' The intermediate orifice is engaged once the
                                                 ' pressure ratio exceeds PRatioIntOrifice.
-                                                If (.PRatioIntOrifice < newPres) Then
+                                                If (.PRatioIntOrifice < newPRatio) Then
                                                     .UseIntOrifice = True
                                                 End If
 
@@ -483,97 +480,97 @@ Partial Module SolverTransient_Mod
                                 ' is no flow, below 1/PRatioCritical is subsonic outflow, and
                                 ' above that is sonic outflow proportional to the ratio. Outflow
                                 ' zones give negative flow.
-                                If (newPres <= .PRatioCritical) Then
+                                If (newPRatio <= .PRatioCritical) Then
                                     'Valve is open but in critical (sonic flow) zone
                                     .Zone = 1
                                     CurrentValveFlow = .FlowSonicIn
                                     'UNITS: CurrentValveFlow - cfs
-                                    f19 = (C1 * newPres ^ 2) + (C2 * newPres) + (C3 * CurrentValveFlow) + C4
-                                    ' RelaxLast is df19/dPRatio. In the sonic inflow zone the flow
+                                    Residual = (C1 * newPRatio ^ 2) + (C2 * newPRatio) + (C3 * CurrentValveFlow) + C4
+                                    ' dResidual_dPRatio is dResidual/dPRatio. In the sonic inflow zone the flow
                                     ' does not depend on the ratio, so only the quadratic part
                                     ' contributes.
-                                    RelaxLast = 2 * C1 * newPres + C2
-                                ElseIf (newPres < 1) Then
+                                    dResidual_dPRatio = 2 * C1 * newPRatio + C2
+                                ElseIf (newPRatio < 1) Then
                                     'Valve is open but in subsonic zone
                                     .Zone = 2
-                                    CurrentValveFlow = .CSubIn * (newPres ^ (.exp1) - newPres ^ (.exp2)) ^ 0.5
+                                    CurrentValveFlow = .CSubIn * (newPRatio ^ (.exp1) - newPRatio ^ (.exp2)) ^ 0.5
                                     'UNITS: CurrentValveFlow - cfs
-                                    f19 = (C1 * newPres ^ 2) + (C2 * newPres) + C3 * CurrentValveFlow + C4
+                                    Residual = (C1 * newPRatio ^ 2) + (C2 * newPRatio) + C3 * CurrentValveFlow + C4
                                     ' The derivative raises this difference to the power −0.5.
                                     ' When the difference is not positive, the valve term is
                                     ' dropped and only the quadratic part is used.
-                                    If (newPres ^ (.exp1) - newPres ^ (.exp2)) > 0 Then
-                                        RelaxLast = 2 * C1 * newPres + C2 + C3 * 0.5 * (.CSubIn) * (newPres ^ (.exp1) - newPres ^ (.exp2)) ^ -0.5 * (.exp1 * Math.Pow(newPres, .exp1 - 1) - .exp2 * Math.Pow(newPres, .exp2 - 1))
+                                    If (newPRatio ^ (.exp1) - newPRatio ^ (.exp2)) > 0 Then
+                                        dResidual_dPRatio = 2 * C1 * newPRatio + C2 + C3 * 0.5 * (.CSubIn) * (newPRatio ^ (.exp1) - newPRatio ^ (.exp2)) ^ -0.5 * (.exp1 * Math.Pow(newPRatio, .exp1 - 1) - .exp2 * Math.Pow(newPRatio, .exp2 - 1))
 
                                     Else
-                                        RelaxLast = 2 * C1 * newPres + C2
+                                        dResidual_dPRatio = 2 * C1 * newPRatio + C2
                                     End If
-                                ElseIf (newPres = 1) Then
+                                ElseIf (newPRatio = 1) Then
                                     'Valve is open but pressure at valve is equal to outside pressure
                                     .Zone = 2
                                     CurrentValveFlow = 0
-                                    f19 = (C1 * newPres ^ 2) + (C2 * newPres) + (C3 * CurrentValveFlow) + C4
-                                    RelaxLast = 2 * C1 * newPres + C2
-                                ElseIf (newPres < (1 / .PRatioCritical)) Then
+                                    Residual = (C1 * newPRatio ^ 2) + (C2 * newPRatio) + (C3 * CurrentValveFlow) + C4
+                                    dResidual_dPRatio = 2 * C1 * newPRatio + C2
+                                ElseIf (newPRatio < (1 / .PRatioCritical)) Then
                                     'Valve is open but in subsonic zone with back pressure
                                     .Zone = 3
                                     If (.UseIntOrifice) Then
-                                        CurrentValveFlow = -.CSubOutIntermediate * newPres * ((newPres ^ (-.exp1)) - (newPres ^ (-.exp2))) ^ 0.5
+                                        CurrentValveFlow = -.CSubOutIntermediate * newPRatio * ((newPRatio ^ (-.exp1)) - (newPRatio ^ (-.exp2))) ^ 0.5
                                     Else
-                                        CurrentValveFlow = -.CSubOut * newPres * ((newPres ^ (-.exp1)) - (newPres ^ (-.exp2))) ^ 0.5
+                                        CurrentValveFlow = -.CSubOut * newPRatio * ((newPRatio ^ (-.exp1)) - (newPRatio ^ (-.exp2))) ^ 0.5
                                     End If
                                     'UNITS: CurrentValveFlow - cfs
-                                    f19 = (C1 * newPres ^ 2) + (C2 * newPres) + C3 * CurrentValveFlow + C4
-                                    If (newPres ^ (-.exp1) - newPres ^ (-.exp2)) > 0 Then
+                                    Residual = (C1 * newPRatio ^ 2) + (C2 * newPRatio) + C3 * CurrentValveFlow + C4
+                                    If (newPRatio ^ (-.exp1) - newPRatio ^ (-.exp2)) > 0 Then
                                         If (.UseIntOrifice) Then
-                                            RelaxLast = 2 * C1 * newPres + C2 - C3 * .CSubOutIntermediate * ((newPres ^ (-.exp1) - newPres ^ (-.exp2)) ^ 0.5) - C3 * 0.5 * newPres * (.CSubOutIntermediate) * ((newPres ^ (-.exp1) - newPres ^ (-.exp2)) ^ (-0.5)) * ((-.exp1 * (newPres ^ (-.exp1 - 1))) + (.exp2 * (newPres ^ (-.exp2 - 1))))
+                                            dResidual_dPRatio = 2 * C1 * newPRatio + C2 - C3 * .CSubOutIntermediate * ((newPRatio ^ (-.exp1) - newPRatio ^ (-.exp2)) ^ 0.5) - C3 * 0.5 * newPRatio * (.CSubOutIntermediate) * ((newPRatio ^ (-.exp1) - newPRatio ^ (-.exp2)) ^ (-0.5)) * ((-.exp1 * (newPRatio ^ (-.exp1 - 1))) + (.exp2 * (newPRatio ^ (-.exp2 - 1))))
 
 
                                         Else
-                                            RelaxLast = 2 * C1 * newPres + C2 - C3 * .CSubOut * ((newPres ^ (-.exp1) - newPres ^ (-.exp2)) ^ 0.5) - C3 * 0.5 * newPres * (.CSubOut) * ((newPres ^ (-.exp1) - newPres ^ (-.exp2)) ^ (-0.5)) * ((-.exp1 * (newPres ^ (-.exp1 - 1))) + (.exp2 * (newPres ^ (-.exp2 - 1))))
+                                            dResidual_dPRatio = 2 * C1 * newPRatio + C2 - C3 * .CSubOut * ((newPRatio ^ (-.exp1) - newPRatio ^ (-.exp2)) ^ 0.5) - C3 * 0.5 * newPRatio * (.CSubOut) * ((newPRatio ^ (-.exp1) - newPRatio ^ (-.exp2)) ^ (-0.5)) * ((-.exp1 * (newPRatio ^ (-.exp1 - 1))) + (.exp2 * (newPRatio ^ (-.exp2 - 1))))
 
                                         End If
                                     Else
 
-                                        RelaxLast = 2 * C1 * newPres + C2
+                                        dResidual_dPRatio = 2 * C1 * newPRatio + C2
                                     End If
 
                                 Else
                                     'Valve is open but in sonic zone with back pressure
                                     .Zone = 4
                                     If (.UseIntOrifice = True) Then
-                                        CurrentValveFlow = -.CSonicOutIntermediate * newPres
+                                        CurrentValveFlow = -.CSonicOutIntermediate * newPRatio
                                     Else
-                                        CurrentValveFlow = -.CSonicOut * newPres
+                                        CurrentValveFlow = -.CSonicOut * newPRatio
                                     End If
                                     'UNITS: CurrentValveFlow - cfs
                                     If .UseIntOrifice Then
-                                        f19 = (C1 * newPres ^ 2) + (C2 * newPres) + C3 * CurrentValveFlow + C4
-                                        RelaxLast = 2 * C1 * newPres + C2 - C3 * .CSonicOutIntermediate
+                                        Residual = (C1 * newPRatio ^ 2) + (C2 * newPRatio) + C3 * CurrentValveFlow + C4
+                                        dResidual_dPRatio = 2 * C1 * newPRatio + C2 - C3 * .CSonicOutIntermediate
                                     Else
-                                        f19 = (C1 * newPres ^ 2) + (C2 * newPres) + C3 * CurrentValveFlow + C4
-                                        RelaxLast = 2 * C1 * newPres + C2 - C3 * .CSonicOut
+                                        Residual = (C1 * newPRatio ^ 2) + (C2 * newPRatio) + C3 * CurrentValveFlow + C4
+                                        dResidual_dPRatio = 2 * C1 * newPRatio + C2 - C3 * .CSonicOut
                                     End If
                                 End If
 
                                 'Update RatioPressure based on F20
-                                dP_Iter = -(f19 / RelaxLast) * Relax2
+                                dP_Iter = -(Residual / dResidual_dPRatio) * RelaxFactor
 
-                                ' The Newton step is dP_Iter = −f19 / RelaxLast, scaled by Relax2.
-                                ' For example, f19 = 0.5, RelaxLast = 10 and Relax2 = 0.1 give
+                                ' The Newton step is dP_Iter = −Residual / dResidual_dPRatio, scaled by RelaxFactor.
+                                ' For example, Residual = 0.5, dResidual_dPRatio = 10 and RelaxFactor = 0.1 give
                                 ' −0.005. A step that would go below MinAllowedPressureRatio lands
                                 ' exactly on it instead, so the fractional powers below always see
                                 ' a positive ratio.
-                                If newPres + dP_Iter >= MinAllowedPressureRatio Then
-                                    newPres = newPres + dP_Iter
+                                If newPRatio + dP_Iter >= MinAllowedPressureRatio Then
+                                    newPRatio = newPRatio + dP_Iter
                                 Else
-                                    dP_Iter = newPres - MinAllowedPressureRatio
-                                    newPres = MinAllowedPressureRatio
+                                    dP_Iter = newPRatio - MinAllowedPressureRatio
+                                    newPRatio = MinAllowedPressureRatio
                                 End If
 
                                 ' Convergence is tested on the residual from before this step, so
-                                ' newPres has already taken one more damped step.
-                                If (Math.Abs(f19) < tol) Then
+                                ' newPRatio has already taken one more damped step.
+                                If (Math.Abs(Residual) < tol) Then
                                     Done = True
                                 End If
 
@@ -588,7 +585,7 @@ Partial Module SolverTransient_Mod
                                 If (NumOuterLoops < 10) Then
                                     nIterations = 0
                                     NumOuterLoops = NumOuterLoops + 1
-                                    newPres = .GasExternalPressurePSIA * NumOuterLoops * 10
+                                    newPRatio = .GasExternalPressurePSIA * NumOuterLoops * 10
                                     Done = False
                                     Continue Do
                                 Else
@@ -606,19 +603,19 @@ Partial Module SolverTransient_Mod
                                 CurrentValveFlow = 0
                             End If
 
-                            ' Trapezoidal mass update. For example, GasMass 0.01, Att 0.002,
+                            ' Trapezoidal mass update. For example, GasMass 0.01, DeltaTime 0.002,
                             ' LastFlowIn 0.5 and CurrentValveFlow 0.3 give 0.01 + 0.001·0.8 =
                             ' 0.0108.
-                            GasMass_New = .GasMass + (Att / 2) * (.LastFlowIn + CurrentValveFlow)
+                            GasMass_New = .GasMass + (DeltaTime / 2) * (.LastFlowIn + CurrentValveFlow)
 
                             If GasMass_New > 0 Then
                                 ' Gas remains, but the ratio is pinned at the floor, so the solve
                                 ' restarts from a larger guess (factor 20). NumOuterLoops is
                                 ' shared with the restarts above. nIterations is not reset here,
                                 ' so this restart uses up the remaining iteration budget.
-                                If newPres <= MinAllowedPressureRatio Then
+                                If newPRatio <= MinAllowedPressureRatio Then
                                     NumOuterLoops = NumOuterLoops + 1
-                                    newPres = .GasExternalPressurePSIA * NumOuterLoops * 20
+                                    newPRatio = .GasExternalPressurePSIA * NumOuterLoops * 20
                                     Done = False
                                     Continue Do
                                 End If
@@ -633,13 +630,13 @@ Partial Module SolverTransient_Mod
 
                         ' GasPressure must be set before GasVolume, which divides by it. PRatio is
                         ' kept as the starting guess for the next step.
-                        .GasPressure = newPres * .GasExternalPressurePSIA
+                        .GasPressure = newPRatio * .GasExternalPressurePSIA
                         .GasMass = GasMass_New
                         .LastFlowIn = CurrentValveFlow
 
                         'UNITS: LastFlowIn - cfs
                         .GasVolume = .GasMass * .GasTemperature * .GasConstant * 0.0069444438888889 / .GasPressure
-                        .PRatio = newPres
+                        .PRatio = newPRatio
 
                         Call UpdateData_KnownPressure(jct, .GasPressure, True, 0, False, False, False, 0, 0, 0, 0, Nothing)
                         JctObj(jct).GasPocketExists = True
@@ -647,7 +644,7 @@ Partial Module SolverTransient_Mod
                         ' The valve closes once the ratio crosses 1 in its closing direction:
                         ' above 1 for type 1, below 1 for type 2. GasMass is kept, so later steps
                         ' can treat the remaining pocket as an accumulator in the Zone 0 branch.
-                        If (.ValveType = 1 And newPres > 1) Or (.ValveType = 2 And newPres < 1) Then
+                        If (.ValveType = 1 And newPRatio > 1) Or (.ValveType = 2 And newPRatio < 1) Then
                             .Zone = 0
                             If (JctObj(jct).NumberOfPipes = 2) Then
                                 .LastLiquidFlowOut = -0.5 * (PipeObj(UpPipe).FlowDnSecOld(WhichEndUp) + PipeObj(UpPipe).FlowDnSecNew(WhichEndUp))

@@ -14,21 +14,21 @@ Partial Module SolverTransient_Mod
     ''' </summary>
     Private Sub UpdateConnectors(ByVal CurrentTime As Single, ByVal CurrentStep As Long)
         Try
-            Dim JctIndex As Integer
+            Dim PipeIndex As Integer
             ' Forward-difference step added to one unknown at a time when building each Jacobian
             ' column.
-            Dim DeltaXInverse As Double = 0.01
+            Dim DeltaX As Double = 0.01
             Dim I As Integer
 
             For JunctionConnectorCount = 0 To ConnectorLinks.Count - 1
                 Dim Guess() As Double = New Double(ConnectorLinks(JunctionConnectorCount).NumberOfVariables - 1) {}
                 For I = 0 To ConnectorLinks(JunctionConnectorCount).ConnectorCount - 1
-                    JctIndex = ConnectorLinks(JunctionConnectorCount).PipeIndicies(I)
-                    Guess(I) = PipeObj(JctIndex).ConnectorPressure
+                    PipeIndex = ConnectorLinks(JunctionConnectorCount).PipeIndicies(I)
+                    Guess(I) = PipeObj(PipeIndex).ConnectorPressure
                 Next
                 For I = 0 To ConnectorLinks(JunctionConnectorCount).NumberOfVariables - ConnectorLinks(JunctionConnectorCount).ConnectorCount - 1
-                    JctIndex = ConnectorLinks(JunctionConnectorCount).PipeIndicies(I)
-                    Guess(ConnectorLinks(JunctionConnectorCount).ConnectorCount + I) = PipeObj(JctIndex).ConnectorMassFlow
+                    PipeIndex = ConnectorLinks(JunctionConnectorCount).PipeIndicies(I)
+                    Guess(ConnectorLinks(JunctionConnectorCount).ConnectorCount + I) = PipeObj(PipeIndex).ConnectorMassFlow
                 Next
 
                 ' Solve a matrix
@@ -56,15 +56,15 @@ Partial Module SolverTransient_Mod
                     ' Step damping is 1.0 up to iteration 499 and 1.5 from iteration 500. It then
                     ' drops by 10% at every further multiple of 500, giving 1.35 at 1000 and 1.215
                     ' at 1500. MaxIteration ends the pass after 5000 iterations.
-                    Dim NDT As Double = 1.0
+                    Dim StepDamping As Double = 1.0
                     Do
                         Iteration += 1
                         If Iteration = 500 Then
-                            NDT = 1.5
+                            StepDamping = 1.5
                         ElseIf Iteration > 10000 Then
-                            If Iteration Mod 500 = 0 Then NDT *= 0.5
+                            If Iteration Mod 500 = 0 Then StepDamping *= 0.5
                         ElseIf Iteration > 500 Then
-                            If Iteration Mod 500 = 0 Then NDT *= 0.9
+                            If Iteration Mod 500 = 0 Then StepDamping *= 0.9
                         End If
                         ' Convergence is tested right after this evaluation and before any
                         ' perturbed call. On exit, the pipe and junction state was therefore last
@@ -87,12 +87,12 @@ Partial Module SolverTransient_Mod
                         ' Each unknown is perturbed, evaluated and restored before the next
                         ' column, because the residual function reads the whole Guess vector.
                         For I = 0 To Guess.Length - 1
-                            Guess(I) += DeltaXInverse
+                            Guess(I) += DeltaX
                             GuessPlusDeltaX = CalcFlowErrorsForGuess(Guess, ConnectorLinks(JunctionConnectorCount), CurrentTime, CurrentStep)
                             If TransientSolverError <> SolverErrorEnum.TRANSIENT_NONE Then GoTo Done
-                            Guess(I) -= DeltaXInverse
+                            Guess(I) -= DeltaX
                             For K = 0 To Guess.Length - 1
-                                JAC(K, I) = (GuessPlusDeltaX(K) - Funct(K)) / DeltaXInverse
+                                JAC(K, I) = (GuessPlusDeltaX(K) - Funct(K)) / DeltaX
                             Next
                         Next
                         ' Newton solves J * dx = -F, so the residuals are negated before going
@@ -122,7 +122,7 @@ Partial Module SolverTransient_Mod
                         ' Update solution
                         Dim delta As Double
                         For I = 0 To ConnectorLinks(JunctionConnectorCount).NumberOfVariables - 1
-                            delta = NDT * JAC(I, ConnectorLinks(JunctionConnectorCount).NumberOfVariables)
+                            delta = StepDamping * JAC(I, ConnectorLinks(JunctionConnectorCount).NumberOfVariables)
 
                             If OutsideBoundLimit Then
                                 If Abs(delta) > BoundLimit Then
@@ -149,34 +149,33 @@ Done:
                 ' a last inflow pipe gets 2.
                 Dim netMassFlow As Double = 0.0R
                 For I = 0 To ConnectorLinks(JunctionConnectorCount).ConnectorCount - 1
-                    Dim JctIdx As Integer = ConnectorLinks(JunctionConnectorCount).PipeIndicies(I)
-                    PipeObj(JctIdx).ConnectorPressure = Guess(I)
+                    Dim PipeIdx As Integer = ConnectorLinks(JunctionConnectorCount).PipeIndicies(I)
+                    PipeObj(PipeIdx).ConnectorPressure = Guess(I)
                     Select Case ConnectorLinks(JunctionConnectorCount).LinkType
                         Case ConnectorLink.ConnectorLinkTypes.Series
                             ' In a series link all connectors share the single flow unknown stored
                             ' right after the ConnectorCount leading entries.
-                            PipeObj(JctIdx).ConnectorMassFlow = Guess(ConnectorLinks(JunctionConnectorCount).ConnectorCount)
+                            PipeObj(PipeIdx).ConnectorMassFlow = Guess(ConnectorLinks(JunctionConnectorCount).ConnectorCount)
                         Case ConnectorLink.ConnectorLinkTypes.BranchMixed
-                            PipeObj(JctIdx).ConnectorMassFlow = Guess(I + ConnectorLinks(JunctionConnectorCount).ConnectorCount)
+                            PipeObj(PipeIdx).ConnectorMassFlow = Guess(I + ConnectorLinks(JunctionConnectorCount).ConnectorCount)
                         Case ConnectorLink.ConnectorLinkTypes.BranchAllConnectors
-                            Dim PipeNumber As Integer = ConnectorLinks(JunctionConnectorCount).PipeIndicies(I)
-                            Dim JctNumber As Integer = ConnectorLinks(JunctionConnectorCount).InternalBranchJcts(0)
+                            Dim BranchJctIndex As Integer = ConnectorLinks(JunctionConnectorCount).InternalBranchJcts(0)
                             Dim JctSide As Integer = -1
-                            Dim OutFlow As Boolean = GetPipeSectionAtEnd(JctNumber, PipeNumber, JctSide) > 0
+                            Dim OutFlow As Boolean = GetPipeSectionAtEnd(BranchJctIndex, PipeIdx, JctSide) > 0
                             If I < ConnectorLinks(JunctionConnectorCount).ConnectorCount - 1 Then
-                                PipeObj(JctIdx).ConnectorMassFlow = Guess(I + ConnectorLinks(JunctionConnectorCount).ConnectorCount)
+                                PipeObj(PipeIdx).ConnectorMassFlow = Guess(I + ConnectorLinks(JunctionConnectorCount).ConnectorCount)
                                 If OutFlow Then
-                                    netMassFlow += PipeObj(JctIdx).ConnectorMassFlow
+                                    netMassFlow += PipeObj(PipeIdx).ConnectorMassFlow
                                 Else
-                                    netMassFlow -= PipeObj(JctIdx).ConnectorMassFlow
+                                    netMassFlow -= PipeObj(PipeIdx).ConnectorMassFlow
                                 End If
                             Else
                                 'This is the last connected pipe, need to set flow up
                                 If OutFlow Then
                                     'only set the upstream flow, the downstream flow will look after itself
-                                    PipeObj(JctIdx).ConnectorMassFlow = -netMassFlow
+                                    PipeObj(PipeIdx).ConnectorMassFlow = -netMassFlow
                                 Else
-                                    PipeObj(JctIdx).ConnectorMassFlow = netMassFlow
+                                    PipeObj(PipeIdx).ConnectorMassFlow = netMassFlow
                                 End If
                             End If
                         Case Else
@@ -280,7 +279,7 @@ Done:
     ''' TransientSolverError before reading the result.
     ''' </summary>
     Private Function CalcFlowErrorsForGuess(ByVal Guess() As Double, ByVal Link As ConnectorLink, ByVal CurrentTime As Single, ByVal CurrentStep As Long) As Double()
-        Dim JctIndex As Integer
+        Dim PipeIndex As Integer
         Dim I As Integer
         Dim BranchJctIndex As Integer
 
@@ -305,11 +304,11 @@ Done:
             ElseIf Link.LinkType = ConnectorLink.ConnectorLinkTypes.BranchMixed Then
                 PipeMassFlows(I) = Guess(I + Link.ConnectorCount)
             ElseIf Link.LinkType = ConnectorLink.ConnectorLinkTypes.BranchAllConnectors Then
-                JctIndex = Link.PipeIndicies(I)
+                PipeIndex = Link.PipeIndicies(I)
                 Dim JctSide As Integer = -1   'Need to find out which side of the center branch point this is, tells us whether or not to invert the flow
                 ' Whether the section at the branch end is positive decides the sign this pipe's
                 ' flow takes in the net balance.
-                Outflow = GetPipeSectionAtEnd(BranchJctIndex, JctIndex, JctSide) > 0
+                Outflow = GetPipeSectionAtEnd(BranchJctIndex, PipeIndex, JctSide) > 0
                 If I < Link.ConnectorCount - 1 Then
                     PipeMassFlows(I) = Guess(I + Link.ConnectorCount)
                     If Outflow Then
@@ -361,16 +360,16 @@ Done:
         Select Case Link.LinkType
             Case ConnectorLink.ConnectorLinkTypes.Series
                 'In this case the true variables are: 2 pipe flows: the first and the last
-                Dim buffer As New List(Of Integer)
+                Dim SeenJctIndices As New List(Of Integer)
                 Dim NewConnectorFlows As New List(Of Double)
                 ' Even J uses the junction at pipe end 1 and odd J the junction at end 2. A
                 ' junction shared by neighbouring pipes is kept once, by first occurrence. The
                 ' distinct junctions must number at least NumberOfVariables.
                 For J = 0 To Errors.Length - 1
-                    JctIndex = Link.PipeIndicies(J \ 2)
-                    Dim JctID As Integer = PipeObj(JctIndex).JctIndexAtPipeEnd(J Mod 2 + 1)
-                    If Not buffer.Contains(JctID) Then
-                        buffer.Add(JctID)
+                    PipeIndex = Link.PipeIndicies(J \ 2)
+                    Dim JctID As Integer = PipeObj(PipeIndex).JctIndexAtPipeEnd(J Mod 2 + 1)
+                    If Not SeenJctIndices.Contains(JctID) Then
+                        SeenJctIndices.Add(JctID)
                         NewConnectorFlows.Add(Errors(J))
                     End If
                 Next
@@ -414,9 +413,8 @@ CleanUp:
             AndAlso J.FillingDrainingIsJunctionDrained Then
             'Some JCTs need to be checked for the drained condition to ensure that G
             'random values are not calculated
-            Dim JctGasPressure As Double = J.FillingDrainingGasPressure
 
-            UpdateData_KnownPressure(JctIndex, JctGasPressure, True, 0, False, True, False, 0, 0, 0, 0, Nothing)
+            UpdateData_KnownPressure(JctIndex, J.FillingDrainingGasPressure, True, 0, False, True, False, 0, 0, 0, 0, Nothing)
 
             Select Case J.JctType
                 Case JunctionTypeEnum.JctTypeReservoir, JunctionTypeEnum.JctTypeFlowKnown, JunctionTypeEnum.JctTypePump, JunctionTypeEnum.JctTypeGasAccumulator,
@@ -659,10 +657,10 @@ CleanUp:
                         End If
                         'If the y_up of the junction is at or above the saved elevation then it has overflowed
                         If .OverflowFlag Then
-                            Dim NameAndPipeNumber As New List(Of String)
-                            NameAndPipeNumber.Add(JctObj(J).NumberAndName(True, 1, True))
-                            NameAndPipeNumber.Add(CStr(.OverflowTime))
-                            MessageManager.addMessage(MessageMgr.messageTypeEnum.WeirOverflowTransient, NameAndPipeNumber, JctObj(J).Number, False)
+                            Dim NameAndOverflowTime As New List(Of String)
+                            NameAndOverflowTime.Add(JctObj(J).NumberAndName(True, 1, True))
+                            NameAndOverflowTime.Add(CStr(.OverflowTime))
+                            MessageManager.addMessage(MessageMgr.messageTypeEnum.WeirOverflowTransient, NameAndOverflowTime, JctObj(J).Number, False)
                         End If
                     End With
                 End If

@@ -54,11 +54,11 @@ Partial Module SolverTransient_Mod
                                          ByRef Down_Pipe As Integer, ByRef nSecDown As Long,
                                          ByRef State As cvStateEnum, ByRef ShowMessages As Boolean)
 
-        ' TempCV, CVToCalc, DPOPER, DPControlValve and DelP are Single. Double results are
+        ' TempCV, CVToCalc, DPOPER, RateLimitedCV and DelP are Single. Double results are
         ' narrowed by CSng, so DPOPER is compared with the Double DelC at Single precision.
-        Dim TempCV, CVToCalc, DPOPER, DPControlValve, DelP As Single
+        Dim TempCV, CVToCalc, DPOPER, RateLimitedCV, DelP As Single
         Dim DelC, ActualPressure As Double
-        Dim DelCV_ChangedRapidlyEnough As Boolean
+        Dim CVRateLimited As Boolean
 
         Dim ControlValve = JctObj(jct).JControlValve
 
@@ -78,7 +78,7 @@ Partial Module SolverTransient_Mod
 
 
         If ControlValve.ApplyClosingRate Or ControlValve.ApplyOpeningRate Then
-            DelCV_ChangedRapidlyEnough = False
+            CVRateLimited = False
 
             ' The junction is updated with the incoming flow before the new stagnation pressures
             ' are read for DelP.
@@ -114,26 +114,26 @@ Partial Module SolverTransient_Mod
             If TempCV < ControlValve.LastCv And ControlValve.ApplyClosingRate Then
                 Dim CurrentValveRate = ControlValve.GetMaxControlValveRate(jct, 0,
                                                                  CSng(ControlValve.LastCv / ControlValve.FullyOpenCV * 100.0#))
-                DPControlValve = ControlValve.LastCv - CurrentValveRate * ComponentData.SectioningData.TimeStep
+                RateLimitedCV = ControlValve.LastCv - CurrentValveRate * ComponentData.SectioningData.TimeStep
                 ' The floor stops at zero, so a TempCV of zero is not flagged once the valve can
                 ' reach full closure.
-                If DPControlValve < 0.0# Then DPControlValve = 0.0#
-                If TempCV < DPControlValve Then DelCV_ChangedRapidlyEnough = True
+                If RateLimitedCV < 0.0# Then RateLimitedCV = 0.0#
+                If TempCV < RateLimitedCV Then CVRateLimited = True
             ElseIf TempCV > ControlValve.LastCv And ControlValve.ApplyOpeningRate Then
                 Dim CurrentValveRate = ControlValve.GetMaxControlValveRate(jct, 1,
                                                                  CSng(ControlValve.LastCv / ControlValve.FullyOpenCV * 100.0#))
-                DPControlValve = ControlValve.LastCv + CurrentValveRate * ComponentData.SectioningData.TimeStep
+                RateLimitedCV = ControlValve.LastCv + CurrentValveRate * ComponentData.SectioningData.TimeStep
                 ' The ceiling stops at full opening, so a TempCV above FullyOpenCV is flagged even
                 ' when the rate would allow more travel.
-                If DPControlValve > ControlValve.FullyOpenCV Then DPControlValve = ControlValve.FullyOpenCV
-                If TempCV > DPControlValve Then DelCV_ChangedRapidlyEnough = True
+                If RateLimitedCV > ControlValve.FullyOpenCV Then RateLimitedCV = ControlValve.FullyOpenCV
+                If TempCV > RateLimitedCV Then CVRateLimited = True
             End If
 
-            ' DPControlValve and the flag are both set only in the two rate branches above.
-            ' Whenever the flag is true, DPControlValve holds this step's limit, and the uses
+            ' RateLimitedCV and the flag are both set only in the two rate branches above.
+            ' Whenever the flag is true, RateLimitedCV holds this step's limit, and the uses
             ' below rely on that.
-            If DelCV_ChangedRapidlyEnough Then
-                CVToCalc = DPControlValve
+            If CVRateLimited Then
+                CVToCalc = RateLimitedCV
             Else
                 CVToCalc = TempCV
             End If
@@ -173,7 +173,7 @@ Partial Module SolverTransient_Mod
         ' open valve needs at this flow, when flow runs backwards, or when the rate limit kept the
         ' valve from reaching the Cv it needed. Example: a DelC of 5 with a DPOPER of 3 means even
         ' a fully open valve cannot pass mDotValve.
-        If DPOPER < DelC Or mDotValve < 0.0# Or DelCV_ChangedRapidlyEnough Then
+        If DPOPER < DelC Or mDotValve < 0.0# Or CVRateLimited Then
 
             ' Without a closing rate, the valve is taken to shut at once, so Cv and flow drop to
             ' zero. With a closing rate, the limited values from above are kept.
@@ -261,8 +261,8 @@ Partial Module SolverTransient_Mod
                     Else
                         ' Here the flow is recomputed before the failure state is chosen. It uses
                         ' the rate-limited Cv if the limit was hit and full opening otherwise.
-                        If DelCV_ChangedRapidlyEnough Then
-                            CVToCalc = DPControlValve
+                        If CVRateLimited Then
+                            CVToCalc = RateLimitedCV
                         Else
                             CVToCalc = ControlValve.FullyOpenCV
                         End If
@@ -396,8 +396,8 @@ Partial Module SolverTransient_Mod
                     Else
                         ' As in the downstream branch, flow is recomputed first and the state is
                         ' chosen after.
-                        If DelCV_ChangedRapidlyEnough Then
-                            CVToCalc = DPControlValve
+                        If CVRateLimited Then
+                            CVToCalc = RateLimitedCV
                         Else
                             CVToCalc = JctObj(jct).JControlValve.FullyOpenCV
                         End If
