@@ -12,15 +12,15 @@ Partial Module SolverTransient_Mod
         'Purpose: Calculate Cv/K/Leakage Flow for a Check Valve for the Current time step
         ' (and change state if dictated by the solution)
         '----------------------------------------------------------------------------------------
-        Dim M, R, L1, L2, flowrate As Double
+        Dim cp1, CM2, BP1, BM2, flowrate As Double
         Dim uNum, dNum As Integer
         Dim utn, dtn As Long
         Dim dP As Single
         Dim SolverDP As Single
-        Dim DP_Check As Double
+        Dim UpstreamVel As Double
         Dim NonDimDecel As Double
         Dim JctStatus As jctstatusEnum
-        Dim K, KV, BaseKV As Single
+        Dim K, KV, ValveCv As Single
         Dim TrialCv, LowCv, HighCv, TrialFlow, TrialDP, rhoJct As Double
         Dim Converged As Boolean
         Dim IterCount, SubIterCount As Integer
@@ -34,16 +34,16 @@ Partial Module SolverTransient_Mod
                 .ValveInertiaModel = CheckValve.checkvalveInertiaType.TranslatingDisk) Then ' translating check valve
                 If JctObj(jct).SpecialConditionSolver = 2 Then  'jct is being closed in steady solver due to low steady state pressure
                     'rather than close the valve when the Cv gets too low, call it closed from the get-go
-                    BaseKV = .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
+                    ValveCv = .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
                 Else
-                    BaseKV = .LastCv
+                    ValveCv = .LastCv
                 End If
             Else
-                BaseKV = .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
+                ValveCv = .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
             End If
-            ' KV must always be re-derived from BaseKV, so that the pair saved at the end stays
+            ' KV must always be re-derived from ValveCv, so that the pair saved at the end stays
             ' consistent.
-            KV = Cv_To_Kv(BaseKV)
+            KV = Cv_To_Kv(ValveCv)
             SolverDP = .DeltaPressureSolver
             JctStatus = .TransientState
         End With
@@ -57,21 +57,21 @@ Partial Module SolverTransient_Mod
                         If JctObj(jct).SpecialConditionSolver = 2 Then
                             'keep the steady Cv
                         Else
-                            CalcSwingCheckValveCv(jct, BaseKV)
-                            KV = Cv_To_Kv(BaseKV)
+                            CalcSwingCheckValveCv(jct, ValveCv)
+                            KV = Cv_To_Kv(ValveCv)
                         End If
                     Case CheckValve.checkvalveInertiaType.TranslatingDisk
                         If JctObj(jct).SpecialConditionSolver = 2 Then
                             'keep the steady Cv
                         Else
-                            CalcTranslatingCheckValveCv(jct, BaseKV)
-                            KV = Cv_To_Kv(BaseKV)
+                            CalcTranslatingCheckValveCv(jct, ValveCv)
+                            KV = Cv_To_Kv(ValveCv)
                         End If
                 End Select
             Case jctstatusEnum.jctstatusClosed
-                BaseKV = 0
+                ValveCv = 0
                 KV = 0
-            ' Inadequate leaves BaseKV and KV exactly as they were set before the Select.
+            ' Inadequate leaves ValveCv and KV exactly as they were set before the Select.
             Case jctstatusEnum.jctstatusInadequate
             Case jctstatusEnum.jctstatusOpening
                 With JctObj(jct).JCheckValve
@@ -80,26 +80,26 @@ Partial Module SolverTransient_Mod
                     ' for K, 7 for Kv. K and Kv are turned back into Cv by CvFromParameter.
                     Select Case .LossType
                         Case 0
-                            BaseKV = GetControlParameterValue(jct, CurrentTime, .SteadyCV, -1, -1, False, False, False, 1, 0)
+                            ValveCv = GetControlParameterValue(jct, CurrentTime, .SteadyCV, -1, -1, False, False, False, 1, 0)
                         Case 1
                             K = GetControlParameterValue(jct, CurrentTime, .SteadyK, -1, -1, False, True, True, 1, 0)
-                            BaseKV = CvFromParameter(K, .LossType, jct)
+                            ValveCv = CvFromParameter(K, .LossType, jct)
                         Case 7
                             KV = GetControlParameterValue(jct, CurrentTime, .SteadyKv, -1, -1, False, False, False, 1, 0)
-                            BaseKV = CvFromParameter(KV, .LossType, jct)
+                            ValveCv = CvFromParameter(KV, .LossType, jct)
                     End Select
                     ' The curve value is reduced by DesignFactor the same way as the steady Cv.
                     ' This keeps the comparison against the reduced steady Cv below like for like.
-                    BaseKV = BaseKV / (JctObj(jct).DesignFactor ^ 0.5)
-                    KV = Cv_To_Kv(BaseKV)
+                    ValveCv = ValveCv / (JctObj(jct).DesignFactor ^ 0.5)
+                    KV = Cv_To_Kv(ValveCv)
                     ' Reopening ends once the curve reaches the reduced steady Cv. Cv is then
                     ' clamped to it, so an overshooting curve never gives more than steady
                     ' capacity.
-                    If BaseKV >= .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5) Then
+                    If ValveCv >= .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5) Then
                         JctStatus = jctstatusEnum.jctstatusOpen
                         JctObj(jct).TransEventFlag = 0
-                        BaseKV = .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
-                        KV = Cv_To_Kv(BaseKV)
+                        ValveCv = .SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
+                        KV = Cv_To_Kv(ValveCv)
                         .TransientStartTime = 0
                         JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "finished reopening"), CurrentTime)
                     End If
@@ -109,22 +109,22 @@ Partial Module SolverTransient_Mod
                     JctObj(jct).TransientExists = .TransientExistsClosing
                     Select Case .LossType
                         Case 0
-                            BaseKV = GetControlParameterValue(jct, CurrentTime, .SteadyCV, -1, -1, False, False, False, 1, 0)
+                            ValveCv = GetControlParameterValue(jct, CurrentTime, .SteadyCV, -1, -1, False, False, False, 1, 0)
                         Case 1
                             K = GetControlParameterValue(jct, CurrentTime, .SteadyK, -1, -1, False, True, True, 1, 0)
-                            BaseKV = CvFromParameter(K, .LossType, jct)
+                            ValveCv = CvFromParameter(K, .LossType, jct)
                         Case 7
                             KV = GetControlParameterValue(jct, CurrentTime, .SteadyKv, -1, -1, False, False, False, 1, 0)
-                            BaseKV = CvFromParameter(KV, .LossType, jct)
+                            ValveCv = CvFromParameter(KV, .LossType, jct)
                     End Select
-                    BaseKV = BaseKV / (JctObj(jct).DesignFactor ^ 0.5)
-                    KV = Cv_To_Kv(BaseKV)
+                    ValveCv = ValveCv / (JctObj(jct).DesignFactor ^ 0.5)
+                    KV = Cv_To_Kv(ValveCv)
                     ' Closing ends when the curve reaches zero or below. Cv is clamped to exactly
                     ' 0, so a negative curve value never reverses the valve.
-                    If BaseKV <= 0 Then
+                    If ValveCv <= 0 Then
                         JctStatus = jctstatusEnum.jctstatusClosed
                         JctObj(jct).TransEventFlag = 0
-                        BaseKV = 0
+                        ValveCv = 0
                         KV = 0
                         .TransientStartTime = 0
                         JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "closed"), CurrentTime)
@@ -140,15 +140,15 @@ Partial Module SolverTransient_Mod
             JctCalcEmptyPipe(jct, True, flowrate)
         Else
             'Find the D/S coeff
-            GetCharacteristicConstants(uNum, utn, dNum, dtn, M, R, L1, L2)
+            GetCharacteristicConstants(uNum, utn, dNum, dtn, cp1, CM2, BP1, BM2)
 
             If (ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM) Then
                 '  'call a quick iterative solution for the current time step to calculate
                 '  'the correct flowrate/KV for the given transient state (i.e. partially opened)
-                ValveCalcDGCM(jct, BaseKV, flowrate, 0#, DP_JctHydro(jct), False)
+                ValveCalcDGCM(jct, ValveCv, flowrate, 0#, DP_JctHydro(jct), False)
             Else
                 'get the D/S head loss constant
-                flowrate = ValveFlowCalc(M, R, L1, L2, BaseKV, JctObj(jct).rho, DP_JctHydro(jct))
+                flowrate = ValveFlowCalc(cp1, CM2, BP1, BM2, ValveCv, JctObj(jct).rho, DP_JctHydro(jct))
                 '  'Save updated data into component variables
                 UpdateData_KnownFlow(jct, flowrate, False, 0, 0, False, False)
             End If
@@ -165,20 +165,20 @@ Partial Module SolverTransient_Mod
                     .DecelStarted = False
                 ElseIf (.ValveInertiaModel = CheckValve.checkvalveInertiaType.CloseOnDeceleration And
                       Not (.ResetCheckValve)) Then
-                    ' DP_Check holds the upstream velocity here: mass flow divided by density and
+                    ' UpstreamVel holds the upstream velocity here: mass flow divided by density and
                     ' reduced pipe area. This is the inverse of the CloseFlowrateSolver formula
                     ' below.
-                    DP_Check = flowrate / GetRhoAtJct(jct, uNum) / PipeObj(uNum).Area(diaChangeEnum.diaSolverReduced)
+                    UpstreamVel = flowrate / GetRhoAtJct(jct, uNum) / PipeObj(uNum).Area(diaChangeEnum.diaSolverReduced)
                     ' While forward velocity is zero or above, only velocity history is collected.
                     ' The first step with reverse flow computes the deceleration once, and
                     ' ResetCheckValve then blocks recomputation.
-                    If DP_Check >= 0 Then
+                    If UpstreamVel >= 0 Then
                         ' A negative window size tracks one deceleration span from its start time
                         ' to its stop time instead of a rolling sample list.
                         If (.DecelWindowSize < 0) Then
                             'special handling with a window size of -1 is handled differently
-                            If DP_Check < .SteadyVelForDecel _
-                And Not CommonNumbers.NearRealNumbers(DP_Check, .SteadyVelForDecel, 0.99999) Then
+                            If UpstreamVel < .SteadyVelForDecel _
+                And Not CommonNumbers.NearRealNumbers(UpstreamVel, .SteadyVelForDecel, 0.99999) Then
                                 ' The velocity does not change on the first transient step, so the
                                 ' start is backdated by one time step to give a nonzero span.
                                 If Not .DecelStarted Then
@@ -188,8 +188,8 @@ Partial Module SolverTransient_Mod
                                 End If
                                 'when decel then stops, DecelStopTime equals time step and DecelStopVel takes on stopping velocity.
                                 .DecelStopTime = CurrentTime
-                                .FinalVelForDecel = DP_Check
-                            ElseIf (DP_Check >= .SteadyVelForDecel And .DecelStarted) Then
+                                .FinalVelForDecel = UpstreamVel
+                            ElseIf (UpstreamVel >= .SteadyVelForDecel And .DecelStarted) Then
                                 ' Velocity back at or above steady ends the current span. A later
                                 ' drop then opens a new one with a new start time.
                                 .DecelStarted = False
@@ -200,9 +200,9 @@ Partial Module SolverTransient_Mod
                             ' never grows past the window.
                             If .DecelData.Count = .DecelWindowSizeTimeSteps Then
                                 .DecelData.RemoveAt(0)
-                                .DecelData.Add(DP_Check)
+                                .DecelData.Add(UpstreamVel)
                             Else
-                                .DecelData.Add(DP_Check)
+                                .DecelData.Add(UpstreamVel)
                             End If
                         End If
                     Else
@@ -301,7 +301,7 @@ Partial Module SolverTransient_Mod
             ' valve is held in its current state with no open or close logic.
             If JctObj(jct).SpecialConditionSolver > 0 And Not JctObj(jct).JCheckValve.AllowOpenInTransient Then
                 'do nothing
-            ElseIf BaseKV <= 0 And JctStatus = jctstatusEnum.jctstatusOpen Then
+            ElseIf ValveCv <= 0 And JctStatus = jctstatusEnum.jctstatusOpen Then
                 ' check valve goes to (or stays at) zero flow, and the valve was open
                 JctStatus = jctstatusEnum.jctstatusClosed
                 JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "closed"), CurrentTime)
@@ -336,7 +336,7 @@ Partial Module SolverTransient_Mod
                         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                             ValveCalcDGCM(jct, TrialCv, TrialFlow, 0#, DP_JctHydro(jct), False)
                         Else
-                            TrialFlow = ValveFlowCalc(M, R, L1, L2, TrialCv, JctObj(jct).rho, DP_JctHydro(jct))
+                            TrialFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, TrialCv, JctObj(jct).rho, DP_JctHydro(jct))
                         End If
                         ' A negative trial flow means the trial Cv is below the lower bound. The
                         ' lower bound is pushed up until the flow turns positive, capped at 10000
@@ -350,7 +350,7 @@ Partial Module SolverTransient_Mod
                                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                                     ValveCalcDGCM(jct, TrialCv, TrialFlow, 0#, DP_JctHydro(jct), False)
                                 Else
-                                    TrialFlow = ValveFlowCalc(M, R, L1, L2, TrialCv, JctObj(jct).rho, DP_JctHydro(jct))
+                                    TrialFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, TrialCv, JctObj(jct).rho, DP_JctHydro(jct))
                                 End If
                             Loop
                         End If
@@ -377,38 +377,38 @@ Partial Module SolverTransient_Mod
                             ' the bisection result. The disk position is seeded the same way in
                             ' both cases before the inertia model recomputes Cv.
                             If SubIterCount > 10000 Or IterCount > 10000 Then
-                                BaseKV = 0
+                                ValveCv = 0
                                 .PrevTheta = .ThetaMax
                                 .OldTheta = .ThetaMax
                             Else
-                                BaseKV = TrialCv
+                                ValveCv = TrialCv
                                 .PrevTheta = .ThetaMax
                                 .OldTheta = .ThetaMax
                             End If
-                            CalcSwingCheckValveCv(jct, BaseKV)
+                            CalcSwingCheckValveCv(jct, ValveCv)
                         Case CheckValve.checkvalveInertiaType.TranslatingDisk
                             If SubIterCount > 10000 Or IterCount > 10000 Then
-                                BaseKV = 0
+                                ValveCv = 0
                                 .PrevXPos = .FullCloseLengthFt
                                 .OldXPos = .FullCloseLengthFt
                             Else
-                                BaseKV = TrialCv
+                                ValveCv = TrialCv
                                 .PrevXPos = .FullCloseLengthFt
                                 .OldXPos = .FullCloseLengthFt
                             End If
-                            CalcTranslatingCheckValveCv(jct, BaseKV)
+                            CalcTranslatingCheckValveCv(jct, ValveCv)
                     End Select
                 End With
 
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
-                    ValveCalcDGCM(jct, BaseKV, flowrate, 0#, DP_JctHydro(jct), False)
+                    ValveCalcDGCM(jct, ValveCv, flowrate, 0#, DP_JctHydro(jct), False)
                 Else
-                    flowrate = ValveFlowCalc(M, R, L1, L2, BaseKV, JctObj(jct).rho, DP_JctHydro(jct))
+                    flowrate = ValveFlowCalc(cp1, CM2, BP1, BM2, ValveCv, JctObj(jct).rho, DP_JctHydro(jct))
                     UpdateData_KnownFlow(jct, flowrate, False, 0, 0, False, False)
                 End If
                 ' The valve counts as reopened only if the inertia model leaves a positive Cv.
                 ' Otherwise it stays closed this step, even though the disk position was seeded.
-                If BaseKV > 0 Then
+                If ValveCv > 0 Then
                     JctStatus = jctstatusEnum.jctstatusOpen
                     JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "reopened"), CurrentTime)
                 End If
@@ -429,7 +429,7 @@ Partial Module SolverTransient_Mod
                     JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "started to close"), CurrentTime)
                 Else
                     JctStatus = jctstatusEnum.jctstatusClosed
-                    BaseKV = 0
+                    ValveCv = 0
                     KV = 0
                     ' An instant close forces zero flow into the component data right away, so
                     ' this step already shows the valve shut.
@@ -450,13 +450,13 @@ Partial Module SolverTransient_Mod
                     JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "started to reopen"), CurrentTime)
                 Else
                     JctStatus = jctstatusEnum.jctstatusOpen
-                    BaseKV = JctObj(jct).JCheckValve.SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
-                    KV = Cv_To_Kv(BaseKV)
+                    ValveCv = JctObj(jct).JCheckValve.SteadyCV / (JctObj(jct).DesignFactor ^ 0.5)
+                    KV = Cv_To_Kv(ValveCv)
 
                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
-                        ValveCalcDGCM(jct, BaseKV, flowrate, 0#, DP_JctHydro(jct), False)
+                        ValveCalcDGCM(jct, ValveCv, flowrate, 0#, DP_JctHydro(jct), False)
                     Else
-                        flowrate = ValveFlowCalc(M, R, L1, L2, BaseKV, JctObj(jct).rho, DP_JctHydro(jct))
+                        flowrate = ValveFlowCalc(cp1, CM2, BP1, BM2, ValveCv, JctObj(jct).rho, DP_JctHydro(jct))
                         UpdateData_KnownFlow(jct, flowrate, False, 0, 0, False, False)
                     End If
                     JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "reopened"), CurrentTime)
@@ -467,13 +467,13 @@ Partial Module SolverTransient_Mod
         ' DVCM vapor calculations use the final Cv, so they must come after every state change
         ' above.
         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-            ValveVaporCalculations(jct, BaseKV, uNum, dNum, M, R, L1, L2)
+            ValveVaporCalculations(jct, ValveCv, uNum, dNum, cp1, CM2, BP1, BM2)
         End If
 
         ' LastCv saved here is the starting Cv for swing and translating-disk valves on the next
         ' step.
         If UpdateLastStepVals = True Then
-            JctObj(jct).JCheckValve.LastCv = BaseKV
+            JctObj(jct).JCheckValve.LastCv = ValveCv
             JctObj(jct).JCheckValve.LastKv = KV
             With JctObj(jct).JCheckValve
                 .TransientState = JctStatus 'save the status for the next step

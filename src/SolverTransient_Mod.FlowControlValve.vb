@@ -9,19 +9,19 @@ Partial Module SolverTransient_Mod
     ''' </summary>
     Private Sub ControlValveFCVCalc(ByRef jct As Integer, ByRef CurrentTime As Single)
 
-        Dim cvSetting As Single, Kv As Double, cvLimitFlow As Double
-        Dim Km As Double, C1 As Double, C2 As Double
+        Dim cvSetting As Single, cp1 As Double, cvLimitFlow As Double
+        Dim CM2 As Double, BP1 As Double, BM2 As Double
         Dim PipeNumIn As Integer, SectNumIn As Long
         Dim PipeNumOut As Integer, SectNumOut As Long
         Dim thisCS As cvStateEnum
         Dim flowSetting As Double
         Dim deltaT As Single
         Dim extrapolated As Boolean
-        Dim msg As String, Kv_LastCV As Single, newCV As Single
-        Dim cvSetTemp As Single, newKv As Single
+        Dim msg As String, profileKv As Single, newCV As Single
+        Dim cvSetTemp As Single, neededCv As Single
         Dim LimitingFlow As Boolean
         Dim closingRateForCV As Single, openingRateForCV As Single
-        Dim deltaP As Single, deltaPeq As Double, velHead As Single
+        Dim deltaP As Single, deltaPeq As Double, impliedCv As Single
 
         With JctObj(jct).JControlValve
             ' The state comes from TransientState in both branches; only the solver and type used
@@ -47,7 +47,7 @@ Partial Module SolverTransient_Mod
         ' they are fetched before the state dispatch.
         GetConnectingPipeSectionNums(jct, PipeNumIn, SectNumIn, PipeNumOut, SectNumOut)
 
-        GetCharacteristicConstants(PipeNumIn, SectNumIn, PipeNumOut, SectNumOut, Kv, Km, C1, C2)
+        GetCharacteristicConstants(PipeNumIn, SectNumIn, PipeNumOut, SectNumOut, cp1, CM2, BP1, BM2)
 
         Select Case thisCS
 
@@ -94,15 +94,15 @@ Partial Module SolverTransient_Mod
                             ' opening is assumed and the failure check below decides what happens
                             ' next.
                             If deltaP <= 0.0# Then
-                                newKv = .FullyOpenCV
+                                neededCv = .FullyOpenCV
                             Else
-                                newKv = CommonNumbers.Sqrt((cvLimitFlow ^ 2) / Math.Abs(deltaP) / _
+                                neededCv = CommonNumbers.Sqrt((cvLimitFlow ^ 2) / Math.Abs(deltaP) / _
                                    (JctObj(jct).rho * 62.375) / (0.00222801 ^ 2))
                             End If
                             ' Only one direction is limited per step. If the needed Cv is beyond
                             ' what the rate allows, the flow is recomputed from the limited Cv
                             ' instead of holding the setpoint.
-                            If newKv < .LastCv And .ApplyClosingRate Then
+                            If neededCv < .LastCv And .ApplyClosingRate Then
                                 ' The rate is looked up at the current opening in percent, e.g.
                                 ' LastCv 40 of FullyOpenCV 100 gives 40. The step is then rate
                                 ' times TimeStep, e.g. 40 - 5 * 0.1 = 39.5.
@@ -110,30 +110,30 @@ Partial Module SolverTransient_Mod
                                 cvSetTemp = (.LastCv - (closingRateForCV * ComponentData.SectioningData.TimeStep))
                                 ' Closing never goes below 0.
                                 If cvSetTemp < 0 Then cvSetTemp = 0
-                                If newKv < cvSetTemp Then LimitingFlow = True
-                            ElseIf newKv > .LastCv And .ApplyOpeningRate Then
+                                If neededCv < cvSetTemp Then LimitingFlow = True
+                            ElseIf neededCv > .LastCv And .ApplyOpeningRate Then
                                 openingRateForCV = .GetMaxControlValveRate(jct, 1, (.LastCv / .FullyOpenCV * 100.0#))
                                 cvSetTemp = (.LastCv + (openingRateForCV * ComponentData.SectioningData.TimeStep))
                                 ' Opening never goes beyond FullyOpenCV.
                                 If cvSetTemp > .FullyOpenCV Then cvSetTemp = .FullyOpenCV
-                                If newKv > cvSetTemp Then LimitingFlow = True
+                                If neededCv > cvSetTemp Then LimitingFlow = True
                             End If
                             If LimitingFlow Then
                                 cvSetting = cvSetTemp
                             Else
-                                cvSetting = newKv
+                                cvSetting = neededCv
                             End If
                             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                                 ValveCalcDGCM(jct, cvSetting, cvLimitFlow, 0, DP_JctHydro(jct), False)
                             Else
                                 ' Flow follows from the chosen Cv through the characteristic
                                 ' constants.
-                                cvLimitFlow = ValveFlowCalc(Kv, Km, C1, C2, _
+                                cvLimitFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, _
                                         cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
                             End If
                             UpdateData_KnownFlow(jct, cvLimitFlow, False, 0, 0, False, False)
                             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then _
-                               ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                               ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
                         Else
                             ' Without rate limits the setpoint flow is imposed directly. Cv is
                             ' derived afterwards only for the DVCM vapour calculation.
@@ -153,7 +153,7 @@ Partial Module SolverTransient_Mod
                                     cvSetting = CommonNumbers.Sqrt((cvLimitFlow ^ 2) / Math.Abs(deltaP) / _
                                            (JctObj(jct).rho * 62.375) / (0.00222801 ^ 2))
                                 End If
-                                ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                                ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
                             End If
                         End If
                     End If
@@ -181,15 +181,15 @@ Partial Module SolverTransient_Mod
                             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                                 ValveCalcDGCM(jct, cvSetting, cvLimitFlow, 0, DP_JctHydro(jct), False)
                             Else
-                                cvLimitFlow = ValveFlowCalc(Kv, Km, C1, C2, _
+                                cvLimitFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, _
                                                cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
                             End If
                         Else
                             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then JctCalcLosslessDGCM(jct, False, 1)
-                            cvLimitFlow = InteriorPipeFlow(Kv, Km, C1, C2, DP_JctHydro(jct))
+                            cvLimitFlow = InteriorPipeFlow(cp1, CM2, BP1, BM2, DP_JctHydro(jct))
                         End If
                         UpdateData_KnownFlow(jct, cvLimitFlow, False, 0, 0, False, False)
-                        If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                        If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
                         ' An override that loses control always fails open and drops back to the
                         ' normal override state, whatever FailureActionInlet says.
                         If .OverrideState = cvoverrideStateEnum.cvoverrideStateOverrideActive Then
@@ -252,16 +252,16 @@ Partial Module SolverTransient_Mod
                         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                             ValveCalcDGCM(jct, cvSetting, cvLimitFlow, 0, DP_JctHydro(jct), False)
                         Else
-                            cvLimitFlow = ValveFlowCalc(Kv, Km, C1, C2, _
+                            cvLimitFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, _
                                   cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
                         End If
                     Else
                         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then JctCalcLosslessDGCM(jct, False, 1)
-                        cvLimitFlow = InteriorPipeFlow(Kv, Km, C1, C2, DP_JctHydro(jct))
+                        cvLimitFlow = InteriorPipeFlow(cp1, CM2, BP1, BM2, DP_JctHydro(jct))
                     End If
                     UpdateData_KnownFlow(jct, cvLimitFlow, False, 0, 0, False, False)
                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then _
-                        ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                        ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
                 End If
                 If JctObj(jct).SpecialCondition = 2 And Not JctObj(jct).TransientExists Then
                 ElseIf cvLimitFlow >= flowSetting Then
@@ -273,7 +273,7 @@ Partial Module SolverTransient_Mod
                     deltaP = (PipeObj(PipeNumIn).PStagSecNew(SectNumIn) - _
                                 (PipeObj(PipeNumOut).PStagSecNew(SectNumOut) + DP_JctHydro(jct)))
 
-                    newKv = CommonNumbers.Sqrt((cvLimitFlow ^ 2) / Math.Abs(deltaP) / _
+                    neededCv = CommonNumbers.Sqrt((cvLimitFlow ^ 2) / Math.Abs(deltaP) / _
                            (JctObj(jct).rho * 62.375) / (0.00222801 ^ 2))
 
                     With JctObj(jct).JControlValve
@@ -283,12 +283,12 @@ Partial Module SolverTransient_Mod
                         If .ApplyClosingRate Then
                             closingRateForCV = .GetMaxControlValveRate(jct, 0, (.LastCv / .FullyOpenCV * 100.0#))
                             cvSetTemp = (.LastCv - (closingRateForCV * ComponentData.SectioningData.TimeStep))
-                            If newKv < cvSetTemp Then
+                            If neededCv < cvSetTemp Then
                                 cvSetting = cvSetTemp
                                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                                     ValveCalcDGCM(jct, cvSetting, cvLimitFlow, 0, DP_JctHydro(jct), False)
                                 Else
-                                    cvLimitFlow = ValveFlowCalc(Kv, Km, C1, C2, _
+                                    cvLimitFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, _
                                            cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
                                 End If
                             End If
@@ -318,7 +318,7 @@ Partial Module SolverTransient_Mod
                         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                             ValveCalcDGCM(jct, cvSetting, cvLimitFlow, 0, DP_JctHydro(jct), False)
                         Else
-                            cvLimitFlow = ValveFlowCalc(Kv, Km, C1, C2, cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
+                            cvLimitFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
                         End If
                     Else
                         cvSetting = 0.0#
@@ -328,7 +328,7 @@ Partial Module SolverTransient_Mod
 
                 UpdateData_KnownFlow(jct, cvLimitFlow, False, 0, 0, False, False)
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then _
-                    ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                    ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
 
             ' The failure closing profile is TransientData1 evaluated at the time since failure. A
             ' value at or below zero ends the ramp in the FailedClosed state.
@@ -352,15 +352,15 @@ Partial Module SolverTransient_Mod
                         Case cvModelEnum.cvModelKv
                             If .PctDependentValuesFailure = 1 Then
                                 ' condition for transient loss value in percent (not Kv)
-                                Kv_LastCV = (Units_Mod.Cv_To_Kv(.FullyOpenCV) * _
+                                profileKv = (Units_Mod.Cv_To_Kv(.FullyOpenCV) * _
                                              JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits _
                                                 (deltaT, 1, AllowExtrapolation, .StartIndexClosing, extrapolated, False, False))
-                                cvSetting = Units_Mod.Kv_To_Cv(Kv_LastCV)
+                                cvSetting = Units_Mod.Kv_To_Cv(profileKv)
                             Else
                                 ' condition for transient loss value in Kv (not in percent)
-                                Kv_LastCV = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits _
+                                profileKv = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits _
                                                        (deltaT, 1, AllowExtrapolation, .StartIndexClosing, extrapolated, False, False)
-                                cvSetting = Units_Mod.Kv_To_Cv(Kv_LastCV)
+                                cvSetting = Units_Mod.Kv_To_Cv(profileKv)
                             End If
                         Case cvModelEnum.cvModelDP
                             If .PctDependentValuesFailure = 1 Then
@@ -380,7 +380,7 @@ Partial Module SolverTransient_Mod
                     ' flow), not as a closed valve. Only settings in (-1, 0] mean closed, and they
                     ' switch the state to FailedClosed in this same step.
                     If cvSetting <= -1.0# Then
-                        cvLimitFlow = InteriorPipeFlow(Kv, Km, C1, C2, DP_JctHydro(jct))
+                        cvLimitFlow = InteriorPipeFlow(cp1, CM2, BP1, BM2, DP_JctHydro(jct))
                     ElseIf cvSetting <= 0.0# Then
                         thisCS = cvStateEnum.cvStateFailedClosed
                         cvSetting = 0.0#
@@ -388,7 +388,7 @@ Partial Module SolverTransient_Mod
                         cvLimitFlow = 0.0#
                         JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "failed closed"), CurrentTime)
                     ElseIf cvSetting > 0.0# Then
-                        cvLimitFlow = ValveFlowCalc(Kv, Km, C1, C2, cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
+                        cvLimitFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
                     End If
                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                         ValveCalcDGCM(jct, cvSetting, cvLimitFlow, 0, DP_JctHydro(jct), False)
@@ -398,7 +398,7 @@ Partial Module SolverTransient_Mod
                     Else
                         UpdateData_KnownFlow(jct, cvLimitFlow, False, 0, 0, False, False)
                         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then _
-                            ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                            ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
                     End If
 
                 End With
@@ -422,15 +422,15 @@ Partial Module SolverTransient_Mod
                             Case cvModelEnum.cvModelKv
                                 If .PctDependentValuesFailure = 1 Then
                                     ' condition for transient loss value in percent (not Kv)
-                                    Kv_LastCV = (Units_Mod.Cv_To_Kv(.FullyOpenCV) * _
+                                    profileKv = (Units_Mod.Cv_To_Kv(.FullyOpenCV) * _
                                                  JctObj(jct).TransientData2.GetInterpolatedValueSolverUnits _
                                                     (deltaT, 1, AllowExtrapolation, .StartIndexOpening, extrapolated, False, False))
-                                    cvSetting = Units_Mod.Kv_To_Cv(Kv_LastCV)
+                                    cvSetting = Units_Mod.Kv_To_Cv(profileKv)
                                 Else
                                     ' condition for transient loss value in Kv (not in percent)
-                                    Kv_LastCV = JctObj(jct).TransientData2.GetInterpolatedValueSolverUnits _
+                                    profileKv = JctObj(jct).TransientData2.GetInterpolatedValueSolverUnits _
                                                            (deltaT, 1, AllowExtrapolation, .StartIndexOpening, extrapolated, False, False)
-                                    cvSetting = Units_Mod.Kv_To_Cv(Kv_LastCV)
+                                    cvSetting = Units_Mod.Kv_To_Cv(profileKv)
                                 End If
                             Case cvModelEnum.cvModelDP
                                 If .PctDependentValuesFailure = 1 Then
@@ -459,15 +459,15 @@ Partial Module SolverTransient_Mod
                             Case cvModelEnum.cvModelKv
                                 If .PctDependentValuesFailure = 1 Then
                                     ' condition for transient loss value in percent (not Kv)
-                                    Kv_LastCV = (Units_Mod.Cv_To_Kv(.FullyOpenCV) * _
+                                    profileKv = (Units_Mod.Cv_To_Kv(.FullyOpenCV) * _
                                                  JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits _
                                                     (deltaT, 1, AllowExtrapolation, .StartIndexClosing, extrapolated, False, False))
-                                    cvSetting = Units_Mod.Kv_To_Cv(Kv_LastCV)
+                                    cvSetting = Units_Mod.Kv_To_Cv(profileKv)
                                 Else
                                     ' condition for transient loss value in Kv (not in percent)
-                                    Kv_LastCV = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits _
+                                    profileKv = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits _
                                                            (deltaT, 1, AllowExtrapolation, .StartIndexClosing, extrapolated, False, False)
-                                    cvSetting = Units_Mod.Kv_To_Cv(Kv_LastCV)
+                                    cvSetting = Units_Mod.Kv_To_Cv(profileKv)
                                 End If
                             Case cvModelEnum.cvModelDP
                                 If .PctDependentValuesFailure = 1 Then
@@ -487,28 +487,28 @@ Partial Module SolverTransient_Mod
                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                         ValveCalcDGCM(jct, cvSetting, cvLimitFlow, 0, DP_JctHydro(jct), False)
                     Else
-                        cvLimitFlow = ValveFlowCalc(Kv, Km, C1, C2, cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
+                        cvLimitFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, cvSetting, JctObj(jct).rho, DP_JctHydro(jct))
                     End If
 
                     deltaP = (PipeObj(PipeNumIn).PStagSecNew(SectNumIn) - PipeObj(PipeNumOut).PStagSecNew(SectNumOut)) _
                                                                                                            + DP_JctHydro(jct)
                     If deltaP > 0.0# Then
-                        ' Despite its name, velHead holds the Cv implied by the computed flow and
+                        ' impliedCv holds the Cv implied by the computed flow and
                         ' the current drop, in the same form used to back-calculate Cv when
                         ' controlling. It is set to -1 when there is no positive drop, and then
                         ' the opening test below passes for any profile Cv above -1.
-                        velHead = cvLimitFlow / (JctObj(jct).rho * 0.00222801) / (((deltaP * 62.375) _
+                        impliedCv = cvLimitFlow / (JctObj(jct).rho * 0.00222801) / (((deltaP * 62.375) _
                                                            / JctObj(jct).rho)) ^ 0.5
                     Else
-                        velHead = -1.0#
+                        impliedCv = -1.0#
                     End If
 
                     ' Control is regained only when the flow overshoots the setpoint and the
                     ' profile Cv has moved past the implied Cv in its direction of travel: above
                     ' it while opening, below it while closing.
-                    If cvLimitFlow > flowSetting And ((velHead < cvSetting And _
+                    If cvLimitFlow > flowSetting And ((impliedCv < cvSetting And _
                         thisCS = cvStateEnum.cvStateOpeningTowardsControl) Or _
-                        (velHead > cvSetting And _
+                        (impliedCv > cvSetting And _
                         thisCS = cvStateEnum.cvStateClosingTowardsControl)) Then
                         thisCS = cvStateEnum.cvStateControlling
                         ' On regaining control the flow becomes the setpoint, and the Case Else
@@ -524,7 +524,7 @@ Partial Module SolverTransient_Mod
                         Else
                             UpdateData_KnownFlow(jct, cvLimitFlow, False, 0, 0, False, False)
                             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then _
-                                                           ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                                                           ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
                         End If
                     End If
 
@@ -612,7 +612,7 @@ Partial Module SolverTransient_Mod
                         End If
                         UpdateData_KnownFlow(jct, cvLimitFlow, False, 0, 0, False, False)
                         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then _
-                            ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, Kv, Km, C1, C2)
+                            ValveVaporCalculations(jct, cvSetting, PipeNumIn, PipeNumOut, cp1, CM2, BP1, BM2)
                         .LastCv = cvSetting
                     Else
                         ' With no positive drop no Cv can be implied, so -1 is stored.

@@ -95,50 +95,50 @@ Partial Module SolverTransient_Mod
             End If
         End If
 
-        'Get the VVUp and VVDn from governing equations for the case that cavitation occurs.
-        Dim VVDn, VVUp, RHS As Double 'RHS of VVUp final nonlinear equation
+        'Get the PStagCav and GasTerm from governing equations for the case that cavitation occurs.
+        Dim GasTerm, PStagCav, RHS As Double 'RHS of PStagCav final nonlinear equation
         Dim DQDt As Double 'change in flow rate to calculate vapor cavity volume: DQDt
         Dim Discr As Double 'Value of solution of quadratic equation under sqrt sign
-        Dim PStagMod As Double 'modified pstag used to calc VVUp after cavitation has occured
-        Dim tao As Double
+        Dim PStagMod As Double 'modified pstag used to calc PStagCav after cavitation has occured
+        Dim PInterior As Double
         If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then
-            VVDn = myPipe.RTM(m) * BP1 * BM2 * myPipe.rho / (DeltaTime / 2) / PSI / (BP1 + BM2)
+            GasTerm = myPipe.RTM(m) * BP1 * BM2 * myPipe.rho / (DeltaTime / 2) / PSI / (BP1 + BM2)
             RHS = myPipe.VVSecOld(m) * Units_Mod.Convert_To_lbm_ft3(ComponentData.SystemData.DensityUnits) * ComponentData.SystemData.Density / (DeltaTime / 2) / PSI + (1 - PSI) * (myPipe.FlowDnSecOld(m) - myPipe.FlowUpSecOld(m)) / PSI
-            tao = InteriorPipePressure(cp1, CM2, BP1, BM2, 0)
+            PInterior = InteriorPipePressure(cp1, CM2, BP1, BM2, 0)
             If RHS < 0 Then RHS = 0
-            PStagMod = 0.5 * (myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - tao + RHS * BP1 * BM2 / (BP1 + BM2))
+            PStagMod = 0.5 * (myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PInterior + RHS * BP1 * BM2 / (BP1 + BM2))
             If PStagMod <> 0 Then
-                Discr = VVDn / (PStagMod ^ 2)
+                Discr = GasTerm / (PStagMod ^ 2)
                 If Discr <= 0.001 Then
                     If PStagMod < 0 Then
-                        VVUp = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PStagMod * 2 - VVDn / (PStagMod * 2)
+                        PStagCav = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PStagMod * 2 - GasTerm / (PStagMod * 2)
                     Else
-                        VVUp = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) + VVDn / (PStagMod * 2)
+                        PStagCav = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) + GasTerm / (PStagMod * 2)
                     End If
                 Else
                     If PStagMod < 0 Then
-                        VVUp = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PStagMod * (1 + CommonNumbers.Sqrt(1 + Discr))
+                        PStagCav = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PStagMod * (1 + CommonNumbers.Sqrt(1 + Discr))
                     Else
-                        VVUp = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PStagMod * (1 - CommonNumbers.Sqrt(1 + Discr))
+                        PStagCav = myPipe.ZSec(m) * myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PStagMod * (1 - CommonNumbers.Sqrt(1 + Discr))
                     End If
                 End If
             Else
-                VVUp = myPipe.ZSec(m) * myPipe.rho / 144 + myPipe.vp(1) + CommonNumbers.Sqrt(VVDn)
+                PStagCav = myPipe.ZSec(m) * myPipe.rho / 144 + myPipe.vp(1) + CommonNumbers.Sqrt(GasTerm)
             End If
-            myPipe.FlowUpSecNew(m) = (cp1 - VVUp) / BP1
-            myPipe.FlowDnSecNew(m) = (VVUp - CM2) / BM2
+            myPipe.FlowUpSecNew(m) = (cp1 - PStagCav) / BP1
+            myPipe.FlowDnSecNew(m) = (PStagCav - CM2) / BM2
 
             'Determine whether vapor is still present at m+1 or has collapsed.
-            If (tao < (myPipe.ZSec(m) / myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))))) And (myPipe.PInteriorOld(m) > (myPipe.ZSec(m) / myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))))) Then
+            If (PInterior < (myPipe.ZSec(m) / myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))))) And (myPipe.PInteriorOld(m) > (myPipe.ZSec(m) / myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))))) Then
                 'For the case that m+1 is not in the cavitation region at the old time step
-                DQDt = (myPipe.ZSec(m) / myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - tao) / (myPipe.PStagSecOld(m) - tao) * (DeltaTime / 2)
+                DQDt = (myPipe.ZSec(m) / myPipe.rho / 144 + (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))) - PInterior) / (myPipe.PStagSecOld(m) - PInterior) * (DeltaTime / 2)
                 myPipe.VVSecNew(m) = myPipe.VVSecOld(m) + DQDt * PSI * (myPipe.FlowDnSecNew(m) - myPipe.FlowUpSecNew(m))
             Else
                 'For the case that m+1 is already in the previous cavitation region
                 myPipe.VVSecNew(m) = myPipe.VVSecOld(m) + DeltaTime / 2 * (PSI * (myPipe.FlowDnSecNew(m) - myPipe.FlowUpSecNew(m)) / myPipe.rho + (1 - PSI) * (myPipe.FlowDnSecOld(m) - myPipe.FlowUpSecOld(m)) / myPipe.rho)
             End If
 
-            myPipe.PStagSecNew(m) = VVUp
+            myPipe.PStagSecNew(m) = PStagCav
             If GetStaticPressure(pipeIndex, m, myPipe.vp(1), False) < myPipe.vp(1) Then myPipe.PStagSecNew(m) = GetStagnationPressure(myPipe.vp(1), pipeIndex, m)
             If myPipe.VVSecNew(m) <= 0 Then myPipe.VVSecNew(m) = myPipe.RTM(m) / (myPipe.PStagSecNew(m) - myPipe.ZSec(m) * myPipe.rho / 144 - (myPipe.vp(1) - GetPAmbientAt(GlobalDeclarations.PressureAmbientLocationEnum.UseElevation, , , myPipe.ZSec(m))))
 

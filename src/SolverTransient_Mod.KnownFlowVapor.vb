@@ -16,8 +16,8 @@ Partial Module SolverTransient_Mod
         If (VaporExistsAtJct(jct, 0, False) = False) Then
             If (PressureLowerThanVaporPresAtJct(jct, 0) = False) Then 'Same thing for all flow conditions when vapor doesn't exist.
                 ' A pipe index of 0 means no pipe on that side.
-                If (Up_Pipe <> 0) Then GlobalDeclarations.PipeObj(Up_Pipe).VVSecNew(nSecUp) = -1
-                If (Down_Pipe <> 0) Then GlobalDeclarations.PipeObj(Down_Pipe).VVSecNew(nSecDown) = -1
+                If (Up_Pipe <> 0) Then GlobalDeclarations.PipeObj(Up_Pipe).VVSecNew(nSecUp) = OOON_VV
+                If (Down_Pipe <> 0) Then GlobalDeclarations.PipeObj(Down_Pipe).VVSecNew(nSecDown) = OOON_VV
             Else
                 If (Up_Pipe <> 0) Then
                     With GlobalDeclarations.PipeObj(Up_Pipe)
@@ -68,7 +68,7 @@ Partial Module SolverTransient_Mod
                     If ((.VVSecNew(nSecUp) <= 0) And (UpIncomingVapor = True)) Then
                         ' -1 marks no cavity. Later steps test the old volume for > 0, so -1
                         ' reads as no vapor.
-                        .VVSecNew(nSecUp) = -1
+                        .VVSecNew(nSecUp) = OOON_VV
                         ' Once the pocket closes, the section returns to the junction's set
                         ' flow, with pressure from PP.
                         .FlowUpSecNew(nSecUp) = FlowJct
@@ -90,7 +90,7 @@ Partial Module SolverTransient_Mod
                     End If
                     'Vapor pocket is collapsing
                     If ((.VVSecNew(nSecDown) <= 0) And (DownIncomingVapor = True)) Then
-                        .VVSecNew(nSecDown) = -1
+                        .VVSecNew(nSecDown) = OOON_VV
                         .FlowDnSecNew(nSecDown) = FlowJct
                         .PStagSecNew(nSecDown) = PM(FlowJct, Down_Pipe, nSecDown)
                         If (GetStaticPressure(Down_Pipe, nSecDown, .vp(1), False) < .vp(1)) Then .PStagSecNew(nSecDown) = GetStagnationPressure(.vp(1), Down_Pipe, nSecDown)

@@ -134,30 +134,30 @@ Partial Module SolverTransient_Mod
         ' Single step can drop the last point.
         Dim Qmax As Single = p.QR * 1.5
         Dim Qincr As Single = p.QR / 30.0
-        Dim H(), H_q(), eta(), D As Double
+        Dim H(), H_q(), eta(), theta As Double
         Dim N As Single
         Dim Q As Single
         ReDim H_q(4)
         ReDim H(4)
         ReDim eta(4)
         For Q = 0 To Qmax Step Qincr
-            Dim omega_t As Double = 1.0#
+            Dim thetaDeg As Double = 1.0#
             ' Type 0 measures the angle as pi plus ATAN2(arg, alpha). Type 1 uses ATAN2(alpha,
             ' arg) wrapped into 0 to 2pi.
             If p.FourQuadDataAngleType = 0 Then
                 Dim arg As Double = Q / p.QR
-                D = 3.1415927 + ATAN2(arg, alpha)
+                theta = 3.1415927 + ATAN2(arg, alpha)
             ElseIf p.FourQuadDataAngleType = 1 Then
                 Dim arg As Double = Q / p.QR
-                D = ATAN2(alpha, arg)
-                If D < 0 Then D = D + 6.2831854
+                theta = ATAN2(alpha, arg)
+                If theta < 0 Then theta = theta + 6.2831854
             End If
             ' Radians to degrees for PumpQuadValue.
-            omega_t = 180 / 3.1415927 * D
+            thetaDeg = 180 / 3.1415927 * theta
             ' The dimensionless curve value is scaled by alpha² + (Q/QR)², then by rated head.
-            H_q(4) = PumpQuadValue(jct, omega_t, p.AngleIncr, 1, 0) * ((alpha ^ 2) + ((Q / p.QR) ^ 2)) * p.HR 'head values go out in feet/seconds squared
+            H_q(4) = PumpQuadValue(jct, thetaDeg, p.AngleIncr, 1, 0) * ((alpha ^ 2) + ((Q / p.QR) ^ 2)) * p.HR 'head values go out in feet/seconds squared
             H(4) = H_q(4) * Units_Mod.Convert_From_Feet(p.PressureUnits)
-            H_q(1) = PumpQuadValue(jct, omega_t, p.AngleIncr, 2, 0) * ((alpha ^ 2) + ((Q / p.QR) ^ 2)) * p.TR 'head values go out in feet/seconds squared
+            H_q(1) = PumpQuadValue(jct, thetaDeg, p.AngleIncr, 2, 0) * ((alpha ^ 2) + ((Q / p.QR) ^ 2)) * p.TR 'head values go out in feet/seconds squared
             ' Rated rpm is converted to rad/s and scaled by the speed ratio alpha.
             N = alpha * p.nr / 60.0 * 6.2831854
             eta(1) = H_q(1) * N * 0.00128506746 / 0.7069 'Q defined in gal/min
@@ -245,7 +245,7 @@ Partial Module SolverTransient_Mod
         'VolumeFt3 = compressed volume of gas in cu. ft
         'FlowRateOut = flow rate in or out of accumulator at last time step. Positive if flow into accumulator.
 
-        Dim rho, ElasticityPSI, VolumeFt3, FlowRateOut, AccumulatorPressureOld, AccumulatorPressureNew, HallCoefficient, FlowRateIn_Present, VolumeChangeFt3, SigmaPdt, SigmaHdt As Single
+        Dim rho, ElasticityPSI, VolumeFt3, FlowRateOut, AccumulatorPressureOld, AccumulatorPressureNew, HCoefficient, FlowRateIn_Present, VolumeChangeFt3, SigmaPdt, SigmaHdt As Single
         Dim PipeIdx As Integer, SectionIdx As Integer
 
         With JctObj(jct).JLiquidAccumulator
@@ -258,42 +258,42 @@ Partial Module SolverTransient_Mod
         ' Compliance term of the gas charge: 2·V·rho/(dt·E). For example, V=2 ft3, rho=1.94,
         ' dt=0.01 and E=1000 give 7.76/10 = 0.776. DeltaTime and ElasticityPSI must be nonzero,
         ' because both divide here.
-        HallCoefficient = 2.0! * VolumeFt3 * rho / (DeltaTime * ElasticityPSI)
+        HCoefficient = 2.0! * VolumeFt3 * rho / (DeltaTime * ElasticityPSI)
         ' With a partially filled pipe attached, pressure comes from that pipe's moving boundary
         ' rather than the junction sums.
         If EmptyPipeConnectedToJct(jct, False, True) Then
             JctCalcEmptyPipe(jct, False, 0.0)
             AccumulatorPressureNew = CSingle(PipeObj(JctObj(jct).PartialPipeIndex).PressureAtMovingBoundary, False, False)
-            FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
+            FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HCoefficient - FlowRateOut
         Else
             ' When cavitation is off, ActiveCavitationModel is not consulted.
             If Not ModelCavitation Then
                 SumJct(jct, SigmaHdt, SigmaPdt)
                 ' Solves the junction balance with the accumulator as an extra branch: SigmaPdt
-                ' plus the old pressure times HallCoefficient plus last step's flow, divided by
-                ' SigmaHdt plus HallCoefficient.
-                AccumulatorPressureNew = (SigmaPdt + AccumulatorPressureOld * HallCoefficient + FlowRateOut) / (SigmaHdt + HallCoefficient)
+                ' plus the old pressure times HCoefficient plus last step's flow, divided by
+                ' SigmaHdt plus HCoefficient.
+                AccumulatorPressureNew = (SigmaPdt + AccumulatorPressureOld * HCoefficient + FlowRateOut) / (SigmaHdt + HCoefficient)
                 UpdateData_KnownPressure(jct, AccumulatorPressureNew, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
                 ' The present inflow comes from the pressure change through the same coefficient,
                 ' less the previous flow, so the present and previous flows together average out
                 ' to the compliance flow over the step.
-                FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
+                FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HCoefficient - FlowRateOut
             ElseIf ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                 SumJct(jct, SigmaHdt, SigmaPdt)
-                SigmaPdt = SigmaPdt + AccumulatorPressureOld * HallCoefficient + FlowRateOut
-                SigmaHdt = SigmaHdt + HallCoefficient
+                SigmaPdt = SigmaPdt + AccumulatorPressureOld * HCoefficient + FlowRateOut
+                SigmaHdt = SigmaHdt + HCoefficient
                 BranchVaporCalculations(jct, FlowRateOut, FlowRateOut, SigmaPdt, SigmaHdt, 0.0!)
                 PipeIdx = JctObj(jct).PipeIndex(1)
                 SectionIdx = GetPipeSectionAtEnd(jct, PipeIdx, -1)
                 AccumulatorPressureNew = PipeObj(PipeIdx).PStagSecNew(SectionIdx)
-                FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
+                FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HCoefficient - FlowRateOut
             Else
                 'Filling draining cavitation model
                 Dim VaporIsPresent As Boolean = VaporExistsAtJct(jct, 0, False)
                 If Not VaporIsPresent Then
                     SumJct(jct, SigmaHdt, SigmaPdt)
-                    AccumulatorPressureNew = (SigmaPdt + AccumulatorPressureOld * HallCoefficient + FlowRateOut) / (SigmaHdt + HallCoefficient)
-                    FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
+                    AccumulatorPressureNew = (SigmaPdt + AccumulatorPressureOld * HCoefficient + FlowRateOut) / (SigmaHdt + HCoefficient)
+                    FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HCoefficient - FlowRateOut
                     ' Above vapor pressure the liquid solution stands. Otherwise pressure is
                     ' pinned at vapor pressure and the vapor volumes take up the flows.
                     If AccumulatorPressureNew > JctObj(jct).VaporPressure Then
@@ -303,7 +303,7 @@ Partial Module SolverTransient_Mod
                         'flow rates
                         AccumulatorPressureNew = JctObj(jct).VaporPressure
                         UpdateData_KnownPressure(jct, AccumulatorPressureNew, False, 0, True, False, False, 0, 0, 0, 0, Nothing)
-                        FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
+                        FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HCoefficient - FlowRateOut
                         UpdateData_JctVaporVolumes(jct, CDouble(-FlowRateOut, False, False), CDouble(-FlowRateIn_Present, False, False), 0)
                     End If
                 Else
@@ -311,13 +311,13 @@ Partial Module SolverTransient_Mod
                     'First, see if the vapor can be forced to zero volume
                     AccumulatorPressureNew = JctObj(jct).VaporPressure
                     UpdateData_KnownPressure(jct, AccumulatorPressureNew, False, 0, True, False, False, 0, 0, 0, 0, Nothing)
-                    FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HallCoefficient - FlowRateOut
+                    FlowRateIn_Present = (AccumulatorPressureNew - AccumulatorPressureOld) * HCoefficient - FlowRateOut
                     UpdateData_JctVaporVolumes(jct, -FlowRateOut, -FlowRateIn_Present, 0)
                     'Now see if a vapor region still exists at the accumulator
                     VaporIsPresent = VaporExistsAtJct(jct, 0, True)
                     If Not VaporIsPresent Then
                         SumJct(jct, SigmaHdt, SigmaPdt)
-                        AccumulatorPressureNew = (SigmaPdt + AccumulatorPressureOld * HallCoefficient + FlowRateOut) / (SigmaHdt + HallCoefficient)
+                        AccumulatorPressureNew = (SigmaPdt + AccumulatorPressureOld * HCoefficient + FlowRateOut) / (SigmaHdt + HCoefficient)
                         If AccumulatorPressureNew < JctObj(jct).VaporPressure Then AccumulatorPressureNew = JctObj(jct).VaporPressure
                         UpdateData_KnownPressure(jct, AccumulatorPressureNew, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
                     End If

@@ -26,12 +26,12 @@ Partial Module SolverTransient_Mod
         ' ---------------------------------------------------------------
 
         Dim A As Double, B As Double
-        Dim FrictionTerm, OrificeTerm, Cm2_Term As Double
+        Dim ExplicitTerm, OrificeTerm, PipeTerm As Double
         Dim SurgeTankAccumulatedVolOld, SurgeTankAccumulatedVolNew As Double
-        Dim y As Single
-        Dim FlowRateOut, Pcavitation As Double
+        Dim TankArea As Single
+        Dim FlowRateOut, JctPressure As Double
         Dim LiquidHeightNew, LiquidHeightTemp, FlowRateIn, PressureAtNode As Double
-        Dim CeqTerm, Zterm, Gterm, f1, f2 As Double
+        Dim CeqTerm, Zterm, Gterm, OldJctPressure, TankBottomPressure As Double
         Dim TempCD As Single
         Dim H As Single
         Dim CdIn, CdOut, Area_Orifice As Single
@@ -52,7 +52,7 @@ Partial Module SolverTransient_Mod
             CdOut = .Cd_Out
             Area_Orifice = .OrificeAreaFt2
             If (.UseTankAccumulatedVolData = 0) Then
-                y = .AreaTankFt2
+                TankArea = .AreaTankFt2
             Else
                 'accumulated volume of the tank at the current liquid height
                 SurgeTankAccumulatedVolOld = .TankAccVolData.GetInterpolatedValueSolverUnits(CSng(LiquidHeightNew), 1, SolveMod.AllowExtrapolation, 0, False, False, False)
@@ -85,19 +85,19 @@ Partial Module SolverTransient_Mod
             SumJct(jct, B, A)
             ' With the valve closed the outflow is zero, so the junction pressure follows from the
             ' summed characteristics alone.
-            Pcavitation = A / B
+            JctPressure = A / B
             FlowRateOut = 0
 
             ' The opening test uses the tank-side pressure at the pipe end, which includes the
             ' elevation change. The valve opens only when this exceeds the junction pressure by
             ' more than DeltaPressureSolver.
             EventPressure = PressureAtNode + rho * SolveMod.G * (LiquidHeightNew + ElevChangeFt) * 0.0002158399718807119
-            If EventPressure - Pcavitation > JctObj(jct).JSurgeTank.DeltaPressureSolver Then
+            If EventPressure - JctPressure > JctObj(jct).JSurgeTank.DeltaPressureSolver Then
                 'Open the check valve
                 jstate = jctstatusEnum.jctstatusOpen
                 CheckValveStateChanged = True
             Else
-                UpdateData_KnownPressure(jct, Pcavitation, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
+                UpdateData_KnownPressure(jct, JctPressure, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
             End If
         End If
 
@@ -105,28 +105,28 @@ Partial Module SolverTransient_Mod
         ' the same step.
         If jstate = jctstatusEnum.jctstatusOpen Then
             SumJct(jct, B, A)
-            f1 = JctObj(jct).TransientJctPressure
-            f2 = PressureAtNode + rho * SolveMod.G * LiquidHeightNew * 0.0002158399718807119
+            OldJctPressure = JctObj(jct).TransientJctPressure
+            TankBottomPressure = PressureAtNode + rho * SolveMod.G * LiquidHeightNew * 0.0002158399718807119
             ' The order of the arguments makes C1 the old junction pressure minus the tank-bottom
-            ' pressure. FrictionTerm, OrificeTerm and Cm2_Term receive C1, C2 and C2_1
+            ' pressure. ExplicitTerm, OrificeTerm and PipeTerm receive C1, C2 and C2_1
             ' respectively.
-            LumpedPipeWithOrifice(FlowRateIn, f2, f1, CdIn, CdOut, Area_Orifice, PipeDiameterFt, PipeLengthFt, ElevChangeFt, PipeAreaFt2, FricFac, rho, CV_Out, FrictionTerm, OrificeTerm, Cm2_Term)
+            LumpedPipeWithOrifice(FlowRateIn, TankBottomPressure, OldJctPressure, CdIn, CdOut, Area_Orifice, PipeDiameterFt, PipeLengthFt, ElevChangeFt, PipeAreaFt2, FricFac, rho, CV_Out, ExplicitTerm, OrificeTerm, PipeTerm)
 
             If EmptyPipeConnectedToJct(jct, False, True) Then
                 JctCalcEmptyPipe(jct, False, 0)
 
-                Pcavitation = PipeObj(JctObj(jct).PartialPipeIndex).PressureAtMovingBoundary
+                JctPressure = PipeObj(JctObj(jct).PartialPipeIndex).PressureAtMovingBoundary
                 ' With an empty pipe attached, the pressure is taken from the moving boundary, and
                 ' the flow is the inverse of P = (A + Q) / B.
-                FlowRateOut = Pcavitation * B - A
-                UpdateData_KnownPressure(jct, Pcavitation, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
+                FlowRateOut = JctPressure * B - A
+                UpdateData_KnownPressure(jct, JctPressure, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
             Else
 
                 If (JctObj(jct).JSurgeTank.UseTankAccumulatedVolData = 0) Then
                     ' The trapezoidal level update below averages old and new flow, hence the
                     ' factor 1/2. Gterm is the pressure change at the tank bottom per unit of new
                     ' outflow.
-                    Gterm = SolveMod.G * DeltaTime / (2 * y) * 0.0002158399718807119
+                    Gterm = SolveMod.G * DeltaTime / (2 * TankArea) * 0.0002158399718807119
                 Else
                     ' For a table-based tank, the level change is estimated from a full step at
                     ' the old flow. Gterm then becomes the head change per unit flow, which
@@ -146,12 +146,12 @@ Partial Module SolverTransient_Mod
                 ' Together with the junction relation P = (A + Q) / B, this gives the linear
                 ' equation Zterm * FlowRateOut = CeqTerm. FlowRateIn is last step's outflow, and
                 ' it is the flow around which all loss terms were linearised.
-                CeqTerm = A / B - PressureAtNode - rho * SolveMod.G * LiquidHeightNew * 0.0002158399718807119 + FlowRateIn * Gterm + FrictionTerm
+                CeqTerm = A / B - PressureAtNode - rho * SolveMod.G * LiquidHeightNew * 0.0002158399718807119 + FlowRateIn * Gterm + ExplicitTerm
                 Zterm = -(OrificeTerm + Gterm + 1 / B)
                 If VaporExistsAtJct(jct, 0, False) Then
                     '           vaporated volume calculation
-                    Pcavitation = JctObj(jct).VaporPressure
-                    FlowRateOut = (A / B - CeqTerm - Pcavitation) / (OrificeTerm + Gterm)
+                    JctPressure = JctObj(jct).VaporPressure
+                    FlowRateOut = (A / B - CeqTerm - JctPressure) / (OrificeTerm + Gterm)
                     BranchVaporCalculations(jct, FlowRateOut, FlowRateIn, A, B, 0)
                     SolveFlow = Not VaporExistsAtJct(jct, 0, True)
                 Else
@@ -162,7 +162,7 @@ Partial Module SolverTransient_Mod
                     FlowRateOut = CeqTerm / Zterm
                     ' The orifice loss is re-linearised only when the new flow keeps the sign of
                     ' last step's flow (both nonzero) and the two discharge coefficients differ by
-                    ' more than 0.005. OrificeTerm is rebuilt from Cm2_Term, the pipe-only part,
+                    ' more than 0.005. OrificeTerm is rebuilt from PipeTerm, the pipe-only part,
                     ' so the orifice loss is not counted twice.
                     If FlowRateOut * FlowRateIn > 0 And Area_Orifice > 0 Then
                         If (Abs(CdIn - CdOut) > 0.005) Then
@@ -171,7 +171,7 @@ Partial Module SolverTransient_Mod
                             Else
                                 TempCD = CdIn
                             End If
-                            OrificeTerm = Cm2_Term + Abs(FlowRateIn) / rho / (TempCD * Area_Orifice) ^ 2 * 0.0002158399718807119
+                            OrificeTerm = PipeTerm + Abs(FlowRateIn) / rho / (TempCD * Area_Orifice) ^ 2 * 0.0002158399718807119
                             Zterm = -(OrificeTerm + Gterm + 1 / B)
                             FlowRateOut = CeqTerm / Zterm
                         End If
@@ -185,19 +185,19 @@ Partial Module SolverTransient_Mod
                         End If
                     End If
                     '                 pressure calculation
-                    Pcavitation = (A + FlowRateOut) / B
+                    JctPressure = (A + FlowRateOut) / B
                     ' The DGCM model accepts any computed pressure. The other models clamp at
                     ' vapor pressure only when cavitation is modelled.
                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
-                        UpdateData_KnownPressure(jct, Pcavitation, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
+                        UpdateData_KnownPressure(jct, JctPressure, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
                     Else
-                        If (Pcavitation > JctObj(jct).VaporPressure) Or Not (ModelCavitation) Then
-                            UpdateData_KnownPressure(jct, Pcavitation, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
+                        If (JctPressure > JctObj(jct).VaporPressure) Or Not (ModelCavitation) Then
+                            UpdateData_KnownPressure(jct, JctPressure, False, 0, False, False, False, 0, 0, 0, 0, Nothing)
                         Else
-                            Pcavitation = JctObj(jct).VaporPressure 'set pressure to vap pressure
+                            JctPressure = JctObj(jct).VaporPressure 'set pressure to vap pressure
                             ' The pressure is held at vapor pressure, and the flow is re-solved
                             ' from the same lumped equation with that pressure fixed.
-                            FlowRateOut = (A / B - CeqTerm - Pcavitation) / (OrificeTerm + Gterm)
+                            FlowRateOut = (A / B - CeqTerm - JctPressure) / (OrificeTerm + Gterm)
                             BranchVaporCalculations(jct, FlowRateOut, FlowRateIn, A, B, 0)
                         End If
                     End If
@@ -207,9 +207,9 @@ Partial Module SolverTransient_Mod
             '        tank level depth calculation
             If (JctObj(jct).JSurgeTank.UseTankAccumulatedVolData = 0) Then
                 ' Trapezoidal rule, where positive outflow lowers the level. Example: DeltaTime
-                ' 0.01, flows summing to 20, y 10, rho 62.4 gives a drop of 0.005 * 20 / 624 =
+                ' 0.01, flows summing to 20, TankArea 10, rho 62.4 gives a drop of 0.005 * 20 / 624 =
                 ' 0.00016.
-                LiquidHeightNew = LiquidHeightNew - DeltaTime / 2 * (FlowRateOut + FlowRateIn) / (y * rho)
+                LiquidHeightNew = LiquidHeightNew - DeltaTime / 2 * (FlowRateOut + FlowRateIn) / (TankArea * rho)
             Else
                 SurgeTankAccumulatedVolNew = SurgeTankAccumulatedVolOld - DeltaTime / 2 * (FlowRateOut + FlowRateIn) / rho 'accumulated volume after the time step
                 'Interpolating the liquid level from the accumulated volume
@@ -251,7 +251,7 @@ Partial Module SolverTransient_Mod
 
         ' This is the junction pressure from whichever branch ran. When the valve stays closed,
         ' the level is not updated and the pressure stays A / B.
-        JctObj(jct).TransientJctPressure = Pcavitation
+        JctObj(jct).TransientJctPressure = JctPressure
     End Sub
 
     Private Sub LumpedPipeWithOrifice(ByRef MassFlowOut As Double, ByRef Pressure1 As Double, ByRef Pressure3 As Double, ByRef CD_In_Orifice As Single, ByRef CD_Out_Orifice As Single, ByRef Area_Orifice As Single,
@@ -291,13 +291,12 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
                                          ByVal C5 As Double, ByVal C6 As Double, ByVal PV_N As Single, ByVal polytropicConstant As Single,
                                          ByRef NewMassFlowOut As Double) As Boolean
         Dim Gas_Pressure_Deviation As Double, PressureRatio_Pl_Mcr As Double, deriv As Double
-        Dim successful As Boolean = False
 
         Dim NewtonIterationCount As Long = 1
         'variable for storage of maximum number of Newton iterations allowed
         Dim maxNewtonIterations As Long
-        'Variable for holding re-iteration request if relative convergence has not been realised
-        Dim ReIterate As Boolean
+        'Variable set once relative or absolute convergence has been realised
+        Dim Converged As Boolean
 
         REM Iteration Limits
         Dim maxDeviation As Single
@@ -308,11 +307,11 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
 
         maxNewtonIterations = 10000
 
-        ReIterate = False
+        Converged = False
 
         ' Newton solve of (C3 + C4 m)(C5 + C6 m)^n = PV_N for the flow m, starting from the
-        ' caller's NewMassFlowOut. ReIterate is set True on convergence and ends the loop.
-        Do Until NewtonIterationCount > maxNewtonIterations Or ReIterate = True
+        ' caller's NewMassFlowOut. Converged is set True on convergence and ends the loop.
+        Do Until NewtonIterationCount > maxNewtonIterations Or Converged = True
 
 
             REM Calculate the Pressure Ratio pressure pl/pcr
@@ -335,19 +334,17 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
             REM Test for convergence
             If NewMassFlowOut <> 0.0# Then
                 If Abs(dMout / NewMassFlowOut) < maxDeviation Then
-                    ReIterate = True
+                    Converged = True
                 End If
             End If
             If Abs(dMout) < maxCorrection Then
-                ReIterate = True
+                Converged = True
             End If
         Loop
 
         ' False means 10000 iterations passed without convergence. NewMassFlowOut then holds the
         ' last iterate.
-        successful = ReIterate
-
-        Return successful
+        Return Converged
 
     End Function
 
@@ -479,12 +476,12 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
                                             ByRef cp1 As Double, ByRef CM2 As Double, ByRef BP1 As Double, ByRef BM2 As Double, ByRef alf As Double, ByRef CurrentTime As Single, Optional ByRef CloseCheckValveAllowed As Boolean = False, Optional ByRef DP_Closed As Single = 0.0F) As Double
 
         Dim MassFlowOut As Single, DPC As Double
-        Dim rhos As Single, HP As Single
+        Dim rhos As Single, HeadToPressure As Single
 
         Dim cCurve() As Single
         ReDim cCurve(4)
 
-        Dim iter As rootEnum
+        Dim rootResult As rootEnum
         Dim i As Integer, N As Integer, PipeIndex As Integer
         Dim Qavg As Single
         Dim C1Old As Single
@@ -534,18 +531,18 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
                         Next
                         If (ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM) Then
                             MassFlowOut = CSng(PumpSolnByIteration_DGCM(jct, cp1, CM2, BP1, BM2, cCurve, CurrentTime, 1, 1))
-                            iter = rootEnum.RootUnique
+                            rootResult = rootEnum.RootUnique
                         Else
                             ' The characteristics are folded into the polynomial, so that its root
                             ' is the flow through the pump. cCurve holds at most five constants.
                             cCurve(0) = CSng(cCurve(0) + cp1 - CM2 - DP_JctHydro(jct))
                             C1Old = cCurve(1)
                             If N >= 1 Then cCurve(1) = CSng(C1Old - BP1 - BM2)
-                            iter = FindRoot(cCurve, N, MassFlowOut, Qavg, True, False, True, 0.00001F)
+                            rootResult = FindRoot(cCurve, N, MassFlowOut, Qavg, True, False, True, 0.00001F)
                         End If
 
-                        If iter < rootEnum.No_solution Then
-                            If (iter = rootEnum.RootImaginary) And NearRealNumbers(alf, 1, 0.99999) And JctObj(jct).JPump.ControlIfExceeded >= ControlIfExceededOptions.ImaginaryRoots Then
+                        If rootResult < rootEnum.No_solution Then
+                            If (rootResult = rootEnum.RootImaginary) And NearRealNumbers(alf, 1, 0.99999) And JctObj(jct).JPump.ControlIfExceeded >= ControlIfExceededOptions.ImaginaryRoots Then
                                 Return GetSpecialOutputFlags(6, False)
                             End If
 
@@ -563,19 +560,19 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
                     Else
                         If P.PressureType = PressureTypeEnum.pressureHead Then
                             PipeIndex = JctObj(jct).PipeIndex(1)
-                            HP = PipeObj(PipeIndex).HToP
+                            HeadToPressure = PipeObj(PipeIndex).HToP
                         End If
                         MassFlowOut = CSng(P.LastPumpFlow)
-                        Dim delta_old As Single = 0.0001F 'tolerance of the solution requested in the iteration.
-                        Dim Qavgm1 As Single
+                        Dim delta As Single = 0.0001F 'tolerance of the solution requested in the iteration.
+                        Dim savedMassFlowOut As Single
                         count = 0
                         CountMax = 1000 'counts of maximum iterations
                         Dim err_old As Double
                         Do
                             count = count + 1
 
-                            If flg Then MassFlowOut = CSng(Qavgm1 + (MassFlowOut - Qavgm1) * relax)
-                            Qavgm1 = MassFlowOut
+                            If flg Then MassFlowOut = CSng(savedMassFlowOut + (MassFlowOut - savedMassFlowOut) * relax)
+                            savedMassFlowOut = MassFlowOut
 
 
                             FT_avg = CSng(MassFlowOut / alf / ImpellerRatio / P.TransientPumpCQ / P.NumberParallelPumps)
@@ -595,7 +592,7 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
                                 Case PressureTypeEnum.pressureDifferential
                                     DPC = DPC * JctObj(jct).RefDensityRatio(rhos)
                                 Case PressureTypeEnum.pressureHead
-                                    DPC = DPC * HP
+                                    DPC = DPC * HeadToPressure
                             End Select
 
                             DPC = DPC * P.NumberSeriesPumps
@@ -604,29 +601,29 @@ ByRef Diam_Pipe As Single, ByRef Length_Pipe As Single, ByRef Elev_Pipe As Singl
                             MassFlowOut = CSng(InteriorPipeFlow(cp1, CM2, BP1, BM2, DPC * -1))
 
                             If Not (MassFlowOut = 0) Then
-                                If Math.Abs(MassFlowOut) > delta_old Then
-                                    err = System.Math.Abs((MassFlowOut - Qavgm1) / MassFlowOut)
+                                If Math.Abs(MassFlowOut) > delta Then
+                                    err = System.Math.Abs((MassFlowOut - savedMassFlowOut) / MassFlowOut)
                                 Else
-                                    err = System.Math.Abs(MassFlowOut - Qavgm1)
+                                    err = System.Math.Abs(MassFlowOut - savedMassFlowOut)
                                 End If
                             Else
-                                err = System.Math.Abs(MassFlowOut - Qavgm1)
+                                err = System.Math.Abs(MassFlowOut - savedMassFlowOut)
                             End If
                             If (Not (err_old = 0.0)) And (err > err_old) And (Not flg) Then
                                 flg = True
                                 MassFlowOut = CSng(P.LastPumpFlow)
-                                Qavgm1 = MassFlowOut
+                                savedMassFlowOut = MassFlowOut
                                 count = 0
                                 CountMax = 5000
-                                delta_old = CSng(delta_old * 0.1)
+                                delta = CSng(delta * 0.1)
                             End If
                             err_old = err
-                        Loop While Not (err < delta_old Or count > CountMax)
+                        Loop While Not (err < delta Or count > CountMax)
                         If count > CountMax Then
                             If err > error_limit Then
                                 ' A failure is reported only when the flow is not near zero.
                                 ' Oscillation around zero flow is tolerated.
-                                If FT_avg > 0.001 OrElse Abs(MassFlowOut - Qavgm1) > 0.0001 Then
+                                If FT_avg > 0.001 OrElse Abs(MassFlowOut - savedMassFlowOut) > 0.0001 Then
                                     If Not EXE_Mode Then Debug.Assert(False)
                                     TransientSolverError = SolverErrorEnum.PUMP_SPEED_ITERATION_ERROR
                                     Return 0

@@ -912,7 +912,7 @@ FileMissing:
     Private Sub SetInitialFileNames()
         Dim FIn As Integer, Temp As String
 
-        Dim InputDatRead As Boolean
+        Dim SkippingLossDefaults As Boolean
 
         ' Under EXE_Mode a failing statement is skipped and the next one runs. Otherwise the error
         ' reaches the Catch in Load.
@@ -971,9 +971,9 @@ FileMissing:
                     ElseIf INIData.IndexOf("ShowNewVersionWelcomeAtStartup") >= 0 Then
                         PrintLine(FIn, "ShowNewVersionWelcomeAtStartup= -1")
                     ElseIf INIData.IndexOf("[Additional Loss Defaults]") >= 0 Then
-                        InputDatRead = True
-                    ElseIf InputDatRead Then
-                        If String.IsNullOrWhiteSpace(INIData) Then InputDatRead = False
+                        SkippingLossDefaults = True
+                    ElseIf SkippingLossDefaults Then
+                        If String.IsNullOrWhiteSpace(INIData) Then SkippingLossDefaults = False
                     Else
                         PrintLine(FIn, INIData)
                     End If
