@@ -33,7 +33,7 @@ Partial Module SolverTransient_Mod
         Dim StartPipe As Integer, StopPipe As Integer
         Dim NewTransientJctPressure As Double = Double.MaxValue
         Dim CurrentPipeIndex As Integer = Pipe
-        Dim g As Double, Ep As Double
+        Dim TimeBelowVaporOverRho As Double, Ep As Double
 
         Dim DP, RXRX As Double
         Dim CP1, CM2, BP1, BM2 As Double
@@ -97,8 +97,8 @@ Partial Module SolverTransient_Mod
                                     ' Same linear split as in InteriorPipeDGCM. Only the part of
                                     ' DeltaTime after pressure crossed vp(1) adds cavity volume,
                                     ' and it uses only the PSI-weighted new flows.
-                                    g = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PStagSecOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
-                                    .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + g * PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc))
+                                    TimeBelowVaporOverRho = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PStagSecOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
+                                    .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + TimeBelowVaporOverRho * PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc))
                                 Else
                                     .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + (PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc)) + (1.0F - PSI) * (.FlowDnSecOld(SectionOfCalc) - .FlowUpSecOld(SectionOfCalc))) * DeltaTime / .rho
                                 End If
@@ -128,8 +128,8 @@ Partial Module SolverTransient_Mod
                                 SubVpCheck(.PStagSecNew(SectionOfCalc), .PStagSecOld(SectionOfCalc), .vp(1), DeltaTime, jct)
 
                                 If .PInteriorNew(SectionOfCalc) < .vp(1) And .PInteriorOld(SectionOfCalc) > .vp(1) Then
-                                    g = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PStagSecOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
-                                    .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + g * PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc))
+                                    TimeBelowVaporOverRho = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PStagSecOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
+                                    .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + TimeBelowVaporOverRho * PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc))
                                 Else
                                     .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + (PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc)) + (1.0F - PSI) * (.FlowDnSecOld(SectionOfCalc) - .FlowUpSecOld(SectionOfCalc))) * DeltaTime / .rho
                                 End If
@@ -195,13 +195,13 @@ Partial Module SolverTransient_Mod
 
         Select Case JctObj(jct).JctType
 
-            Case Is = 17
+            Case Is = ComponentData.JunctionTypeEnum.JctTypePump
                 VaporCorrection = VaporPressure * 0.01
 
-            Case Is = 5
+            Case Is = ComponentData.JunctionTypeEnum.JctTypeAreaChange
                 VaporCorrection = 0.0001
 
-            Case Is = 1
+            Case Is = ComponentData.JunctionTypeEnum.JctTypeBranch
                 VaporCorrection = 0.00001
 
             Case Else
@@ -563,15 +563,15 @@ Partial Module SolverTransient_Mod
             FlowDnNew = (P_New - CM2) / BM2
 
             'Vapor pressure crossed within the time step
-            Dim g As Double
+            Dim TimeBelowVapor As Double
             ' The vapor crossing is detected from PInteriorNew, which PipeCalc must set before
             ' calling this routine.
             If .PInteriorNew(nSec) < .vp(1) And .PInteriorOld(nSec) > .vp(1) Then
-                ' g is the part of the step spent below vapor pressure, assuming a linear change.
+                ' TimeBelowVapor is the part of the step spent below vapor pressure, assuming a linear change.
                 ' For example, PStagSecOld 30, PInteriorNew -10 and vp 0 give 10/40, so a quarter
                 ' of DeltaTime.
-                g = (.vp(1) - .PInteriorNew(nSec)) / (.PStagSecOld(nSec) - .PInteriorNew(nSec)) * DeltaTime
-                VVSecNew = .VVSecOld(nSec, True) + g * PSI / .rho * (FlowDnNew - FlowUpNew)
+                TimeBelowVapor = (.vp(1) - .PInteriorNew(nSec)) / (.PStagSecOld(nSec) - .PInteriorNew(nSec)) * DeltaTime
+                VVSecNew = .VVSecOld(nSec, True) + TimeBelowVapor * PSI / .rho * (FlowDnNew - FlowUpNew)
             Else
                 VVSecNew = .VVSecOld(nSec, True) + (DeltaTime / .rho) * (PSI * (FlowDnNew - FlowUpNew) + (1.0F - PSI) * (.FlowDnSecOld(nSec) - .FlowUpSecOld(nSec)))
             End If
@@ -595,7 +595,7 @@ Partial Module SolverTransient_Mod
                         Optional ByVal BpMod As Double = 0.0#) _
                                                                     As Double
 
-        Dim m As Double
+        Dim Discriminant As Double
         Dim LocalBp As Double
         With PipeObj(Pipe)
 
@@ -614,10 +614,10 @@ Partial Module SolverTransient_Mod
                 ' With StaticPressure, AP*Q^2 + Bp*Q + (P - cp) = 0 is solved for its
                 ' positive-sqrt root. If the discriminant is not positive, the linear C+ form with
                 ' LocalBp is used instead.
-                m = LocalBp ^ 2 - 4.0# * .AP * (LocalPressure - .cp(nSec))
-                If m > 0.0# Then
-                    'Another explanation of this line is: (-LocalBp + Sqrt(m)) / (2 * .AP)
-                    Return (-LocalBp + CommonNumbers.SqrtDbl(m)) / (2.0# * .AP)
+                Discriminant = LocalBp ^ 2 - 4.0# * .AP * (LocalPressure - .cp(nSec))
+                If Discriminant > 0.0# Then
+                    'Another explanation of this line is: (-LocalBp + Sqrt(Discriminant)) / (2 * .AP)
+                    Return (-LocalBp + CommonNumbers.SqrtDbl(Discriminant)) / (2.0# * .AP)
                 Else
                     Return (.cp(nSec) - LocalPressure) / LocalBp
                 End If
@@ -634,7 +634,7 @@ Partial Module SolverTransient_Mod
                                                                     As Double
         'This sub calculates the flow if the pressure is known
 
-        Dim m As Double
+        Dim Discriminant As Double
         Dim LocalBm As Double
 
         With PipeObj(Pipe)
@@ -653,12 +653,12 @@ Partial Module SolverTransient_Mod
 
             Else
                 'Introduction to new Gauckler method
-                m = LocalBm ^ 2 - _
+                Discriminant = LocalBm ^ 2 - _
                          4.0# * .AP * (LocalPressure - .CM(nSec))
 
-                If m > 0.0# Then
-                    'Another explanation of this line is: (LocalBm - Sqrt(m)) / (2 * .AP)
-                    Return (LocalBm - CommonNumbers.SqrtDbl(m)) / (2.0# * .AP)
+                If Discriminant > 0.0# Then
+                    'Another explanation of this line is: (LocalBm - Sqrt(Discriminant)) / (2 * .AP)
+                    Return (LocalBm - CommonNumbers.SqrtDbl(Discriminant)) / (2.0# * .AP)
                 Else    '1D (without any friction)
                     Return (LocalPressure - .CM(nSec)) / LocalBm
                 End If

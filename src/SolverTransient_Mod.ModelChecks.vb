@@ -7,7 +7,7 @@ Partial Module SolverTransient_Mod
 
 #Region "Transient Code"
 
-    Friend Sub CheckPipeSizeValidForCheckValveType() 'SP-595
+    Friend Sub CheckPipeSizeValidForCheckValveType()
         Dim PipeIndex As Integer
         Dim JctIndex As Integer
         Dim PipeSizeInch As Single
@@ -21,8 +21,8 @@ Partial Module SolverTransient_Mod
         Dim InputInch As Boolean = Nothing
         Dim RefSize As Single = Nothing
         Dim Messages As List(Of String)
-        Dim msgText As String
-        Dim width As String
+        Dim RecommendedSize As String
+        Dim MetricSizeByStandard As String
 
         Dim warningCount As Integer = 0
 
@@ -79,17 +79,17 @@ Partial Module SolverTransient_Mod
                     Continue For
             End Select
 
-            ' Every listed source maps to one of these three labels, so width and RefSize are
+            ' Every listed source maps to one of these three labels, so MetricSizeByStandard and RefSize are
             ' always set past this point.
             Select Case PipeSizeByStandard
                 Case "4 inch"
-                    width = "100 mm"
+                    MetricSizeByStandard = "100 mm"
                     RefSize = 4
                 Case "8 inch"
-                    width = "200 mm"
+                    MetricSizeByStandard = "200 mm"
                     RefSize = 8
                 Case "12 inch"
-                    width = "300 mm"
+                    MetricSizeByStandard = "300 mm"
                     RefSize = 12
             End Select
 
@@ -104,7 +104,7 @@ Partial Module SolverTransient_Mod
 
             ' An exact nominal match in either unit passes, e.g. "200 mm" against an 8 inch
             ' reference.
-            If PipeSize = PipeSizeByStandard OrElse PipeSize = width Then Continue For
+            If PipeSize = PipeSizeByStandard OrElse PipeSize = MetricSizeByStandard Then Continue For
 
             'Warn if the input pipe diameter is not in the same range in inches with the standard
             PipeSizeInch = PipeObj(PipeIndex).IDFeet(diaChangeEnum.diaSolverReduced) * 12
@@ -129,7 +129,7 @@ Partial Module SolverTransient_Mod
                 RefSizeText = PipeSizeByStandard
             Else
                 InputInch = False
-                RefSizeText = width
+                RefSizeText = MetricSizeByStandard
             End If
 
             ' The recommendation is the nominal size matching the pipe's own label when that label
@@ -138,45 +138,45 @@ Partial Module SolverTransient_Mod
             Select Case PipeSize
                 Case "4 inch", "100 mm"
                     If InputInch Then
-                        msgText = "4 inch"
+                        RecommendedSize = "4 inch"
                     Else
-                        msgText = "100 mm"
+                        RecommendedSize = "100 mm"
                     End If
                 Case "8 inch", "200 mm"
                     If InputInch Then
-                        msgText = "8 inch"
+                        RecommendedSize = "8 inch"
                     Else
-                        msgText = "200 mm"
+                        RecommendedSize = "200 mm"
                     End If
                 Case "12 inch", "300 mm"
                     If InputInch Then
-                        msgText = "12 inch"
+                        RecommendedSize = "12 inch"
                     Else
-                        msgText = "300 mm"
+                        RecommendedSize = "300 mm"
                     End If
                 Case Else 'bin Pipe size to value of closest 12, 8 or 4 inch pipe.
                     If PipeSizeInch >= 3 AndAlso PipeSizeInch <= 5 Then
                         If InputInch Then
-                            msgText = "4 inch"
+                            RecommendedSize = "4 inch"
                         Else
-                            msgText = "100 mm"
+                            RecommendedSize = "100 mm"
                         End If
                     ElseIf PipeSizeInch >= 7 AndAlso PipeSizeInch <= 9 Then
                         If InputInch Then
-                            msgText = "8 inch"
+                            RecommendedSize = "8 inch"
                         Else
-                            msgText = "200 mm"
+                            RecommendedSize = "200 mm"
                         End If
                     ElseIf PipeSizeInch >= 11 AndAlso PipeSizeInch <= 13 Then
                         If InputInch Then
-                            msgText = "12 inch"
+                            RecommendedSize = "12 inch"
                         Else
-                            msgText = "300 mm"
+                            RecommendedSize = "300 mm"
                         End If
                     Else
                         ' IDs outside the 3-5, 7-9 and 11-13 inch bands, e.g. 6 inch, get no
                         ' recommendation.
-                        msgText = ""
+                        RecommendedSize = ""
                     End If
             End Select
 
@@ -189,8 +189,8 @@ Partial Module SolverTransient_Mod
             Messages.Add(PipeNumber)
             Messages.Add(PipeSizeText)
 
-            If msgText <> "" Then
-                Messages.Add(msgText)
+            If RecommendedSize <> "" Then
+                Messages.Add(RecommendedSize)
                 MessageManager.addMessage(MessageMgr.messageTypeEnum.CheckValveTypeRefSizeNotMatchedWithRecommendation, Messages, JctObj(JctIndex).Number, False)
             Else
                 MessageManager.addMessage(MessageMgr.messageTypeEnum.CheckValveTypeRefSizeNotMatchedNoRecommendation, Messages, JctObj(JctIndex).Number, False)
@@ -291,7 +291,7 @@ Partial Module SolverTransient_Mod
 
         For JctIndex = 1 To MaxJctIndex
             With JctObj(JctIndex)
-                If .JctType = 9 Then
+                If .JctType = JunctionTypes.controlValveType Then
                     If .JControlValve.AlwaysControl _
                         And Not .JControlValve.ValveType = 3 _
                         And Not .JControlValve.TransientExists _
@@ -449,15 +449,15 @@ Partial Module SolverTransient_Mod
         Dim PipeIndexD As Integer
         Dim PipeSectionNumU As Integer
         Dim PipeSectionNumD As Integer
-        Dim Cavitates As Boolean
+        Dim GasVolExceedsPipeVol As Boolean
         Dim SectionGasVolExceedsSectionVol As Boolean
-        Dim PipeCrossSectionAreaFeetPow3 As Single
-        Dim PipeAreaUFeetPow3 As Single
-        Dim PipeAreaDFeetPow3 As Single
+        Dim PipeVolumeFeetPow3 As Single
+        Dim PipeVolUFeetPow3 As Single
+        Dim PipeVolDFeetPow3 As Single
         Dim SectionVolU As Single
         Dim SectionVolD As Single
         Dim AvgSectionVolUAndD As Single
-        Dim MinSectionVolUAndD As Single
+        Dim MinPipeVolUAndD As Single
         Dim MaxJctAirValveGasVolumeTotal As Single
 
 
@@ -478,7 +478,7 @@ Partial Module SolverTransient_Mod
         For JctIndex = 1 To MaxJctIndex
             If JctObj(JctIndex).JctType = JctType_Enum.AirValve Then
 
-                Cavitates = False
+                GasVolExceedsPipeVol = False
                 SectionGasVolExceedsSectionVol = False
 
 
@@ -497,33 +497,33 @@ Partial Module SolverTransient_Mod
                         ' With no downstream pipe, only the upstream pipe's volume is compared.
                         If PipeIndexD = 0 Then
 
-                            ' Despite its name this is the pipe volume, pi*D^2/4*L on the
+                            ' This is the pipe volume, pi*D^2/4*L on the
                             ' solver-reduced ID: an ID of 1 ft and a length of 100 ft give 78.54
                             ' ft3.
-                            PipeCrossSectionAreaFeetPow3 = CSng(3.1415927 * PipeObj(PipeIndexU).IDFeet(diaChangeEnum.diaSolverReduced) ^ 2 / 4 * PipeObj(PipeIndexU).LengthTotalFeet)
+                            PipeVolumeFeetPow3 = CSng(3.1415927 * PipeObj(PipeIndexU).IDFeet(diaChangeEnum.diaSolverReduced) ^ 2 / 4 * PipeObj(PipeIndexU).LengthTotalFeet)
 
-                            If (MaxJctAirValveGasVolumeTotal > PipeCrossSectionAreaFeetPow3) Then
-                                Cavitates = True
+                            If (MaxJctAirValveGasVolumeTotal > PipeVolumeFeetPow3) Then
+                                GasVolExceedsPipeVol = True
                             Else
                                 ' This is the average section volume: the 78.54 ft3 pipe split
                                 ' into 10 sections gives 7.854 ft3 per section.
-                                AvgSectionVolUAndD = CSng(PipeCrossSectionAreaFeetPow3 / PipeObj(PipeIndexU).NSections)
+                                AvgSectionVolUAndD = PipeVolumeFeetPow3 / PipeObj(PipeIndexU).NSections
                                 If (MaxJctAirValveGasVolumeTotal > AvgSectionVolUAndD) Then SectionGasVolExceedsSectionVol = True
                             End If
 
 
                         Else
-                            PipeAreaUFeetPow3 = CSng(3.1415927 * PipeObj(PipeIndexU).IDFeet(diaChangeEnum.diaSolverReduced) ^ 2 / 4 * PipeObj(PipeIndexU).LengthTotalFeet)
-                            PipeAreaDFeetPow3 = CSng(3.1415927 * PipeObj(PipeIndexD).IDFeet(diaChangeEnum.diaSolverReduced) ^ 2 / 4 * PipeObj(PipeIndexD).LengthTotalFeet)
+                            PipeVolUFeetPow3 = CSng(3.1415927 * PipeObj(PipeIndexU).IDFeet(diaChangeEnum.diaSolverReduced) ^ 2 / 4 * PipeObj(PipeIndexU).LengthTotalFeet)
+                            PipeVolDFeetPow3 = CSng(3.1415927 * PipeObj(PipeIndexD).IDFeet(diaChangeEnum.diaSolverReduced) ^ 2 / 4 * PipeObj(PipeIndexD).LengthTotalFeet)
                             ' With two pipes, the whole-pipe test uses the smaller of the two pipe
                             ' volumes, so gas larger than the smaller pipe raises the warning.
-                            MinSectionVolUAndD = CSng(CommonNumbers.Minimum(PipeAreaUFeetPow3, PipeAreaDFeetPow3))
+                            MinPipeVolUAndD = CSng(CommonNumbers.Minimum(PipeVolUFeetPow3, PipeVolDFeetPow3))
 
-                            If (MaxJctAirValveGasVolumeTotal > MinSectionVolUAndD) Then
-                                Cavitates = True
+                            If (MaxJctAirValveGasVolumeTotal > MinPipeVolUAndD) Then
+                                GasVolExceedsPipeVol = True
                             Else
-                                SectionVolU = CSng(PipeAreaUFeetPow3 / PipeObj(PipeIndexU).NSections)
-                                SectionVolD = CSng(PipeAreaDFeetPow3 / PipeObj(PipeIndexD).NSections)
+                                SectionVolU = PipeVolUFeetPow3 / PipeObj(PipeIndexU).NSections
+                                SectionVolD = PipeVolDFeetPow3 / PipeObj(PipeIndexD).NSections
                                 ' The section test uses the mean of the two section volumes: 5 and
                                 ' 7 ft3 give 6 ft3.
                                 AvgSectionVolUAndD = (SectionVolU + SectionVolD) / 2
@@ -532,9 +532,9 @@ Partial Module SolverTransient_Mod
 
                         End If
 
-                        ' Here Cavitates marks gas volume above pipe volume. The section warning
+                        ' Here GasVolExceedsPipeVol marks gas volume above pipe volume. The section warning
                         ' is only issued when the pipe warning is not.
-                        If Cavitates Then
+                        If GasVolExceedsPipeVol Then
                             Dim Msgs As New List(Of String)
                             Msgs.Add(JctObj(JctIndex).NumberAndName(False, 1, True))
                             MessageManager.addMessage(MessageMgr.messageTypeEnum.VBVAirVolumeExceedingPipeVolume, Msgs, JctObj(JctIndex).Number, False)
@@ -698,7 +698,7 @@ Partial Module SolverTransient_Mod
                     ' or DVCM step follows here.
                     ValveCalcDGCM(jct, CV, FlowNEW, 0, DP_JctHydro(jct), False)
                 Else
-                    FlowNEW = ValveFlowCalc(Cplus, Cminus, Bplus, Bminus, CV, JctObj(jct).rho, DP_JctHydro(jct)) 'SP-617
+                    FlowNEW = ValveFlowCalc(Cplus, Cminus, Bplus, Bminus, CV, JctObj(jct).rho, DP_JctHydro(jct))
                     Call UpdateData_KnownFlow(jct, FlowNEW, False, 0, 0, False, False)
 
                     '** v6.3 added DVCM here

@@ -31,14 +31,14 @@ Partial Module SolverTransient_Mod
         Dim PipeNMax As Integer = 1
         Dim SecNMax As Integer = 0
 
-        Dim dPPercent As Double
-        Dim dPPercentMax As Double
-        Dim PipeNMaxPct As Integer = 1
-        Dim SecNMaxPct As Integer = 0
+        Dim dPRelative As Double
+        Dim dPRelativeMax As Double
+        Dim PipeNMaxRel As Integer = 1
+        Dim SecNMaxRel As Integer = 0
 
         Dim CurrentBlockResults As List(Of List(Of Double))
         Dim AggregateResults As New List(Of List(Of Double)) 'This List will contain the sum of all of the block pressures to average mismatches for convergence as it builds, and then later will become the average
-        Dim CurrentBlockResultsSum As New List(Of List(Of Double))
+        Dim CurrentBlockAverages As New List(Of List(Of Double))
         Dim SinglePipeResults As List(Of Double)
         Dim PreviousBlockResults As New List(Of List(Of Double))
 
@@ -63,19 +63,19 @@ Partial Module SolverTransient_Mod
 
         If ComponentData.PFAParameters.PFAPulseSource = ComponentData.PFAPulseSourceEnum.PFAPulseSourcePDPump Then
             Dim NumberOfPumpRevolutionsOrStepsInSettlingBlock As Integer = ComponentData.PFAParameters.RevolutionsOrStepsPerSettlingBlock
-            Dim RunTime As Double
+            Dim SecondsPerRevolution As Double
             If ComponentData.PFAParameters.PulsationFrequencyAnalysisMode = GlobalDeclarations.pulsationFreqAnalysisModeEnum.NaturalFrequencyEvaluation Then
                 ' Seconds per pump revolution. For example, 1200 RPM gives 0.05 s, a time step of
                 ' 0.001 s gives 50 steps per revolution, and 3 revolutions per block gives 150
                 ' steps.
-                RunTime = 60 / ComponentData.PFAParameters.PFAScenarioRPM
+                SecondsPerRevolution = 60 / ComponentData.PFAParameters.PFAScenarioRPM
             ElseIf ComponentData.PFAParameters.PulsationFrequencyAnalysisMode = GlobalDeclarations.pulsationFreqAnalysisModeEnum.SteadyStatePulsation Then
-                RunTime = 60 / ComponentData.PFAParameters.PFAPumpSpeed
+                SecondsPerRevolution = 60 / ComponentData.PFAParameters.PFAPumpSpeed
             End If
             Dim NumberOfStepsInOnePumpRevolution As Integer
             ' CInt rounds to the nearest integer, with ties going to the even value, so a
             ' revolution that is not a whole number of steps is rounded.
-            NumberOfStepsInOnePumpRevolution = CInt(RunTime / CurrentTimeStep)
+            NumberOfStepsInOnePumpRevolution = CInt(SecondsPerRevolution / CurrentTimeStep)
             NumberOfSteadyStateIterationsInSettlingBlock = NumberOfStepsInOnePumpRevolution * NumberOfPumpRevolutionsOrStepsInSettlingBlock
         Else
             ' For other pulse sources, the setting is a step count, not a revolution count.
@@ -187,9 +187,9 @@ Partial Module SolverTransient_Mod
 
             ' The maxima and flags are reset so each block is judged on its own changes.
             dP = 0.0R
-            dPPercent = 0.0R
+            dPRelative = 0.0R
             dPMax = 0.0R
-            dPPercentMax = 0.0R
+            dPRelativeMax = 0.0R
 
             IsCurrentMaxChangeMet = False
             IsCurrentMaxChangePressureAbsMet = False
@@ -205,13 +205,13 @@ Partial Module SolverTransient_Mod
                         SinglePipeResults.Add(AggregateResults(i)(j) / (NumberOfSteadyStateIterationsInSettlingBlock + 1))
                     Next
                     PreviousBlockResults.Add(SinglePipeResults)
-                    CurrentBlockResultsSum.Add(New List(Of Double)(SinglePipeResults))
+                    CurrentBlockAverages.Add(New List(Of Double)(SinglePipeResults))
                 Next
             Else
                 For i = 0 To AggregateResults.Count - 1
                     For j = 0 To AggregateResults(i).Count - 1
-                        CurrentBlockResultsSum(i)(j) = AggregateResults(i)(j) / (NumberOfSteadyStateIterationsInSettlingBlock + 1)
-                        dP = Math.Abs(CurrentBlockResultsSum(i)(j) - PreviousBlockResults(i)(j))
+                        CurrentBlockAverages(i)(j) = AggregateResults(i)(j) / (NumberOfSteadyStateIterationsInSettlingBlock + 1)
+                        dP = Math.Abs(CurrentBlockAverages(i)(j) - PreviousBlockResults(i)(j))
                         If dP > dPMax Then
                             dPMax = dP
                             ' Pipe numbers are 1-based but the snapshot lists are 0-based, so i +
@@ -223,29 +223,29 @@ Partial Module SolverTransient_Mod
                         ' When dP is zero the percentage is set to zero. This avoids 0/0 when the
                         ' previous average is also zero.
                         If dP = 0 Then
-                            dPPercent = 0.0R
+                            dPRelative = 0.0R
                         Else
                             ' This value is a fraction, not a percent.
                             ' AllowedMismatchAvgPressure_Relative is compared as a fraction, and
                             ' the message multiplies it by 100. A nonzero change from a zero
                             ' previous average gives Infinity, which fails the relative test.
-                            dPPercent = Math.Abs(dP / PreviousBlockResults(i)(j))
+                            dPRelative = Math.Abs(dP / PreviousBlockResults(i)(j))
                         End If
 
-                        If dPPercent > dPPercentMax Then
-                            dPPercentMax = dPPercent
-                            PipeNMaxPct = i + 1
-                            SecNMaxPct = j
+                        If dPRelative > dPRelativeMax Then
+                            dPRelativeMax = dPRelative
+                            PipeNMaxRel = i + 1
+                            SecNMaxRel = j
                         End If
                         ' The previous average is overwritten only after the comparison, so the
                         ' next block is compared with this block's average.
-                        PreviousBlockResults(i)(j) = CurrentBlockResultsSum(i)(j)
+                        PreviousBlockResults(i)(j) = CurrentBlockAverages(i)(j)
                     Next
                 Next
 
                 IsCurrentMaxChangePressureAbsMet = dPMax < Convert_To_psid(ComponentData.PFAParameters.AllowedMismatchAvgPressure_Absolute_Units) * ComponentData.PFAParameters.AllowedMismatchAvgPressure_Absolute
                 MaxChangeMetStringPressureAbs = If(IsCurrentMaxChangePressureAbsMet, MetText, NotMetText)
-                IsCurrentMaxChangePressureRelMet = dPPercentMax < ComponentData.PFAParameters.AllowedMismatchAvgPressure_Relative
+                IsCurrentMaxChangePressureRelMet = dPRelativeMax < ComponentData.PFAParameters.AllowedMismatchAvgPressure_Relative
                 MaxChangeMetStringPressureRel = If(IsCurrentMaxChangePressureRelMet, MetText, NotMetText)
 
                 ' Both means absolute AND relative must pass, and Either means OR. For any other
@@ -271,9 +271,9 @@ Partial Module SolverTransient_Mod
                                                 PipeObj(PipeNMax).Number,
                                                 SecNMax,
                                                 MaxChangeMetStringPressureAbs, _
-                                                dPPercentMax * 100,
-                                                PipeObj(PipeNMaxPct).Number,
-                                                SecNMaxPct, _
+                                                dPRelativeMax * 100,
+                                                PipeObj(PipeNMaxRel).Number,
+                                                SecNMaxRel, _
                                                 MaxChangeMetStringPressureRel)
 
                 AddMessageToIterateForm(Spacer & Message)

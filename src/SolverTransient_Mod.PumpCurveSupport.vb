@@ -21,12 +21,12 @@ Partial Module SolverTransient_Mod
         '   the constants for the local line between the 2 curve values
         '   a = LocalConstants(0), b = LocalConstants(1)
 
-        Dim NumPoints As Integer
-        Dim Upper As Integer
-        Dim Lower As Integer
+        Dim Term As Integer
+        Dim LowIndex As Integer
+        Dim HighIndex As Integer
         Dim H1 As Double
         Dim H2 As Double
-        Dim rho As Double
+        Dim Slope As Double
         Dim GM As Double
         Dim ConvertHtoP As Double
 
@@ -42,16 +42,16 @@ Partial Module SolverTransient_Mod
             'get raw data points on flow
             If RawDataManager(.PumpCurveSetIndex).MaxXSolver * GM < PumpFlow / alf / impellerRatio Then
                 ' Beyond the last curve point the last segment is used, so the line extrapolates
-                ' past the data. Upper holds the lower-flow index and Lower the higher one.
-                Lower = RawDataManager(.PumpCurveSetIndex).NumDataPoints
-                Upper = Lower - 1
+                ' past the data.
+                HighIndex = RawDataManager(.PumpCurveSetIndex).NumDataPoints
+                LowIndex = HighIndex - 1
             ElseIf RawDataManager(.PumpCurveSetIndex).MinXSolver * GM >= PumpFlow / alf / impellerRatio Then
                 ' At or below the first curve flow the first segment is used.
-                Upper = 1
-                Lower = 2
+                LowIndex = 1
+                HighIndex = 2
             Else
                 ' unit flow
-                RawDataManager(.PumpCurveSetIndex).GetDataPointsForInterpolation(CSng(PumpFlow / (alf * impellerRatio * GM)), Upper, Lower, 1, False, False)
+                RawDataManager(.PumpCurveSetIndex).GetDataPointsForInterpolation(CSng(PumpFlow / (alf * impellerRatio * GM)), LowIndex, HighIndex, 1, False, False)
             End If
 
             ' For reverse flow the head is held at the first curve point's head, scaled by the
@@ -62,44 +62,43 @@ Partial Module SolverTransient_Mod
                 LocalConstants(1) = 0.0!
             Else
 
-                LowerFlow = RawDataManager(.PumpCurveSetIndex).XValueSolverUnits(Upper) * GM
+                LowerFlow = RawDataManager(.PumpCurveSetIndex).XValueSolverUnits(LowIndex) * GM
                 ' Flow scales linearly with alf and impellerRatio, then by the transient flow
                 ' derate.
                 LowerFlow = LowerFlow * alf * impellerRatio * .TransientPumpCQ
 
-                UpperFlow = RawDataManager(.PumpCurveSetIndex).XValueSolverUnits(Lower) * GM
+                UpperFlow = RawDataManager(.PumpCurveSetIndex).XValueSolverUnits(HighIndex) * GM
                 UpperFlow = UpperFlow * alf * impellerRatio * .TransientPumpCQ
 
-                H1 = RawDataManager(.PumpCurveSetIndex).YValueSolverUnits(Upper, 1) * ConvertHtoP
+                H1 = RawDataManager(.PumpCurveSetIndex).YValueSolverUnits(LowIndex, 1) * ConvertHtoP
 
                 ' Head scales with the square of the ratios; alf = 0.9 and impellerRatio = 1 give
                 ' 0.81 of curve head.
                 H1 = H1 * alf ^ 2 * impellerRatio ^ 2 * JctObj(jct).DesignFactor * .TransientPumpCH
 
-                H2 = RawDataManager(.PumpCurveSetIndex).YValueSolverUnits(Lower, 1) * ConvertHtoP
+                H2 = RawDataManager(.PumpCurveSetIndex).YValueSolverUnits(HighIndex, 1) * ConvertHtoP
 
                 H2 = H2 * alf ^ 2 * impellerRatio ^ 2 * JctObj(jct).DesignFactor * .TransientPumpCH
 
-                ' rho here is the segment slope, not density.
-                rho = (H2 - H1) / (UpperFlow - LowerFlow)
+                Slope = (H2 - H1) / (UpperFlow - LowerFlow)
                 ' The intercept makes the line pass through both points; (0, 100) and (10, 80)
                 ' give b = -2 and a = 100.
-                LocalConstants(0) = CSng(H1 - rho * LowerFlow)
-                LocalConstants(1) = CSng(rho)
+                LocalConstants(0) = CSng(H1 - Slope * LowerFlow)
+                LocalConstants(1) = CSng(Slope)
 
             End If
 
             ' On the last segment UpperFlow becomes the line's zero-head flow -a/b, for example
             ' 100 / 2 = 50.
-            If Lower = RawDataManager(.PumpCurveSetIndex).NumDataPoints Then
+            If HighIndex = RawDataManager(.PumpCurveSetIndex).NumDataPoints Then
                 UpperFlow = -LocalConstants(0) / LocalConstants(1)
             End If
 
         End With
 
         ' Higher-order terms are cleared so callers evaluating the quartic get only this line.
-        For NumPoints = 2 To 4
-            LocalConstants(NumPoints) = 0.0#
+        For Term = 2 To 4
+            LocalConstants(Term) = 0.0#
         Next
 
     End Sub
@@ -191,10 +190,10 @@ Partial Module SolverTransient_Mod
         Dim SubVpPipeNum2 As Integer
         Dim SubVpPipeSecNum1 As Long
         Dim SubVpPipeSecNum2 As Long
-        Dim FirstPumpFlow As Double
+        Dim SuctionHead As Double
         Dim DnHead As Double
         Dim PumpHead As Double
-        Dim SecondPumpFlow As Double
+        Dim MinPumpFlow As Double
         Dim MaxPumpFlow As Double
         Dim dq As Double
         Dim PumpFlowTemp As Double
@@ -212,12 +211,12 @@ Partial Module SolverTransient_Mod
 
         GetConnectingPipeSectionNums(jct, SubVpPipeNum1, SubVpPipeSecNum1, SubVpPipeNum2, SubVpPipeSecNum2)
 
-        ' Despite its name this is a suction head from the upstream characteristic, H = CP1 - B*Q.
+        ' The suction head from the upstream characteristic, H = CP1 - B*Q.
         ' It is added to pump head below.
-        FirstPumpFlow = CP1 - UpFlow * BP1
+        SuctionHead = CP1 - UpFlow * BP1
 
         'Last param = false so as not to set the transient liquid error flag
-        SubVpCheck(FirstPumpFlow, PipeObj(SubVpPipeNum1).PStagSecOld(SubVpPipeSecNum1),
+        SubVpCheck(SuctionHead, PipeObj(SubVpPipeNum1).PStagSecOld(SubVpPipeSecNum1),
             PipeObj(SubVpPipeNum1).vp(1), DeltaTime, jct, False)
 
         If JctObj(jct).JPump.PumpConfig(JctObj(jct).JPump.CurrentConfig).CurveFitType = PumpCurveFitTypes.LinearInterpolation Then
@@ -231,14 +230,14 @@ Partial Module SolverTransient_Mod
 
         End If
 
-        SecondPumpFlow = 0.0#
+        MinPumpFlow = 0.0#
 
-        dq = MaxPumpFlow - SecondPumpFlow
+        dq = MaxPumpFlow - MinPumpFlow
         ' HDFlow inverts the upstream equation at the suction head to give upstream flow.
         Dim HDFlow As Double
 
         'Derived from up flow equation
-        HDFlow = (CP1 - FirstPumpFlow) / BP1
+        HDFlow = (CP1 - SuctionHead) / BP1
 
         Q_Convergence_Factor = 0.00001
         Max_Iterations = 100
@@ -247,7 +246,7 @@ Partial Module SolverTransient_Mod
 
         For NumIterations = 1 To Max_Iterations
 
-            PumpFlowTemp = SecondPumpFlow + (dq) / (Critical_Conversion_Factor)
+            PumpFlowTemp = MinPumpFlow + (dq) / (Critical_Conversion_Factor)
 
             If JctObj(jct).JPump.PumpConfig(JctObj(jct).JPump.CurrentConfig).CurveFitType = PumpCurveFitTypes.LinearInterpolation Then
                 ' The segment must be reselected for each trial flow, which overwrites
@@ -262,7 +261,7 @@ Partial Module SolverTransient_Mod
                 PumpHead = LocalConstants(0)
             End If
 
-            DnHead = FirstPumpFlow + PumpHead
+            DnHead = SuctionHead + PumpHead
             'Derived from down flow equation
             DnFlowTemp = (DnHead - CM2) / (BM2)
 
@@ -270,15 +269,15 @@ Partial Module SolverTransient_Mod
             ' bound; the rest lower the upper bound. The bracket shrinks to about 38% or 62% each
             ' pass.
             If PumpFlowTemp < HDFlow + (DnFlowTemp - HDFlow) / 2.0# Then
-                SecondPumpFlow = PumpFlowTemp
+                MinPumpFlow = PumpFlowTemp
             Else
                 MaxPumpFlow = PumpFlowTemp
             End If
 
-            dq = MaxPumpFlow - SecondPumpFlow
+            dq = MaxPumpFlow - MinPumpFlow
             ' This recomputes the trial inside the narrowed bracket so the returned flow reflects
             ' the final bounds.
-            PumpFlowTemp = SecondPumpFlow + (dq) / (Critical_Conversion_Factor)
+            PumpFlowTemp = MinPumpFlow + (dq) / (Critical_Conversion_Factor)
 
             ' Outputs are set only here. Because the last iteration always reaches this test, they
             ' are always written.
@@ -318,9 +317,9 @@ Partial Module SolverTransient_Mod
         Dim TemperatureFluidUnits As Single
         Dim SG_Liquid As Single
         Dim SGsolids As Single
-        Dim FreeSolid As Single
-        Dim SlurryGT As Single
-        Dim SlurryVolumeFraction As Single
+        Dim D50_mm As Single
+        Dim SolidMassPercent As Single
+        Dim SolidVolumePercent As Single
         Dim PipeMu As Single
         Dim PipeRho As Single
         Dim QT As Double
@@ -355,12 +354,12 @@ Partial Module SolverTransient_Mod
                     'Get pipe numbers and section numbers
                     GetConnectingPipeSectionNums(JctNum, SuctionPipeNum, SuctionPipeSecNum, DischargePipeNum, DischargePipeSecNum)
 
-                    Dim UseVp As Boolean
-                    Dim PipeLiquid As Boolean
+                    Dim UseDerateFormula As Boolean
+                    Dim UseCalcCHSolids As Boolean
                     Dim FluidIndexInt As Integer
 
-                    UseVp = False
-                    PipeLiquid = False
+                    UseDerateFormula = False
+                    UseCalcCHSolids = False
 
                     ' Fluid 1 is the default. A zero fluid index on the suction pipe is logged and
                     ' falls back to 1.
@@ -410,12 +409,12 @@ Partial Module SolverTransient_Mod
                     End If
                     ' Method 1 uses CalcCHSolids and method 2 uses the empirical formula below.
                     If .SlurryDerateMethod = 1 Then
-                        PipeLiquid = True
+                        UseCalcCHSolids = True
                     ElseIf .SlurryDerateMethod = 2 Then
-                        UseVp = True
+                        UseDerateFormula = True
                     End If
 
-                    If UseVp Or PipeLiquid Then
+                    If UseDerateFormula Or UseCalcCHSolids Then
 
                         ' Only head is derated for slurry, so CQ stays 1.
                         .TransientPumpCH = 1.0
@@ -438,12 +437,12 @@ Partial Module SolverTransient_Mod
                             SG_Liquid = .GetDensityValue(TemperatureFluidUnits, False)
                             SG_Liquid = SG_Liquid * Convert_To_lbm_ft3(.DensityUnits) * Convert_From_lbm_ft3("S.G.")
 
-                            SlurryGT = .SolidMassFraction * 100.0!
-                            SlurryVolumeFraction = .SolidVolFraction * 100.0!
+                            SolidMassPercent = .SolidMassFraction * 100.0!
+                            SolidVolumePercent = .SolidVolFraction * 100.0!
 
                             ' d50 is converted to millimetres here, and later multiplied by 1000
                             ' again for CalcCHSolids.
-                            FreeSolid = .FluidSolid.d50Meters * 1000.0!
+                            D50_mm = .FluidSolid.d50Meters * 1000.0!
 
                         End With
                         ' Impeller diameter comes from the slurry-linked size, then a direct size,
@@ -460,11 +459,11 @@ Partial Module SolverTransient_Mod
                             End If
                         End If
 
-                        If UseVp Then
+                        If UseDerateFormula Then
 
                             ' A zero d50 gives no derate and avoids the logarithm of zero.
-                            If FreeSolid > 0.0 Then
-                                CHValueSolids = CSng(1.0 - 0.000385 * ((SGsolids - SG_Liquid) / SG_Liquid) * (1.0! + 4.0! / SGsolids) * SlurryGT * Math.Log(FreeSolid / 0.0227))
+                            If D50_mm > 0.0 Then
+                                CHValueSolids = CSng(1.0 - 0.000385 * ((SGsolids - SG_Liquid) / SG_Liquid) * (1.0! + 4.0! / SGsolids) * SolidMassPercent * Math.Log(D50_mm / 0.0227))
                             Else
                                 CHValueSolids = 1.0
                             End If
@@ -473,10 +472,10 @@ Partial Module SolverTransient_Mod
                             ' gives about 0.83, so a 10% loss becomes about 8.3%.
                             CHValueSolids = CSng(1.0 - 120.0 / ImpellerDia_mm ^ 0.8 * (1.0! - CHValueSolids))
 
-                        ElseIf PipeLiquid Then
+                        ElseIf UseCalcCHSolids Then
 
-                            If FreeSolid > 0.0 Then
-                                CHValueSolids = CalcCHSolids(SGsolids, SlurryVolumeFraction / 100.0!, ImpellerDiaSolver, .SlurryDeratePercentFines / 100.0!, 1000.0! * FreeSolid)
+                            If D50_mm > 0.0 Then
+                                CHValueSolids = CalcCHSolids(SGsolids, SolidVolumePercent / 100.0!, ImpellerDiaSolver, .SlurryDeratePercentFines / 100.0!, 1000.0! * D50_mm)
                             Else
                                 CHValueSolids = 1.0
                             End If

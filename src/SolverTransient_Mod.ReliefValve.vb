@@ -40,7 +40,7 @@ Partial Module SolverTransient_Mod
 
     Private Sub ReliefValveCalc(ByRef jct As Integer, ByRef CurrentTime As Single)
 
-        Dim LastTransientCv As Single
+        Dim TransientKv As Single
 
         Dim Cv As Single
         Dim K As Single
@@ -48,7 +48,7 @@ Partial Module SolverTransient_Mod
         Dim NewExitFlow As Double
         Dim NewPipeFlow1 As Double
         Dim NewPipeFlow2 As Double
-        Dim K1pct As Double
+        Dim PressureControlCv As Double
         Dim FlowIn As Double
         Dim FlowOut As Double
         Dim NewPJct As Double
@@ -56,7 +56,7 @@ Partial Module SolverTransient_Mod
         Dim K2 As Double
         Dim PW As Double
         Dim PA As Double
-        Dim z1 As Double
+        Dim PressureControlPJct As Double
         Dim RVState As jctstatusEnum
 
         Dim pipe1 As Integer
@@ -130,7 +130,7 @@ Partial Module SolverTransient_Mod
                 ' Starting values for the update calls below. Balanced type 1 gets a fresh flow
                 ' from the last Cv, types 1 and 2 otherwise reuse last step's flow, and type 3
                 ' starts from the current junction pressure.
-                Select Case CInt(.ValveType)
+                Select Case .ValveType
                     Case 1
                         NewFlow = ValveFlowCalc(K1, K2, FlowIn, FlowOut, .LastCv, JctObj(jct).rho, DP_JctHydro(jct))
                     Case 2
@@ -171,7 +171,7 @@ Partial Module SolverTransient_Mod
                     BackPressure = .BackPressureSolver
                 End If
 
-                Select Case CInt(.ValveType)
+                Select Case .ValveType
                     Case 1, 2
                         NewFlow = .LastValveFlow
                     Case 3
@@ -352,27 +352,27 @@ Partial Module SolverTransient_Mod
                                 ' DesignFactor 1 gives 50% open; with MaxRate 10 and TimeStep 0.5
                                 ' the floor is 35.
                                 If Cv < .LastCv And .ApplyClosingRate = True Then
-                                    Dim RateArea As Single
+                                    Dim RateLimitCv As Single
                                     ' The third argument is the last opening as a percent of the
                                     ' scaled MaxCv.
                                     Dim MaxRate As Single = GetMaxRate(jct, 0, .LastCv / (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) * 100)
-                                    RateArea = .LastCv - (MaxRate * SectioningData.TimeStep)
-                                    If RateArea < 0 Then
-                                        RateArea = 0
+                                    RateLimitCv = .LastCv - (MaxRate * SectioningData.TimeStep)
+                                    If RateLimitCv < 0 Then
+                                        RateLimitCv = 0
                                     End If
-                                    If Cv < RateArea Then
-                                        Cv = RateArea
+                                    If Cv < RateLimitCv Then
+                                        Cv = RateLimitCv
                                         RateControlled = True
                                     End If
                                 ElseIf .ApplyOpeningRate = True Then
-                                    Dim RateArea As Single
+                                    Dim RateLimitCv As Single
                                     Dim MaxRate As Single = GetMaxRate(jct, 1, .LastCv / (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) * 100)
-                                    RateArea = .LastCv + (MaxRate * SectioningData.TimeStep)
-                                    If RateArea > (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
-                                        RateArea = (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
+                                    RateLimitCv = .LastCv + (MaxRate * SectioningData.TimeStep)
+                                    If RateLimitCv > (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
+                                        RateLimitCv = (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
                                     End If
-                                    If Cv > RateArea Then
-                                        Cv = RateArea
+                                    If Cv > RateLimitCv Then
+                                        Cv = RateLimitCv
                                         RateControlled = True
                                     End If
 
@@ -400,9 +400,9 @@ Partial Module SolverTransient_Mod
                                                 'Cavitation case
                                                 If .Balanced = False Then
                                                     If NewFlow > 0.0 Then
-                                                        Dim hlv As Double = NewFlow / 0.0022280100000000003 / JctObj(jct).rho
+                                                        Dim FlowGPM As Double = NewFlow / 0.0022280100000000003 / JctObj(jct).rho
                                                         Dim DPRP As Object = (PipeObj(pipe1).PStagSecNew(End1) - PipeObj(pipe2).PStagSecNew(End2)) * (62.375 / JctObj(jct).rho)
-                                                        Cv = hlv / CommonNumbers.Sqrt(DPRP)
+                                                        Cv = FlowGPM / CommonNumbers.Sqrt(DPRP)
                                                     Else
                                                         Cv = 0.0
                                                     End If
@@ -473,25 +473,25 @@ Partial Module SolverTransient_Mod
                                                 RateControlled = False
 
                                                 If Cv < .LastCv And .ApplyClosingRate = True Then
-                                                    Dim RateArea As Single
+                                                    Dim RateLimitCv As Single
                                                     Dim MaxRate As Single = GetMaxRate(jct, 0, .LastCv / (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) * 100)
-                                                    RateArea = .LastCv - (MaxRate * SectioningData.TimeStep)
-                                                    If RateArea < 0 Then
-                                                        RateArea = 0
+                                                    RateLimitCv = .LastCv - (MaxRate * SectioningData.TimeStep)
+                                                    If RateLimitCv < 0 Then
+                                                        RateLimitCv = 0
                                                     End If
-                                                    If Cv < RateArea Then
-                                                        Cv = RateArea
+                                                    If Cv < RateLimitCv Then
+                                                        Cv = RateLimitCv
                                                         RateControlled = True
                                                     End If
                                                 ElseIf .ApplyOpeningRate = True Then
-                                                    Dim RateArea As Single
+                                                    Dim RateLimitCv As Single
                                                     Dim MaxRate As Single = GetMaxRate(jct, 1, .LastCv / (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) * 100)
-                                                    RateArea = .LastCv + (MaxRate * SectioningData.TimeStep)
-                                                    If RateArea > (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
-                                                        RateArea = (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
+                                                    RateLimitCv = .LastCv + (MaxRate * SectioningData.TimeStep)
+                                                    If RateLimitCv > (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
+                                                        RateLimitCv = (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
                                                     End If
-                                                    If Cv > RateArea Then
-                                                        Cv = RateArea
+                                                    If Cv > RateLimitCv Then
+                                                        Cv = RateLimitCv
                                                         RateControlled = True
                                                     End If
 
@@ -564,8 +564,8 @@ Partial Module SolverTransient_Mod
                                 Case 0, 5
                                     Cv = GetControlParameterValue(jct, CurrentTime, .SteadyCv, -1, -1, False, False, False, 1, JctObj(jct).EventStartTimeOffset)
                                 Case 7, 8
-                                    LastTransientCv = GetControlParameterValue(jct, CurrentTime, .SteadyKV, -1, -1, False, False, False, 1, JctObj(jct).EventStartTimeOffset)
-                                    Cv = CvFromParameter(LastTransientCv, .LossType, jct)
+                                    TransientKv = GetControlParameterValue(jct, CurrentTime, .SteadyKV, -1, -1, False, False, False, 1, JctObj(jct).EventStartTimeOffset)
+                                    Cv = CvFromParameter(TransientKv, .LossType, jct)
                                 Case 1
                                     K = GetControlParameterValue(jct, CurrentTime, .SteadyK, -1, -1, False, True, True, 1, JctObj(jct).EventStartTimeOffset)
                                     Cv = CvFromParameter(K, .LossType, jct)
@@ -667,8 +667,8 @@ Partial Module SolverTransient_Mod
                                 Case 0, 5
                                     Cv = GetControlParameterValue(jct, CurrentTime, .SteadyCv, -1, -1, False, False, False, 1, JctObj(jct).EventStartTimeOffset)
                                 Case 7, 8
-                                    LastTransientCv = GetControlParameterValue(jct, CurrentTime, .SteadyKV, -1, -1, False, False, False, 1, JctObj(jct).EventStartTimeOffset)
-                                    Cv = CvFromParameter(LastTransientCv, .LossType, jct)
+                                    TransientKv = GetControlParameterValue(jct, CurrentTime, .SteadyKV, -1, -1, False, False, False, 1, JctObj(jct).EventStartTimeOffset)
+                                    Cv = CvFromParameter(TransientKv, .LossType, jct)
                                 Case 1
                                     K = GetControlParameterValue(jct, CurrentTime, .SteadyK, -1, -1, False, True, True, 1, JctObj(jct).EventStartTimeOffset)
                                     Cv = CvFromParameter(K, .LossType, jct)
@@ -702,35 +702,35 @@ Partial Module SolverTransient_Mod
                             ElseIf .ClosingType = 2 Then
                                 If .ValveType = 3 Then
 
-                                    z1 = NewPJct
+                                    PressureControlPJct = NewPJct
                                     If .Balanced = True Then
-                                        CalcFlowandPressForInlineExitRV(jct, K1, K2, FlowIn, FlowOut, BackPressure, OverPressure, BlowdownPressure, NewPipeFlow1, z1, K1pct, TransientSolverError)
+                                        CalcFlowandPressForInlineExitRV(jct, K1, K2, FlowIn, FlowOut, BackPressure, OverPressure, BlowdownPressure, NewPipeFlow1, PressureControlPJct, PressureControlCv, TransientSolverError)
                                     ElseIf .Balanced = False Then
-                                        CalcFlowandPressForInlineExitRV(jct, K1, K2, FlowIn, FlowOut, BackPressure, OverPressure + BackPressure, BlowdownPressure + BackPressure, NewPipeFlow1, z1, K1pct, TransientSolverError)
+                                        CalcFlowandPressForInlineExitRV(jct, K1, K2, FlowIn, FlowOut, BackPressure, OverPressure + BackPressure, BlowdownPressure + BackPressure, NewPipeFlow1, PressureControlPJct, PressureControlCv, TransientSolverError)
                                     End If
                                 Else
-                                    CalcCvAndFlowForInternalOrExitRV(jct, K1, K2, FlowIn, FlowOut, OverPressure, BlowdownPressure, TransientSolverError, NewPipeFlow2, K1pct)
+                                    CalcCvAndFlowForInternalOrExitRV(jct, K1, K2, FlowIn, FlowOut, OverPressure, BlowdownPressure, TransientSolverError, NewPipeFlow2, PressureControlCv)
                                 End If
 
                                 If TransientSolverError = SolverErrorEnum.RELIEF_VALVE_ITERATION_ERROR Then
                                     Exit Sub
                                 End If
 
-                                If K1pct > (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
-                                    K1pct = (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
-                                ElseIf K1pct < 0 Then
-                                    K1pct = 0
+                                If PressureControlCv > (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) Then
+                                    PressureControlCv = (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
+                                ElseIf PressureControlCv < 0 Then
+                                    PressureControlCv = 0
                                 End If
-                                If K1pct < Cv Then
+                                If PressureControlCv < Cv Then
                                     .SwitchRVToPressureControl = True
                                     RVState = jctstatusEnum.jctstatusOpen
-                                    Cv = K1pct
+                                    Cv = PressureControlCv
                                     If .ValveType = 3 Then
                                         If Cv <= 0.0 Then
                                             NewExitFlow = 0.0
                                             ValveClosed = True
                                         End If
-                                        NewPJct = z1
+                                        NewPJct = PressureControlPJct
                                         NewExitFlow = NewPipeFlow1
                                     Else
                                         NewFlow = NewPipeFlow2
@@ -856,10 +856,10 @@ Partial Module SolverTransient_Mod
                                 ' step instead of closing; a step reaching zero closes the valve.
                                 If Cv > 0 And .ClosingType = 2 And .ApplyClosingRate = True Then
                                     Dim MaxRate As Single = GetMaxRate(jct, 0, .LastCv / (.MaxCv / (JctObj(jct).DesignFactor ^ 0.5)) * 100)
-                                    Dim RateArea As Single = .LastCv - (MaxRate * SectioningData.TimeStep)
+                                    Dim RateLimitCv As Single = .LastCv - (MaxRate * SectioningData.TimeStep)
 
-                                    If RateArea > 0 Then
-                                        Cv = RateArea
+                                    If RateLimitCv > 0 Then
+                                        Cv = RateLimitCv
                                         RateControlled = True
                                         If JctObj(jct).JReliefValve.ValveType = 3 Then
                                             UpdateData_KnownReliefValveCv(jct, Cv, NewExitFlow, K1, K2, FlowIn, FlowOut, BackPressure)
@@ -1008,9 +1008,9 @@ Partial Module SolverTransient_Mod
                 .TransientState = RVState
                 .LastCv = Cv
                 ' For type 3, LastKv takes the value read from the Kv curve for loss types 7 and
-                ' 8; otherwise LastTransientCv is still 0.
+                ' 8; otherwise TransientKv is still 0.
                 If .ValveType = 3 Then
-                    .LastKv = LastTransientCv
+                    .LastKv = TransientKv
                     .LastValveFlow = NewExitFlow
                 Else
                     ' Other types derive Kv from the final Cv.

@@ -189,7 +189,7 @@ Partial Module SolverTransient_Mod
         Dim ptr(1) As Integer
         Dim i As Integer
         Dim numberOfPipes As Integer
-        Dim PipeStr As String
+        Dim DebugFileName As String
 
         ' In EXE mode nothing is built or written.
         If EXE_Mode Then
@@ -203,13 +203,13 @@ Partial Module SolverTransient_Mod
 
 
             ofh = FreeFile()
-            PipeStr = "debug.txt"
+            DebugFileName = "debug.txt"
             ' CreateFile starts a new debug file; otherwise results are appended to the existing
             ' one.
             If CreateFile Then
-                FileOpen(ofh, BuildFilePath(PipeStr, FilePathTypeEnum.FileTypeInputDB, 0), OpenMode.Output)
+                FileOpen(ofh, BuildFilePath(DebugFileName, FilePathTypeEnum.FileTypeInputDB, 0), OpenMode.Output)
             Else
-                FileOpen(ofh, BuildFilePath(PipeStr, FilePathTypeEnum.FileTypeInputDB, 0), OpenMode.Append)
+                FileOpen(ofh, BuildFilePath(DebugFileName, FilePathTypeEnum.FileTypeInputDB, 0), OpenMode.Append)
             End If
 
         End If
@@ -448,12 +448,12 @@ Partial Module SolverTransient_Mod
         If List_GasPipeIndices.Count > 0 Then
             For Each GasPipeIndex As Integer In List_GasPipeIndices
                 Dim BubblePipeIndices As List(Of Integer) = RetrieveInitialGasBubblePipeIndices(GasPipeIndex)
-                CheckGasBubblePipeIndexValidity(ListOfLists_GasBubblePipeIndices, BubblePipeIndices)
+                AddGasBubbleIfNotListed(ListOfLists_GasBubblePipeIndices, BubblePipeIndices)
             Next
         End If
     End Sub
 
-    Private Sub CheckGasBubblePipeIndexValidity(ByRef ListOfLists_GasBubblePipeIndices As List(Of List(Of Integer)), List_TestPipeIndices As List(Of Integer))
+    Private Sub AddGasBubbleIfNotListed(ByRef ListOfLists_GasBubblePipeIndices As List(Of List(Of Integer)), List_TestPipeIndices As List(Of Integer))
         'Add the list of pipes only if the same bubble is not already listed
         Dim AlreadyListed As Boolean
 
@@ -560,7 +560,7 @@ Partial Module SolverTransient_Mod
         Loop
 
         ' The list is sorted so that the same bubble reached from different start pipes gives an
-        ' identical sequence. CheckGasBubblePipeIndexValidity compares with the order-sensitive
+        ' identical sequence. AddGasBubbleIfNotListed compares with the order-sensitive
         ' SequenceEqual.
         Return BubblePipeIndices.OrderBy(Function(val) val).ToList()
     End Function
