@@ -840,7 +840,7 @@ Public Class AS_Sectioning_bUC
         Dim mode1X As Integer
         Dim mode2X As Integer
         Dim varX As Integer
-        Dim detailGridY As Integer
+        Dim noteX As Integer
         Dim mode1Y As Integer
         Dim radioY As Integer
         Dim mode2Y As Integer
@@ -850,8 +850,8 @@ Public Class AS_Sectioning_bUC
             mode1X = 115
             mode2X = 215
             varX = 315
-            ' In this layout, detailGridY holds the x position of the note label.
-            detailGridY = 415
+            ' In this layout, noteX holds the x position of the note label.
+            noteX = 415
 
             mode1Y = 12
             radioY = 40
@@ -895,7 +895,7 @@ Public Class AS_Sectioning_bUC
             OPT_ModeAutomatic.Text = "Automatic:"
             OPT_ModeSpecifiedSectioning.Text = "Fixed Count:"
             OPT_ModeSpecifiedTimeStep.Text = "Fixed Time Step:"
-            LBL_Note.Location = New Point(detailGridY, radioY)
+            LBL_Note.Location = New Point(noteX, radioY)
 
             LAY_DetailGrid.Visibility = DevExpress.XtraLayout.Utils.LayoutVisibility.Always
             ' The mode group keeps a fixed height: 120 px with details shown and 100 px without.

@@ -101,7 +101,7 @@ Public Module Project_Mod
         Return CType(Boxed, T)
     End Function
 
-    ''' <summary>Sets the member that Path names ("A.B(2).C") on Target; returns Target, boxed when it is a structure.</summary>
+    ''' <summary>Sets the member that MemberPath names ("A.B(2).C") on Target; returns Target, boxed when it is a structure.</summary>
     Private Function SetMember(Target As Object, MemberPath As String, Value As String) As Object
         Dim Dot = MemberPath.IndexOf("."c)
         Dim Name = If(Dot < 0, MemberPath, MemberPath.Substring(0, Dot)).Trim

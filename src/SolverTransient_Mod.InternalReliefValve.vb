@@ -12,11 +12,11 @@ Partial Module SolverTransient_Mod
         Dim ERR As Double, ErrorPerCent As Double
         Dim ITERATIONS As Long, MaxCase As Long
         Dim DD As Double, CC As Double, BB As Double, AA As Double, CV_target As Double
-        Dim IterationCount1 As Integer, NumberOfVFsolutions As Integer
+        Dim AcceptedRoots As Integer, NumberOfVFsolutions As Integer
         Dim PressureDiffCheckA(3) As Double
-        Dim CpFlowCheck_xd(3) As Double
+        Dim BackCalcCv(3) As Double
         Dim ValveFlowSet(3) As Double
-        Dim DpFlowcorr(3) As Double
+        Dim RootCv(3) As Double
         Try
             Dim RV As ReliefValve = JctObj(jct).JReliefValve
             ' Only a balanced safety relief valve takes the exit path; every other valve is
@@ -37,12 +37,12 @@ Partial Module SolverTransient_Mod
                     R = 0.5
                 End If
 
-                Dim cpID As Long, cp As Integer, ctID As Long, ct As Integer
+                Dim UpSect As Long, UpPipe As Integer, DnSect As Long, DnPipe As Integer
                 Dim CP_i As Integer, vao1 As Integer
                 Dim cp2 As Double
                 Dim FlowHigh As Double, FlowLow As Double, FlowMid As Double, FlowCalc As Double
                 Dim BisectCount As Integer, KeepSearching As Boolean
-                GetConnectingPipeSectionNums(jct, cp, cpID, ct, ctID)
+                GetConnectingPipeSectionNums(jct, UpPipe, UpSect, DnPipe, DnSect)
                 ErrorPerCent = 0.01
                 MaxCase = 100
                 ITERATIONS = 0
@@ -154,16 +154,16 @@ Partial Module SolverTransient_Mod
                         'So look for a 2nd cp1i for a 2nd iteration.
                         cp1i = cp1 - (BP1 * ValveFlowSet(CP_i))
                         ' Cv that each root implies at its own upstream head.
-                        DpFlowcorr(CP_i) = A1 + (A0 * cp1i)
+                        RootCv(CP_i) = A1 + (A0 * cp1i)
                     Next
                     If NumberOfVFsolutions = 1 Then
                         'there is only one valve flow found (default solutions if the one stable solution must be found)
                         '(if there were multiple flows found, a valid solution must be found)
                         CpFlowCheck_x = ValveFlowSet(1)
-                        CpFlowCheck_y = DpFlowcorr(1)
+                        CpFlowCheck_y = RootCv(1)
                     Else
                         'more than 1 valve flow found (this should always be the case unless error or unstable situation)
-                        IterationCount1 = 0
+                        AcceptedRoots = 0
                         For vao1 = 1 To NumberOfVFsolutions
                             ' Every root is tried against the pipes. A root is accepted only
                             ' if the updated pressure difference gives back the Cv it was
@@ -175,14 +175,14 @@ Partial Module SolverTransient_Mod
                                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                                     ' The DGCM model compares interior pressures; other models
                                     ' compare stagnation section pressures.
-                                    PressureDiffCheckA(vao1) = PipeObj(cp).PInteriorNew(cpID) - PipeObj(ct).PInteriorNew(ctID)
+                                    PressureDiffCheckA(vao1) = PipeObj(UpPipe).PInteriorNew(UpSect) - PipeObj(DnPipe).PInteriorNew(DnSect)
                                 Else
-                                    PressureDiffCheckA(vao1) = PipeObj(cp).PStagSecNew(cpID) - PipeObj(ct).PStagSecNew(ctID)
+                                    PressureDiffCheckA(vao1) = PipeObj(UpPipe).PStagSecNew(UpSect) - PipeObj(DnPipe).PStagSecNew(DnSect)
                                 End If
                                 ' A pressure difference below 1E-8 counts as a zero-flow
                                 ' solution. CpFlowCheck_y is not changed here.
                                 If Math.Abs(PressureDiffCheckA(vao1)) < 0.00000001 Then
-                                    IterationCount1 = IterationCount1 + 1
+                                    AcceptedRoots = AcceptedRoots + 1
                                     CpFlowCheck_x = 0.0    'set valve flow to zero
                                 Else
                                     'valve flow could exist Qv >0 or Qv < 0 after updating the pipes
@@ -191,11 +191,11 @@ Partial Module SolverTransient_Mod
                                         ' updated pressure difference. If the Cv line gives
                                         ' 10, then 10.005 is within 0.1% and is accepted,
                                         ' while 10.02 is rejected.
-                                        CpFlowCheck_xd(vao1) = Math.Abs(ValveFlowSet(vao1)) / (0.00222801 * ((JctObj(jct).rho * 62.375 * Math.Abs(PressureDiffCheckA(vao1))) ^ 0.5))
-                                        If (Math.Abs((DpFlowcorr(vao1) - CpFlowCheck_xd(vao1)) / CpFlowCheck_xd(vao1))) < 0.001 Then
-                                            IterationCount1 = IterationCount1 + 1 'valve flow found with acceptable accuracy
+                                        BackCalcCv(vao1) = Math.Abs(ValveFlowSet(vao1)) / (0.00222801 * ((JctObj(jct).rho * 62.375 * Math.Abs(PressureDiffCheckA(vao1))) ^ 0.5))
+                                        If (Math.Abs((RootCv(vao1) - BackCalcCv(vao1)) / BackCalcCv(vao1))) < 0.001 Then
+                                            AcceptedRoots = AcceptedRoots + 1 'valve flow found with acceptable accuracy
                                             CpFlowCheck_x = ValveFlowSet(vao1)
-                                            CpFlowCheck_y = DpFlowcorr(vao1)
+                                            CpFlowCheck_y = RootCv(vao1)
                                         End If
                                     End If
                                 End If
@@ -203,11 +203,11 @@ Partial Module SolverTransient_Mod
                         Next
                         ' This branch sets TransientSolverError and leaves without assigning
                         ' ValveFlow.
-                        If IterationCount1 > 1 Then 'more than one solution
+                        If AcceptedRoots > 1 Then 'more than one solution
                             'should not happen
                             TransientSolverError = SolverErrorEnum.RELIEF_VALVE_ITERATION_ERROR
                             Exit Sub
-                        ElseIf IterationCount1 < 1 Then ' no Q-valve found such that posDP = DP-from-Pr.
+                        ElseIf AcceptedRoots < 1 Then ' no Q-valve found such that posDP = DP-from-Pr.
                             'Arrive here if there is flow regime change in piping.
                             'In the vao1 loop, the first Q-valve found was based on the first intersection of the curves.
                             'This may not be the intersection point. There is a 2nd intersection of the curves and therefore 
@@ -256,7 +256,7 @@ Partial Module SolverTransient_Mod
                                     Loop
                                 End If
                             Next CP_i
-                            IterationCount1 = 0
+                            AcceptedRoots = 0
                             ' Unlike the first pass, no sign match is required here and the Cv
                             ' match uses an absolute 0.001.
                             For vao1 = 1 To NumberOfVFsolutions
@@ -264,26 +264,26 @@ Partial Module SolverTransient_Mod
 
                                 If Not (TransientSolverError = SolverErrorEnum.RELIEF_VALVE_ITERATION_ERROR) Then
                                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
-                                        PressureDiffCheckA(vao1) = PipeObj(cp).PInteriorNew(cpID) - PipeObj(ct).PInteriorNew(ctID)
+                                        PressureDiffCheckA(vao1) = PipeObj(UpPipe).PInteriorNew(UpSect) - PipeObj(DnPipe).PInteriorNew(DnSect)
                                     Else
-                                        PressureDiffCheckA(vao1) = PipeObj(cp).PStagSecNew(cpID) - PipeObj(ct).PStagSecNew(ctID)
+                                        PressureDiffCheckA(vao1) = PipeObj(UpPipe).PStagSecNew(UpSect) - PipeObj(DnPipe).PStagSecNew(DnSect)
                                     End If
                                     If Math.Abs(PressureDiffCheckA(vao1)) < 0.00000001 Then
-                                        IterationCount1 = IterationCount1 + 1
+                                        AcceptedRoots = AcceptedRoots + 1
                                         CpFlowCheck_x = 0.0
                                     Else
-                                        CpFlowCheck_xd(vao1) = Math.Abs(ValveFlowSet(vao1)) / (0.00222801 * ((JctObj(jct).rho * 62.375 * Math.Abs(PressureDiffCheckA(vao1))) ^ 0.5))
-                                        If (Math.Abs(DpFlowcorr(vao1) - CpFlowCheck_xd(vao1)) < 0.001) Then
-                                            IterationCount1 = IterationCount1 + 1
+                                        BackCalcCv(vao1) = Math.Abs(ValveFlowSet(vao1)) / (0.00222801 * ((JctObj(jct).rho * 62.375 * Math.Abs(PressureDiffCheckA(vao1))) ^ 0.5))
+                                        If (Math.Abs(RootCv(vao1) - BackCalcCv(vao1)) < 0.001) Then
+                                            AcceptedRoots = AcceptedRoots + 1
                                             CpFlowCheck_x = ValveFlowSet(vao1)
-                                            CpFlowCheck_y = DpFlowcorr(vao1)
+                                            CpFlowCheck_y = RootCv(vao1)
                                         End If
                                     End If
                                 End If
                             Next
                             ' The error is recorded but execution continues with the last
                             ' CpFlowCheck_x.
-                            If IterationCount1 = 0 Then
+                            If AcceptedRoots = 0 Then
                                 'Arrive here if there is no pipe-flow regime change
                                 'Therefore the initial Q-valve used does not have flow 
                                 'regime change (not same problem as in the previous comment)
@@ -370,8 +370,8 @@ Partial Module SolverTransient_Mod
                 ITERATIONS = 0
                 MaxCase = 1000
                 delta = 0.01
-                Dim pcpOverPress_Dept As Double
-                Dim pcpOverPress_Dept_01 As Double
+                Dim PressureDrop As Double
+                Dim PressureDrop2 As Double
                 If ComponentData.TransientControl.ReliefValveRelax > 0 And ComponentData.TransientControl.ReliefValveRelax <= 1 Then
                     R = ComponentData.TransientControl.ReliefValveRelax
                 Else
@@ -416,36 +416,36 @@ Partial Module SolverTransient_Mod
                     ValveFlowOld = CpFlowCheck_x
                     ' On this path CpFlowCheck_x is never assigned before the loop, so it
                     ' starts at zero and the first drop is cp1 - CM2.
-                    pcpOverPress_Dept = cp1 - (CpFlowCheck_x * BP1) - CM2 - (BM2 * CpFlowCheck_x)
+                    PressureDrop = cp1 - (CpFlowCheck_x * BP1) - CM2 - (BM2 * CpFlowCheck_x)
                     ' The drop is raised to the bottom of the valve's range before the Cv line
                     ' is built.
-                    If pcpOverPress_Dept < pr3 Then pcpOverPress_Dept = pr3
-                    pcpOverPress_Dept_01 = pcpOverPress_Dept + delta
+                    If PressureDrop < pr3 Then PressureDrop = pr3
+                    PressureDrop2 = PressureDrop + delta
                     ' When delta is too small to change a large drop, delta becomes 0.1% of
                     ' the drop. For example, a drop of 1E+15 gives delta = 1E+12.
-                    If pcpOverPress_Dept = pcpOverPress_Dept_01 Then
-                        delta = pcpOverPress_Dept * 0.001
-                        pcpOverPress_Dept_01 = pcpOverPress_Dept + delta
+                    If PressureDrop = PressureDrop2 Then
+                        delta = PressureDrop * 0.001
+                        PressureDrop2 = PressureDrop + delta
                     End If
                     ' If the second point would cross pr2, it is taken below the first point
                     ' instead, so both points lie below pr2. For example, with pr2 = 100 and a
                     ' drop of 99.995, the second point becomes 99.985, not 100.005.
-                    If pcpOverPress_Dept < pr2 And pcpOverPress_Dept_01 > pr2 Then pcpOverPress_Dept_01 = pcpOverPress_Dept - delta
+                    If PressureDrop < pr2 And PressureDrop2 > pr2 Then PressureDrop2 = PressureDrop - delta
 
                     If RV.VariableDataType = DataTypeEnum.TypicallyConstant Then
                         'a straight line curve is defined from the blowdown pressure with zero Cv to the overpressure with the maximum Cv,
                         'then the Cv is calculated at the given pressure. If the Cv exceeds the maximum Cv, it is limited to the maximum Cv.
                         GetStraightLineEqn(BlowdownPressure, 0.0, OverPressure, RV.MaxCv / (JctObj(jct).DesignFactor ^ 0.5), A0, A1)
 
-                        Kcv_1 = A1 + (A0 * pcpOverPress_Dept)
-                        Kcv_2 = A1 + (A0 * pcpOverPress_Dept_01)
+                        Kcv_1 = A1 + (A0 * PressureDrop)
+                        Kcv_2 = A1 + (A0 * PressureDrop2)
                         ' Capping both points at MaxCv makes the refitted line flat (A0 = 0),
                         ' so the A0 = 0 branch is used below.
                         If Kcv_1 > RV.MaxCv / (JctObj(jct).DesignFactor ^ 0.5) Then
                             Kcv_1 = (RV.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
                             Kcv_2 = (RV.MaxCv / (JctObj(jct).DesignFactor ^ 0.5))
                             'recalculate slope
-                            GetStraightLineEqn(pcpOverPress_Dept, Kcv_1, pcpOverPress_Dept_01, Kcv_2, A0, A1)
+                            GetStraightLineEqn(PressureDrop, Kcv_1, PressureDrop2, Kcv_2, A0, A1)
                         End If
                     Else
                         'get the loss factors (either loss coeff or Cv values
@@ -453,11 +453,11 @@ Partial Module SolverTransient_Mod
                             Dim rds As RawDataSet = RawDataManager(RV.RDSetIndexCV)
                             ' The table holds unshifted pressures, so CM2 is added back before
                             ' the lookup.
-                            Kcv_1 = rds.GetInterpolatedValueSolverUnits(CSng(pcpOverPress_Dept + CM2), 1, False, 0, False, False, False)
-                            Kcv_2 = rds.GetInterpolatedValueSolverUnits(CSng(pcpOverPress_Dept_01 + CM2), 1, False, 0, False, False, False)
+                            Kcv_1 = rds.GetInterpolatedValueSolverUnits(CSng(PressureDrop + CM2), 1, False, 0, False, False, False)
+                            Kcv_2 = rds.GetInterpolatedValueSolverUnits(CSng(PressureDrop2 + CM2), 1, False, 0, False, False, False)
                         Else
-                            Kcv_1 = RawDataManager(RV.RDSetIndexCV).GetInterpolatedValueSolverUnits(CSng(pcpOverPress_Dept), 1, False, 0, False, False, False)
-                            Kcv_2 = RawDataManager(RV.RDSetIndexCV).GetInterpolatedValueSolverUnits(CSng(pcpOverPress_Dept_01), 1, False, 0, False, False, False)
+                            Kcv_1 = RawDataManager(RV.RDSetIndexCV).GetInterpolatedValueSolverUnits(CSng(PressureDrop), 1, False, 0, False, False, False)
+                            Kcv_2 = RawDataManager(RV.RDSetIndexCV).GetInterpolatedValueSolverUnits(CSng(PressureDrop2), 1, False, 0, False, False, False)
                         End If
                         Kcv_1 /= (JctObj(jct).DesignFactor ^ 0.5)  'correct Cv if resistance factor used
                         Kcv_2 /= (JctObj(jct).DesignFactor ^ 0.5)  'correct Cv if resistance factor used
@@ -467,7 +467,7 @@ Partial Module SolverTransient_Mod
                             Kcv_1 = Kv_To_Cv(Kcv_1)
                             Kcv_2 = Kv_To_Cv(Kcv_2)
                         End If
-                        GetStraightLineEqn(pcpOverPress_Dept, Kcv_1, pcpOverPress_Dept_01, Kcv_2, A0, A1)
+                        GetStraightLineEqn(PressureDrop, Kcv_1, PressureDrop2, Kcv_2, A0, A1)
                     End If
 
                     'convert the Cv line coefficients to flow coefficients
@@ -505,11 +505,11 @@ Partial Module SolverTransient_Mod
                 ValveFlow = CpFlowCheck_x
                 ' The drop is recomputed without the pr3 floor before Cv is derived from the
                 ' final flow.
-                pcpOverPress_Dept = cp1 - (CpFlowCheck_x * BP1) - CM2 - (BM2 * CpFlowCheck_x)
+                PressureDrop = cp1 - (CpFlowCheck_x * BP1) - CM2 - (BM2 * CpFlowCheck_x)
                 Dim FlowTerm As Double = CpFlowCheck_x / JctObj(jct).rho / 0.00222801
                 Dim DensityTerm As Double = JctObj(jct).rho / 62.375
-                If pcpOverPress_Dept > 0 Then
-                    ValveCv = CSng(FlowTerm * Math.Sqrt(DensityTerm / pcpOverPress_Dept))
+                If PressureDrop > 0 Then
+                    ValveCv = CSng(FlowTerm * Math.Sqrt(DensityTerm / PressureDrop))
                 Else
                     ValveCv = 0
                 End If

@@ -16,12 +16,12 @@ Partial Module SolverTransient_Mod
 
         Dim dPmn, K, PbackBar As Double
         Dim PipeIndex As Integer
-        Dim LeftDia As Integer
+        Dim pipe1 As Integer
         Dim LeftArea As Double
         Dim CV As Single
-        Dim VB_a, VB_b, VB_c, KL, Qnew, pp, FlowForKFactor As Double
-        Dim RightDia As Integer
-        Dim LeftZ1, RightZ2 As Long
+        Dim CP1, CM2, BP1, BM2, Qnew, pp, FlowForKFactor As Double
+        Dim pipe2 As Integer
+        Dim sect1, sect2 As Long
 
         ' Junctions with an empty connected pipe skip the fitting model entirely and use the
         ' empty-pipe treatment.
@@ -31,7 +31,7 @@ Partial Module SolverTransient_Mod
         End If
 
         'get link constants
-        GetConnectingPipeSectionNums(jct, LeftDia, LeftZ1, RightDia, RightZ2)
+        GetConnectingPipeSectionNums(jct, pipe1, sect1, pipe2, sect2)
 
         ' The sign of the second pipe index picks which end of the area pipe supplies the flow for
         ' the K factor: section 0 when positive, the last section (NSections) otherwise.
@@ -41,20 +41,20 @@ Partial Module SolverTransient_Mod
             FlowForKFactor = PipeObj(GetPipeIndexForArea(jct)).FlowDnSecNew(PipeObj(GetPipeIndexForArea(jct)).NSections)
         End If
 
-        K = FindKFactor(jct, JctObj(jct).JOrifice.LossType, JctObj(jct).JOrifice.FlowType, FlowForKFactor, LeftDia, JctObj(jct).PipeAreaForLossSqFt, False)
+        K = FindKFactor(jct, JctObj(jct).JOrifice.LossType, JctObj(jct).JOrifice.FlowType, FlowForKFactor, pipe1, JctObj(jct).PipeAreaForLossSqFt, False)
 
         ' Cv varies as 1/sqrt(K), so dividing Cv by sqrt(DesignFactor) is the same as multiplying
         ' K by DesignFactor. For example, a DesignFactor of 4 halves the Cv and quadruples the
         ' effective K.
-        CV = Cv_From_K_Fathom(LeftDia, CSng(K), diaChangeEnum.diaSolverReduced) / Math.Pow(JctObj(jct).DesignFactor, 0.5)
+        CV = Cv_From_K_Fathom(pipe1, CSng(K), diaChangeEnum.diaSolverReduced) / Math.Pow(JctObj(jct).DesignFactor, 0.5)
 
-        GetCharacteristicConstants(LeftDia, LeftZ1, RightDia, RightZ2, VB_a, VB_b, VB_c, KL)
+        GetCharacteristicConstants(pipe1, sect1, pipe2, sect2, CP1, CM2, BP1, BM2)
 
         With JctObj(jct).JOrifice
             If .ExitType Then
 
                 'exit orifice
-                KL = 0.0#
+                BM2 = 0.0#
                 ' Variable back pressure with variable gravity is held as a head. The head above
                 ' the outlet elevation is turned into pressure and added to the ambient pressure
                 ' at that elevation.
@@ -63,9 +63,9 @@ Partial Module SolverTransient_Mod
                 Else
                     PbackBar = .BackPressureSolver
                 End If
-                ' Replacing VB_b with the back pressure, with KL at zero, makes the downstream
+                ' Replacing CM2 with the back pressure, with BM2 at zero, makes the downstream
                 ' side a fixed pressure instead of a pipe characteristic.
-                VB_b = PbackBar
+                CM2 = PbackBar
             Else
             End If
 
@@ -79,13 +79,13 @@ Partial Module SolverTransient_Mod
                 ' not called on this path.
                 ValveCalcDGCM(jct, CV, Qnew, 0, DP_JctHydro(jct), False)
             Else
-                Qnew = ValveFlowCalc(VB_a, VB_b, VB_c, KL, CV, JctObj(jct).rho, DP_JctHydro(jct))
+                Qnew = ValveFlowCalc(CP1, CM2, BP1, BM2, CV, JctObj(jct).rho, DP_JctHydro(jct))
 
                 ' The flow must be stored before the DVCM vapor step, which works from the updated
                 ' junction state.
                 UpdateData_KnownFlow(jct, Qnew, False, 0, 0.0#, False, False)
 
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, LeftDia, RightDia, VB_a, VB_b, VB_c, KL)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, pipe1, pipe2, CP1, CM2, BP1, BM2)
             End If
 
         Else 'pipe, use orifice CV to solve for K factor
@@ -94,9 +94,9 @@ Partial Module SolverTransient_Mod
                 'For cases where the pipe is full.
                 'The CV is set to -1 one in Solver1 if the line is full.
                 'Solve for pressure change where the characteristic velocity is zero.
-                Qnew = InteriorPipeFlow(VB_a, VB_b, VB_c, KL, pp + DP_JctHydro(jct))
+                Qnew = InteriorPipeFlow(CP1, CM2, BP1, BM2, pp + DP_JctHydro(jct))
                 UpdateData_KnownFlow(jct, Qnew, True, 0, 0.0#, False, True)
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, LeftDia, RightDia, VB_a, VB_b, VB_c, KL)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, pipe1, pipe2, CP1, CM2, BP1, BM2)
             Else
 
                 BranchCalc(jct, 0)
@@ -116,18 +116,18 @@ Partial Module SolverTransient_Mod
         Dim dPmn, K, PbackBar As Double
         Dim PipeIndex As Integer
         Dim Area As Double
-        Dim LeftDia As Integer
+        Dim pipe1 As Integer
         Dim CV As Single
-        Dim VB_a, VB_b, VB_c, KL, Qnew, pp, FlowForKFactor As Double
-        Dim RightDia As Integer
-        Dim LeftZ1, RightZ2 As Long
+        Dim CP1, CM2, BP1, BM2, Qnew, pp, FlowForKFactor As Double
+        Dim pipe2 As Integer
+        Dim sect1, sect2 As Long
 
         If EmptyPipeConnectedToJct(jct, False, True) Then
             JctCalcEmptyPipe(jct, False, 0)
             Exit Sub
         End If
 
-        GetConnectingPipeSectionNums(jct, LeftDia, LeftZ1, RightDia, RightZ2)
+        GetConnectingPipeSectionNums(jct, pipe1, sect1, pipe2, sect2)
 
         If JctObj(jct).PipeIndexSigned(2) > 0 Then
             FlowForKFactor = PipeObj(GetPipeIndexForArea(jct)).FlowUpSecNew(0)
@@ -135,28 +135,28 @@ Partial Module SolverTransient_Mod
             FlowForKFactor = PipeObj(GetPipeIndexForArea(jct)).FlowDnSecNew(PipeObj(GetPipeIndexForArea(jct)).NSections)
         End If
 
-        K = FindKFactor(jct, JctObj(jct).JScreen.LossType, JctObj(jct).JScreen.FlowType, FlowForKFactor, LeftDia, JctObj(jct).PipeAreaForLossSqFt, False)
+        K = FindKFactor(jct, JctObj(jct).JScreen.LossType, JctObj(jct).JScreen.FlowType, FlowForKFactor, pipe1, JctObj(jct).PipeAreaForLossSqFt, False)
 
-        CV = Cv_From_K_Fathom(LeftDia, CSng(K), diaChangeEnum.diaSolverReduced) / Math.Pow(JctObj(jct).DesignFactor, 0.5)
+        CV = Cv_From_K_Fathom(pipe1, CSng(K), diaChangeEnum.diaSolverReduced) / Math.Pow(JctObj(jct).DesignFactor, 0.5)
 
-        GetCharacteristicConstants(LeftDia, LeftZ1, RightDia, RightZ2, VB_a, VB_b, VB_c, KL)
+        GetCharacteristicConstants(pipe1, sect1, pipe2, sect2, CP1, CM2, BP1, BM2)
 
         If CV >= 0.0# Then
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                 ValveCalcDGCM(jct, CV, Qnew, 0, DP_JctHydro(jct), False)
             Else
-                Qnew = ValveFlowCalc(VB_a, VB_b, VB_c, KL, CV, JctObj(jct).rho, DP_JctHydro(jct))
+                Qnew = ValveFlowCalc(CP1, CM2, BP1, BM2, CV, JctObj(jct).rho, DP_JctHydro(jct))
                 UpdateData_KnownFlow(jct, Qnew, False, 0, 0.0#, False, False)
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, LeftDia, RightDia, VB_a, VB_b, VB_c, KL)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, pipe1, pipe2, CP1, CM2, BP1, BM2)
             End If
         Else
             If JctObj(jct).JScreen.SteadyCV = -1 Then
                 'For cases where the pipe is full.
                 'The CV is set to -1 one in Solver1 if the line is full.
                 'Solve for pressure change where the characteristic velocity is zero.
-                Qnew = InteriorPipeFlow(VB_a, VB_b, VB_c, KL, pp + DP_JctHydro(jct))
+                Qnew = InteriorPipeFlow(CP1, CM2, BP1, BM2, pp + DP_JctHydro(jct))
                 UpdateData_KnownFlow(jct, Qnew, True, 0, 0.0#, False, True)
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, LeftDia, RightDia, VB_a, VB_b, VB_c, KL)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, pipe1, pipe2, CP1, CM2, BP1, BM2)
             Else
                 BranchCalc(jct, 0)
             End If
@@ -173,18 +173,18 @@ Partial Module SolverTransient_Mod
         Dim dPmn, K, PbackBar As Double
         Dim PipeIndex As Integer
         Dim Area As Double
-        Dim leftdia As Integer
+        Dim pipe1 As Integer
         Dim CV As Single
-        Dim VB_a, VB_b, VB_c, KL, Qnew, pp, FlowForKFactor As Double
-        Dim RightDia As Integer
-        Dim LeftZ1, RightZ2 As Long
+        Dim CP1, CM2, BP1, BM2, Qnew, pp, FlowForKFactor As Double
+        Dim pipe2 As Integer
+        Dim sect1, sect2 As Long
 
         If EmptyPipeConnectedToJct(jct, False, True) Then
             JctCalcEmptyPipe(jct, False, 0)
             Exit Sub
         End If
 
-        GetConnectingPipeSectionNums(jct, leftdia, LeftZ1, RightDia, RightZ2)
+        GetConnectingPipeSectionNums(jct, pipe1, sect1, pipe2, sect2)
 
         If JctObj(jct).PipeIndexSigned(2) > 0 Then
             FlowForKFactor = PipeObj(GetPipeIndexForArea(jct)).FlowUpSecNew(0)
@@ -192,28 +192,28 @@ Partial Module SolverTransient_Mod
             FlowForKFactor = PipeObj(GetPipeIndexForArea(jct)).FlowDnSecNew(PipeObj(GetPipeIndexForArea(jct)).NSections)
         End If
 
-        K = FindKFactor(jct, JctObj(jct).JVenturi.LossType, JctObj(jct).JVenturi.FlowType, FlowForKFactor, leftdia, JctObj(jct).PipeAreaForLossSqFt, False)
+        K = FindKFactor(jct, JctObj(jct).JVenturi.LossType, JctObj(jct).JVenturi.FlowType, FlowForKFactor, pipe1, JctObj(jct).PipeAreaForLossSqFt, False)
 
-        CV = Cv_From_K_Fathom(leftdia, CSng(K), diaChangeEnum.diaSolverReduced) / Math.Pow(JctObj(jct).DesignFactor, 0.5)
+        CV = Cv_From_K_Fathom(pipe1, CSng(K), diaChangeEnum.diaSolverReduced) / Math.Pow(JctObj(jct).DesignFactor, 0.5)
 
-        GetCharacteristicConstants(leftdia, LeftZ1, RightDia, RightZ2, VB_a, VB_b, VB_c, KL)
+        GetCharacteristicConstants(pipe1, sect1, pipe2, sect2, CP1, CM2, BP1, BM2)
 
         If CV >= 0.0# Then
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                 ValveCalcDGCM(jct, CV, Qnew, 0, DP_JctHydro(jct), False)
             Else
-                Qnew = ValveFlowCalc(VB_a, VB_b, VB_c, KL, CV, JctObj(jct).rho, DP_JctHydro(jct))
+                Qnew = ValveFlowCalc(CP1, CM2, BP1, BM2, CV, JctObj(jct).rho, DP_JctHydro(jct))
                 UpdateData_KnownFlow(jct, Qnew, False, 0, 0.0#, False, False)
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, leftdia, RightDia, VB_a, VB_b, VB_c, KL)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, pipe1, pipe2, CP1, CM2, BP1, BM2)
             End If
         Else
             If JctObj(jct).JVenturi.SteadyCV = -1 Then
                 'For cases where the pipe is full.
                 'The CV is set to -1 one in Solver1 if the line is full.
                 'Solve for pressure change where the characteristic velocity is zero.
-                Qnew = InteriorPipeFlow(VB_a, VB_b, VB_c, KL, pp + DP_JctHydro(jct))
+                Qnew = InteriorPipeFlow(CP1, CM2, BP1, BM2, pp + DP_JctHydro(jct))
                 UpdateData_KnownFlow(jct, Qnew, True, 0, 0.0#, False, True)
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, leftdia, RightDia, VB_a, VB_b, VB_c, KL)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then ValveVaporCalculations(jct, CV, pipe1, pipe2, CP1, CM2, BP1, BM2)
             Else
                 BranchCalc(jct, 0)
             End If

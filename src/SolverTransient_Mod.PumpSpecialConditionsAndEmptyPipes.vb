@@ -6,10 +6,10 @@ Partial Module SolverTransient_Mod
     ''' </summary>
     Private Sub PumpCalcTransSpecialConditions(ByRef jct As Integer, ByRef CurrentTime As Single)
 
-        Dim P1 As Double, rho1 As Double, P2 As Double, rho2 As Double
+        Dim CP1 As Double, BM2 As Double, CM2 As Double, BP1 As Double
         Dim Upipe2 As Integer, Usec2 As Long, Dpipe2 As Integer, Dsec2 As Long
         Dim Q As Double
-        Dim Qinertia As Single
+        Dim KnownSpeed As Single
         Dim DeltaP As Single
 
 
@@ -29,32 +29,32 @@ Partial Module SolverTransient_Mod
                 End Select
             Case PumpCommon.TransWhatIfSpecialCondition.KnownFlowRate
                 GetConnectingPipeSectionNums(jct, Upipe2, Usec2, Dpipe2, Dsec2)
-                GetCharacteristicConstants(Upipe2, Usec2, Dpipe2, Dsec2, P1, P2, rho2, rho1)
+                GetCharacteristicConstants(Upipe2, Usec2, Dpipe2, Dsec2, CP1, CM2, BP1, BM2)
                 With JctObj(jct).JPump
                     ' A submerged pump has no upstream pipe. Upipe2 stays 0 when it is passed to
                     ' PumpVaporCalculations, and the upstream pressure comes from the submerged
                     ' pressure.
                     If .SubmergedPump Then
-                        rho2 = 0
+                        BP1 = 0
                         Upipe2 = 0
                         If ComponentData.SystemData.VariableGExists And .SubmergedPumpSurfaceType = SubmergedPumpSurfaceTypeEnum.Head Then
                             'pressure at the centerline for vertical discharge
-                            P1 = (.SubmergedPressureSolver - JctObj(jct).JctElevation(1)) * JctObj(jct).rho * G * 0.0002158399718807119 + GetPAmbientAt(PressureAmbientLocationEnum.UseElevation, 0, 0, JctObj(jct).JctElevation(1), 0)
+                            CP1 = (.SubmergedPressureSolver - JctObj(jct).JctElevation(1)) * JctObj(jct).rho * G * 0.0002158399718807119 + GetPAmbientAt(PressureAmbientLocationEnum.UseElevation, 0, 0, JctObj(jct).JctElevation(1), 0)
                         Else
-                            P1 = .SubmergedPressureSolver
+                            CP1 = .SubmergedPressureSolver
                         End If
                     End If
                 End With
                 Select Case JctObj(jct).JPump.TransientModel
                     Case 3, 4, 6, 7 'inertia
-                        ' Qinertia is reset before each iteration. The resulting flow is rebuilt
+                        ' KnownSpeed is reset before each iteration. The resulting flow is rebuilt
                         ' from MR, V and the number of parallel pumps, e.g. MR 0.5, V 2 and 3
                         ' pumps give Q = 3.
-                        Qinertia = 0.0!
-                        PumpFourQuadIteration(jct, CurrentTime, P1, P2, rho2, rho1, True, Qinertia)
+                        KnownSpeed = 0.0!
+                        PumpFourQuadIteration(jct, CurrentTime, CP1, CM2, BP1, BM2, True, KnownSpeed)
                         Q = JctObj(jct).JPump.MR * JctObj(jct).JPump.V * JctObj(jct).JPump.NumberParallelPumps
                     Case Else
-                        Q = InteriorPipeFlow(P1, P2, rho2, rho1, DP_JctHydro(jct))
+                        Q = InteriorPipeFlow(CP1, CM2, BP1, BM2, DP_JctHydro(jct))
                 End Select
                 'Add check valve
                 With JctObj(jct).JPump
@@ -88,7 +88,7 @@ Partial Module SolverTransient_Mod
                 End With
                 ' This runs after the check valve logic so that a closed valve imposes zero flow.
                 UpdateData_KnownFlow(jct, Q, False, 0, 0, False, True)
-                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then PumpVaporCalculations(jct, 0, Upipe2, Dpipe2, P1, P2, rho2, rho1, CurrentTime)
+                If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then PumpVaporCalculations(jct, 0, Upipe2, Dpipe2, CP1, CM2, BP1, BM2, CurrentTime)
                 ' This stores the flow actually imposed, including the zero from a closed valve.
                 JctObj(jct).JPump.LastPumpFlow = Q
             Case PumpCommon.TransWhatIfSpecialCondition.StaticHead

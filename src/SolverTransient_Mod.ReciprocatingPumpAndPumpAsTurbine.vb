@@ -10,24 +10,24 @@ Partial Module SolverTransient_Mod
 
     Private Sub ReciprocatingPumpCalc(ByVal jct As Integer, ByVal CurrentTime As Single)
 
-        Dim CP1, BP1, CM2, BM2 As Double
+        Dim CP1, CM2, BP1, BM2 As Double
         Dim pipe1, pipe2 As Integer
         Dim sect1, sect2 As Long
-        Dim FJPump, FJ2 As Double
+        Dim FJPump, SuctionVolFlow As Double
 
         Dim PumpSpeedRPM As Single
-        Dim MulticylinderDisplacement As Double
+        Dim SuctionMassFlow As Double
 
         ' if the JPump object is a reciprocating pump, solve with the following logic:
         Call GetConnectingPipeSectionNums(jct, pipe1, sect1, pipe2, sect2)
-        Call GetCharacteristicConstants(pipe1, sect1, pipe2, sect2, CP1, BP1, CM2, BM2)
+        Call GetCharacteristicConstants(pipe1, sect1, pipe2, sect2, CP1, CM2, BP1, BM2)
 
 
         ' A submerged pump takes its suction pressure from the fluid surface, which replaces CP1,
         ' and pipe1 is zeroed. Later steps that test pipe1 > 0 then skip the suction side.
         If JctObj(jct).JPump.SubmergedPump Then
             ' this requires the pump suction pressure, so use the last value based on elevation change
-            CM2 = 0.0
+            BP1 = 0.0
             pipe1 = 0
             ' With variable gravity and a head-type surface, the surface head above the pump
             ' elevation is converted to pressure, and ambient pressure at that elevation is added.
@@ -48,13 +48,13 @@ Partial Module SolverTransient_Mod
             If EmptyPipeConnectedToJct(jct, False, True) Then
                 Call JctCalcEmptyPipe(jct, True, FJPump)
             Else
-                FJPump = InteriorPipeFlow(CP1, BP1, CM2, BM2, DP_JctHydro(jct))
+                FJPump = InteriorPipeFlow(CP1, CM2, BP1, BM2, DP_JctHydro(jct))
             End If
 
             Call UpdateData_KnownFlow(jct, FJPump, False, 0, 0.0F, False, True)
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
                 ' PumpSpeedRPM is still zero here.
-                Call PumpVaporCalculations(jct, PumpSpeedRPM, pipe1, pipe2, CP1, BP1, CM2, BM2, CurrentTime)
+                Call PumpVaporCalculations(jct, PumpSpeedRPM, pipe1, pipe2, CP1, CM2, BP1, BM2, CurrentTime)
             End If
 
             JctObj(jct).JPump.PumpIsControllingTransient = False
@@ -105,7 +105,7 @@ Partial Module SolverTransient_Mod
                 ' The suction-side flow (True flag) is applied to pipe1, and it is not evaluated
                 ' for a submerged pump. The stroke is halved to the crank radius, so a 1 ft stroke
                 ' gives 0.5 ft.
-                FJ2 = GetMulticylinderVolumetricFlow_Liquid(
+                SuctionVolFlow = GetMulticylinderVolumetricFlow_Liquid(
                 JctObj(jct).JPump.PD_CylinderArrangement, JctObj(jct).JPump.PD_NumHeads, JctObj(jct).JPump.PD_CylindersAreDoubleActing,
                 JctObj(jct).JPump.PD_SpeedRPM * PumpSpeedRPM, newAngle, JctObj(jct).JPump.PD_BoreFeet, JctObj(jct).JPump.PD_StrokeFeet / 2, JctObj(jct).JPump.PD_RodLengthFeet,
                 True,
@@ -115,7 +115,7 @@ Partial Module SolverTransient_Mod
 
                 ' This is scaled by rho, the parallel pump count and the slurry multiplier, the
                 ' same as the discharge flow, so both sides are in the same units.
-                MulticylinderDisplacement = FJ2 * JctObj(jct).JPump.rho * JctObj(jct).JPump.NumberParallelPumps * JctObj(jct).JPump.SlurryFlowMultiplier
+                SuctionMassFlow = SuctionVolFlow * JctObj(jct).JPump.rho * JctObj(jct).JPump.NumberParallelPumps * JctObj(jct).JPump.SlurryFlowMultiplier
             End If
 
 
@@ -133,13 +133,13 @@ Partial Module SolverTransient_Mod
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
 
                 If Not JctObj(jct).JPump.SubmergedPump Then
-                    Call UpdateData_KnownFlow(jct, MulticylinderDisplacement, False, pipe1, 0.0F, False, True)
+                    Call UpdateData_KnownFlow(jct, SuctionMassFlow, False, pipe1, 0.0F, False, True)
                 End If
                 Call UpdateData_KnownFlow(jct, FJPump, False, pipe2, 0.0F, False, True)
 
             Else
                 If Not JctObj(jct).JPump.SubmergedPump Then
-                    Call UpdateData_KnownFlow(jct, MulticylinderDisplacement, False, pipe1, 0.0F, False, False)
+                    Call UpdateData_KnownFlow(jct, SuctionMassFlow, False, pipe1, 0.0F, False, False)
                 End If
                 Call UpdateData_KnownFlow(jct, FJPump, False, pipe2, 0.0F, False, False)
             End If
@@ -149,7 +149,7 @@ Partial Module SolverTransient_Mod
                 ' vapour volumes are handled separately.
                 If Not JctObj(jct).JPump.SubmergedPump Then
                     ' calculates vol change in its own vapor and bulk liquid
-                    Call KnownFlowJctVaporCalculations(jct, MulticylinderDisplacement, pipe1, sect1, 0, sect2)
+                    Call KnownFlowJctVaporCalculations(jct, SuctionMassFlow, pipe1, sect1, 0, sect2)
                 End If
                 Call KnownFlowJctVaporCalculations(jct, FJPump, 0, sect1, pipe2, sect2)
             End If
@@ -190,8 +190,8 @@ Partial Module SolverTransient_Mod
 
     Private Sub PumpAsTurbineCalc(ByRef jct As Integer, ByRef CurrentTime As Single)
         Dim CP1 As Double
-        Dim BP1 As Double
         Dim CM2 As Double
+        Dim BP1 As Double
         Dim BM2 As Double
         Dim PipeNum1 As Integer
         Dim PipeSec1 As Integer
@@ -232,8 +232,8 @@ Partial Module SolverTransient_Mod
                     ' The flow comes from the pipe characteristics and is kept as LastTurbineFlow.
                     Case SpecialCond.FlowBC
                         Call GetConnectingPipeSectionNums(jct, PipeNum1, PipeSec1, PipeNum2, PipeSec2)
-                        Call GetCharacteristicConstants(PipeNum1, PipeSec1, PipeNum2, PipeSec2, CP1, BP1, CM2, BM2)
-                        FJPump = InteriorPipeFlow(CP1, BP1, CM2, BM2, DP_JctHydro(jct))
+                        Call GetCharacteristicConstants(PipeNum1, PipeSec1, PipeNum2, PipeSec2, CP1, CM2, BP1, BM2)
+                        FJPump = InteriorPipeFlow(CP1, CM2, BP1, BM2, DP_JctHydro(jct))
 
                         Call UpdateData_KnownFlow(jct, FJPump, False, 0, 0.0F, False, False)
                         .LastTurbineFlow = FJPump
@@ -300,21 +300,21 @@ Partial Module SolverTransient_Mod
         Dim nextSect As Long
         Dim prevpipe As Integer
         Dim prevSect As Long
-        Dim hac As Double
-        Dim VSPC As Single
+        Dim PressureRise As Double
+        Dim RunoutFlow As Single
 
         GetConnectingPipeSectionNums(jct, prevpipe, prevSect, nextPipe, nextSect)
 
         With JctObj(jct).JPump
-            ' hac is the stagnation pressure rise across the pump. A submerged pump uses its
+            ' PressureRise is the stagnation pressure rise across the pump. A submerged pump uses its
             ' surface pressure as the suction side.
             If .PumpType = PumpTypeEnum.PumpTypePositiveDisplacement Or .PumpType = PumpTypeEnum.PumpTypeRotaryDisplacement Then
                 If .SubmergedPump Then
-                    hac = PipeObj(nextPipe).PStagSecNew(nextSect) - .SubmergedPressureSolver
+                    PressureRise = PipeObj(nextPipe).PStagSecNew(nextSect) - .SubmergedPressureSolver
                 Else
-                    hac = PipeObj(nextPipe).PStagSecNew(nextSect) - PipeObj(prevpipe).PStagSecNew(prevSect)
+                    PressureRise = PipeObj(nextPipe).PStagSecNew(nextSect) - PipeObj(prevpipe).PStagSecNew(prevSect)
                 End If
-                If hac < 0 Then
+                If PressureRise < 0 Then
                     ' During pulsation steadying a negative rise is not flagged. This depends on
                     ' the progress form caption reading "Steadying", compared without regard to
                     ' case under Option Compare Text.
@@ -334,9 +334,9 @@ Partial Module SolverTransient_Mod
             If .PumpType = PumpTypeEnum.PumpTypeCentrifugal Then
                 ' if centrifugal.
                 If .SubmergedPump Then
-                    hac = PipeObj(nextPipe).PStagSecNew(nextSect) - .SubmergedPressureSolver
+                    PressureRise = PipeObj(nextPipe).PStagSecNew(nextSect) - .SubmergedPressureSolver
                 Else
-                    hac = PipeObj(nextPipe).PStagSecNew(nextSect) - PipeObj(prevpipe).PStagSecNew(prevSect)
+                    PressureRise = PipeObj(nextPipe).PStagSecNew(nextSect) - PipeObj(prevpipe).PStagSecNew(prevSect)
                 End If
 
                 ' Power and efficiency are not checked for a tripped pump.
@@ -345,7 +345,7 @@ Partial Module SolverTransient_Mod
                     ' does not short-circuit and / is floating-point, so with LastPower zero the
                     ' division gives Infinity or NaN rather than an exception. The False left side
                     ' then keeps the flag unset.
-                    If Not (.LastPower = 0) And .LastPumpFlow * hac * 144.0000115200007 / (.rho * .NumberParallelPumps * .NumberSeriesPumps) / .LastPower > 1.0# Then
+                    If Not (.LastPower = 0) And .LastPumpFlow * PressureRise * 144.0000115200007 / (.rho * .NumberParallelPumps * .NumberSeriesPumps) / .LastPower > 1.0# Then
                         .TransWarnFlag_EffOver100Percent = True
                     End If
                     If .LastPower < 0 Then .TransWarnFlag_NegativePower = True
@@ -365,19 +365,19 @@ Partial Module SolverTransient_Mod
                     If .TransWarnFlag_SPCEndOfCurveExceeded = False Then
                         ' a vsps TransWarnFlag_SPCEndOfCurveExceeded should only get set once per JPump object
                         ' If headcurve is fit, and speed has changed, use fit equation to determine new runout
-                        VSPC = GetRunoutFlow(jct, .LastSpeed)
+                        RunoutFlow = GetRunoutFlow(jct, .LastSpeed)
 
-                        If (.LastPumpFlow > VSPC) And Not (VSPC = 0) Then
+                        If (.LastPumpFlow > RunoutFlow) And Not (RunoutFlow = 0) Then
                             .TransWarnFlag_SPCEndOfCurveExceeded = True
                             .TransWarnFlag_SPCEndofCurveExceededTime = CurrentTime
-                            .TransWarnFlag_SPCEndofCurveExceededValue = VSPC
+                            .TransWarnFlag_SPCEndofCurveExceededValue = RunoutFlow
                             .TransWarnFlag_SPCEndofCurveExceededSpeed = .LastSpeed
                         End If
                     End If
 
                     If .TransWarnFlag_SPCNegativeHeadRegion = False Then
                         ' If headcurve is fit, and speed has changed, use fit equation to determine new runout
-                        VSPC = GetRunoutFlow(jct, .LastSpeed)
+                        RunoutFlow = GetRunoutFlow(jct, .LastSpeed)
 
                         ' This check runs only at positive speed; once set, the flag is not tested
                         ' again.
@@ -398,24 +398,23 @@ Partial Module SolverTransient_Mod
     End Sub
 
     ''' <summary>
-    ''' CM2 comes before BP1 in this parameter list, unlike GetCharacteristicConstants.
     ''' LocalConstants must have at least 5 entries. The function returns the pump flow after
     ''' writing the new flows and pressures into both pipes.
     ''' </summary>
     Private Function PumpSolnByIteration_DGCM(ByVal jct As Integer, ByVal CP1 As Double, ByVal CM2 As Double, ByVal BP1 As Double, ByVal BM2 As Double, ByVal LocalConstants() As Single, ByVal CurrentTime As Single, Optional ByVal alf As Double = 1, Optional ByVal impellerRatio As Single = 1) As Double
-        Dim D7vvs As Double
-        Dim Dp1 As Double
-        Dim DM1 As Double
+        Dim Residual1 As Double
+        Dim UpFlow As Double
+        Dim Residual2 As Double
         Dim Q2 As Double
 
-        Dim Pvs1 As Long
+        Dim sect2 As Long
         Dim pipe2 As Integer
 
-        Dim NumberOfIterations As Integer
-        Dim JctHDPipe As Integer
-        Dim JctHDSect1 As Long
+        Dim TestsPassed As Integer
+        Dim pipe1 As Integer
+        Dim sect1 As Long
 
-        Dim Dm2 As Double
+        Dim DnFlow As Double
 
         Dim A1 As Single
         Dim A2 As Single
@@ -424,7 +423,7 @@ Partial Module SolverTransient_Mod
         Dim A5 As Single
 
         Dim Deps As Double
-        Dim ClosureOcc As Integer
+        Dim RootStatus As Integer
         Dim MaxIter As Integer
         Dim Tol As Double
         Dim ResidualTol As Double
@@ -438,21 +437,21 @@ Partial Module SolverTransient_Mod
         Dim Da4 As Double
         Dim Ds4 As Double
         Dim DF20 As Double
-        Dim Dg As Double
-        Dim f1 As Double 'must be double
-        Dim DDelD7p1 As Double
-        Dim DDels1 As Double
-        Dim DDelM1 As Double
+        Dim Residual3 As Double
+        Dim Determinant As Double 'must be double
+        Dim UpFlowStep As Double
+        Dim DnFlowStep As Double
+        Dim PumpFlowStep As Double
 
         Dim DelAlpha As Double
         Dim alph As Double
 
-        Dim BestQ2P As Double
-        Dim BestQ2P2 As Double
-        Dim BestM1 As Double
-        Dim BestQ2P3 As Double
+        Dim PumpFlow As Double
+        Dim BestDnFlow As Double
+        Dim BestUpFlow As Double
+        Dim BestPumpFlow As Double
 
-        Dim Tiny As Double
+        Dim BestResidual As Double
 
         Dim ConstIndex As Integer
         Dim MaxConstIndex As Integer
@@ -462,7 +461,7 @@ Partial Module SolverTransient_Mod
         Dim MaxSteps As Double
         Dim InnerIter As Double
 
-        Dim OSPC As Double
+        Dim ShutoffPressure As Double
         Dim LowFlowLimit As Double
         Dim HighFlowLimit As Double
 
@@ -470,11 +469,11 @@ Partial Module SolverTransient_Mod
         Dim FlowDnOld2 As Double
         Dim FlowUpOld2 As Double
 
-        Dim N_Iterations_Counter As Integer
+        Dim StepsWithoutImprovement As Integer
 
         Dim RunningLocalConstants(5) As Single
 
-        Call GetConnectingPipeSectionNums(jct, JctHDPipe, JctHDSect1, pipe2, Pvs1)
+        Call GetConnectingPipeSectionNums(jct, pipe1, sect1, pipe2, sect2)
         Deps = DeltaTime
         alph = 1.0
 
@@ -493,12 +492,12 @@ Partial Module SolverTransient_Mod
                         If ConstIndex = 1 Then RunningLocalConstants(ConstIndex) = RunningLocalConstants(ConstIndex) - BP1 - BM2
                     Next
                     ' Q2 is used only for the interior pressures written after the loop.
-                    ClosureOcc = CommonNumbers.FindRoot(RunningLocalConstants, MaxConstIndex, Q2, PipeObj(pipe2).FlowUpSecOld(Pvs1), True, False, True, 0.00001)
-                    If ClosureOcc < RootEnum.FunctionIncreasing Or Q2 < 0 Then
+                    RootStatus = CommonNumbers.FindRoot(RunningLocalConstants, MaxConstIndex, Q2, PipeObj(pipe2).FlowUpSecOld(sect2), True, False, True, 0.00001)
+                    If RootStatus < RootEnum.FunctionIncreasing Or Q2 < 0 Then
                         Q2 = InteriorPipeFlow(CP1, CM2, BP1, BM2, -RunningLocalConstants(0))
                     End If
                 Case CurveFitTypeEnum.CurveFitTypeXYPairs
-                    BestQ2P = PipeObj(pipe2).FlowUpSecNew(Pvs1)
+                    PumpFlow = PipeObj(pipe2).FlowUpSecNew(sect2)
             End Select
         End With
 
@@ -524,33 +523,33 @@ Partial Module SolverTransient_Mod
         NumStages = 5
         Tol = 0.00000001
         ResidualTol = 0.000001
-        Tiny = 1000.0#
+        BestResidual = 1000.0#
         DelAlpha = 1.0
 
         For i = 0 To NumStages
-            N_Iterations_Counter = 0
+            StepsWithoutImprovement = 0
 
-            With PipeObj(JctHDPipe)
-                FlowUpOld1 = .FlowUpSecOld(JctHDSect1)
+            With PipeObj(pipe1)
+                FlowUpOld1 = .FlowUpSecOld(sect1)
                 ' A zero best value is taken to mean no best point exists yet, so each stage
                 ' restarts from the pipes' new-step flows until one is stored. A best flow that is
                 ' exactly zero behaves the same way.
-                If BestM1 = 0 Then
-                    Dp1 = .FlowUpSecNew(JctHDSect1)
+                If BestUpFlow = 0 Then
+                    UpFlow = .FlowUpSecNew(sect1)
                 Else
-                    Dp1 = BestM1
+                    UpFlow = BestUpFlow
                 End If
             End With
 
             With PipeObj(pipe2)
-                FlowDnOld2 = .FlowDnSecOld(Pvs1)
-                FlowUpOld2 = .FlowUpSecOld(Pvs1)
-                If BestQ2P2 = 0 Then
-                    Dm2 = .FlowDnSecNew(Pvs1)
-                    BestQ2P = .FlowUpSecNew(Pvs1)
+                FlowDnOld2 = .FlowDnSecOld(sect2)
+                FlowUpOld2 = .FlowUpSecOld(sect2)
+                If BestDnFlow = 0 Then
+                    DnFlow = .FlowDnSecNew(sect2)
+                    PumpFlow = .FlowUpSecNew(sect2)
                 Else
-                    Dm2 = BestQ2P2
-                    BestQ2P = BestQ2P3
+                    DnFlow = BestDnFlow
+                    PumpFlow = BestPumpFlow
                 End If
             End With
 
@@ -575,16 +574,16 @@ Partial Module SolverTransient_Mod
             For InnerIter = 1 To MaxSteps
 
                 '-----PRELIMINARY SETUP: EQUATIONS 1 & 2 ----
-                '---Dp1, Dm2 are corrections to P1 and M1
-                NumberOfIterations = 0
-                N_Iterations_Counter = N_Iterations_Counter + 1
+                '---UpFlow, DnFlow are the flows in the upstream and downstream pipes at the pump
+                TestsPassed = 0
+                StepsWithoutImprovement = StepsWithoutImprovement + 1
 
-                ' For XY-pair fits the local constants depend on the current flow BestQ2P, so they
+                ' For XY-pair fits the local constants depend on the current flow PumpFlow, so they
                 ' are refreshed on every step.
                 If JctObj(jct).JPump.PumpConfig(JctObj(jct).JPump.CurrentConfig).CurveFitType = CurveFitTypeEnum.CurveFitTypeXYPairs Then
                     'Since we're using a pump fit by the XY-pairs method, the fit equation peturbation
                     'factors need to be recalculated each time.
-                    Call GetConstantsForLineBetweenPumpXYPoints(jct, LocalConstants, BestQ2P, LowFlowLimit, HighFlowLimit, alf, impellerRatio)
+                    Call GetConstantsForLineBetweenPumpXYPoints(jct, LocalConstants, PumpFlow, LowFlowLimit, HighFlowLimit, alf, impellerRatio)
                     A1 = LocalConstants(0)
                     A2 = LocalConstants(1)
                     A3 = LocalConstants(2)
@@ -592,38 +591,38 @@ Partial Module SolverTransient_Mod
                     A5 = LocalConstants(4)
                 End If
 
-                With PipeObj(JctHDPipe)
+                With PipeObj(pipe1)
                     ' EQUATION 1 to be satisfied
                     ' must be double
-                    D7vvs = .VVSecOld(JctHDSect1, True) + (PSI * (BestQ2P - Dp1) + (1.0F - PSI) * (FlowUpOld2 - FlowUpOld1)) * (Deps / .rho) - .RTM(JctHDSect1) / (CP1 - BP1 * Dp1 - .vp(1))
+                    Residual1 = .VVSecOld(sect1, True) + (PSI * (PumpFlow - UpFlow) + (1.0F - PSI) * (FlowUpOld2 - FlowUpOld1)) * (Deps / .rho) - .RTM(sect1) / (CP1 - BP1 * UpFlow - .vp(1))
 
                     'Derivative of EQUATION 1
-                    DF10 = -BP1 * .RTM(JctHDSect1) / System.Math.Pow(.vp(1) - CP1 + BP1 * Dp1, 2.0#) - PSI * Deps / .rho
+                    DF10 = -BP1 * .RTM(sect1) / System.Math.Pow(.vp(1) - CP1 + BP1 * UpFlow, 2.0#) - PSI * Deps / .rho
                     Ds3 = 0
                     Da3 = PSI * Deps / .rho
                 End With
 
                 With PipeObj(pipe2)
                     'EQUATION 2 to be satisfied
-                    DM1 = .VVSecOld(Pvs1, True) + (PSI * (Dm2 - BestQ2P) + (1.0F - PSI) * (FlowDnOld2 - FlowUpOld2)) * (Deps / .rho) - .RTM(Pvs1) / (CM2 + BM2 * Dm2 - .vp(1))
+                    Residual2 = .VVSecOld(sect2, True) + (PSI * (DnFlow - PumpFlow) + (1.0F - PSI) * (FlowDnOld2 - FlowUpOld2)) * (Deps / .rho) - .RTM(sect2) / (CM2 + BM2 * DnFlow - .vp(1))
                     Ds2 = 0
-                    Da4 = BM2 * .RTM(Pvs1) / System.Math.Pow(CM2 + BM2 * Dm2 - .vp(1), 2.0#) + PSI * Deps / .rho
+                    Da4 = BM2 * .RTM(sect2) / System.Math.Pow(CM2 + BM2 * DnFlow - .vp(1), 2.0#) + PSI * Deps / .rho
                     Ds4 = -PSI * Deps / .rho
                 End With
 
                 '--EQUATION 3: to account for cavitation at the pump
-                If BestQ2P > 0.0# Then
-                    Dg = DelAlpha * (A1 + A2 * BestQ2P + A3 * BestQ2P ^ 2.0# + A4 * BestQ2P ^ 3.0# + A5 * BestQ2P ^ 4.0#) - (CM2 + BM2 * Dm2 - (CP1 - BP1 * Dp1)) - DP_JctHydro(jct)
+                If PumpFlow > 0.0# Then
+                    Residual3 = DelAlpha * (A1 + A2 * PumpFlow + A3 * PumpFlow ^ 2.0# + A4 * PumpFlow ^ 3.0# + A5 * PumpFlow ^ 4.0#) - (CM2 + BM2 * DnFlow - (CP1 - BP1 * UpFlow)) - DP_JctHydro(jct)
                     ' minus sign because this from node 1 to 2
                     DF01 = -BP1
                     DF02 = -BM2
-                    DF20 = DelAlpha * (A2 + 2.0F * A3 * BestQ2P + 3.0F * A4 * BestQ2P ^ 2.0# + 4.0F * A5 * BestQ2P ^ 3.0#)
+                    DF20 = DelAlpha * (A2 + 2.0F * A3 * PumpFlow + 3.0F * A4 * PumpFlow ^ 2.0# + 4.0F * A5 * PumpFlow ^ 3.0#)
                 Else
                     With JctObj(jct).JPump
                         Select Case .PumpConfig(.CurrentConfig).CurveFitType
                             Case CurveFitTypeEnum.CurveFitTypePolynomial
                                 'impeller ratio doesn't need to be applied because we're using a polynomial fit.
-                                OSPC = A1
+                                ShutoffPressure = A1
                             Case CurveFitTypeEnum.CurveFitTypeXYPairs
                                 If .PressureType = pressureTypeEnum.PressureGaugeOrSolverUnits Then
                                     With ComponentData.RawDataManager(.PumpCurveSetIndex)
@@ -631,69 +630,69 @@ Partial Module SolverTransient_Mod
                                         ' and impellerRatio. For alf = 0.9 and impellerRatio = 1
                                         ' it is 0.81 of the stored value. The other branch
                                         ' converts head to pressure first.
-                                        OSPC = .GetInterpolatedValueSolverUnits(0.0!, 1, True, 0, False, False, False) * (alf ^ 2) * (impellerRatio ^ 2)
+                                        ShutoffPressure = .GetInterpolatedValueSolverUnits(0.0!, 1, True, 0, False, False, False) * (alf ^ 2) * (impellerRatio ^ 2)
                                     End With
                                 Else
                                     With ComponentData.RawDataManager(.PumpCurveSetIndex)
-                                        OSPC = .GetInterpolatedValueSolverUnits(0.0!, 1, True, 0, False, False, False) * JctObj(jct).JPump.GetHtoP() * (alf ^ 2) * (impellerRatio ^ 2)
+                                        ShutoffPressure = .GetInterpolatedValueSolverUnits(0.0!, 1, True, 0, False, False, False) * JctObj(jct).JPump.GetHtoP() * (alf ^ 2) * (impellerRatio ^ 2)
                                     End With
                                 End If
 
                         End Select
                     End With
-                    Dg = DelAlpha * (OSPC) - (CM2 + BM2 * Dm2 - (CP1 - BP1 * Dp1)) - DP_JctHydro(jct)
+                    Residual3 = DelAlpha * (ShutoffPressure) - (CM2 + BM2 * DnFlow - (CP1 - BP1 * UpFlow)) - DP_JctHydro(jct)
                     DF01 = -BP1
                     DF02 = -BM2
                     DF20 = 0.0#
                 End If
 
                 ' A point is stored as best only when its residual sum beats every earlier one and
-                ' the upstream pressure CP1 - BP1*Dp1 is positive. The starting threshold is 1000.
+                ' the upstream pressure CP1 - BP1*UpFlow is positive. The starting threshold is 1000.
                 ' Storing a point resets the count of non-improving steps.
-                If System.Math.Abs(D7vvs) + System.Math.Abs(DM1) + DelAlpha * System.Math.Abs(Dg) < Tiny And CP1 - BP1 * Dp1 > 0.0# Then
+                If System.Math.Abs(Residual1) + System.Math.Abs(Residual2) + DelAlpha * System.Math.Abs(Residual3) < BestResidual And CP1 - BP1 * UpFlow > 0.0# Then
                     'Store current corrections in case we need them later
-                    BestM1 = Dp1
-                    BestQ2P2 = Dm2
-                    BestQ2P3 = BestQ2P
-                    Tiny = System.Math.Abs(D7vvs) + System.Math.Abs(DM1) + DelAlpha * System.Math.Abs(Dg)
+                    BestUpFlow = UpFlow
+                    BestDnFlow = DnFlow
+                    BestPumpFlow = PumpFlow
+                    BestResidual = System.Math.Abs(Residual1) + System.Math.Abs(Residual2) + DelAlpha * System.Math.Abs(Residual3)
                     'Reset the number of Out of Speed Range iterations to 0 (zero)
-                    N_Iterations_Counter = 0
+                    StepsWithoutImprovement = 0
                 Else
                     ' A stage gives up when the residual exceeds 1e10, or when more than MaxIter
                     ' steps in a row fail to improve the best point.
-                    If System.Math.Abs(D7vvs) + System.Math.Abs(DM1) + DelAlpha * System.Math.Abs(Dg) > 10000000000.0# Then Exit For
-                    If N_Iterations_Counter > MaxIter Then Exit For
+                    If System.Math.Abs(Residual1) + System.Math.Abs(Residual2) + DelAlpha * System.Math.Abs(Residual3) > 10000000000.0# Then Exit For
+                    If StepsWithoutImprovement > MaxIter Then Exit For
                 End If
 
                 '---Adjust speed corrections by multiplying by iteration-speed adjustment factor
-                f1 = Da3 * Da4 * DF01 + DF10 * Ds4 * DF02 - DF10 * Da4 * DF20
-                If f1 = 0 Then
+                Determinant = Da3 * Da4 * DF01 + DF10 * Ds4 * DF02 - DF10 * Da4 * DF20
+                If Determinant = 0 Then
                     TransientSolverError = SolverErrorEnum.TRANSIENT_ITERATION_ERROR
                     Exit For
                 End If
 
-                DDelD7p1 = (Da3 * Da4 * Dg - Da3 * DM1 * DF02 + D7vvs * Ds4 * DF02 - D7vvs * Da4 * DF20) / f1
-                DDels1 = (DF10 * Ds4 * Dg + Da3 * DM1 * DF01 - D7vvs * Ds4 * DF01 - DF10 * DM1 * DF20) / f1
-                DDelM1 = -((DF10 * Da4 * Dg - D7vvs * Da4 * DF01 - DF10 * DM1 * DF02) / f1)
+                UpFlowStep = (Da3 * Da4 * Residual3 - Da3 * Residual2 * DF02 + Residual1 * Ds4 * DF02 - Residual1 * Da4 * DF20) / Determinant
+                DnFlowStep = (DF10 * Ds4 * Residual3 + Da3 * Residual2 * DF01 - Residual1 * Ds4 * DF01 - DF10 * Residual2 * DF20) / Determinant
+                PumpFlowStep = -((DF10 * Da4 * Residual3 - Residual1 * Da4 * DF01 - DF10 * Residual2 * DF02) / Determinant)
 
                 'This helps smooth the obstacle caused by pump solution cavitation
-                Dp1 = Dp1 - DDelD7p1 * alph
-                Dm2 = Dm2 - DDels1 * alph
-                BestQ2P = BestQ2P - DDelM1 * alph
+                UpFlow = UpFlow - UpFlowStep * alph
+                DnFlow = DnFlow - DnFlowStep * alph
+                PumpFlow = PumpFlow - PumpFlowStep * alph
 
                 'if dh is negative and no iteration is attempted to correct the C+ and C- characteristic equations
                 'value of JPump.SpeedSolver is incremented by 0.01.
                 'The final converged solution should yield result where the solution pump flow
                 'is consistent with the alph pump speed correction factor. In addition, the C+ and C- characteristic
                 'equations are satisfied on both error components.
-                If CP1 - BP1 * Dp1 < PipeObj(JctHDPipe).vp(1) And System.Math.Abs(D7vvs) + System.Math.Abs(DM1) + DelAlpha * System.Math.Abs(Dg) < 0.000000000001 And DelAlpha > 0.0 Then
+                If CP1 - BP1 * UpFlow < PipeObj(pipe1).vp(1) And System.Math.Abs(Residual1) + System.Math.Abs(Residual2) + DelAlpha * System.Math.Abs(Residual3) < 0.000000000001 And DelAlpha > 0.0 Then
                     DelAlpha = DelAlpha - 0.01
                     'Check to see if max iterations exceeded and make sure that we
                     'don't alter the speed too dramatically.
                     If DelAlpha < 0.9 Then
                         'Transfer out of speed range iteration best results to those used
-                        Call SubVpPumpFlowCorrection(Dp1, Dm2, BestQ2P, LocalConstants, jct, CP1, CM2, BP1, BM2, alf, impellerRatio)
-                        NumberOfIterations = 99
+                        Call SubVpPumpFlowCorrection(UpFlow, DnFlow, PumpFlow, LocalConstants, jct, CP1, CM2, BP1, BM2, alf, impellerRatio)
+                        TestsPassed = 99
                         Exit For
                     End If
                     If DelAlpha > 1.0 Then DelAlpha = 1.0
@@ -704,25 +703,25 @@ Partial Module SolverTransient_Mod
                 'transfer the results from the out of speed range iteration to those obtained from
                 'the speed range within the acceptable range. Increase the speed by 1 percent until
                 'exceeds sveps value.
-                If System.Math.Abs(Dp1) + System.Math.Abs(Dm2) + System.Math.Abs(BestQ2P) > 0.00001 Then
-                    If System.Math.Abs(DDelD7p1 / Dp1) < Tol Then NumberOfIterations = 1
-                    If System.Math.Abs(DDels1 / Dm2) < Tol Then NumberOfIterations = NumberOfIterations + 1
-                    If DelAlpha * System.Math.Abs(DDelM1 / BestQ2P) < Tol Then NumberOfIterations = NumberOfIterations + 1
+                If System.Math.Abs(UpFlow) + System.Math.Abs(DnFlow) + System.Math.Abs(PumpFlow) > 0.00001 Then
+                    If System.Math.Abs(UpFlowStep / UpFlow) < Tol Then TestsPassed = 1
+                    If System.Math.Abs(DnFlowStep / DnFlow) < Tol Then TestsPassed = TestsPassed + 1
+                    If DelAlpha * System.Math.Abs(PumpFlowStep / PumpFlow) < Tol Then TestsPassed = TestsPassed + 1
                 Else
-                    NumberOfIterations = 3
+                    TestsPassed = 3
                 End If
-                If System.Math.Abs(DDelD7p1) < Tol Then NumberOfIterations = NumberOfIterations + 1
-                If System.Math.Abs(DDels1) < Tol Then NumberOfIterations = NumberOfIterations + 1
-                If DelAlpha * System.Math.Abs(DDelM1) < Tol Then NumberOfIterations = NumberOfIterations + 1
-                If Tiny < Tol Then NumberOfIterations = NumberOfIterations + 1
+                If System.Math.Abs(UpFlowStep) < Tol Then TestsPassed = TestsPassed + 1
+                If System.Math.Abs(DnFlowStep) < Tol Then TestsPassed = TestsPassed + 1
+                If DelAlpha * System.Math.Abs(PumpFlowStep) < Tol Then TestsPassed = TestsPassed + 1
+                If BestResidual < Tol Then TestsPassed = TestsPassed + 1
 
                 'If cavitation occurs at the tail end of the pipe in the first stage, then set
-                'NumberOfIterations to 0 as the existing solution above is equal to the cavitation solution.
-                If CP1 - BP1 * Dp1 < PipeObj(JctHDPipe).vp(1) And i < 1 Then NumberOfIterations = 0
+                'TestsPassed to 0 as the existing solution above is equal to the cavitation solution.
+                If CP1 - BP1 * UpFlow < PipeObj(pipe1).vp(1) And i < 1 Then TestsPassed = 0
 
                 'this keeps us inside the range for at least half the iterations OR if case where solution not within range
                 '(duty pt objects have null entries), if we get the minimal pressure at too many steps in, give up
-                If CP1 - BP1 * Dp1 < 0.0# And i < 5 And DelAlpha = 1.0 Then NumberOfIterations = 0
+                If CP1 - BP1 * UpFlow < 0.0# And i < 5 And DelAlpha = 1.0 Then TestsPassed = 0
 
                 'Better solution boundary control is necessary to catch values for XY-Fit pump curves
                 'that fall beyond the max/min values.
@@ -730,20 +729,20 @@ Partial Module SolverTransient_Mod
                     ' For XY-pair curves, a flow outside the fitted range that is also below the
                     ' zero crossing of the local line, -a0/a1, is not accepted. LocalConstants(1)
                     ' must be nonzero here.
-                    If (BestQ2P > 0.0#) And ((BestQ2P < LowFlowLimit) Or (BestQ2P > HighFlowLimit)) Then
-                        If BestQ2P < -LocalConstants(0) / LocalConstants(1) Then
-                            NumberOfIterations = 0
+                    If (PumpFlow > 0.0#) And ((PumpFlow < LowFlowLimit) Or (PumpFlow > HighFlowLimit)) Then
+                        If PumpFlow < -LocalConstants(0) / LocalConstants(1) Then
+                            TestsPassed = 0
                         End If
                     End If
                 End If
 
                 ' The solution is accepted directly only if the upstream side is above vapour
                 ' pressure. Otherwise the vapour-pressure correction replaces it first.
-                If NumberOfIterations = 7 Then
-                    If CP1 - BP1 * Dp1 > PipeObj(JctHDPipe).vp(1) Then
+                If TestsPassed = 7 Then
+                    If CP1 - BP1 * UpFlow > PipeObj(pipe1).vp(1) Then
                         Exit For
                     Else
-                        Call SubVpPumpFlowCorrection(Dp1, Dm2, BestQ2P, LocalConstants, jct, CP1, CM2, BP1, BM2, alf, impellerRatio)
+                        Call SubVpPumpFlowCorrection(UpFlow, DnFlow, PumpFlow, LocalConstants, jct, CP1, CM2, BP1, BM2, alf, impellerRatio)
                         Exit For
                     End If
                 End If
@@ -751,12 +750,12 @@ Partial Module SolverTransient_Mod
             Next InnerIter
 
             ' A count of 7 (accepted) or 99 (vapour correction applied) ends all stages.
-            If NumberOfIterations > 6 Then Exit For
+            If TestsPassed > 6 Then Exit For
 
             ' After the last stage, a residual over ResidualTol or an upstream pressure still
             ' below vapour pressure sets the solver error. Debug.Assert stops only debug builds.
             If i >= NumStages Then
-                If System.Math.Abs(D7vvs) + System.Math.Abs(DM1) + System.Math.Abs(Dg) > ResidualTol Or CP1 - BP1 * Dp1 < PipeObj(JctHDPipe).vp(1) Then
+                If System.Math.Abs(Residual1) + System.Math.Abs(Residual2) + System.Math.Abs(Residual3) > ResidualTol Or CP1 - BP1 * UpFlow < PipeObj(pipe1).vp(1) Then
                     System.Diagnostics.Debug.Assert(False)
                     TransientSolverError = SolverErrorEnum.DGCM_PUMP_ITERATION_ERROR
                 End If
@@ -764,25 +763,25 @@ Partial Module SolverTransient_Mod
         Next i
 
         '---Assign speed on upstream node of JPump object
-        With PipeObj(JctHDPipe)
-            ' Dp1 and Dm2 are the pipe-side flows at the pump sections. BestQ2P is written as the
+        With PipeObj(pipe1)
+            ' UpFlow and DnFlow are the pipe-side flows at the pump sections. PumpFlow is written as the
             ' pump-side flow on both, and the difference between them is what changes the vapour
             ' volumes.
-            .FlowUpSecNew(JctHDSect1) = Dp1
-            .FlowDnSecNew(JctHDSect1) = BestQ2P
-            .PInteriorNew(JctHDSect1) = PP(Q2, JctHDPipe, JctHDSect1)
-            .PStagSecNew(JctHDSect1) = PP(Dp1, JctHDPipe, JctHDSect1)
+            .FlowUpSecNew(sect1) = UpFlow
+            .FlowDnSecNew(sect1) = PumpFlow
+            .PInteriorNew(sect1) = PP(Q2, pipe1, sect1)
+            .PStagSecNew(sect1) = PP(UpFlow, pipe1, sect1)
         End With
 
         '---Assign speed on downstream node of JPump object
         With PipeObj(pipe2)
-            .FlowDnSecNew(Pvs1) = Dm2
-            .FlowUpSecNew(Pvs1) = BestQ2P
-            .PInteriorNew(Pvs1) = PM(Q2, pipe2, Pvs1)
-            .PStagSecNew(Pvs1) = PM(Dm2, pipe2, Pvs1)
+            .FlowDnSecNew(sect2) = DnFlow
+            .FlowUpSecNew(sect2) = PumpFlow
+            .PInteriorNew(sect2) = PM(Q2, pipe2, sect2)
+            .PStagSecNew(sect2) = PM(DnFlow, pipe2, sect2)
         End With
 
-        PumpSolnByIteration_DGCM = BestQ2P
+        PumpSolnByIteration_DGCM = PumpFlow
         ' This runs after the new flows and pressures are stored.
         Call UpdateVV_DGCM(jct)
 

@@ -217,7 +217,7 @@ Partial Module SolverTransient_Mod
             Dim iPipe As Integer
             Dim iSection As Long
 
-            Dim C1, C2, CC, DD As Double
+            Dim CpSec, CMSec, BPSec, BMSec As Double
             Dim BV, BB, dtrp, A, B As Double
 
             Dim SecIncrement As Long = 1
@@ -277,14 +277,14 @@ Partial Module SolverTransient_Mod
                 End If
 
                 For iSection = bSolutionStartPoint To bSolutionEndPoint Step SecIncrement
-                    GetCharacteristicConstants(iPipe, iSection, iPipe, iSection, C1, C2, CC, DD)
+                    GetCharacteristicConstants(iPipe, iSection, iPipe, iSection, CpSec, CMSec, BPSec, BMSec)
 
                     Select Case ActiveCavitationModel
                         Case cavitationModelEnum.cavitationModelNone
                             'No need for a section model because section model would act identically
 
-                            pPipe.PStagSecNew(iSection) = InteriorPipePressure(C1, C2, CC, DD, 0)
-                            pPipe.FlowUpSecNew(iSection) = InteriorPipeFlow(C1, C2, CC, DD, 0)
+                            pPipe.PStagSecNew(iSection) = InteriorPipePressure(CpSec, CMSec, BPSec, BMSec, 0)
+                            pPipe.FlowUpSecNew(iSection) = InteriorPipeFlow(CpSec, CMSec, BPSec, BMSec, 0)
                             ' With no cavity volume between them, the upstream and downstream
                             ' flows at a section are equal.
                             pPipe.FlowDnSecNew(iSection) = pPipe.FlowUpSecNew(iSection)
@@ -321,25 +321,25 @@ Partial Module SolverTransient_Mod
 
                                 End If
                             Else
-                                pPipe.PStagSecNew(iSection) = InteriorPipePressure(C1, C2, CC, DD, 0)
-                                pPipe.FlowUpSecNew(iSection) = InteriorPipeFlow(C1, C2, CC, DD, 0)
+                                pPipe.PStagSecNew(iSection) = InteriorPipePressure(CpSec, CMSec, BPSec, BMSec, 0)
+                                pPipe.FlowUpSecNew(iSection) = InteriorPipeFlow(CpSec, CMSec, BPSec, BMSec, 0)
                                 pPipe.FlowDnSecNew(iSection) = pPipe.FlowUpSecNew(iSection)
 
                             End If
 
 
                         Case cavitationModelEnum.cavitationModelDGCM
-                            ' This is a Double division, so CC + DD = 0 yields infinity rather
+                            ' This is a Double division, so BPSec + BMSec = 0 yields infinity rather
                             ' than an exception.
-                            BB = 1 / (CC + DD)
+                            BB = 1 / (BPSec + BMSec)
 
                             ' PInteriorNew is the liquid-only pressure. It feeds the A and B
                             ' coefficients and the vapour-pressure crossing test below.
-                            pPipe.PInteriorNew(iSection) = InteriorPipePressure(C1, C2, CC, DD, 0)
+                            pPipe.PInteriorNew(iSection) = InteriorPipePressure(CpSec, CMSec, BPSec, BMSec, 0)
 
                             BV = BVCalc(pPipe.VVSecOld(iSection), pPipe.rho, (pPipe.FlowDnSecOld(iSection) - pPipe.FlowUpSecOld(iSection)))
-                            A = CC * DD * BB * BV - pPipe.vp(pPipe.ThermalCodeNum) - pPipe.PInteriorNew(iSection)
-                            B = -CC * DD * BB * (BV * pPipe.vp(pPipe.ThermalCodeNum) + pPipe.RTM(iSection) * pPipe.rho / (DeltaTime * PSI)) + pPipe.vp(pPipe.ThermalCodeNum) * pPipe.PInteriorNew(iSection)
+                            A = BPSec * BMSec * BB * BV - pPipe.vp(pPipe.ThermalCodeNum) - pPipe.PInteriorNew(iSection)
+                            B = -BPSec * BMSec * BB * (BV * pPipe.vp(pPipe.ThermalCodeNum) + pPipe.RTM(iSection) * pPipe.rho / (DeltaTime * PSI)) + pPipe.vp(pPipe.ThermalCodeNum) * pPipe.PInteriorNew(iSection)
 
                             pPipe.PStagSecNew(iSection) = PressureCalcDGCM(A, B, pPipe.vp(pPipe.ThermalCodeNum))
 
@@ -370,8 +370,8 @@ Partial Module SolverTransient_Mod
                             ' drops below vp.
                             If pPipe.VVSecOld(iSection, False) <= 0 Then
 
-                                pPipe.PStagSecNew(iSection) = InteriorPipePressure(C1, C2, CC, DD, 0)
-                                pPipe.FlowDnSecNew(iSection) = InteriorPipeFlow(C1, C2, CC, DD, 0)
+                                pPipe.PStagSecNew(iSection) = InteriorPipePressure(CpSec, CMSec, BPSec, BMSec, 0)
+                                pPipe.FlowDnSecNew(iSection) = InteriorPipeFlow(CpSec, CMSec, BPSec, BMSec, 0)
 
                                 pPipe.FlowUpSecNew(iSection) = pPipe.FlowDnSecNew(iSection)
 
@@ -401,8 +401,8 @@ Partial Module SolverTransient_Mod
                                 If pPipe.VVSecNew(iSection) <= 0 Then
                                     'Calculate a pressure which corresponds to thermal volume
                                     pPipe.VVSecNew(iSection) = OOON_VV
-                                    pPipe.PStagSecNew(iSection) = InteriorPipePressure(C1, C2, CC, DD, 0)
-                                    pPipe.FlowDnSecNew(iSection) = InteriorPipeFlow(C1, C2, CC, DD, 0) 'FlowDn variable becomes a usefull flow rate
+                                    pPipe.PStagSecNew(iSection) = InteriorPipePressure(CpSec, CMSec, BPSec, BMSec, 0)
+                                    pPipe.FlowDnSecNew(iSection) = InteriorPipeFlow(CpSec, CMSec, BPSec, BMSec, 0) 'FlowDn variable becomes a usefull flow rate
                                     pPipe.FlowUpSecNew(iSection) = pPipe.FlowDnSecNew(iSection)
                                     If GetStaticPressure(iPipe, iSection, pPipe.vp(pPipe.ThermalCodeNum), False) < pPipe.vp(pPipe.ThermalCodeNum) Then pPipe.PStagSecNew(iSection) = GetStagnationPressure(pPipe.vp(pPipe.ThermalCodeNum), iPipe, iSection)
 

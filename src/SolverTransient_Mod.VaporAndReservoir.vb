@@ -41,31 +41,31 @@ Partial Module SolverTransient_Mod
                 Dim iteration As Integer
                 Dim check As Double
                 Dim psum As Double
-                Dim kSum As Double
+                Dim vvSum As Double
                 Dim maxIterations As Integer = 1000
                 Dim minPressureChange As Double = 0.00001
                 Dim minResidual As Double = 0.000000000001
-                Dim minFlowChange As Double = 0.000001
-                Dim minPressureRate As Double = 0.00000001
+                Dim minPressureStep As Double = 0.000001
+                Dim minFlowMismatch As Double = 0.00000001
                 Dim i As Integer
                 Dim pipenum As Integer
-                Dim pxNew As Double
+                Dim legFlow As Double
                 Dim px As Double
                 Dim pendSec As Long
-                Dim scf2 As Single
-                Dim Kinit As Single
+                Dim legK As Single
+                Dim legCv As Single
                 Dim bv As Double
                 Dim aCoeff As Double
                 Dim bCoeff As Double
                 Dim flows As Double
-                Dim flowsNew As Double
+                Dim bracketWidth As Double
                 Dim pOld As Double
                 Dim flowc As Double
                 Dim Qpsum As Double
                 Dim QCoefMin As Double
                 Dim QCoefMax As Double
-                Dim PCoefMin As Double
-                Dim PCoefMax As Double
+                Dim bracketMin As Double
+                Dim bracketMax As Double
                 Dim deltaP As Double
                 Dim deltaPNew As Double
 
@@ -80,24 +80,24 @@ Partial Module SolverTransient_Mod
                         End With 'PipeObj(JctObj(jct).PipeIndex(i))
                     Next
 
-                    ' kSum is the cavity volume implied by the current junction pressure, psum/(p
+                    ' vvSum is the cavity volume implied by the current junction pressure, psum/(p
                     ' - vp), the same form PressureKnownCalc uses for VVSecNew. The junction
                     ' pressure must differ from the first pipe's vp(1), which is applied to every
                     ' leg here.
-                    kSum = psum / (.TransientJctPressure - PipeObj(.PipeIndex(1)).vp(1))
+                    vvSum = psum / (.TransientJctPressure - PipeObj(.PipeIndex(1)).vp(1))
 
                     flows = .TransientJctNetFlow
 
                     ' QCoefMin is the trial flow at which the cavity volume in the pressure
                     ' formula below drops to zero and the pressure becomes unbounded. It comes
-                    ' from kSum + (PSI*Q + (1 - PSI)*flows)*DeltaTime/rho = 0, so PSI must be
+                    ' from vvSum + (PSI*Q + (1 - PSI)*flows)*DeltaTime/rho = 0, so PSI must be
                     ' nonzero.
-                    QCoefMin = (1 - 1 / PSI) * flows - AvgRhoAtJct(jct) * kSum / (DeltaTime * PSI)
+                    QCoefMin = (1 - 1 / PSI) * flows - AvgRhoAtJct(jct) * vvSum / (DeltaTime * PSI)
                     ' QCoefMax is the trial flow at which the pressure is only minPressureChange
                     ' above vp(1). Together the two values bracket the usable flows. For example,
-                    ' with psum 2, kSum 1, rho 1, DeltaTime 1, PSI 1 and flows 0, QCoefMin = -1
+                    ' with psum 2, vvSum 1, rho 1, DeltaTime 1, PSI 1 and flows 0, QCoefMin = -1
                     ' and QCoefMax = 2/0.00001 - 1 = 199999.
-                    QCoefMax = (psum / minPressureChange - kSum) * AvgRhoAtJct(jct) / (DeltaTime * PSI) + (1 - 1 / PSI) * flows
+                    QCoefMax = (psum / minPressureChange - vvSum) * AvgRhoAtJct(jct) / (DeltaTime * PSI) + (1 - 1 / PSI) * flows
 
                     ' When QCoefMin is negative, flowc keeps its starting value of zero, which
                     ' lies above QCoefMin. Otherwise the search starts at the midpoint.
@@ -106,13 +106,13 @@ Partial Module SolverTransient_Mod
                     End If
 
 
-                    ' Each pass turns the trial flow flowc into a pressure with P = psum/(kSum +
+                    ' Each pass turns the trial flow flowc into a pressure with P = psum/(vvSum +
                     ' weighted flow*DeltaTime/rho) + vp. It then sums the leg flows that pressure
                     ' drives and narrows the bracket on the mismatch.
                     For iteration = 1 To maxIterations
 
                         'first guess at pressure
-                        JctPressure = psum / (kSum + (PSI * flowc + (1 - PSI) * flows) * DeltaTime / AvgRhoAtJct(jct)) + PipeObj(.PipeIndex(1)).vp(1)
+                        JctPressure = psum / (vvSum + (PSI * flowc + (1 - PSI) * flows) * DeltaTime / AvgRhoAtJct(jct)) + PipeObj(.PipeIndex(1)).vp(1)
 
                         ' Net algebraic sum of the inflows
                         Qpsum = -FlowIn
@@ -121,9 +121,9 @@ Partial Module SolverTransient_Mod
                             'Last section in pipe i
                             pendSec = GetPipeSectionAtEnd(jct, .PipeIndex(i), -1)
 
-                            scf2 = GetKFromBranchOrTee(i, jct) * JctObj(jct).DesignFactor
+                            legK = GetKFromBranchOrTee(i, jct) * JctObj(jct).DesignFactor
 
-                            Kinit = Cv_From_K_Fathom(.PipeIndex(i), scf2, diaChangeEnum.diaSolverReduced)
+                            legCv = Cv_From_K_Fathom(.PipeIndex(i), legK, diaChangeEnum.diaSolverReduced)
 
                             Select Case JctObj(jct).JctType
                                 Case JunctionTypes.BranchType
@@ -136,9 +136,9 @@ Partial Module SolverTransient_Mod
                             ' A positive scaled K marks the contraction side, whose flow comes
                             ' from the loss relation. Other legs take characteristic flows
                             ' directly: MP when the signed index is positive, MM otherwise.
-                            If scf2 > 0 Then 'contraction side solve for flow
-                                BranchLegFlowWithLoss(.PipeIndex(i), Kinit, pxNew, CDbl(px), jct)
-                                Qpsum += pxNew
+                            If legK > 0 Then 'contraction side solve for flow
+                                BranchLegFlowWithLoss(.PipeIndex(i), legCv, legFlow, px, jct)
+                                Qpsum += legFlow
                             Else ' Express area loss as a linear function of flow
                                 If .PipeIndexSigned(i) > 0 Then
                                     Qpsum -= MP(px, .PipeIndex(i), pendSec,, 0)
@@ -155,28 +155,28 @@ Partial Module SolverTransient_Mod
                             ' which part of [QCoefMin, QCoefMax] is kept. Later passes move only
                             ' one end of the bracket.
                             If Qpsum < flowc Then
-                                PCoefMax = flowc
-                                PCoefMin = QCoefMin
+                                bracketMax = flowc
+                                bracketMin = QCoefMin
                             Else
-                                PCoefMin = flowc
-                                PCoefMax = QCoefMax
+                                bracketMin = flowc
+                                bracketMax = QCoefMax
                             End If
-                            If PCoefMin < QCoefMin Then PCoefMin = QCoefMin
+                            If bracketMin < QCoefMin Then bracketMin = QCoefMin
                         Else
                             If Qpsum > flowc Then
-                                PCoefMin = flowc
-                            Else : PCoefMax = flowc
+                                bracketMin = flowc
+                            Else : bracketMax = flowc
                             End If
                         End If
 
-                        flowsNew = PCoefMax - PCoefMin
+                        bracketWidth = bracketMax - bracketMin
 
                         ' For the first four passes, the average of the trial and computed flow is
                         ' used when it lies strictly inside the bracket. After that, or when it
                         ' falls outside, the bracket is bisected, so it always shrinks.
-                        If (flowc + Qpsum) / 2 < PCoefMax And (flowc + Qpsum) / 2 > PCoefMin And iteration < 5 Then
+                        If (flowc + Qpsum) / 2 < bracketMax And (flowc + Qpsum) / 2 > bracketMin And iteration < 5 Then
                             flowc = (flowc + Qpsum) / 2
-                        Else : flowc = PCoefMin + flowsNew / 2
+                        Else : flowc = bracketMin + bracketWidth / 2
                         End If
 
 
@@ -184,7 +184,7 @@ Partial Module SolverTransient_Mod
                         ' than minResidual, or when both the flow mismatch and the pressure change
                         ' since the last pass are small. pOld is zero on the first pass. After
                         ' maxIterations the last values are used as they stand.
-                        If flowsNew < minResidual Or Math.Abs(Qpsum - flowc) < minPressureRate And Math.Abs(JctPressure - pOld) < minFlowChange Then GoTo ItsDone
+                        If bracketWidth < minResidual Or Math.Abs(Qpsum - flowc) < minFlowMismatch And Math.Abs(JctPressure - pOld) < minPressureStep Then GoTo ItsDone
                         pOld = JctPressure
 
                     Next iteration
@@ -217,7 +217,7 @@ ItsDone:
                                 flows -= .FlowUpSecOld(pendSec)
                             End If
                             psum += .RTM(pendSec)
-                            kSum += .VVSecOld(pendSec, True)
+                            vvSum += .VVSecOld(pendSec, True)
                         End With
                     Next i
 
@@ -225,7 +225,7 @@ ItsDone:
                     ' the whole junction.
                     With PipeObj(JctObj(jct).PipeIndex(1))
 
-                        bv = BVCalc(kSum, .rho, flows)
+                        bv = BVCalc(vvSum, .rho, flows)
                         aCoeff = bv / SumB - .vp(1) - (SumC + FlowIn) / SumB
                         bCoeff = -1 / SumB * (bv * .vp(1) + psum * .rho / (DeltaTime * PSI)) + .vp(1) * (SumC + FlowIn) / SumB
 
@@ -453,7 +453,7 @@ ItsDone:
 
         'set pressure specified in cvp file
         Dim kpipe As Integer
-        Dim pipeNums As Integer
+        Dim pipeNum As Integer
         Dim densSum As Single
         Dim pendSec As Long
         Dim pres As Double
@@ -480,12 +480,12 @@ ItsDone:
 
         With JctObj(jct)
             For kPipe = 1 To .NumberOfPipes
-                pipeNums = .PipeIndex(kPipe)
+                pipeNum = .PipeIndex(kPipe)
 
                 Dim end1 As Boolean = False
 
                 If PipesSupportPartiallyFull Then
-                    With PipeObj(pipeNums)
+                    With PipeObj(pipeNum)
                         ' end1 marks a partially full pipe whose high end is this junction. That
                         ' end gets the unadjusted pressure and sets the gas pocket flag.
                         If .PartialPipeStatus > 1 And .JctIndexHighElevation = jct Then
@@ -497,23 +497,23 @@ ItsDone:
                 Dim PressureLocal As Double = pres
                 If .JPresKnown.PipeElevDeltaFt(kPipe) <> 0 And Not end1 Then
                     'adjust pressure based on elevation change
-                    PressureLocal = PressureLocal - .JPresKnown.PipeElevDeltaFt(kPipe) * PipeObj(pipeNums).HToP
+                    PressureLocal = PressureLocal - .JPresKnown.PipeElevDeltaFt(kPipe) * PipeObj(pipeNum).HToP
                 End If
 
                 If Not end1 Then
-                    Call UpdateData_KnownPressure(jct, PressureLocal, , pipeNums, False, False, (.JPresKnown.Stagnation = 0))
+                    Call UpdateData_KnownPressure(jct, PressureLocal, , pipeNum, False, False, (.JPresKnown.Stagnation = 0))
                 Else
-                    Call UpdateData_KnownPressure(jct, pres, True, pipeNums, False, False, False)
+                    Call UpdateData_KnownPressure(jct, pres, True, pipeNum, False, False, False)
                 End If
 
                 If PipesSupportPartiallyFull Then
-                    If Not end1 And PipeObj(pipeNums).PartialPipeStatus >= 1 Then
+                    If Not end1 And PipeObj(pipeNum).PartialPipeStatus >= 1 Then
                         ' A partly full pipe with negative flow into this junction is reworked the
                         ' same way as end1.
-                        If GetFlowIntoJct(jct, pipeNums) < 0 Then
+                        If GetFlowIntoJct(jct, pipeNum) < 0 Then
                             end1 = True
                             'if pipe is full then we redo the full calc stack to make it full
-                            Call UpdateData_KnownPressure(jct, pres, True, pipeNums, False, False, False)
+                            Call UpdateData_KnownPressure(jct, pres, True, pipeNum, False, False, False)
                         End If
                     End If
                 End If
@@ -525,22 +525,22 @@ ItsDone:
                 End If
 
                 If .JPresKnown.ResistanceDataExists Or (.JPresKnown.Stagnation = 1 And Not end1) Then
-                    Call CalcLocalLosses(jct, PressureLocal, pipeNums)
+                    Call CalcLocalLosses(jct, PressureLocal, pipeNum)
 
                     If .JPresKnown.Stagnation = 1 Then
                         If .PipeIndexSigned(kPipe) > 0 Then
-                            pendSec = PipeObj(pipeNums).NSections
+                            pendSec = PipeObj(pipeNum).NSections
                             ' With Stagnation = 1 the stored value is the stagnation pressure,
                             ' static plus StaticMultiplier*Q^2, so flow direction does not change
                             ' the sign. For example, a multiplier of 0.002 and a flow of 10 add
                             ' 0.2.
-                            PressureLocal += .JPresKnown.StaticMultiplier * PipeObj(pipeNums).FlowDnSecNew(pendSec) ^ 2
+                            PressureLocal += .JPresKnown.StaticMultiplier * PipeObj(pipeNum).FlowDnSecNew(pendSec) ^ 2
                         Else
                             pendSec = 0
-                            PressureLocal += .JPresKnown.StaticMultiplier * PipeObj(pipeNums).FlowUpSecNew(pendSec) ^ 2
+                            PressureLocal += .JPresKnown.StaticMultiplier * PipeObj(pipeNum).FlowUpSecNew(pendSec) ^ 2
                         End If
 
-                        PipeObj(pipeNums).PStagSecNew(pendSec) = PressureLocal
+                        PipeObj(pipeNum).PStagSecNew(pendSec) = PressureLocal
 
                     End If
 
@@ -551,17 +551,17 @@ ItsDone:
                 ' flow comes from the characteristic and the other face from the cavity volume
                 ' change.
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM And Not (.JPresKnown.ResistanceDataExists Or .JPresKnown.Stagnation = 1) Then
-                    pendSec = GetPipeSectionAtEnd(jct, pipeNums, kPipe)
+                    pendSec = GetPipeSectionAtEnd(jct, pipeNum, kPipe)
 
-                    With PipeObj(pipeNums)
+                    With PipeObj(pipeNum)
                         .VVSecNew(pendSec) = .RTM(pendSec) / (PressureLocal - .vp(1))
                         ' pendSec > 0 is the pipe's last section, so its upstream face takes MP.
                         ' At section 0 the downstream face takes MM.
                         If pendSec > 0 Then
-                            .FlowUpSecNew(pendSec) = MP(PressureLocal, pipeNums, pendSec)
+                            .FlowUpSecNew(pendSec) = MP(PressureLocal, pipeNum, pendSec)
                             .FlowDnSecNew(pendSec) = .FlowUpSecNew(pendSec) + (.VVSecNew(pendSec) - .VVSecOld(pendSec, True)) * .rho / (DeltaTime * 2) + (1 - PSI) / PSI * (.FlowDnSecOld(pendSec) - .FlowUpSecOld(pendSec))
                         Else
-                            .FlowDnSecNew(pendSec) = MM(PressureLocal, pipeNums, pendSec)
+                            .FlowDnSecNew(pendSec) = MM(PressureLocal, pipeNum, pendSec)
                             .FlowUpSecNew(pendSec) = .FlowDnSecNew(pendSec) - (.VVSecNew(pendSec) - .VVSecOld(pendSec, True)) * .rho / (DeltaTime * 2) - (1 - PSI) / PSI * (.FlowDnSecOld(pendSec) - .FlowUpSecOld(pendSec))
                         End If
                     End With
@@ -586,7 +586,7 @@ ItsDone:
         Dim i As Integer
         Dim res As Single
         Dim statMult As Single
-        Dim tot As Integer
+        Dim flowDirColumn As Integer
         Dim j As Integer
         Dim StartPipe As Integer
         Dim EndPipe As Integer
@@ -609,13 +609,13 @@ ItsDone:
                 fToJct = PipeObj(pipeNum).FlowDnSecOld(pendSec)
                 j = 2
 
-                ' tot selects the resistance column: 2 for flow into the junction, 1 for flow
+                ' flowDirColumn selects the resistance column: 2 for flow into the junction, 1 for flow
                 ' away. It is judged from the old-step flow and which end of the pipe meets the
                 ' junction.
                 If fToJct >= 0 Then
-                    tot = 2  ' flow into jct
+                    flowDirColumn = 2  ' flow into jct
                 Else
-                    tot = 1  'flow away from jct
+                    flowDirColumn = 1  'flow away from jct
                 End If
             Else
                 pendSec = 0
@@ -624,9 +624,9 @@ ItsDone:
                 j = 1
 
                 If fToJct >= 0 Then
-                    tot = 1    'flow away from jct
+                    flowDirColumn = 1    'flow away from jct
                 Else
-                    tot = 2    ' flow into jct
+                    flowDirColumn = 2    ' flow into jct
                 End If
             End If
 
@@ -639,10 +639,10 @@ ItsDone:
             With JctObj(jct)
                 Select Case JctObj(jct).JctType
                     Case JunctionTypes.ReservoirType
-                        res = .JTank.Resistance(i, tot)
+                        res = .JTank.Resistance(i, flowDirColumn)
 
                     Case JunctionTypes.specHeadJctType
-                        res = .JPresKnown.Resistance(i, tot)
+                        res = .JPresKnown.Resistance(i, flowDirColumn)
                         If .JPresKnown.Stagnation = 1 Then
                             statMult = .JPresKnown.StaticMultiplier
                         End If
@@ -746,8 +746,8 @@ ItsDone:
         Dim pressLocal As Double
         Dim numPipe As Integer
         Dim pipenum As Integer
-        ' temp is Single, so FlowRateOut carries only Single precision.
-        Dim temp As Single = 0
+        ' netOutflow is Single, so FlowRateOut carries only Single precision.
+        Dim netOutflow As Single = 0
         Dim elevation As Double = 0.0R
         Dim pendSec As Long
         Dim solverObjElevation As Single
@@ -769,7 +769,7 @@ ItsDone:
                     JctObj(jct).JTank.LastElevation = elevation
 
                     ' get pressures
-                    temp = 0
+                    netOutflow = 0
                     For numPipe = 1 To .NumberOfPipes
                         pipenum = .PipeIndex(numPipe)
 
@@ -800,12 +800,12 @@ ItsDone:
                         ' Section 0 means the pipe leaves the tank, so its flow counts as outflow.
                         ' A pipe ending at the tank subtracts its last-section flow.
                         If pendSec = 0 Then
-                            temp += PipeObj(pipenum).FlowDnSecNew(pendSec)
+                            netOutflow += PipeObj(pipenum).FlowDnSecNew(pendSec)
                         Else
-                            temp -= PipeObj(pipenum).FlowDnSecNew(PipeObj(pipenum).NSections)
+                            netOutflow -= PipeObj(pipenum).FlowDnSecNew(PipeObj(pipenum).NSections)
                         End If
                     Next numPipe
-                    .JTank.FlowRateOut = CDbl(temp)
+                    .JTank.FlowRateOut = CDbl(netOutflow)
 
                     '##############################################################################################################################
                     '	FINITE AREA TANK (Auto-surge Tank)
