@@ -17,8 +17,8 @@ Partial Module SolverTransient_Mod
 
         Dim dAlpha_dt_new As Double
         Dim theta As Double
-        Dim Beta As Double
-        Dim AlphaK As Double
+        Dim TorqueIntercept As Double
+        Dim TorqueSlope As Double
         Dim Lam As Double
         Dim Fy As Double
         Dim F As Double
@@ -29,7 +29,7 @@ Partial Module SolverTransient_Mod
         Dim TorqueMotorWOmegadt As Double
         Dim StartupIter As Integer
         Dim dTorqueMotor_domega As Double
-        Dim STOP_Renamed As Boolean
+        Dim IterationConverged As Boolean
         Dim FlowUpSecNew As Double
         Dim FlowUpSecNewOld As Double
         Dim FlowDnSecNew As Double
@@ -37,27 +37,27 @@ Partial Module SolverTransient_Mod
         Dim FlowPumpOld As Double
         Dim VVSecNewUp As Double
         Dim VVSecNewDn As Double
-        Dim RTMafter As Double
-        Dim RTNafter As Double
+        Dim RTMUp As Double
+        Dim RTMDn As Double
         Dim PSIValue As Single
         Dim F10 As Double
         Dim F20 As Double
         Dim m11 As Double
-        Dim m12v0 As Double
+        Dim m13 As Double
         Dim m22 As Double
-        Dim m21v As Double
-        Dim dQ21v0 As Double
-        Dim dQ20A As Double
-        Dim Cxy As Double
-        Dim Cyx As Double
-        Dim Cyy As Double
-        Dim dQ207v As Double
-        Dim PHmefter As Double
-        Dim PHnefter As Double
-        Dim PipeSectionUp As Integer
-        Dim PipeSectionDn As Integer
-        Dim PipeSectionJ As Long
-        Dim stepv As Long
+        Dim m23 As Double
+        Dim m31 As Double
+        Dim m32 As Double
+        Dim m33 As Double
+        Dim m34 As Double
+        Dim m43 As Double
+        Dim m44 As Double
+        Dim VaporPressureUp As Double
+        Dim VaporPressureDn As Double
+        Dim Upipe As Integer
+        Dim Dpipe As Integer
+        Dim UPsec As Long
+        Dim DPsec As Long
         Dim PHerrcontrol As Double
         Dim PHpcFact As Single
         Dim VPUp As Double
@@ -66,37 +66,37 @@ Partial Module SolverTransient_Mod
         Dim Sumerr10 As Double
         Dim PHerr As Double
         Dim itCount As Long
-        Dim AnotherCounter As Long
+        Dim SegmentLoopCount As Long
         Dim dV_dt_new As Double
-        Dim Q As Double
-        Dim G As Double
+        Dim thetaDeg As Double
+        Dim LinearizedThetaDeg As Double
         Dim jInt As Integer
         Dim NextJInt As Integer
-        Dim cx As Double
-        Dim TK As Double
+        Dim HeadIntercept As Double
+        Dim HeadSlope As Double
         Dim F1 As Double
         Dim IncrementAngle As Double
         Dim IncrementAngleRad As Double
-        Dim x1 As Single
+        Dim StepTolerance As Single
         Dim XMAX As Double
-        Dim icm As Integer
+        Dim MaxSegmentLoops As Integer
         Dim Hf_Pump As Single
-        Dim QVK As Double
-        Dim QLast As Double
-        Dim incTorqueSpeed As Double
-        Dim Fourder As Double
+        Dim HeadCurveValue As Double
+        Dim dAlphaStep As Double
+        Dim dVStep As Double
+        Dim AlphaSqPlusVSq As Double
         Dim NextIndex As Integer
         Dim SpeedConverged As Boolean
-        Dim it2 As Boolean
+        Dim FlowConverged As Boolean
         Dim MotorStartUpData As Boolean
         Dim NumPumpSolverLoops As Integer
-        Dim stopFCT As Boolean
+        Dim CheckValveClosed As Boolean
         Dim dFlowUpSec As Double
         Dim dFlowDnSec As Double
         Dim dVelocity As Double
         Dim dAlphaSpeed As Double
-        Dim dX As Double
-        Dim itv As Integer
+        Dim JacobianDet As Double
+        Dim ConvergedTests As Integer
         Dim relax As Single = 1.0F
 
         NumPumpSolverLoops = 0
@@ -106,31 +106,31 @@ Partial Module SolverTransient_Mod
 ' errorLoopCount and NumPumpSolverLoops are not reset here, so each retry is limited.
 loop1:
         If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then
-            GetConnectingPipeSectionNums(jct, PipeSectionUp, PipeSectionJ, PipeSectionDn, stepv)
+            GetConnectingPipeSectionNums(jct, Upipe, UPsec, Dpipe, DPsec)
             PSIValue = ComponentData.TransientControl.PSI
             PHerrcontrol = 1.0E-7
             PHpcFact = 1
             PHerr = 1.0E-5
-            With PipeObj(PipeSectionUp)
-                RTMafter = .RTM(PipeSectionJ)
-                VVSecNewUp = .VVSecNew(PipeSectionJ)
-                PHmefter = .vp(1)
-                FlowUpSecNewOld = .FlowUpSecNew(PipeSectionJ)
+            With PipeObj(Upipe)
+                RTMUp = .RTM(UPsec)
+                VVSecNewUp = .VVSecNew(UPsec)
+                VaporPressureUp = .vp(1)
+                FlowUpSecNewOld = .FlowUpSecNew(UPsec)
                 FlowUpSecNew = FlowUpSecNewOld
             End With
-            With PipeObj(PipeSectionDn)
-                RTNafter = .RTM(stepv)
-                VVSecNewDn = .VVSecNew(stepv)
-                PHnefter = .vp(1)
-                FlowDnSecNewOld = .FlowDnSecNew(stepv)
+            With PipeObj(Dpipe)
+                RTMDn = .RTM(DPsec)
+                VVSecNewDn = .VVSecNew(DPsec)
+                VaporPressureDn = .vp(1)
+                FlowDnSecNewOld = .FlowDnSecNew(DPsec)
                 FlowDnSecNew = FlowDnSecNewOld
-                FlowPumpOld = .FlowUpSecNew(stepv)
+                FlowPumpOld = .FlowUpSecNew(DPsec)
             End With
         End If
 
-        x1 = 0.001
+        StepTolerance = 0.001
         XMAX = 1000
-        icm = 1000
+        MaxSegmentLoops = 1000
         ' Relaxation schedule by retry number: full steps first, then 0.5 with 2000 passes, then
         ' 0.1 with 10000 passes.
         Select Case errorLoopCount
@@ -143,11 +143,11 @@ loop1:
         End Select
 
         itCount = 0
-        AnotherCounter = 0
-        QLast = 0
-        incTorqueSpeed = 0
+        SegmentLoopCount = 0
+        dAlphaStep = 0
+        dVStep = 0
         SpeedConverged = False
-        it2 = False
+        FlowConverged = False
 
         With JctObj(jct).JPump
 
@@ -190,11 +190,11 @@ loop1:
             dV_dt_new = 2 * .V - .VOld
 
             'Determine if a 4Q integral CV is completely closed.  If so, set V=0.
-            stopFCT = False
+            CheckValveClosed = False
             ' A fully closed integral check valve keeps pump flow at zero for the whole step.
             If .IntegralCheckValveClosed = True Then
                 dV_dt_new = 0.0#
-                stopFCT = True
+                CheckValveClosed = True
             End If
 
             'initial guess for new angular speed
@@ -203,18 +203,18 @@ loop1:
             End If
 
             Do
-                AnotherCounter = AnotherCounter + 1
+                SegmentLoopCount = SegmentLoopCount + 1
 
                 itCount = 0
-                STOP_Renamed = False
+                IterationConverged = False
 
                 Do
                     itCount = itCount + 1
-                    itv = 0
+                    ConvergedTests = 0
 
                     ' At zero flow and zero speed the angle is undefined, so it is set to zero.
                     If dV_dt_new = 0.0# And dAlpha_dt_new = 0.0# Then
-                        Q = 0.0#
+                        thetaDeg = 0.0#
                         theta = 0.0#
                     ElseIf .FourQuadDataAngleType = FourQuadAngleType.JCT_THETA Then
                         theta = 3.1415927 + CommonNumbers.ATAN2(dV_dt_new, dAlpha_dt_new)
@@ -224,50 +224,50 @@ loop1:
                         If theta < 0.0# Then theta = theta + 2.0# * 3.1415927
                     End If
 
-                    Q = 180.0# / 3.1415927 * theta
-                    ' Segment index is 1-based. For example, Q = 37 degrees with a 5-degree
+                    thetaDeg = 180.0# / 3.1415927 * theta
+                    ' Segment index is 1-based. For example, thetaDeg = 37 degrees with a 5-degree
                     ' increment gives Int(7.4)+1 = 8, the segment from FH(8) to FH(9). Past the
                     ' last point, NextIndex wraps to 1 to close the circle.
-                    jInt = VB.Int(Q / IncrementAngle) + 1
-                    G = Q
+                    jInt = VB.Int(thetaDeg / IncrementAngle) + 1
+                    LinearizedThetaDeg = thetaDeg
                     NextIndex = jInt + 1
                     If jInt >= .NumAngleIncr + 1 Then NextIndex = 1
-                    ' Linear fit over the segment. TK is the slope per radian, and cx is the
+                    ' Linear fit over the segment. HeadSlope is the slope per radian, and HeadIntercept is the
                     ' intercept extended back to theta = 0, since FH(NextIndex) sits at jInt
                     ' increments.
-                    TK = (.FH(NextIndex) - .FH(jInt)) / IncrementAngleRad
-                    cx = .FH(NextIndex) - jInt * TK * IncrementAngleRad
+                    HeadSlope = (.FH(NextIndex) - .FH(jInt)) / IncrementAngleRad
+                    HeadIntercept = .FH(NextIndex) - jInt * HeadSlope * IncrementAngleRad
                     If IsSpeedKnown = False Then
-                        AlphaK = (.FB(NextIndex) - .FB(jInt)) / IncrementAngleRad
-                        Beta = .FB(NextIndex) - jInt * AlphaK * IncrementAngleRad
+                        TorqueSlope = (.FB(NextIndex) - .FB(jInt)) / IncrementAngleRad
+                        TorqueIntercept = .FB(NextIndex) - jInt * TorqueSlope * IncrementAngleRad
                     End If
 
-                    QVK = PumpQuadValue(jct, Q, IncrementAngle, 1, 0)
-                    QVK = QVK * .TransientPumpCH
+                    HeadCurveValue = PumpQuadValue(jct, thetaDeg, IncrementAngle, 1, 0)
+                    HeadCurveValue = HeadCurveValue * .TransientPumpCH
                     If IsSpeedKnown = False Then
-                        Tor = Beta + AlphaK * theta
+                        Tor = TorqueIntercept + TorqueSlope * theta
                     End If
 
-                    Fourder = dAlpha_dt_new ^ 2.0# + dV_dt_new ^ 2.0#
+                    AlphaSqPlusVSq = dAlpha_dt_new ^ 2.0# + dV_dt_new ^ 2.0#
 
                     'set dynamic variables for appropriate solver
                     If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then
                         ' Cavity-volume residuals for the pipe ends on each side of the pump.
                         ' PSIValue weights new-step against old-step flow differences. For
                         ' example, PSI = 1 uses only new flows.
-                        F10 = VVSecNewUp + (PSIValue * (dV_dt_new * .MR * .NumberParallelPumps - FlowUpSecNew) + (1 - PSIValue) * (FlowPumpOld - FlowUpSecNewOld)) * DeltaTime / .rho - RTMafter / (cp - BP * FlowUpSecNew - PHmefter)
-                        F20 = VVSecNewDn + (PSIValue * (FlowDnSecNew - dV_dt_new * .MR * .NumberParallelPumps) + (1 - PSIValue) * (FlowDnSecNewOld - FlowPumpOld)) * DeltaTime / .rho - RTNafter / (CM + BM * FlowDnSecNew - PHnefter)
+                        F10 = VVSecNewUp + (PSIValue * (dV_dt_new * .MR * .NumberParallelPumps - FlowUpSecNew) + (1 - PSIValue) * (FlowPumpOld - FlowUpSecNewOld)) * DeltaTime / .rho - RTMUp / (cp - BP * FlowUpSecNew - VaporPressureUp)
+                        F20 = VVSecNewDn + (PSIValue * (FlowDnSecNew - dV_dt_new * .MR * .NumberParallelPumps) + (1 - PSIValue) * (FlowDnSecNewOld - FlowPumpOld)) * DeltaTime / .rho - RTMDn / (CM + BM * FlowDnSecNew - VaporPressureDn)
                         ' Head balance residual. The pump head term is the normalized curve value
                         ' times (alpha^2 + V^2), scaled by PR and the number of series pumps.
-                        F1 = cp - CM - Hf_Pump - (BP * FlowUpSecNew + BM * FlowDnSecNew) + .PR * Fourder * QVK * .NumberSeriesPumps * PHpcFact
-                        m11 = -BP * RTMafter / System.Math.Pow(PHmefter - cp + BP * FlowUpSecNew, 2) - PSIValue * DeltaTime / .rho
-                        m12v0 = PSIValue * DeltaTime * .MR * .NumberParallelPumps / .rho
-                        m22 = BM * RTNafter / System.Math.Pow(CM - PHnefter + BM * FlowDnSecNew, 2) + PSIValue * DeltaTime / .rho
-                        m21v = -PSIValue * DeltaTime * .MR * .NumberParallelPumps / .rho
-                        dQ21v0 = -BP
-                        dQ20A = -BM
+                        F1 = cp - CM - Hf_Pump - (BP * FlowUpSecNew + BM * FlowDnSecNew) + .PR * AlphaSqPlusVSq * HeadCurveValue * .NumberSeriesPumps * PHpcFact
+                        m11 = -BP * RTMUp / System.Math.Pow(VaporPressureUp - cp + BP * FlowUpSecNew, 2) - PSIValue * DeltaTime / .rho
+                        m13 = PSIValue * DeltaTime * .MR * .NumberParallelPumps / .rho
+                        m22 = BM * RTMDn / System.Math.Pow(CM - VaporPressureDn + BM * FlowDnSecNew, 2) + PSIValue * DeltaTime / .rho
+                        m23 = -PSIValue * DeltaTime * .MR * .NumberParallelPumps / .rho
+                        m31 = -BP
+                        m32 = -BM
                     Else
-                        F1 = cp - CM - Hf_Pump - .MR * dV_dt_new * .NumberParallelPumps * (BP + BM) + .PR * Fourder * QVK * .NumberSeriesPumps
+                        F1 = cp - CM - Hf_Pump - .MR * dV_dt_new * .NumberParallelPumps * (BP + BM) + .PR * AlphaSqPlusVSq * HeadCurveValue * .NumberSeriesPumps
                     End If
 
                     If IsSpeedKnown = False Then
@@ -275,7 +275,7 @@ loop1:
                         ' Torque residual. .BETA is the previous step's hydraulic torque, so new
                         ' and old torque are summed. CTorque times the speed change is the inertia
                         ' term.
-                        Lam = Fourder * Tor + .BETA - .CTorque * (.alpha - dAlpha_dt_new)
+                        Lam = AlphaSqPlusVSq * Tor + .BETA - .CTorque * (.alpha - dAlpha_dt_new)
 
                         If MotorStartUpData = True Then
                             'get torque motor for speed and speed derivative
@@ -319,41 +319,41 @@ loop1:
                     'values used in Jacobian
                     Select Case .FourQuadDataAngleType
                         Case FourQuadAngleType.JCT_THETA
-                            F = -.MR * .NumberParallelPumps * (BP + BM) + 2.0# * .PR * dV_dt_new * QVK * .NumberSeriesPumps + .PR * TK * dAlpha_dt_new * .NumberSeriesPumps
+                            F = -.MR * .NumberParallelPumps * (BP + BM) + 2.0# * .PR * dV_dt_new * HeadCurveValue * .NumberSeriesPumps + .PR * HeadSlope * dAlpha_dt_new * .NumberSeriesPumps
                             If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then
-                                Cxy = 2.0# * .PR * dV_dt_new * QVK * .NumberSeriesPumps + .PR * TK * dAlpha_dt_new * .NumberSeriesPumps
-                                Cxy = PHpcFact * Cxy
+                                m33 = 2.0# * .PR * dV_dt_new * HeadCurveValue * .NumberSeriesPumps + .PR * HeadSlope * dAlpha_dt_new * .NumberSeriesPumps
+                                m33 = PHpcFact * m33
                                 If IsSpeedKnown = False Then
-                                    Cyx = (2.0# * .PR * dAlpha_dt_new * QVK - .PR * TK * dV_dt_new) * .NumberSeriesPumps
-                                    Cyx = PHpcFact * Cyx
-                                    Cyy = 2.0# * dV_dt_new * Tor + AlphaK * dAlpha_dt_new
-                                    dQ207v = 2.0# * dAlpha_dt_new * Tor - AlphaK * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
+                                    m34 = (2.0# * .PR * dAlpha_dt_new * HeadCurveValue - .PR * HeadSlope * dV_dt_new) * .NumberSeriesPumps
+                                    m34 = PHpcFact * m34
+                                    m43 = 2.0# * dV_dt_new * Tor + TorqueSlope * dAlpha_dt_new
+                                    m44 = 2.0# * dAlpha_dt_new * Tor - TorqueSlope * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
                                 End If
                             End If
                             If IsSpeedKnown = False Then
-                                Fy = (2.0# * .PR * dAlpha_dt_new * QVK - .PR * TK * dV_dt_new) * .NumberSeriesPumps
-                                Fx = 2.0# * dAlpha_dt_new * Tor - AlphaK * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
-                                Lamv = 2.0# * dV_dt_new * Tor + AlphaK * dAlpha_dt_new
+                                Fy = (2.0# * .PR * dAlpha_dt_new * HeadCurveValue - .PR * HeadSlope * dV_dt_new) * .NumberSeriesPumps
+                                Fx = 2.0# * dAlpha_dt_new * Tor - TorqueSlope * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
+                                Lamv = 2.0# * dV_dt_new * Tor + TorqueSlope * dAlpha_dt_new
                             End If
                         ' The terms differ in sign from JCT_THETA because here theta is
                         ' ATAN2(alpha, V) rather than ATAN2(V, alpha), which reverses the sign of
                         ' dtheta/dV and dtheta/dalpha.
                         Case FourQuadAngleType.PUMP_THETA
-                            F = -.MR * .NumberParallelPumps * (BP + BM) + 2.0# * .PR * dV_dt_new * QVK * .NumberSeriesPumps - .PR * TK * dAlpha_dt_new * .NumberSeriesPumps
+                            F = -.MR * .NumberParallelPumps * (BP + BM) + 2.0# * .PR * dV_dt_new * HeadCurveValue * .NumberSeriesPumps - .PR * HeadSlope * dAlpha_dt_new * .NumberSeriesPumps
                             If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then
-                                Cxy = 2.0# * .PR * dV_dt_new * QVK * .NumberSeriesPumps - .PR * TK * dAlpha_dt_new * .NumberSeriesPumps
-                                Cxy = PHpcFact * Cxy
+                                m33 = 2.0# * .PR * dV_dt_new * HeadCurveValue * .NumberSeriesPumps - .PR * HeadSlope * dAlpha_dt_new * .NumberSeriesPumps
+                                m33 = PHpcFact * m33
                                 If IsSpeedKnown = False Then
-                                    Cyx = (2.0# * .PR * dAlpha_dt_new * QVK + .PR * TK * dV_dt_new) * .NumberSeriesPumps
-                                    Cyx = PHpcFact * Cyx
-                                    Cyy = 2.0# * dV_dt_new * Tor - AlphaK * dAlpha_dt_new
-                                    dQ207v = 2.0# * dAlpha_dt_new * Tor + dV_dt_new * AlphaK + .CTorque - dTorqueMotor_domega / .TR
+                                    m34 = (2.0# * .PR * dAlpha_dt_new * HeadCurveValue + .PR * HeadSlope * dV_dt_new) * .NumberSeriesPumps
+                                    m34 = PHpcFact * m34
+                                    m43 = 2.0# * dV_dt_new * Tor - TorqueSlope * dAlpha_dt_new
+                                    m44 = 2.0# * dAlpha_dt_new * Tor + dV_dt_new * TorqueSlope + .CTorque - dTorqueMotor_domega / .TR
                                 End If
                             End If
                             If IsSpeedKnown = False Then
-                                Fy = (2.0# * .PR * dAlpha_dt_new * QVK + .PR * TK * dV_dt_new) * .NumberSeriesPumps
-                                Fx = 2.0# * dAlpha_dt_new * Tor + AlphaK * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
-                                Lamv = 2.0# * dV_dt_new * Tor - AlphaK * dAlpha_dt_new
+                                Fy = (2.0# * .PR * dAlpha_dt_new * HeadCurveValue + .PR * HeadSlope * dV_dt_new) * .NumberSeriesPumps
+                                Fx = 2.0# * dAlpha_dt_new * Tor + TorqueSlope * dV_dt_new + .CTorque - dTorqueMotor_domega / .TR
+                                Lamv = 2.0# * dV_dt_new * Tor - TorqueSlope * dAlpha_dt_new
                             End If
                     End Select
 
@@ -363,29 +363,29 @@ loop1:
                             ' Determinant of the 4x4 Newton system for upstream flow, downstream
                             ' flow, velocity and speed. If it is zero no step exists, so an error
                             ' is reported and nothing is stored.
-                            dX = -Cxy * dQ207v * m22 * m11 + Cyx * Cyy * m22 * m11 + dQ20A * dQ207v * m21v * m11 + dQ21v0 * dQ207v * m22 * m12v0
-                            If dX = 0 Then
+                            JacobianDet = -m33 * m44 * m22 * m11 + m34 * m43 * m22 * m11 + m32 * m44 * m23 * m11 + m31 * m44 * m22 * m13
+                            If JacobianDet = 0 Then
                                 Debug.Assert(False)
                                 SolveMod.TransientSolverError = SolveMod.SolverErrorEnum.PUMP_FOUR_QUAD_ITERATION_ERROR
                                 Exit Sub
                             End If
-                            dFlowUpSec = (-Cxy * dQ207v * m22 * F10 + Cyx * m22 * (Cyy * F10 - Lam * m12v0) + dQ207v * (dQ20A * m21v * F10 - dQ20A * F20 * m12v0 + F1 * m22 * m12v0)) / dX
-                            dFlowDnSec = ((-Cxy * dQ207v * F20 + Cyx * Cyy * F20 - Cyx * Lam * m21v + F1 * dQ207v * m21v) * m11 + dQ21v0 * dQ207v * (-m21v * F10 + F20 * m12v0)) / dX
-                            dVelocity = (dQ21v0 * dQ207v * m22 * F10 + (dQ20A * dQ207v * F20 + Cyx * Lam * m22 - F1 * dQ207v * m22) * m11) / dX
-                            dAlphaSpeed = ((-dQ20A * Cyy * F20 - Cxy * Lam * m22 + F1 * Cyy * m22 + dQ20A * Lam * m21v) * m11 + dQ21v0 * m22 * (-Cyy * F10 + Lam * m12v0)) / dX
+                            dFlowUpSec = (-m33 * m44 * m22 * F10 + m34 * m22 * (m43 * F10 - Lam * m13) + m44 * (m32 * m23 * F10 - m32 * F20 * m13 + F1 * m22 * m13)) / JacobianDet
+                            dFlowDnSec = ((-m33 * m44 * F20 + m34 * m43 * F20 - m34 * Lam * m23 + F1 * m44 * m23) * m11 + m31 * m44 * (-m23 * F10 + F20 * m13)) / JacobianDet
+                            dVelocity = (m31 * m44 * m22 * F10 + (m32 * m44 * F20 + m34 * Lam * m22 - F1 * m44 * m22) * m11) / JacobianDet
+                            dAlphaSpeed = ((-m32 * m43 * F20 - m33 * Lam * m22 + F1 * m43 * m22 + m32 * Lam * m23) * m11 + m31 * m22 * (-m43 * F10 + Lam * m13)) / JacobianDet
                             dAlpha_dt_new = dAlpha_dt_new - dAlphaSpeed * relax
                         Else
                             ' With speed fixed, the speed row and column drop out, leaving a 3x3
                             ' system.
-                            dX = -Cxy * m22 * m11 + dQ20A * m21v * m11 + dQ21v0 * m22 * m12v0
-                            If dX = 0 Then
+                            JacobianDet = -m33 * m22 * m11 + m32 * m23 * m11 + m31 * m22 * m13
+                            If JacobianDet = 0 Then
                                 Debug.Assert(False)
                                 SolveMod.TransientSolverError = SolveMod.SolverErrorEnum.PUMP_FOUR_QUAD_ITERATION_ERROR
                                 Exit Sub
                             End If
-                            dFlowUpSec = (-Cxy * m22 * F10 + dQ20A * m21v * F10 - dQ20A * F20 * m12v0 + F1 * m22 * m12v0) / dX
-                            dFlowDnSec = (-dQ21v0 * m21v * F10 - Cxy * F20 * m11 + F1 * m21v * m11 + dQ21v0 * F20 * m12v0) / dX
-                            dVelocity = (dQ21v0 * m22 * F10 + dQ20A * F20 * m11 - F1 * m22 * m11) / dX
+                            dFlowUpSec = (-m33 * m22 * F10 + m32 * m23 * F10 - m32 * F20 * m13 + F1 * m22 * m13) / JacobianDet
+                            dFlowDnSec = (-m31 * m23 * F10 - m33 * F20 * m11 + F1 * m23 * m11 + m31 * F20 * m13) / JacobianDet
+                            dVelocity = (m31 * m22 * F10 + m32 * F20 * m11 - F1 * m22 * m11) / JacobianDet
                             dAlphaSpeed = 0.0#
                         End If
 
@@ -409,17 +409,17 @@ loop1:
                         End If
 
                         'Determine if the dynamic variables are converged on
-                        If System.Math.Abs(dFlowUpSec) < PHerrcontrol Then itv = 1
-                        If FlowUpSecNew = 0 Or System.Math.Abs(dFlowUpSec) / System.Math.Abs(FlowUpSecNew) < PHerrcontrol Then itv += 1
-                        If System.Math.Abs(dFlowDnSec) < PHerrcontrol Then itv += 1
-                        If FlowDnSecNew = 0 Or System.Math.Abs(dFlowDnSec) / System.Math.Abs(FlowDnSecNew) < PHerrcontrol Then itv += 1
-                        If System.Math.Abs(dVelocity) < PHerrcontrol Then itv += 1
-                        If dV_dt_new = 0 Or System.Math.Abs(dVelocity) / System.Math.Abs(dV_dt_new) < PHerrcontrol Then itv += 1
-                        If System.Math.Abs(dAlphaSpeed) < PHerrcontrol Then itv += 1
-                        If dAlpha_dt_new = 0 Or System.Math.Abs(dAlphaSpeed) / System.Math.Abs(dAlpha_dt_new) < PHerrcontrol Then itv += 1
-                        If Sumerr10 <= PHerrcontrol Then itv += 1
+                        If System.Math.Abs(dFlowUpSec) < PHerrcontrol Then ConvergedTests = 1
+                        If FlowUpSecNew = 0 Or System.Math.Abs(dFlowUpSec) / System.Math.Abs(FlowUpSecNew) < PHerrcontrol Then ConvergedTests += 1
+                        If System.Math.Abs(dFlowDnSec) < PHerrcontrol Then ConvergedTests += 1
+                        If FlowDnSecNew = 0 Or System.Math.Abs(dFlowDnSec) / System.Math.Abs(FlowDnSecNew) < PHerrcontrol Then ConvergedTests += 1
+                        If System.Math.Abs(dVelocity) < PHerrcontrol Then ConvergedTests += 1
+                        If dV_dt_new = 0 Or System.Math.Abs(dVelocity) / System.Math.Abs(dV_dt_new) < PHerrcontrol Then ConvergedTests += 1
+                        If System.Math.Abs(dAlphaSpeed) < PHerrcontrol Then ConvergedTests += 1
+                        If dAlpha_dt_new = 0 Or System.Math.Abs(dAlphaSpeed) / System.Math.Abs(dAlpha_dt_new) < PHerrcontrol Then ConvergedTests += 1
+                        If Sumerr10 <= PHerrcontrol Then ConvergedTests += 1
 
-                        If itv = 9 Then
+                        If ConvergedTests = 9 Then
                             VPUp = cp - BP * FlowUpSecNew
                             VPDn = CM + BM * FlowDnSecNew
                             ' Negative pressure head on either side is rejected only at full
@@ -427,71 +427,71 @@ loop1:
                             ' retry. Under relaxation the result is accepted and handed to the
                             ' lossless calculation below.
                             If (VPUp < 0 Or VPDn < 0) And relax = 1 Then
-                                itv = 0
+                                ConvergedTests = 0
                             End If
                         End If
                     Else
                         ' Closed integral check valve: only the torque equation is solved, with a
                         ' Newton step in speed alone.
-                        If stopFCT Then
+                        If CheckValveClosed Then
                             If Fx <> 0.0# And IsSpeedKnown = False Then
-                                QLast = -Lam / Fx
-                                dAlpha_dt_new = dAlpha_dt_new + QLast
+                                dAlphaStep = -Lam / Fx
+                                dAlpha_dt_new = dAlpha_dt_new + dAlphaStep
                             Else
-                                QLast = 0.0#
+                                dAlphaStep = 0.0#
                             End If
                         ElseIf IsSpeedKnown = False Then
-                            ' Cramer's rule on the 2x2 head and torque system. QLast is the speed
-                            ' step and incTorqueSpeed is the flow step. A zero determinant gives a
+                            ' Cramer's rule on the 2x2 head and torque system. dAlphaStep is the speed
+                            ' step and dVStep is the flow step. A zero determinant gives a
                             ' zero speed step.
                             If Fy * Lamv - Fx * F <> 0.0# Then
-                                QLast = (Lam * F - F1 * Lamv) / (Fy * Lamv - Fx * F)
+                                dAlphaStep = (Lam * F - F1 * Lamv) / (Fy * Lamv - Fx * F)
                             Else
-                                QLast = 0
+                                dAlphaStep = 0
                             End If
                             If F <> 0.0# Then
-                                incTorqueSpeed = -F1 / F - QLast * Fy / F
+                                dVStep = -F1 / F - dAlphaStep * Fy / F
                             Else
-                                incTorqueSpeed = 0.0#
+                                dVStep = 0.0#
                             End If
-                            dAlpha_dt_new = dAlpha_dt_new + QLast
+                            dAlpha_dt_new = dAlpha_dt_new + dAlphaStep
                         Else
-                            incTorqueSpeed = -F1 / F
+                            dVStep = -F1 / F
                         End If
-                        dV_dt_new = dV_dt_new + incTorqueSpeed
+                        dV_dt_new = dV_dt_new + dVStep
                         If .IntegralCheckValveClosed Then
                             dV_dt_new = 0.0#
-                            incTorqueSpeed = 0.0#
+                            dVStep = 0.0#
                         End If
                     End If
 
-                    it2 = False
+                    FlowConverged = False
                     ' A step converges if it is at most 0.001 absolute, or at most 0.001 relative
                     ' when the value exceeds 1 in magnitude.
-                    If System.Math.Abs(incTorqueSpeed) <= x1 Then
-                        it2 = True
+                    If System.Math.Abs(dVStep) <= StepTolerance Then
+                        FlowConverged = True
                     ElseIf System.Math.Abs(dV_dt_new) > 1.0# Then
-                        If System.Math.Abs(incTorqueSpeed / dV_dt_new) <= x1 Then it2 = True
+                        If System.Math.Abs(dVStep / dV_dt_new) <= StepTolerance Then FlowConverged = True
                     End If
 
                     If IsSpeedKnown = False Then
                         SpeedConverged = False
-                        If System.Math.Abs(QLast) <= x1 Then
+                        If System.Math.Abs(dAlphaStep) <= StepTolerance Then
                             SpeedConverged = True
                         ElseIf System.Math.Abs(dAlpha_dt_new) > 1.0# Then
-                            If System.Math.Abs(QLast / dAlpha_dt_new) <= x1 Then SpeedConverged = True
+                            If System.Math.Abs(dAlphaStep / dAlpha_dt_new) <= StepTolerance Then SpeedConverged = True
                         End If
                     End If
 
                     If ActiveCavitationModel = GlobalDeclarations.cavitationModelEnum.cavitationModelDGCM Then
-                        ' The DGCM path decides convergence only from itv. it2 and SpeedConverged
+                        ' The DGCM path decides convergence only from ConvergedTests. FlowConverged and SpeedConverged
                         ' are not used there.
-                        If itv = 9 Then STOP_Renamed = True
+                        If ConvergedTests = 9 Then IterationConverged = True
                     Else
-                        If it2 And SpeedConverged Then STOP_Renamed = True
+                        If FlowConverged And SpeedConverged Then IterationConverged = True
                     End If
 
-                Loop Until STOP_Renamed = True Or itCount > XMAX
+                Loop Until IterationConverged = True Or itCount > XMAX
 
                 ' DGCM gets up to two relaxed retries. After that a result is still accepted if
                 ' the summed residual is below PHerr (1e-5). Any other non-convergence is an
@@ -509,7 +509,7 @@ loop1:
                 End If
 
                 If dV_dt_new = 0.0# And dAlpha_dt_new = 0.0# Then
-                    Q = 0.0#
+                    thetaDeg = 0.0#
                     theta = 0.0#
                 ElseIf .FourQuadDataAngleType = FourQuadAngleType.JCT_THETA Then
                     theta = 3.1415927 + CommonNumbers.ATAN2(dV_dt_new, dAlpha_dt_new)
@@ -521,19 +521,19 @@ loop1:
                     End If
                 End If
 
-                Q = 180.0# / 3.1415927 * theta
+                thetaDeg = 180.0# / 3.1415927 * theta
 
-                NextJInt = VB.Int(Q / IncrementAngle) + 1
+                NextJInt = VB.Int(thetaDeg / IncrementAngle) + 1
 
                 ' The outer loop repeats until the final angle lies in the table segment used for
                 ' the last linearization. A move into an adjacent segment by less than 0.001
                 ' degrees is accepted, which prevents endless switching at a segment boundary.
-                If System.Math.Abs(NextJInt - jInt) = 1 And System.Math.Abs(Q - G) < 0.001 Then
+                If System.Math.Abs(NextJInt - jInt) = 1 And System.Math.Abs(thetaDeg - LinearizedThetaDeg) < 0.001 Then
                     jInt = NextJInt
                 End If
-            Loop Until NextJInt = jInt Or AnotherCounter > icm
+            Loop Until NextJInt = jInt Or SegmentLoopCount > MaxSegmentLoops
 
-            If AnotherCounter > icm Then
+            If SegmentLoopCount > MaxSegmentLoops Then
                 'Program encountered a problem - Store error and notify user.
                 SolveMod.TransientSolverError = SolveMod.SolverErrorEnum.PUMP_FOUR_QUAD_ITERATION_ERROR
                 Exit Sub
@@ -554,13 +554,13 @@ loop1:
                 ' pipe ends. Pump flow is V times MR times the parallel count. Otherwise the
                 ' junction is recomputed losslessly and V is taken back from the pipe flow.
                 If VPUp > 0 And VPDn > 0 Then
-                    PipeObj(PipeSectionUp).FlowUpSecNew(PipeSectionJ) = FlowUpSecNew
-                    PipeObj(PipeSectionDn).FlowDnSecNew(stepv) = FlowDnSecNew
-                    PipeObj(PipeSectionUp).FlowDnSecNew(PipeSectionJ) = dV_dt_new * .MR * .NumberParallelPumps
-                    PipeObj(PipeSectionDn).FlowUpSecNew(stepv) = dV_dt_new * .MR * .NumberParallelPumps
+                    PipeObj(Upipe).FlowUpSecNew(UPsec) = FlowUpSecNew
+                    PipeObj(Dpipe).FlowDnSecNew(DPsec) = FlowDnSecNew
+                    PipeObj(Upipe).FlowDnSecNew(UPsec) = dV_dt_new * .MR * .NumberParallelPumps
+                    PipeObj(Dpipe).FlowUpSecNew(DPsec) = dV_dt_new * .MR * .NumberParallelPumps
                 Else 'Calculate Losslessy
                     JctCalcLosslessDGCM(jct, True, 1.0#)
-                    dV_dt_new = PipeObj(PipeSectionDn).FlowUpSecNew(stepv) / (.MR * .NumberParallelPumps)
+                    dV_dt_new = PipeObj(Dpipe).FlowUpSecNew(DPsec) / (.MR * .NumberParallelPumps)
                 End If
             End If
 
@@ -574,15 +574,15 @@ loop1:
                 If IsSpeedKnown = False Then
                     ' Stores this step's hydraulic torque for use as .BETA in the next step's
                     ' torque residual. It is zero when speed was fixed.
-                    .BETA = PumpQuadValue(jct, Q, IncrementAngle, 2, 0) * (.alpha ^ 2.0# + .V ^ 2.0#)
+                    .BETA = PumpQuadValue(jct, thetaDeg, IncrementAngle, 2, 0) * (.alpha ^ 2.0# + .V ^ 2.0#)
                 Else
                     .BETA = 0
                 End If
-                .H = PumpQuadValue(jct, Q, IncrementAngle, 1, 0) * (.alpha ^ 2.0# + .V ^ 2.0#)
+                .H = PumpQuadValue(jct, thetaDeg, IncrementAngle, 1, 0) * (.alpha ^ 2.0# + .V ^ 2.0#)
                 .H = .H * .TransientPumpCH * .NumberSeriesPumps
 
-                .ThetaDegrees = Q
-                .ThetaRad = Q / (180.0# / 3.1415927)
+                .ThetaDegrees = thetaDeg
+                .ThetaRad = thetaDeg / (180.0# / 3.1415927)
 
                 If MotorStartUpData Then
                     ' Kept so the next step can sum motor torque over both steps.
@@ -640,56 +640,56 @@ loop1:
         Dim GM As Double
         Dim BeP As Double
         Dim BeM As Double
-        Dim Q As Double
-        Dim TA As Double
-        Dim r As Integer
+        Dim thetaDeg As Double
+        Dim theta As Double
+        Dim FinalJInt As Integer
         Dim jInt As Integer
         Dim NextJInt As Integer
-        Dim G As Double
+        Dim LinearizedThetaDeg As Double
         Dim dAlpha_dt_new As Double
         Dim dV_dt_new As Double
-        Dim AngularSpeedK As Double
-        Dim ClipK As Double
-        Dim TorqueK As Double
-        Dim BetaK As Double
-        Dim BetaValue As Double
-        Dim GValue As Double
-        Dim Fourder As Double
+        Dim HeadSlope As Double
+        Dim HeadIntercept As Double
+        Dim TorqueSlope As Double
+        Dim TorqueIntercept As Double
+        Dim HeadValue As Double
+        Dim TorqueValue As Double
+        Dim AlphaSqPlusVSq As Double
         Dim Hsolve As Double
         Dim dHdV As Double
         Dim Tsolve As Double
         Dim f1 As Double
         Dim K1 As Double
         Dim K2 As Double
-        Dim db0 As Double
-        Dim dQ21 As Double
-        Dim z As Double
+        Dim dAlphaStep As Double
+        Dim dVStep As Double
+        Dim TurbineFlow As Double
         Dim itCount As Long
-        Dim AnotherCounter As Long
+        Dim SegmentLoopCount As Long
         Dim itConv1 As Boolean
         Dim itConv2 As Boolean
-        Dim jct1 As Integer
-        Dim jct2 As Integer
-        Dim QNew01 As Integer
-        Dim QNew02 As Integer
-        Dim x1 As Single
+        Dim Upipe As Integer
+        Dim Dpipe As Integer
+        Dim UPsec As Integer
+        Dim DPsec As Integer
+        Dim StepTolerance As Single
         Dim XMAX As Double
-        Dim icm As Integer
+        Dim MaxSegmentLoops As Integer
         Dim RotationIncrement As Double
         Dim RotationIncrementRad As Double
-        Dim IOnly As Single
+        Dim JctHydroDP As Single
 
 
-        GetConnectingPipeSectionNums(jct, jct1, QNew01, jct2, QNew02)
-        GetCharacteristicConstants(jct1, QNew01, jct2, QNew02, GP, GM, BeP, BeM)
+        GetConnectingPipeSectionNums(jct, Upipe, UPsec, Dpipe, DPsec)
+        GetCharacteristicConstants(Upipe, UPsec, Dpipe, DPsec, GP, GM, BeP, BeM)
 
-        x1 = 0.000001
+        StepTolerance = 0.000001
         XMAX = 1000
-        icm = 1000
+        MaxSegmentLoops = 1000
         itCount = 0
-        AnotherCounter = 0
-        db0 = 0
-        dQ21 = 0
+        SegmentLoopCount = 0
+        dAlphaStep = 0
+        dVStep = 0
         itConv2 = False
         itConv1 = False
 
@@ -699,31 +699,31 @@ loop1:
             RotationIncrement = 90.0# / .WH.NumDataPoints
             RotationIncrementRad = RotationIncrement / (180.0# / 3.1415927)
 
-            IOnly = SolveMod.DP_JctHydro(jct)
+            JctHydroDP = SolveMod.DP_JctHydro(jct)
 
             dV_dt_new = 2.0# * .V - .VOld
             dAlpha_dt_new = 2.0# * .Alpha - .AlphaOld
 
 
             Do
-                AnotherCounter = AnotherCounter + 1
+                SegmentLoopCount = SegmentLoopCount + 1
                 itCount = 0
 
                 Do
                     itCount = itCount + 1
                     If GatesAreClosed = False Then
-                        'get Q=FH(theta-thetao) and TA=FB(theta-thetao) for use in 4Q eqn.
+                        'get the angle theta (thetaDeg in degrees) for use in 4Q eqn.
                         If dV_dt_new = 0.0# And dAlpha_dt_new = 0.0# Then
-                            Q = 0.0#
-                            TA = 0.0#
+                            thetaDeg = 0.0#
+                            theta = 0.0#
                         Else
-                            TA = CommonNumbers.ATAN2(dV_dt_new, dAlpha_dt_new)
+                            theta = CommonNumbers.ATAN2(dV_dt_new, dAlpha_dt_new)
                         End If
 
-                        Q = 180.0# / 3.1415927 * TA
+                        thetaDeg = 180.0# / 3.1415927 * theta
 
-                        jInt = VB.Int(Q / RotationIncrement) + 1
-                        G = Q
+                        jInt = VB.Int(thetaDeg / RotationIncrement) + 1
+                        LinearizedThetaDeg = thetaDeg
                         NextJInt = jInt + 1
 
                         ' Angles past the table use the last segment, extended.
@@ -740,44 +740,44 @@ loop1:
                         ' Closed gates force zero flow and use the first segment, so only speed is
                         ' solved.
                         dV_dt_new = 0.0#
-                        Q = 0.0#
-                        TA = 0.0#
+                        thetaDeg = 0.0#
+                        theta = 0.0#
                         jInt = 1
                         NextJInt = 2
                     End If
 
-                    AngularSpeedK = (HeadData(NextJInt) - HeadData(jInt)) / RotationIncrementRad
-                    ClipK = HeadData(NextJInt) - jInt * AngularSpeedK * RotationIncrementRad
-                    TorqueK = (TorqueData(NextJInt) - TorqueData(jInt)) / RotationIncrementRad
-                    BetaK = TorqueData(NextJInt) - jInt * TorqueK * RotationIncrementRad
+                    HeadSlope = (HeadData(NextJInt) - HeadData(jInt)) / RotationIncrementRad
+                    HeadIntercept = HeadData(NextJInt) - jInt * HeadSlope * RotationIncrementRad
+                    TorqueSlope = (TorqueData(NextJInt) - TorqueData(jInt)) / RotationIncrementRad
+                    TorqueIntercept = TorqueData(NextJInt) - jInt * TorqueSlope * RotationIncrementRad
 
-                    BetaValue = ClipK + AngularSpeedK * TA
-                    GValue = BetaK + TorqueK * TA
+                    HeadValue = HeadIntercept + HeadSlope * theta
+                    TorqueValue = TorqueIntercept + TorqueSlope * theta
 
-                    Fourder = dAlpha_dt_new ^ 2.0# + dV_dt_new ^ 2.0#
+                    AlphaSqPlusVSq = dAlpha_dt_new ^ 2.0# + dV_dt_new ^ 2.0#
 
                     ' Head residual and its derivative with respect to V. The turbine head term is
                     ' PR times (alpha^2 + V^2) times the curve value.
-                    Hsolve = .PR * Fourder * BetaValue - (GP - GM - IOnly - .MR * dV_dt_new * (BeP + BeM))
-                    dHdV = .MR * (BeP + BeM) + 2.0# * .PR * dV_dt_new * BetaValue + .PR * AngularSpeedK * dAlpha_dt_new
+                    Hsolve = .PR * AlphaSqPlusVSq * HeadValue - (GP - GM - JctHydroDP - .MR * dV_dt_new * (BeP + BeM))
+                    dHdV = .MR * (BeP + BeM) + 2.0# * .PR * dV_dt_new * HeadValue + .PR * HeadSlope * dAlpha_dt_new
 
                     If SpeedIsKnown = False Then
                         ' Torque residual against the previous step's torque .BETA. K1 =
                         ' dT/dalpha, K2 = dT/dV, f1 = dH/dalpha.
-                        Tsolve = .CTorque * (dAlpha_dt_new - .Alpha) - .BETA - Fourder * GValue
-                        f1 = -.PR * AngularSpeedK * dV_dt_new + 2.0# * .PR * dAlpha_dt_new * BetaValue
-                        K1 = -2.0# * dAlpha_dt_new * GValue + TorqueK * dV_dt_new + .CTorque
-                        K2 = -2.0# * dV_dt_new * GValue - TorqueK * dAlpha_dt_new
+                        Tsolve = .CTorque * (dAlpha_dt_new - .Alpha) - .BETA - AlphaSqPlusVSq * TorqueValue
+                        f1 = -.PR * HeadSlope * dV_dt_new + 2.0# * .PR * dAlpha_dt_new * HeadValue
+                        K1 = -2.0# * dAlpha_dt_new * TorqueValue + TorqueSlope * dV_dt_new + .CTorque
+                        K2 = -2.0# * dV_dt_new * TorqueValue - TorqueSlope * dAlpha_dt_new
 
                         If f1 * K2 - K1 * dHdV <> 0.0# Then
                             ' Cramer's rule for the speed step. A zero determinant gives no speed
                             ' step.
-                            db0 = (Tsolve * dHdV - Hsolve * K2) / (f1 * K2 - K1 * dHdV)
+                            dAlphaStep = (Tsolve * dHdV - Hsolve * K2) / (f1 * K2 - K1 * dHdV)
                         Else
-                            db0 = 0.0#
+                            dAlphaStep = 0.0#
                         End If
 
-                        dAlpha_dt_new = dAlpha_dt_new + db0
+                        dAlpha_dt_new = dAlpha_dt_new + dAlphaStep
                         ' Speed is clamped at zero, so the turbine never turns backwards here.
                         If dAlpha_dt_new < 0.0# Then
                             dAlpha_dt_new = 0.0#
@@ -785,35 +785,35 @@ loop1:
 
                         itConv2 = False
                         ' The tolerance here is 1e-6, far tighter than the pump's 1e-3.
-                        If Math.Abs(db0) <= x1 Then
+                        If Math.Abs(dAlphaStep) <= StepTolerance Then
                             itConv2 = True
                         ElseIf Math.Abs(dAlpha_dt_new) > 1.0# Then
-                            If Math.Abs(db0 / dAlpha_dt_new) <= x1 Then
+                            If Math.Abs(dAlphaStep / dAlpha_dt_new) <= StepTolerance Then
                                 itConv2 = True
                             End If
                         End If
                     Else
-                        ' With speed known, db0 stays zero, so only the head equation moves V.
+                        ' With speed known, dAlphaStep stays zero, so only the head equation moves V.
                         itConv2 = True
                     End If
 
                     If GatesAreClosed = False Then
                         If dHdV <> 0 Then
-                            dQ21 = -Hsolve / dHdV - db0 * f1 / dHdV
+                            dVStep = -Hsolve / dHdV - dAlphaStep * f1 / dHdV
                         Else
-                            dQ21 = 0.0#
+                            dVStep = 0.0#
                         End If
 
-                        dV_dt_new = dV_dt_new + dQ21
+                        dV_dt_new = dV_dt_new + dVStep
 
                         itConv1 = False
-                        If Math.Abs(dQ21) <= x1 Then
+                        If Math.Abs(dVStep) <= StepTolerance Then
                             itConv1 = True
                         ElseIf Math.Abs(dV_dt_new) > 1.0# Then
-                            If Math.Abs(dQ21 / dV_dt_new) <= x1 Then itConv1 = True
+                            If Math.Abs(dVStep / dV_dt_new) <= StepTolerance Then itConv1 = True
                         End If
                     Else
-                        dQ21 = 0.0#
+                        dVStep = 0.0#
                         dV_dt_new = 0.0#
                         itConv1 = True
                     End If
@@ -827,25 +827,25 @@ loop1:
                 End If
 
                 If dV_dt_new = 0.0# And dAlpha_dt_new = 0.0# Then
-                    Q = 0.0#
-                    TA = 0.0#
+                    thetaDeg = 0.0#
+                    theta = 0.0#
                 Else
-                    TA = CommonNumbers.ATAN2(dV_dt_new, dAlpha_dt_new)
+                    theta = CommonNumbers.ATAN2(dV_dt_new, dAlpha_dt_new)
                 End If
 
-                Q = 180.0# / 3.1415927 * TA
+                thetaDeg = 180.0# / 3.1415927 * theta
 
-                r = VB.Int(Q / RotationIncrement) + 1
-                If r < 1 Then r = 1
+                FinalJInt = VB.Int(thetaDeg / RotationIncrement) + 1
+                If FinalJInt < 1 Then FinalJInt = 1
 
                 ' Same segment consistency check as the pump: a one-segment move by under 0.001
                 ' degrees is accepted.
-                If Math.Abs(r - jInt) = 1 And Math.Abs(Q - G) < 0.001 Then
-                    jInt = r
+                If Math.Abs(FinalJInt - jInt) = 1 And Math.Abs(thetaDeg - LinearizedThetaDeg) < 0.001 Then
+                    jInt = FinalJInt
                 End If
-            Loop Until r = jInt Or AnotherCounter > icm
+            Loop Until FinalJInt = jInt Or SegmentLoopCount > MaxSegmentLoops
 
-            If AnotherCounter > icm Then
+            If SegmentLoopCount > MaxSegmentLoops Then
                 'Program encountered a problem - Store error and notify user.
                 SolveMod.TransientSolverError = SolveMod.SolverErrorEnum.PUMP_FOUR_QUAD_ITERATION_ERROR
                 Exit Sub
@@ -863,23 +863,23 @@ loop1:
 
             ' Torque slope is recomputed on the final segment so the stored .BETA matches the
             ' final angle.
-            TorqueK = (TorqueData(NextJInt) - TorqueData(jInt)) / RotationIncrementRad
-            BetaK = TorqueData(NextJInt) - jInt * TorqueK * RotationIncrementRad
-            GValue = BetaK + TorqueK * TA
-            .BETA = GValue * (.Alpha ^ 2.0# + .V ^ 2.0#)
+            TorqueSlope = (TorqueData(NextJInt) - TorqueData(jInt)) / RotationIncrementRad
+            TorqueIntercept = TorqueData(NextJInt) - jInt * TorqueSlope * RotationIncrementRad
+            TorqueValue = TorqueIntercept + TorqueSlope * theta
+            .BETA = TorqueValue * (.Alpha ^ 2.0# + .V ^ 2.0#)
 
-            .H = TurbineQuadValue(jct, TA, RotationIncrementRad, 1, HeadData, TorqueData, 0) * (.Alpha ^ 2.0# + .V ^ 2.0#)
+            .H = TurbineQuadValue(jct, theta, RotationIncrementRad, 1, HeadData, TorqueData, 0) * (.Alpha ^ 2.0# + .V ^ 2.0#)
 
-            .ThetaDegrees = Q
-            .ThetaRad = Q / (180.0# / 3.1415927)
+            .ThetaDegrees = thetaDeg
+            .ThetaRad = thetaDeg / (180.0# / 3.1415927)
 
             'Store new calculated flow at the JCT
-            z = .MR * .V
+            TurbineFlow = .MR * .V
             ' Turbine flow is passed on as a known flow at the junction and kept for the next
             ' step.
-            UpdateData_KnownFlow(jct, z, False, 0, 0, False, True)
+            UpdateData_KnownFlow(jct, TurbineFlow, False, 0, 0, False, True)
 
-            .LastTurbineFlow = z
+            .LastTurbineFlow = TurbineFlow
             .LastTurbineSpeed = .Alpha
 
         End With

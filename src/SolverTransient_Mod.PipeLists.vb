@@ -70,7 +70,7 @@ Partial Module SolverTransient_Mod
             For Each seg In MultiFit(PipeNums, AddressOf GetPipeComputationalCost, ComponentData.TransientControl.NumPipeTransientThreads, 10, False)
                 Dim pipelist As New List(Of Integer)
                 For Each item As Tuple(Of Integer, Integer) In seg
-                    pipelist.Add(CType(item, Tuple(Of Integer, Integer)).Item1)
+                    pipelist.Add(item.Item1)
                 Next
                 newTable.Add(pipelist)
             Next

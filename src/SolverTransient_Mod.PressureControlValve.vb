@@ -37,7 +37,7 @@ Partial Module SolverTransient_Mod
         Dim UPsec As Long
         Dim Dpipe As Integer
         Dim DPsec As Long
-        Dim PStagUp As Single
+        Dim PStagDrop As Single
         Dim CvNew As Single
         Dim CVTime As Single
         Dim CVTimeExtrapolatedData As Boolean
@@ -184,15 +184,15 @@ SkipSolver:
                     Call CheckControlValveFailure(jct, CurrentTime, ValveType, PressureControlSolver, ValveStagnation, A1, B1, A2, B2, QGiven, Upipe, UPsec, Dpipe, DPsec, StateNeeded, True)
 
 
-                    ' PStagUp here holds upstream minus downstream stagnation pressure plus
+                    ' PStagDrop here holds upstream minus downstream stagnation pressure plus
                     ' DP_JctHydro, which is the drop across the valve.
-                    PStagUp = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
+                    PStagDrop = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
 
                     ' Cv is derived from flow and pressure drop as QGiven / (rho * 0.00222801) /
-                    ' sqrt(PStagUp * 62.375 / rho). With rho 62.375, QGiven 1.38972 and PStagUp
+                    ' sqrt(PStagDrop * 62.375 / rho). With rho 62.375, QGiven 1.38972 and PStagDrop
                     ' 100, the first quotient is 10 and the root is 10, so Cv is 1. The same
                     ' expression recurs wherever Cv is derived from flow.
-                    Cv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagUp * 62.375 / JctObj(jct).rho) ^ 0.5
+                    Cv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagDrop * 62.375 / JctObj(jct).rho) ^ 0.5
 
                     ' A negative FullyOpenCV disables this cap. When the cap applies, the flow is
                     ' recomputed from the capped Cv so that flow and opening agree, rather than
@@ -222,15 +222,15 @@ SkipSolver:
 
                         'If there is an intermediate vapor pocket in Dpipe or if the pressure downstream is flowing full - if any velocity is negative or a vapor pocket exists in SKN then use the stagnation pressure in the control solver
                         If PipeObj(Dpipe).PStagSecNew(DPsec) < PipeObj(Dpipe).vp(1) Or PipeObj(Dpipe).VVSecOld(DPsec, True) > 0.0# Then
-                            PStagUp = PCheck - PipeObj(Dpipe).vp(1) + DP_JctHydro(jct)
+                            PStagDrop = PCheck - PipeObj(Dpipe).vp(1) + DP_JctHydro(jct)
                         Else
-                            PStagUp = PCheck - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
+                            PStagDrop = PCheck - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
                         End If
 
                         ' A drop of zero or less cannot give a Cv, so the fully open value is
                         ' used.
-                        If PStagUp > 0.0# Then
-                            Cv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagUp * 62.375 / JctObj(jct).rho) ^ 0.5
+                        If PStagDrop > 0.0# Then
+                            Cv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagDrop * 62.375 / JctObj(jct).rho) ^ 0.5
                         Else
                             Cv = .FullyOpenCV
                         End If
@@ -238,7 +238,7 @@ SkipSolver:
                         'Call the vapor pocket General calculations
                         Call ValveVaporCalculations(jct, Cv, Upipe, Dpipe, A1, B1, A2, B2)
 
-                        'Iterate again for PStagUp since now we will use the vapor pocket pressure...
+                        'Iterate again for PStagDrop since now we will use the vapor pocket pressure...
                         If Not NearRealNumbers(PipeObj(Upipe).PStagSecNew(UPsec), PCheck, 0.999) Or PipeObj(Dpipe).VVSecNew(DPsec) > 0.0# Then
                             'set for 1st iteration
                             For Index1 = 1 To 15
@@ -246,8 +246,8 @@ SkipSolver:
                                 If ValveStagnation = 1 Then
                                     Call CalcLocalLosses(jct, PressureControlSolver, Upipe)
                                 End If
-                                PStagUp = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
-                                Cv = PipeObj(Upipe).FlowDnSecNew(UPsec) / (JctObj(jct).rho * 0.0022280100000000003) / (PStagUp * 62.375 / JctObj(jct).rho) ^ 0.5
+                                PStagDrop = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
+                                Cv = PipeObj(Upipe).FlowDnSecNew(UPsec) / (JctObj(jct).rho * 0.0022280100000000003) / (PStagDrop * 62.375 / JctObj(jct).rho) ^ 0.5
 
                                 'Call the vapor pocket General calculations
                                 Call ValveVaporCalculations(jct, Cv, Upipe, Dpipe, A1, B1, A2, B2)
@@ -668,11 +668,11 @@ SkipSolver:
                         End If
                     End If
 
-                    PStagUp = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
+                    PStagDrop = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
                     ' Below SmallDPDown the drop is too small to derive a Cv, so CvNew is set to
                     ' -1.
-                    If PStagUp > SmallDPDown Then 'has less velocity than the controlVALVESOlver
-                        CvNew = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagUp * 62.375 / JctObj(jct).rho) ^ 0.5
+                    If PStagDrop > SmallDPDown Then 'has less velocity than the controlVALVESOlver
+                        CvNew = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagDrop * 62.375 / JctObj(jct).rho) ^ 0.5
                     Else
                         CvNew = -1
                     End If
@@ -765,18 +765,18 @@ SkipSolver:
                 Case Else
                     ' The remaining states, including controlling, store a Cv derived from the
                     ' final flow and drop.
-                    PStagUp = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
+                    PStagDrop = PipeObj(Upipe).PStagSecNew(UPsec) - PipeObj(Dpipe).PStagSecNew(DPsec) + DP_JctHydro(jct)
 
                     'Due to artifacts during the response of the model changing the valve Cv dynamically and to simplify the controller algorithm in the order in which code is called
                     'we will not allow the valve to choke per the proper equation while under control.
 
-                    If PStagUp > SmallDPDown Then
+                    If PStagDrop > SmallDPDown Then
                         ' With no rate limits, LastCv is the Cv derived from flow, unless this
                         ' step's Cv is positive and not larger, in which case the smaller Cv is
                         ' kept. Example: flow gives 80 and Cv is 60, so LastCv becomes 60. With Cv
                         ' at 0, the 80 stands.
                         If Not .ApplyOpeningRate And Not .ApplyClosingRate Then
-                            .LastCv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagUp * 62.375 / JctObj(jct).rho) ^ 0.5
+                            .LastCv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagDrop * 62.375 / JctObj(jct).rho) ^ 0.5
                             'Ensure that the control CV is never smaller than the Cv calculated by the control
                             'This ensures that the valve found by the solver is set and that we never decrease the Cv
                             If Cv <= .LastCv And Cv > 0.0 Then
@@ -790,7 +790,7 @@ SkipSolver:
                             ' rate 50 and TimeStep 0.01 give a ceiling of 40.5, so a solved 45 is
                             ' stored as 40.5. The flow already imposed this step is not recomputed
                             ' to match.
-                            Cv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagUp * 62.375 / JctObj(jct).rho) ^ 0.5
+                            Cv = QGiven / (JctObj(jct).rho * 0.0022280100000000003) / (PStagDrop * 62.375 / JctObj(jct).rho) ^ 0.5
                             If .ApplyOpeningRate = True And Cv > .LastCv Then
                                 MaxOpeningRate = .GetMaxControlValveRate(jct, 1, (.LastCv / .FullyOpenCV) * 100.0)
                                 tempCv = .LastCv + MaxOpeningRate * ComponentData.SectioningData.TimeStep

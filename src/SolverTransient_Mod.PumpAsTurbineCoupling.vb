@@ -8,9 +8,9 @@ Partial Module SolverTransient_Mod
 
     Private Sub PumpAsTurbineCalcCoupled(ByRef jct As Integer, ByRef CurrentTime As Single)
 
-        Dim DPS As Single
+        Dim TurbineSpeed As Single
 
-        Dim FVS As Double
+        Dim TurbineFlow As Double
         Dim MA As Integer
         Dim SA As Long
         Dim MB As Integer
@@ -25,23 +25,23 @@ Partial Module SolverTransient_Mod
 
         With JctObj(jct).JPump
 
-            DPS = GetControlParameterValue(jct, CurrentTime, .SteadySpeed, -1, -1, False, False, False, 1, 0)
-            FVS = PumpAsTurbineFlowCalcKnownSpeed(jct, CA, CB, CAStar, BStar, DPS, CurrentTime)
+            TurbineSpeed = GetControlParameterValue(jct, CurrentTime, .SteadySpeed, -1, -1, False, False, False, 1, 0)
+            TurbineFlow = PumpAsTurbineFlowCalcKnownSpeed(jct, CA, CB, CAStar, BStar, TurbineSpeed, CurrentTime)
 
-            ' If FVS does not exceed this threshold, no flow update is made for this step. The
+            ' If TurbineFlow does not exceed this threshold, no flow update is made for this step. The
             ' DGCM model differs only in the last argument.
-            If FVS > GetSpecialOutputFlags(0, True) And ActiveCavitationModel <> cavitationModelEnum.cavitationModelDGCM Then
-                Call UpdateData_KnownFlow(jct, FVS, False, 0, 0, False, False)
+            If TurbineFlow > GetSpecialOutputFlags(0, True) And ActiveCavitationModel <> cavitationModelEnum.cavitationModelDGCM Then
+                Call UpdateData_KnownFlow(jct, TurbineFlow, False, 0, 0, False, False)
             Else
-                If FVS > GetSpecialOutputFlags(0, True) And ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
-                    Call UpdateData_KnownFlow(jct, FVS, False, 0, 0, False, True)
+                If TurbineFlow > GetSpecialOutputFlags(0, True) And ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
+                    Call UpdateData_KnownFlow(jct, TurbineFlow, False, 0, 0, False, True)
                 End If
             End If
 
             ' Stored negated, so the pump sign convention sees turbine flow as reverse flow.
-            JctObj(jct).JPump.LastPumpFlow = -FVS
-            .LastTurbineFlow = FVS
-            .LastTurbineSpeed = DPS
+            JctObj(jct).JPump.LastPumpFlow = -TurbineFlow
+            .LastTurbineFlow = TurbineFlow
+            .LastTurbineSpeed = TurbineSpeed
 
         End With
 
@@ -60,28 +60,27 @@ Partial Module SolverTransient_Mod
         Dim CAStar As Double
         Dim BStar As Double
 
-        Dim RotaryMomentum As Double
-        Dim RotaryMomentum1 As Double
-        Dim RotaryMomentum2 As Double
-        Dim pppLast As Double
-        Dim ppp As Double
+        Dim NextSpeed As Double
+        Dim ResidualSlope As Double
+        Dim TrialSpeedPrev As Double
+        Dim SpeedResidualPrev As Double
+        Dim SpeedResidual As Double
         Dim TolVal As Double
-        Dim DPdivDS As Double
-        Dim RelaxConst As Double
+        Dim SecantRelax As Double
+        Dim SpeedNudge As Double
 
-        Dim NUMSPEEDS As Double
-        Dim REVSPEED As Double
-        Dim TurbineSpeed1 As Double
-        Dim TurbineSpeed2 As Double
-        Dim TurbineSpeed0 As Double
-        Dim TurbineSpeed3 As Double
+        Dim SpeedHigh As Double
+        Dim SpeedLow As Double
+        Dim TrialSpeed As Double
+        Dim CorrectedSpeed As Double
+        Dim TorqueNew As Double
+        Dim TorqueLast As Double
         Dim PumpFlow As Double
-        Dim Power1 As Double
         Dim J As Integer
 
         Dim Converged As Boolean
-        Dim SpeedChange As Boolean
-        Dim FlowSpeedSwitch As Boolean
+        Dim HavePrevPoint As Boolean
+        Dim SpeedHighSet As Boolean
         Dim MAXITERS As Integer
         Dim Power2 As Double
 
@@ -90,95 +89,94 @@ Partial Module SolverTransient_Mod
 
         MAXITERS = 1000
         TolVal = 0.0001
-        REVSPEED = 0
+        SpeedLow = 0
         Converged = False
-        SpeedChange = False
-        FlowSpeedSwitch = False
+        HavePrevPoint = False
+        SpeedHighSet = False
 
         'Temp to keep going
-        DPdivDS = 1.0#
-        RelaxConst = 0.00001
+        SecantRelax = 1.0#
+        SpeedNudge = 0.00001
 
         With JctObj(jct).JPump
 
             ' Guards the division when the previous speed is zero.
             If .LastTurbineSpeed <> 0 Then
-                Power1 = .LastTurbinePower / (.LastTurbineSpeed * .WR)
+                TorqueLast = .LastTurbinePower / (.LastTurbineSpeed * .WR)
             Else
-                Power1 = 0
+                TorqueLast = 0
             End If
 
-            TurbineSpeed3 = Power1
             ' Predictor: an explicit step using only the previous step's power/(speed*WR) term. It
             ' gives the first trial speed for the iteration.
-            TurbineSpeed1 = .LastTurbineSpeed + TurbineSpeed3 * (DeltaTime * 32.17404 / (.WR * .InertiaSolver))
+            TrialSpeed = .LastTurbineSpeed + TorqueLast * (DeltaTime * 32.17404 / (.WR * .InertiaSolver))
             ' Speed is clamped at zero, so the turbine never spins in reverse here.
-            If TurbineSpeed1 < 0 Then
-                TurbineSpeed1 = 0
+            If TrialSpeed < 0 Then
+                TrialSpeed = 0
             End If
 
             ' 0 To MAXITERS gives up to 1001 passes.
             For J = 0 To MAXITERS
 
-                PumpFlow = PumpAsTurbineFlowCalcKnownSpeed(jct, CA, CB, CAStar, BStar, TurbineSpeed1, CurrentTime)
+                PumpFlow = PumpAsTurbineFlowCalcKnownSpeed(jct, CA, CB, CAStar, BStar, TrialSpeed, CurrentTime)
 
                 ' Zero speed would divide by zero, so power and its term are taken as zero.
-                If TurbineSpeed1 > 0 Then
-                    Power2 = .CalcPowerSolverUnits(.CurrentConfig, PumpFlow / .NumberParallelPumps, True, TurbineSpeed1, False)
-                    TurbineSpeed0 = Power2 / (TurbineSpeed1 * .WR)
+                If TrialSpeed > 0 Then
+                    Power2 = .CalcPowerSolverUnits(.CurrentConfig, PumpFlow / .NumberParallelPumps, True, TrialSpeed, False)
+                    TorqueNew = Power2 / (TrialSpeed * .WR)
                 Else
                     Power2 = 0
-                    TurbineSpeed0 = 0
+                    TorqueNew = 0
                 End If
 
-                ' Corrector: trapezoidal average of the old term (TurbineSpeed3) and the new term
-                ' (TurbineSpeed0), hence the 2.0 in the divisor. Convergence means this value
+                ' Corrector: trapezoidal average of the old term (TorqueLast) and the new term
+                ' (TorqueNew), hence the 2.0 in the divisor. Convergence means this value
                 ' equals the trial speed.
-                TurbineSpeed2 = .LastTurbineSpeed + (TurbineSpeed0 + TurbineSpeed3) * (DeltaTime * 32.17404 / (2.0# * .WR * .InertiaSolver))
+                CorrectedSpeed = .LastTurbineSpeed + (TorqueNew + TorqueLast) * (DeltaTime * 32.17404 / (2.0# * .WR * .InertiaSolver))
 
                 'evaluate error
-                ppp = TurbineSpeed1 - TurbineSpeed2
+                SpeedResidual = TrialSpeed - CorrectedSpeed
 
                 'Check for convergence
-                If (Math.Abs(ppp) < TolVal) Then
+                If (Math.Abs(SpeedResidual) < TolVal) Then
                     Converged = True
                     Exit For
                 Else
-                    If (ppp < 0) Then
-                        'Howver we do it the revspeed is too high
-                        If TurbineSpeed1 > REVSPEED Then
-                            REVSPEED = TurbineSpeed1
+                    If (SpeedResidual < 0) Then
+                        'The trial speed is too low
+                        If TrialSpeed > SpeedLow Then
+                            SpeedLow = TrialSpeed
                         End If
                     Else
-                        'NumSpeed is too high
-                        If FlowSpeedSwitch And TurbineSpeed1 < NUMSPEEDS Or Not FlowSpeedSwitch Then
-                            NUMSPEEDS = TurbineSpeed1
-                            FlowSpeedSwitch = True
+                        'The trial speed is too high
+                        If SpeedHighSet And TrialSpeed < SpeedHigh Or Not SpeedHighSet Then
+                            SpeedHigh = TrialSpeed
+                            SpeedHighSet = True
                         End If
                     End If
                 End If
 
                 ' The passes alternate. One pass stores the residual and nudges speed by
-                ' RelaxConst. The next takes a secant step using the slope between those two
+                ' SpeedNudge. The next takes a secant step using the slope between those two
                 ' points.
-                If SpeedChange Then
-                    RotaryMomentum1 = (pppLast - ppp) / (RotaryMomentum2 - TurbineSpeed1)
-                    RotaryMomentum = TurbineSpeed1 - DPdivDS * ppp / RotaryMomentum1
-                    If FlowSpeedSwitch Then
-                        ' Once residuals of both signs have been seen, REVSPEED and NUMSPEEDS
+                If HavePrevPoint Then
+                    ResidualSlope = (SpeedResidualPrev - SpeedResidual) / (TrialSpeedPrev - TrialSpeed)
+                    NextSpeed = TrialSpeed - SecantRelax * SpeedResidual / ResidualSlope
+                    If SpeedHighSet Then
+                        ' Once residuals of both signs have been seen, SpeedLow and SpeedHigh
                         ' bracket the root. A secant estimate outside that bracket is replaced by
                         ' the midpoint (bisection).
-                        If RotaryMomentum < REVSPEED Or RotaryMomentum > NUMSPEEDS Then RotaryMomentum = (REVSPEED + NUMSPEEDS) / 2.0#
+                        If NextSpeed < SpeedLow Or NextSpeed > SpeedHigh Then NextSpeed = (SpeedLow + SpeedHigh) / 2.0#
                     End If
-                    SpeedChange = False
+                    HavePrevPoint = False
                 Else
-                    pppLast = ppp
-                    RotaryMomentum2 = TurbineSpeed1
-                    RotaryMomentum = TurbineSpeed1 + RelaxConst
-                    SpeedChange = True
+                    SpeedResidualPrev = SpeedResidual
+                    TrialSpeedPrev = TrialSpeed
+                    NextSpeed = TrialSpeed + SpeedNudge
+                    HavePrevPoint = True
                 End If
 
-                TurbineSpeed1 = RotaryMomentum
+                TrialSpeed = NextSpeed
 
             Next
 
@@ -192,10 +190,10 @@ Partial Module SolverTransient_Mod
 
         With JctObj(jct).JPump
             .LastTurbineFlow = PumpFlow
-            .LastTurbineSpeed = TurbineSpeed1
+            .LastTurbineSpeed = TrialSpeed
             .LastTurbinePower = Power2
             .LastDP = CSng(CB - CA + DP_JctHydro(jct) + (BStar + CAStar) * PumpFlow)
-            .LastOmega = CSng(TurbineSpeed1 * .WR)
+            .LastOmega = CSng(TrialSpeed * .WR)
             .LastPower = CSng(Power2)
         End With
 
@@ -226,7 +224,7 @@ Partial Module SolverTransient_Mod
                 isCoupled = False
             End If
 
-            If CBool(Power <= 0) Then isCoupled = False
+            If Power <= 0 Then isCoupled = False
 
             If isCoupled Then
 

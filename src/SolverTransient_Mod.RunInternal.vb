@@ -305,7 +305,7 @@ Partial Module SolverTransient_Mod
         End If
 
         Dim StepCount As Long = 0
-        Dim LastCalcTSecs As Long = 0
+        Dim StepsSinceParametricUpdate As Long = 0
         Dim NextUpdate As Long
         Dim NextErrCheck As Long
         SetupOutputFrequencies(NextUpdate, NextErrCheck)
@@ -326,8 +326,8 @@ Partial Module SolverTransient_Mod
                 pfaSolutionIterated = RunPFASolverTransient_Impulse()
 
                 If pfaSolutionIterated = True Then
-                    'Update LastCalcTSecs, Note: calculation makes app unresponsive for longer period
-                    LastCalcTSecs = 0
+                    'Update StepsSinceParametricUpdate, Note: calculation makes app unresponsive for longer period
+                    StepsSinceParametricUpdate = 0
                     If CancelSolver() = True Then
                         RunSolverTransient_Cancelled()
                         Exit Sub
@@ -406,7 +406,7 @@ Partial Module SolverTransient_Mod
             WriteCount += 1
 
             StepCount += 1
-            LastCalcTSecs += 1
+            StepsSinceParametricUpdate += 1
 
             ' SystemData.StartIndex, reset to 1 before the loop, is passed as the table search
             ' start for each lookup.
@@ -542,7 +542,7 @@ Partial Module SolverTransient_Mod
             End If
 
             'Update the parametric form status label
-            If LastCalcTSecs >= NextUpdate Then
+            If StepsSinceParametricUpdate >= NextUpdate Then
 
                 'Call to the parametric transient form status update function
                 If ComponentData.SolutionUtilitiesData IsNot Nothing AndAlso ComponentData.SolutionUtilitiesData.ParametricStudyManager IsNot Nothing Then
@@ -571,8 +571,8 @@ Partial Module SolverTransient_Mod
                     Exit Sub
                 End If
 
-                ' LastCalcTSecs counts steps since the last parametric update.
-                LastCalcTSecs = 0
+                ' StepsSinceParametricUpdate counts steps since the last parametric update.
+                StepsSinceParametricUpdate = 0
                 estimator.ResumeTimers()
 
             End If

@@ -16,12 +16,12 @@ Partial Module SolverTransient_Mod
         GetCharacteristicConstants(PipeNumSupply, SecNumSupply, PipeNumReturn, SecNumReturn, SupplyA, ReturnA, SupplyB, ReturnB)
 
         Dim ppump, Tolerance As Double
-        Dim PumpPower, MotorTorque, PumpTorque, NetTorque As Double
-        Dim D As Integer
+        Dim PumpPower, LastNetTorque, PumpTorque, NetTorque As Double
+        Dim Iter As Integer
 
         ' The relaxation factor damps the secant step only during startup or trip, and only if it
         ' lies in (0, 1]; otherwise the full step is taken.
-        Dim SpeedFactor As Double = If(JctObj(jct).JPump.PumpOperation = PumpOperationEnum.PumpOperationStartup _
+        Dim RelaxFactor As Double = If(JctObj(jct).JPump.PumpOperation = PumpOperationEnum.PumpOperationStartup _
             And ComponentData.TransientControl.PumpStartRelax > 0 _
             And ComponentData.TransientControl.PumpStartRelax <= 1, ComponentData.TransientControl.PumpStartRelax, _
             If(JctObj(jct).JPump.PumpOperation = PumpOperationEnum.PumpOperationTripped _
@@ -29,24 +29,24 @@ Partial Module SolverTransient_Mod
                 And ComponentData.TransientControl.PumpTripRelax <= 1, ComponentData.TransientControl.PumpTripRelax, 1))
 
         Tolerance = 0.0001 'Following Program C Procedure to not be problematic for non pump qcalc in dummy / osccalc
-        Dim FD As Double = 0
+        Dim PumpFlow As Double = 0
         Dim BelowMinFlow As Boolean = False
         Dim IFD As Single = 0
-        Dim Ff As Boolean = False
-        Dim FU As Double
-        Dim acco As Double = 0.00001
-        Dim dFFD As Double
-        Dim dF2 As Double
-        Dim SSPrev As Double
-        Dim deltahheadpPrev As Double
-        Dim GC As Boolean = False
+        Dim SpeedHighSet As Boolean = False
+        Dim LoadTorque As Double
+        Dim SpeedNudge As Double = 0.00001
+        Dim SpeedLow As Double
+        Dim SpeedHigh As Double
+        Dim TrialSpeedPrev As Double
+        Dim SpeedResidualPrev As Double
+        Dim HavePrevPoint As Boolean = False
         Dim Converged As Boolean = False
 
-        Dim TP As Integer = 1000
-        Dim deltahheadp As Double
-        Dim SS As Double
-        Dim VSS As Double
-        Dim FA As Double
+        Dim MaxIters As Integer = 1000
+        Dim SpeedResidual As Double
+        Dim TrialSpeed As Double
+        Dim ResidualSlope As Double
+        Dim NewSpeed As Double
 
         With JctObj(jct).JPump
             If .SubmergedPump <> SubmergedPumpEnum.No Then
@@ -80,26 +80,26 @@ Partial Module SolverTransient_Mod
             End If
             ' Net torque at the end of the previous step, used as the first end of the trapezoid
             ' below.
-            MotorTorque = .LastTorqueMotor - PumpPower
+            LastNetTorque = .LastTorqueMotor - PumpPower
             'DeltaTime is in seconds (sec)
             'WR is in pound-square feet (ft lb sec-2)
             'TorqueUnit is in pound force foot (ft lbf)
             'The resultant omega is in radians per second (rad sec-1)
 
-            SS = .LastSpeed + MotorTorque * (DeltaTime * 32.17404 / (.WR * .InertiaSolver))
+            TrialSpeed = .LastSpeed + LastNetTorque * (DeltaTime * 32.17404 / (.WR * .InertiaSolver))
             ' Speed is never allowed below zero, here or in the iteration.
-            If SS < 0 Then SS = 0
+            If TrialSpeed < 0 Then TrialSpeed = 0
         End With
 
 
         ' At most 1001 passes; if none meets the tolerance the error is set and no pump state or
         ' flow is updated this step.
-        For D = 0 To TP
+        For Iter = 0 To MaxIters
 
             BelowMinFlow = False
             IFD = 0
 
-            FD = PumpFlowCalcKnownSpeed(jct, SupplyA, ReturnA, SupplyB, ReturnB, SS, CurrentTime, BelowMinFlow, IFD)
+            PumpFlow = PumpFlowCalcKnownSpeed(jct, SupplyA, ReturnA, SupplyB, ReturnB, TrialSpeed, CurrentTime, BelowMinFlow, IFD)
 
             'Determine the pump performance and net head gain
             With JctObj(jct).JPump
@@ -111,13 +111,13 @@ Partial Module SolverTransient_Mod
                                 BelowMinFlow = False
                                 ' Each startup speed type looks up the torque table with a
                                 ' differently scaled speed.
-                                PumpTorque = JctObj(jct).TransientData0.GetInterpolatedValueSolverUnits(SS * .nr, DependentDataTypeEnum.PumpTorque, False, 0, BelowMinFlow, False, False)
+                                PumpTorque = JctObj(jct).TransientData0.GetInterpolatedValueSolverUnits(TrialSpeed * .nr, DependentDataTypeEnum.PumpTorque, False, 0, BelowMinFlow, False, False)
                             Case StartupSpeedTypeEnum.Pump
                                 BelowMinFlow = False
-                                PumpTorque = JctObj(jct).TransientData0.GetInterpolatedValueSolverUnits(SS, DependentDataTypeEnum.PumpTorque, False, 0, BelowMinFlow, False, False)
+                                PumpTorque = JctObj(jct).TransientData0.GetInterpolatedValueSolverUnits(TrialSpeed, DependentDataTypeEnum.PumpTorque, False, 0, BelowMinFlow, False, False)
                             Case StartupSpeedTypeEnum.Synchronous
                                 BelowMinFlow = False
-                                PumpTorque = JctObj(jct).TransientData0.GetInterpolatedValueSolverUnits(SS * .nr / .SynchronousMotorSpeedRPM, DependentDataTypeEnum.PumpTorque, False, 0, BelowMinFlow, False, False)
+                                PumpTorque = JctObj(jct).TransientData0.GetInterpolatedValueSolverUnits(TrialSpeed * .nr / .SynchronousMotorSpeedRPM, DependentDataTypeEnum.PumpTorque, False, 0, BelowMinFlow, False, False)
                         End Select
 
                     ' A tripped pump has no drive torque, so only the load slows it.
@@ -125,16 +125,16 @@ Partial Module SolverTransient_Mod
                         PumpTorque = 0
                 End Select
 
-                If SS > 0.0# Then
+                If TrialSpeed > 0.0# Then
                     ' Power is evaluated for one pump, using its share of the total flow.
-                    PumpPower = .CalcPowerSolverUnits(.CurrentConfig, FD / .NumberParallelPumps, True, SS, False)
-                    FU = PumpPower / (SS * .WR)
+                    PumpPower = .CalcPowerSolverUnits(.CurrentConfig, PumpFlow / .NumberParallelPumps, True, TrialSpeed, False)
+                    LoadTorque = PumpPower / (TrialSpeed * .WR)
                 Else
                     PumpPower = 0.0
-                    FU = 0.0
+                    LoadTorque = 0.0
                 End If
 
-                NetTorque = PumpTorque - FU
+                NetTorque = PumpTorque - LoadTorque
 
             End With
 
@@ -145,53 +145,53 @@ Partial Module SolverTransient_Mod
             With JctObj(jct).JPump
 
                 ' Trapezoidal rule: the previous step's net torque and the current trial's are
-                ' averaged, hence the factor 2. If both equal T, FA equals the explicit predictor
+                ' averaged, hence the factor 2. If both equal T, NewSpeed equals the explicit predictor
                 ' above.
-                FA = .LastSpeed + (NetTorque + MotorTorque) * (DeltaTime * 32.17404 / (2.0# * .WR * .InertiaSolver))
+                NewSpeed = .LastSpeed + (NetTorque + LastNetTorque) * (DeltaTime * 32.17404 / (2.0# * .WR * .InertiaSolver))
 
-                If FA < 0.0# Then FA = 0.0#
+                If NewSpeed < 0.0# Then NewSpeed = 0.0#
             End With
             ' The residual is zero when the trial speed matches the speed its own average torque
             ' gives.
-            deltahheadp = SS - FA
-            If Math.Abs(deltahheadp) < Tolerance Then
+            SpeedResidual = TrialSpeed - NewSpeed
+            If Math.Abs(SpeedResidual) < Tolerance Then
                 Converged = True
                 Exit For
             End If
 
-            If deltahheadp < 0 Then 'Flow too low and accelerating ' set lower FDLO
-                If SS > dFFD Then
-                    dFFD = SS
+            If SpeedResidual < 0 Then 'Flow too low and accelerating ' set lower FDLO
+                If TrialSpeed > SpeedLow Then
+                    SpeedLow = TrialSpeed
                 End If
             Else
-                'pump decelerating due too high flow 'set flow higher than FA
-                If Ff And SS < dF2 Or Not Ff Then
-                    dF2 = SS
-                    Ff = True
+                'pump decelerating due too high flow 'set flow higher than NewSpeed
+                If SpeedHighSet And TrialSpeed < SpeedHigh Or Not SpeedHighSet Then
+                    SpeedHigh = TrialSpeed
+                    SpeedHighSet = True
                 End If
             End If
 
 
             ' Odd passes take a secant step from the last two residuals; even passes only nudge
-            ' the speed by acco to get a second point, so each secant step costs two flow
+            ' the speed by SpeedNudge to get a second point, so each secant step costs two flow
             ' solutions.
-            If GC Then
-                VSS = (deltahheadpPrev - deltahheadp) / (SSPrev - SS)
-                FA = SS - SpeedFactor * deltahheadp / VSS
-                If Ff Then
+            If HavePrevPoint Then
+                ResidualSlope = (SpeedResidualPrev - SpeedResidual) / (TrialSpeedPrev - TrialSpeed)
+                NewSpeed = TrialSpeed - RelaxFactor * SpeedResidual / ResidualSlope
+                If SpeedHighSet Then
                     ' Once a speed with a positive residual has been seen, a secant step falling
                     ' outside the lower and upper speeds seen so far is replaced by their
                     ' midpoint.
-                    If FA < dFFD Or FA > dF2 Then FA = (dFFD + dF2) / 2
+                    If NewSpeed < SpeedLow Or NewSpeed > SpeedHigh Then NewSpeed = (SpeedLow + SpeedHigh) / 2
                 End If
-                GC = False
+                HavePrevPoint = False
             Else
-                deltahheadpPrev = deltahheadp 'first pass
-                SSPrev = SS
-                FA = SS + acco
-                GC = True
+                SpeedResidualPrev = SpeedResidual 'first pass
+                TrialSpeedPrev = TrialSpeed
+                NewSpeed = TrialSpeed + SpeedNudge
+                HavePrevPoint = True
             End If
-            SS = FA
+            TrialSpeed = NewSpeed
 
         Next
         If Not Converged Then
@@ -203,17 +203,17 @@ Partial Module SolverTransient_Mod
                 If .IntegralCheckValve Then
                     If Not .IntegralCheckValveClosed Then
                         ' Closing zeroes the flow in this same step.
-                        If FD < .CloseFlowrateSolver Then
-                            FD = 0
+                        If PumpFlow < .CloseFlowrateSolver Then
+                            PumpFlow = 0
                             .IntegralCheckValveClosed = True
                             JctObj(jct).AddTransientMessage(BuildEventMessage(jct, CurrentTime, "check valve closed"), CurrentTime)
                         End If
                     Else
-                        FD = 0
+                        PumpFlow = 0
                         ' Pressure the pump would deliver at zero flow; the valve reopens when
                         ' this exceeds the downstream pressure by DeltaPressureSolver. Flow stays
                         ' zero until the next step.
-                        ppump = SupplyA - SupplyB * FD + PumpPressureRiseCalcKnownSpeedAndFlow(jct, SS, FD) - DP_JctHydro(jct)
+                        ppump = SupplyA - SupplyB * PumpFlow + PumpPressureRiseCalcKnownSpeedAndFlow(jct, TrialSpeed, PumpFlow) - DP_JctHydro(jct)
 
                         If (ppump - PipeObj(PipeNumReturn).PStagSecNew(SecNumReturn)) > .DeltaPressureSolver Then
                             .IntegralCheckValveClosed = False
@@ -226,11 +226,11 @@ Partial Module SolverTransient_Mod
                 ' Without this flag the previous-step values stay untouched, so repeated solves
                 ' within a step start from the same state.
                 If UpdateLastStepVals Then
-                    .LastPumpFlow = FD
-                    .LastDP = CSng(ReturnA - SupplyA + DP_JctHydro(jct) + (SupplyB + ReturnB) * FD)
-                    .LastOmega = SS * .WR
-                    .LastSpeed = SS
-                    ' Drive torque and power stored here give next step's MotorTorque.
+                    .LastPumpFlow = PumpFlow
+                    .LastDP = CSng(ReturnA - SupplyA + DP_JctHydro(jct) + (SupplyB + ReturnB) * PumpFlow)
+                    .LastOmega = TrialSpeed * .WR
+                    .LastSpeed = TrialSpeed
+                    ' Drive torque and power stored here give next step's LastNetTorque.
                     .LastTorqueMotor = PumpTorque
                     .LastPower = PumpPower
                     .SpeedSolver = .LastSpeed
@@ -239,10 +239,10 @@ Partial Module SolverTransient_Mod
                 BelowMinFlow = False
                 IFD = 0
                 ' Called after the check valve logic so a closed valve reports zero flow.
-                UpdateData_KnownFlow(jct, FD, BelowMinFlow, 0, IFD, False, False)
+                UpdateData_KnownFlow(jct, PumpFlow, BelowMinFlow, 0, IFD, False, False)
 
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-                    PumpVaporCalculations(jct, SS, PipeNumSupply, PipeNumReturn, SupplyA, ReturnA, SupplyB, ReturnB, CurrentTime)
+                    PumpVaporCalculations(jct, TrialSpeed, PipeNumSupply, PipeNumReturn, SupplyA, ReturnA, SupplyB, ReturnB, CurrentTime)
                 End If
 
             End With
@@ -295,7 +295,7 @@ Partial Module SolverTransient_Mod
                     Next
 
                 Case 2 'Constant Speed Curve
-                    Dim k2 As Single
+                    Dim ReducedFlow As Single
                     Dim PipeNum As Integer
                     Dim p As Single
 
@@ -309,10 +309,10 @@ Partial Module SolverTransient_Mod
 
                     ' Flow is reduced to a single-pump, full-speed value before the table lookup;
                     ' the head found is then scaled by speed squared.
-                    k2 = mdotpump / alf / JP.TransientPumpCQ / JP.NumberParallelPumps
-                    If JP.FlowType = 0 Then k2 = k2 / rho
-                    If k2 < 0 Then k2 = 0
-                    PumpPressureRiseCalcKnownSpeedAndFlow = alf ^ 2 * JctObj(jct).DesignFactor * JP.TransientPumpCH * ComponentData.RawDataManager(JP.PumpCurveSetIndex).GetInterpolatedValueSolverUnits(k2, DependentDataTypeEnum.Head, True, 0, False, False, False)
+                    ReducedFlow = mdotpump / alf / JP.TransientPumpCQ / JP.NumberParallelPumps
+                    If JP.FlowType = 0 Then ReducedFlow = ReducedFlow / rho
+                    If ReducedFlow < 0 Then ReducedFlow = 0
+                    PumpPressureRiseCalcKnownSpeedAndFlow = alf ^ 2 * JctObj(jct).DesignFactor * JP.TransientPumpCH * ComponentData.RawDataManager(JP.PumpCurveSetIndex).GetInterpolatedValueSolverUnits(ReducedFlow, DependentDataTypeEnum.Head, True, 0, False, False, False)
                     If JP.PressureType = 0 Then
                         PumpPressureRiseCalcKnownSpeedAndFlow = PumpPressureRiseCalcKnownSpeedAndFlow * p
                     End If

@@ -19,7 +19,7 @@ Partial Module SolverTransient_Mod
         Dim JctIndex As Integer
         Dim tempstring As String
 
-        Dim TankDrainedTime As Long
+        Dim LastRecordIndex As Long
         Dim TimeOfMinimum As Long
         Dim MinimumValue As Single
         Dim TimeOfMaximum As Long
@@ -32,7 +32,7 @@ Partial Module SolverTransient_Mod
         Dim ElevationAtFirstEmpty As Single
         Dim TransientOutputWasOpen As Boolean
 
-        Dim StartTimeForSearch As Long
+        Dim RecordIndex As Long
         Dim CurrentTimeStep As Integer
 
         Dim PipeNumber As Integer
@@ -77,7 +77,7 @@ Partial Module SolverTransient_Mod
 
                             '   Determine if tank is drained.
 
-                            TransOutFile.GetRangeJunctionWHValues(transJctOutEnum.transJctMassIn, JctObj(CurrentJunctionTag).Number, TankDrainedTime, TimeDataArray, 0, -1, 0, TransientControl.TotalTimeSteps, "None", True, False, Nothing, False, , -1, -1)
+                            TransOutFile.GetRangeJunctionWHValues(transJctOutEnum.transJctMassIn, JctObj(CurrentJunctionTag).Number, LastRecordIndex, TimeDataArray, 0, -1, 0, TransientControl.TotalTimeSteps, "None", True, False, Nothing, False, , -1, -1)
 
                             ' MaxMinSet returns the extreme value and puts its position in the
                             ' time-data array into TimeOfMinimum and TimeOfMaximum.
@@ -142,9 +142,9 @@ Partial Module SolverTransient_Mod
 
                             Next
 
-                            ' The search runs only up to the TankDrainedTime left by the range
+                            ' The search runs only up to the LastRecordIndex left by the range
                             ' read. If that stays 0, no pipe is checked.
-                            For StartTimeForSearch = 1 To TankDrainedTime
+                            For RecordIndex = 1 To LastRecordIndex
 
                                 Select Case .TankType
 
@@ -152,14 +152,14 @@ Partial Module SolverTransient_Mod
 
                                         ' For an infinite tank the stored value is used as the
                                         ' liquid elevation as it is.
-                                        ElevationAtFirstEmpty = TimeDataArray(StartTimeForSearch)
+                                        ElevationAtFirstEmpty = TimeDataArray(RecordIndex)
 
                                     Case Else
 
                                         ' Adds the tank bottom elevation to give a liquid
                                         ' surface elevation. For example, 3 ft plus a 100 ft
                                         ' bottom gives 103 ft.
-                                        ElevationAtFirstEmpty = TimeDataArray(StartTimeForSearch) + .BottomTankElevationFt
+                                        ElevationAtFirstEmpty = TimeDataArray(RecordIndex) + .BottomTankElevationFt
 
                                 End Select
 
@@ -175,14 +175,14 @@ Partial Module SolverTransient_Mod
                                         ' exposed, so its flow is read at this output index.
                                         If .PipeElevFt(PipeNumber, -1, False) > ElevationAtFirstEmpty Then
 
-                                            PipeFlow = TransOutFile.GetSinglePipeTransWHValue(transFilePipeEnum.transFilePipeMassFlow, Abs(PipeTag(PipeNumber)), SectionsToUse(PipeNumber), 0, StartTimeForSearch, "None", False)
+                                            PipeFlow = TransOutFile.GetSinglePipeTransWHValue(transFilePipeEnum.transFilePipeMassFlow, Abs(PipeTag(PipeNumber)), SectionsToUse(PipeNumber), 0, RecordIndex, "None", False)
 
                                             '   If the flow is toward the tank, print a message.
 
                                             If PipeFlow * PipeTag(PipeNumber) < 0 Then
                                                 ' Output index times Frequency gives the solver time
                                                 ' step that CurrentTimeText expects.
-                                                CurrentTimeStep = StartTimeForSearch * TransientControl.Frequency
+                                                CurrentTimeStep = RecordIndex * TransientControl.Frequency
                                                 Dim FlowMessageStrings As New List(Of String)
                                                 FlowMessageStrings.Add(JctObj(CurrentJunctionTag).NumberAndName(False, 1, True))
                                                 FlowMessageStrings.Add(FORMOutput.CurrentTimeText(CurrentTimeStep, False))
@@ -260,7 +260,7 @@ Exit_Sub:
         Dim CavitatesDuringSimulation As Boolean
 
         Dim adjacentPipeIndex As Integer
-        Dim adjacentPipeNum As Long
+        Dim adjacentPipeSection As Long
 
         Dim MinPressure As Double
 
@@ -300,11 +300,11 @@ Exit_Sub:
 
                             '   Get minimum pressure at adjacent junctions
 
-                            GetConnectingPipeSectionNums(CurrentJunctionTag, adjacentPipeIndex, adjacentPipeNum, 0, -1)
+                            GetConnectingPipeSectionNums(CurrentJunctionTag, adjacentPipeIndex, adjacentPipeSection, 0, -1)
 
                             ' Minimum static pressure over the whole run at the pipe section
                             ' next to the junction. It is compared with vp(1) of that pipe.
-                            MinPressure = TransOutFile.GetMaxMinTransWHSummaryValue(transFilePipeEnum.transFilePipePressureStatic, PipeObj(adjacentPipeIndex).Number, adjacentPipeNum, MaxMinEnum.MinFlag, "None", True)
+                            MinPressure = TransOutFile.GetMaxMinTransWHSummaryValue(transFilePipeEnum.transFilePipePressureStatic, PipeObj(adjacentPipeIndex).Number, adjacentPipeSection, MaxMinEnum.MinFlag, "None", True)
 
                             If MinPressure < PipeObj(adjacentPipeIndex).vp(1) Then CavitatesDuringSimulation = True
 
@@ -341,7 +341,7 @@ Exit_Sub:
         Dim WarningCounter As Long = 0
         Dim ErrorStr As String
         Dim tjctnum As Integer
-        Dim tpipenum, PipeIndex As Integer
+        Dim tpipenum, LegIndex As Integer
         Dim frmInfo As General_Info_Form
 
         frmInfo = New General_Info_Form
@@ -436,8 +436,8 @@ Exit_Sub:
                     ' A pipe starting below 100 percent must belong to a leg whose type is at
                     ' or above closedTank in the enum order.
                     If Len(ErrorStr) = 0 And .PartialFullPct < 100 Then
-                        PipeIndex = .PipeInWhichLeg
-                        If SolverLegObj(PipeIndex).LegType < legTypeEnum.closedTank Then
+                        LegIndex = .PipeInWhichLeg
+                        If SolverLegObj(LegIndex).LegType < legTypeEnum.closedTank Then
                             ErrorCounter += 1
                             ErrorStr = "Pipe is starting at partially full, and this is only valid during steady-state if the pipe will have zero flowrate such as a closed pipe."
                         End If

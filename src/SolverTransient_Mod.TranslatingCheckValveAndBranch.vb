@@ -21,8 +21,8 @@ Partial Module SolverTransient_Mod
         Dim VolRatio As Double
         Dim loopCtr, LoopEnd As Integer
         Dim ValveCvWhenClosed As Double
-        Dim RadianAngle As Double = 0.01745329277777778   'Pi / 180
-        Dim DeltaXPos As Double
+        Dim RadiansPerDegree As Double = 0.01745329277777778   'Pi / 180
+        Dim OlderXPos As Double
         Dim PrevXPos, OldXPos As Double
         Dim WeightLbf, Mass, Area, StopPrescribedMTFL, SpringConstant, ZeroForceLengthFt, LowerMTFL As Double
         Dim KOrificeLoss As Double
@@ -40,20 +40,19 @@ Partial Module SolverTransient_Mod
         Dim Ftot, dFtot_dXp, F1, CVAr As Double
         Dim dFtot_dQ, dF1_dQ, dF1_dXp As Double
         Dim Verbose As Boolean
-        Dim PrintNum As Double
         Dim Tolerance1, Tolerance2, Tolerance3 As Double
         Dim FSolverMass As Double
         Dim FluidMass As Double
-        Dim XPositionEstimate As Double
+        Dim XPosStep As Double
         Dim currentPosition As Double
         Dim resultCvLenghtLine As Double
         Dim Density As Double = GetRhoAtJct(JctIndex, PipeIndexUp)
         With JctObj(JctIndex).JCheckValve
             'Establish variables at start of time
             OldXPos = .PrevXPos
-            ' DeltaXPos is the position one step before OldXPos; together they form the second
+            ' OlderXPos is the position one step before OldXPos; together they form the second
             ' difference used as the disk acceleration.
-            DeltaXPos = .OldXPos
+            OlderXPos = .OldXPos
             WeightLbf = .DiskWeightLbf
             Mass = .DiskMass
             Area = .DiskAreaFt2
@@ -73,7 +72,7 @@ Partial Module SolverTransient_Mod
         End With
         ' With no previous position, the older position is taken as zero too, so the
         ' acceleration starts from rest.
-        If OldXPos = 0 Then DeltaXPos = 0
+        If OldXPos = 0 Then OlderXPos = 0
         ' KOrificeLoss turns Q|Q|/Cv² into force on the disk. The 144 takes a per-square-inch
         ' pressure over Area in ft², and Density scales the 62.375 lbm/ft³ water density. R is
         ' the same loss as a pressure, so KOrificeLoss = 144 * Area * R.
@@ -115,7 +114,7 @@ Partial Module SolverTransient_Mod
             ' at the current Cv, and disk plus fluid mass times acceleration. The acceleration
             ' is the second difference of positions over the step, divided by 32.17404 to turn
             ' lbm·ft/s² into lbf.
-            Ftot = WeightLbf * Sin(ValveAngle * RadianAngle) + SpringConstant * (ZeroForceLengthFt - PrevXPos) - KOrificeLoss * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 2 - (Mass + FluidMass + FSolverMass * Density * Area * Abs(PrevXPos - OldXPos)) * (PrevXPos - 2 * OldXPos + DeltaXPos) / (32.17404 * TimeStep ^ 2)
+            Ftot = WeightLbf * Sin(ValveAngle * RadiansPerDegree) + SpringConstant * (ZeroForceLengthFt - PrevXPos) - KOrificeLoss * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 2 - (Mass + FluidMass + FSolverMass * Density * Area * Abs(PrevXPos - OldXPos)) * (PrevXPos - 2 * OldXPos + OlderXPos) / (32.17404 * TimeStep ^ 2)
             dFtot_dQ = -1 * (2 * KOrificeLoss * FlowOld / (CVAr + currentPosition * PrevXPos) ^ 2)
             ' When the position has not moved from the start of step, the derivative of
             ' Abs(PrevXPos - OldXPos) is undefined, so its term is dropped. The other branch
@@ -123,7 +122,7 @@ Partial Module SolverTransient_Mod
             If NearRealNumbers(PrevXPos, OldXPos, 0.99999) Then
                 dFtot_dXp = 2 * KOrificeLoss * currentPosition * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 3 - (Mass + FluidMass + FSolverMass * Area * Density * Abs(PrevXPos - OldXPos)) / (32.17404 * TimeStep ^ 2) - SpringConstant
             Else
-                dFtot_dXp = 2 * KOrificeLoss * currentPosition * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 3 - (Mass + FluidMass + FSolverMass * Area * Density * Abs(PrevXPos - OldXPos)) / (32.17404 * TimeStep ^ 2) - FSolverMass * Area * Density * (PrevXPos - 2 * OldXPos + DeltaXPos) * ((PrevXPos - OldXPos) / Abs(PrevXPos - OldXPos)) / (32.17404 * TimeStep ^ 2) - SpringConstant
+                dFtot_dXp = 2 * KOrificeLoss * currentPosition * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 3 - (Mass + FluidMass + FSolverMass * Area * Density * Abs(PrevXPos - OldXPos)) / (32.17404 * TimeStep ^ 2) - FSolverMass * Area * Density * (PrevXPos - 2 * OldXPos + OlderXPos) * ((PrevXPos - OldXPos) / Abs(PrevXPos - OldXPos)) / (32.17404 * TimeStep ^ 2) - SpringConstant
             End If
             F1 = R * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 2 + B * FlowOld + CC
             dF1_dQ = B + 2 * R * FlowOld / (CVAr + currentPosition * PrevXPos) ^ 2
@@ -133,11 +132,11 @@ Partial Module SolverTransient_Mod
                 ' This is one Newton step on the pair (Ftot, F1) in position and flow, solved
                 ' by Cramer's rule. A singular Jacobian gives a zero position step instead of
                 ' a division by zero.
-                XPositionEstimate = (F1 * dFtot_dQ - Ftot * dF1_dQ) / (dFtot_dXp * dF1_dQ - dF1_dXp * dFtot_dQ)
+                XPosStep = (F1 * dFtot_dQ - Ftot * dF1_dQ) / (dFtot_dXp * dF1_dQ - dF1_dXp * dFtot_dQ)
             Else
-                XPositionEstimate = 0
+                XPosStep = 0
             End If
-            PrevXPos += XPositionEstimate
+            PrevXPos += XPosStep
 
             ' Newton iterates stay strictly below the upper stop and at or above the lower
             ' stop. Exact stop values are set only when a bisection converges or after the
@@ -154,7 +153,7 @@ Partial Module SolverTransient_Mod
             If (dFtot_dQ <> 0) Then
                 ' The flow step comes from the linearised force balance alone, given the
                 ' position step just taken.
-                FlowNew = -Ftot / dFtot_dQ - XPositionEstimate * dFtot_dXp / dFtot_dQ
+                FlowNew = -Ftot / dFtot_dQ - XPosStep * dFtot_dXp / dFtot_dQ
             Else
                 FlowNew = 0.0
             End If
@@ -174,8 +173,6 @@ Partial Module SolverTransient_Mod
                 FlowOld = -Abs(FlowOld) / 2.0
             End If
 
-
-            PrintNum = FlowOld
 
             ConvergedXposition = False
 
@@ -198,7 +195,7 @@ Partial Module SolverTransient_Mod
             ' taken from ValveFlowCalc at that position's Cv, so it is no longer iterated.
             If loopCtr > 100 Then
                 Dim XMax, XMin, XMid As Double
-                Dim Small As Integer
+                Dim BisectionCtr As Integer
 
                 If (Abs(PrevXPos - StopPrescribedMTFL) < Abs(PrevXPos - XMin)) Then
                     XMax = StopPrescribedMTFL
@@ -208,14 +205,14 @@ Partial Module SolverTransient_Mod
                     XMin = LowerMTFL
 
                 End If
-                For Small = 0 To 1000
+                For BisectionCtr = 0 To 1000
                     PrevXPos = XMin + (XMax - XMin) / 2.0
 
 
                     FlowNew = ValveFlowCalc(AUp, ADn, CUp, CDn, (CVAr + currentPosition * PrevXPos), Density, 0)
 
                     FlowOld = FlowNew
-                    Ftot = WeightLbf * Sin(ValveAngle * RadianAngle) + SpringConstant * (ZeroForceLengthFt - PrevXPos) - KOrificeLoss * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 2 - (Mass + FluidMass + FSolverMass * Density * Area * Abs(PrevXPos - OldXPos)) * (PrevXPos - 2 * OldXPos + DeltaXPos) / (32.17404 * TimeStep ^ 2)
+                    Ftot = WeightLbf * Sin(ValveAngle * RadiansPerDegree) + SpringConstant * (ZeroForceLengthFt - PrevXPos) - KOrificeLoss * (FlowOld * Abs(FlowOld)) / (CVAr + currentPosition * PrevXPos) ^ 2 - (Mass + FluidMass + FSolverMass * Density * Area * Abs(PrevXPos - OldXPos)) * (PrevXPos - 2 * OldXPos + OlderXPos) / (32.17404 * TimeStep ^ 2)
                     ' Barrier terms push the bisection off the stops. Each is about 1 within
                     ' its scale of the stop and vanishes fast beyond it. At 1e-6 above the
                     ' lower stop the first adds (1e-6/1.01e-6)^10, about 0.9, and at 1e-5 only
@@ -305,21 +302,21 @@ Partial Module SolverTransient_Mod
         Dim StaticPressure As Double
         Dim PrevSolvedStaticPressure As Double
         Dim PrevSolvedFlow As Double
-        Dim HalfFlowvolumeChange As Double
-        Dim JunctionFlowVolumeChange As Double
-        Dim JunctionPressureTerm As Double
+        Dim ResistanceBMod As Double
+        Dim PressureQuadB As Double
+        Dim PressureQuadC As Double
         Dim FlowValue As Double
         Dim ControlFlow As Double
-        Dim AmpSolverPlot As Double
+        Dim PeriodicFlow As Double
         With JctObj(jct).JFlowKnown
             FlowValue = GetControlParameterValue(jct, CurrentTime, .SteadyFlow, .FlowType, -1, False, False, False, 1, 0) * .SlurryFlowMultiplier
             If .Periodic <> 0 Then
                 ' 6.2831854 is 2π, so Frequency is in cycles per time unit; amplitude 2 at
                 ' frequency 0.5 and time 0.5 gives 2. ChoppedSine rectifies the wave, so the
                 ' sine term is never negative.
-                AmpSolverPlot = .AmplitudeSolver * Sin(6.2831854 * .Frequency * CurrentTime)
-                If .ChoppedSine Then AmpSolverPlot = Abs(AmpSolverPlot)
-                FlowValue += AmpSolverPlot * .SlurryFlowMultiplier
+                PeriodicFlow = .AmplitudeSolver * Sin(6.2831854 * .Frequency * CurrentTime)
+                If .ChoppedSine Then PeriodicFlow = Abs(PeriodicFlow)
+                FlowValue += PeriodicFlow * .SlurryFlowMultiplier
             End If
             ControlFlow = .FlowSolver
         End With
@@ -336,34 +333,34 @@ Partial Module SolverTransient_Mod
 
                     PipeIndex = JctObj(jct).PipeIndex(1)
                     SectionNum = GetPipeSectionAtEnd(jct, PipeIndex, -1)
-                    HalfFlowvolumeChange = JctObj(jct).JFlowKnown.Resistance * FlowValue
+                    ResistanceBMod = JctObj(jct).JFlowKnown.Resistance * FlowValue
                     With PipeObj(PipeIndex)
-                        Dim TermD As Double
-                        Dim A1Plus, A1Minus, A2Plus, A2Minus As Double
-                        GetCharacteristicConstants(PipeIndex, SectionNum, PipeIndex, SectionNum, TermD, A2Plus, A1Plus, A1Minus)
+                        Dim CP As Double
+                        Dim BP, BM, CM As Double
+                        GetCharacteristicConstants(PipeIndex, SectionNum, PipeIndex, SectionNum, CP, CM, BP, BM)
                         'Calc Left/- or Right/+ Requirement is set by At knownflow variable
                         If JctObj(jct).JFlowKnown.Position = 0 Then
-                            JunctionFlowVolumeChange = (-A1Minus * DeltaTime * (-.FlowDnSecOld(SectionNum) + .FlowUpSecOld(SectionNum) + (.FlowDnSecOld(SectionNum) + FlowValue - .FlowUpSecOld(SectionNum)) * PSI) + A1Minus * .rho * .VVSecNew(SectionNum) - DeltaTime * PSI * (A2Plus + .vp(1))) / (DeltaTime * PSI)
-                            JunctionPressureTerm = (-A1Minus * .rho * .RTM(SectionNum) + A2Plus * DeltaTime * PSI * .vp(1) + A1Minus * (DeltaTime * (-.FlowDnSecOld(SectionNum) + .FlowUpSecOld(SectionNum) + (.FlowDnSecOld(SectionNum) + FlowValue - .FlowUpSecOld(SectionNum)) * PSI) - .rho * .VVSecNew(SectionNum)) * .vp(1)) / (DeltaTime * PSI)
+                            PressureQuadB = (-BM * DeltaTime * (-.FlowDnSecOld(SectionNum) + .FlowUpSecOld(SectionNum) + (.FlowDnSecOld(SectionNum) + FlowValue - .FlowUpSecOld(SectionNum)) * PSI) + BM * .rho * .VVSecNew(SectionNum) - DeltaTime * PSI * (CM + .vp(1))) / (DeltaTime * PSI)
+                            PressureQuadC = (-BM * .rho * .RTM(SectionNum) + CM * DeltaTime * PSI * .vp(1) + BM * (DeltaTime * (-.FlowDnSecOld(SectionNum) + .FlowUpSecOld(SectionNum) + (.FlowDnSecOld(SectionNum) + FlowValue - .FlowUpSecOld(SectionNum)) * PSI) - .rho * .VVSecNew(SectionNum)) * .vp(1)) / (DeltaTime * PSI)
                             PrevSolvedStaticPressure = .PStagSecOld(SectionNum)
-                            StaticPressure = PressureCalcDGCM(JunctionFlowVolumeChange, JunctionPressureTerm, .vp(1))
+                            StaticPressure = PressureCalcDGCM(PressureQuadB, PressureQuadC, .vp(1))
 
                             SubVpCheck(StaticPressure, PrevSolvedStaticPressure, .vp(1), DeltaTime, jct, False)
 
                             .PStagSecNew(SectionNum) = StaticPressure
                             .FlowUpSecNew(SectionNum) = FlowValue
-                            .FlowDnSecNew(SectionNum) = MM(.PStagSecNew(SectionNum), PipeIndex, SectionNum, False, HalfFlowvolumeChange)
+                            .FlowDnSecNew(SectionNum) = MM(.PStagSecNew(SectionNum), PipeIndex, SectionNum, False, ResistanceBMod)
                         Else
-                            JunctionFlowVolumeChange = (A1Plus * (.FlowDnSecOld(SectionNum) - .FlowUpSecOld(SectionNum) - TermD * PSI / A1Plus - .FlowDnSecOld(SectionNum) * PSI + .rho * .VVSecOld(SectionNum, True) / DeltaTime + PSI * (.FlowUpSecOld(SectionNum) + FlowValue - .vp(1) / A1Plus))) / PSI
-                            JunctionPressureTerm = A1Plus * (-(.rho * .RTM(SectionNum) / DeltaTime) + (.FlowUpSecOld(SectionNum) + .FlowDnSecOld(SectionNum) * (-1 + PSI) + TermD * PSI / A1Plus - (.FlowUpSecOld(SectionNum) + FlowValue) * PSI - .rho * .VVSecOld(SectionNum, True) / DeltaTime) * .vp(1)) / PSI
+                            PressureQuadB = (BP * (.FlowDnSecOld(SectionNum) - .FlowUpSecOld(SectionNum) - CP * PSI / BP - .FlowDnSecOld(SectionNum) * PSI + .rho * .VVSecOld(SectionNum, True) / DeltaTime + PSI * (.FlowUpSecOld(SectionNum) + FlowValue - .vp(1) / BP))) / PSI
+                            PressureQuadC = BP * (-(.rho * .RTM(SectionNum) / DeltaTime) + (.FlowUpSecOld(SectionNum) + .FlowDnSecOld(SectionNum) * (-1 + PSI) + CP * PSI / BP - (.FlowUpSecOld(SectionNum) + FlowValue) * PSI - .rho * .VVSecOld(SectionNum, True) / DeltaTime) * .vp(1)) / PSI
                             PrevSolvedStaticPressure = .PStagSecOld(SectionNum)
-                            StaticPressure = PressureCalcDGCM(JunctionFlowVolumeChange, JunctionPressureTerm, .vp(1))
+                            StaticPressure = PressureCalcDGCM(PressureQuadB, PressureQuadC, .vp(1))
 
                             SubVpCheck(StaticPressure, PrevSolvedStaticPressure, .vp(1), DeltaTime, jct, False)
 
                             .PStagSecNew(SectionNum) = StaticPressure
                             .FlowDnSecNew(SectionNum) = FlowValue
-                            .FlowUpSecNew(SectionNum) = MP(.PStagSecNew(SectionNum), PipeIndex, SectionNum, False, HalfFlowvolumeChange)
+                            .FlowUpSecNew(SectionNum) = MP(.PStagSecNew(SectionNum), PipeIndex, SectionNum, False, ResistanceBMod)
                         End If
                     End With
                     UpdateData_KnownFlow(jct, FlowValue, False, 0, JctObj(jct).JFlowKnown.Resistance, False, False)
