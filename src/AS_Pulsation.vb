@@ -60,12 +60,12 @@ Partial Public Class AS_Pulsation
             CMB_PulseLocation.BindEnd()
 
             'Get the list of compressors and load them into the combo
-            Dim NewList As SortedList(Of Integer, String) = PFA_Mod.GetListOfReciprocatingCompressors()
+            Dim Compressors As SortedList(Of Integer, String) = PFA_Mod.GetListOfReciprocatingCompressors()
             With CMB_Compressor
                 .BindStart()
                 .AFTListAdd("User Defined", 0)
-                For Each Tag As Integer In NewList.Keys
-                    .AFTListAdd(NewList(Tag), Tag)
+                For Each Tag As Integer In Compressors.Keys
+                    .AFTListAdd(Compressors(Tag), Tag)
                 Next
                 .BindEnd()
             End With

@@ -329,7 +329,6 @@ Partial Public Class Pipe_Cls
 
     ''' <summary>The max/min of every section start again from the current (step zero) values.</summary>
     Public Sub ResetMaxMinToStepZero()
-        Dim N = NSections
         PStagSecMax = CType(PStagSecNew.Clone, Double()) : PStagSecMin = CType(PStagSecNew.Clone, Double())
         FlowUpSecMax = CType(FlowUpSecNew.Clone, Double()) : FlowUpSecMin = CType(FlowUpSecNew.Clone, Double())
         FlowDnSecMax = CType(FlowDnSecNew.Clone, Double()) : FlowDnSecMin = CType(FlowDnSecNew.Clone, Double())

@@ -40,14 +40,14 @@ Partial Module SolverTransient_Mod
         Dim Residual As Double, ResidualSlope As Double
         Dim mDotValve As Double
         Dim F1Max As Double, F1Min As Double
-        Dim Correction As Double, Slope As Double
+        Dim Correction As Double, BracketDivisor As Double
         Dim MaxIter As Integer
-        Dim Iter As Double, MaxCorrection As Double, MaxResid As Double
+        Dim Iter As Double, RetryResidual As Double, MaxResid As Double
         Dim Density As Double, DeltaT As Double
         Dim CoefA As Double, CoefG As Double, CoefB As Double
         Dim ExitPressure As Double, EntryPressure As Double, ExitFlowNew As Double, EntryFlowNew As Double
         Dim c1d As Double, cnd As Double
-        Dim ResidA As Double, ResidB As Double, ResidA2 As Double, Delta As Double
+        Dim SignedDrop As Double, ImpliedDrop As Double, SignedRootDrop As Double, Delta As Double
         Dim ResidOld As Double, fOld As Double
         Dim subVap As Boolean, subVap2 As Boolean, SwappedResiduals As Boolean
 
@@ -70,7 +70,7 @@ Partial Module SolverTransient_Mod
         Converged = False
         MaxIter = 100
         MaxResid = 1.0E-10
-        MaxCorrection = 0.000001
+        RetryResidual = 0.000001
         Density = PipeObj(PipeIndex).rho
         DeltaT = DeltaTime
 
@@ -110,7 +110,7 @@ NewtonLoop:
         ' plain midpoint. For example, F1Min 0 and F1Max 40 give f of about 24.7. The upper bound
         ' above is 10 times the drop that would carry mDotValve through this Cv, so a 4 unit drop
         ' gives F1Max = 40.
-        Slope = 1.62 'this value higher then usual because of lumping of valve and pipe fitting losses.
+        BracketDivisor = 1.62 'this value higher then usual because of lumping of valve and pipe fitting losses.
 
         'begin search
         Converged = False
@@ -149,8 +149,8 @@ NewtonLoop:
         ' only from sgn.
         For Iter = 1 To MaxIter
             'Calculate the new residual from the current pressure drop guess then use it to calculate the new branch line pressure
-            ResidA = Abs(f) * sgn
-            ResidA2 = Sqrt(Abs(f)) * sgn
+            SignedDrop = Abs(f) * sgn
+            SignedRootDrop = Sqrt(Abs(f)) * sgn
             canceled = False
             subVap = False
             subVap2 = False
@@ -158,22 +158,22 @@ NewtonLoop:
             With PipeObj(PipeIndex)
                 If PipeSectionO > 0 Then
                     'Attempt to solve by guessing the flow at the connecting node
-                    Residual = CoefG * ResidA2 + CoefB * ResidA + CoefA - .RTM(PipeSectionO) / (ResidA + BranchPressure - .vp(1))
+                    Residual = CoefG * SignedRootDrop + CoefB * SignedDrop + CoefA - .RTM(PipeSectionO) / (SignedDrop + BranchPressure - .vp(1))
 
-                    ' At a zero drop the CoefG / (2 * ResidA2) term has no finite value. The slope
+                    ' At a zero drop the CoefG / (2 * SignedRootDrop) term has no finite value. The slope
                     ' is forced to 0 instead, which cancels the Newton step below and sends this
                     ' iteration to the bracket step.
-                    If ResidA2 <> 0 Then
-                        ResidualSlope = CoefB + CoefG / (2 * ResidA2) + .RTM(PipeSectionO) / ((ResidA + BranchPressure - .vp(1)) ^ 2)
+                    If SignedRootDrop <> 0 Then
+                        ResidualSlope = CoefB + CoefG / (2 * SignedRootDrop) + .RTM(PipeSectionO) / ((SignedDrop + BranchPressure - .vp(1)) ^ 2)
                     Else
                         ResidualSlope = 0
                     End If
                 Else
                     'Attempt to solve by guessing the flow at the starting node
-                    Residual = CoefG * ResidA2 + CoefB * ResidA + CoefA - .RTM(PipeSectionO) / (BranchPressure - ResidA - .vp(1))
+                    Residual = CoefG * SignedRootDrop + CoefB * SignedDrop + CoefA - .RTM(PipeSectionO) / (BranchPressure - SignedDrop - .vp(1))
 
-                    If ResidA2 <> 0 Then
-                        ResidualSlope = CoefB + CoefG / (2 * ResidA2) - .RTM(PipeSectionO) / ((ResidA - BranchPressure + .vp(1)) ^ 2)
+                    If SignedRootDrop <> 0 Then
+                        ResidualSlope = CoefB + CoefG / (2 * SignedRootDrop) - .RTM(PipeSectionO) / ((SignedDrop - BranchPressure + .vp(1)) ^ 2)
                     Else
                         ResidualSlope = 0
                     End If
@@ -227,7 +227,7 @@ NewtonLoop:
                 ' than 5 iterations, that also counts as converged. canceled stays True in that
                 ' case, so the reversal check after Skip1 still runs.
                 Delta = F1Max - F1Min
-                f = F1Min + (Delta / Slope) 'here slope represents the limiting value of the Newton search range (which is why this Slope value will always be positive)
+                f = F1Min + (Delta / BracketDivisor) 'here BracketDivisor represents the limiting value of the Newton search range (which is why this BracketDivisor value will always be positive)
 
                 If Delta < MaxResid And Iter > 5 Then
                     Converged = True
@@ -240,7 +240,7 @@ NewtonLoop:
             ' must stay consistent, or the bounds no longer match the flow they limit.
             mDotLeg = (0.0022280100000000003 * Cv * Sqrt(Density * 62.375) * Sqrt(Abs(f)) * sgn)
 
-            ' The pipe-side pressure is recomputed from the trial leg flow. ResidB is the drop
+            ' The pipe-side pressure is recomputed from the trial leg flow. ImpliedDrop is the drop
             ' that pressure implies, and it decides which bound moves.
             With PipeObj(PipeIndex)
                 If PipeSectionO > 0 Then
@@ -250,7 +250,7 @@ NewtonLoop:
 
                     ExitPressure = PressureCalcDGCM(c1d, cnd, .vp(1))
 
-                    ResidB = ExitPressure - BranchPressure
+                    ImpliedDrop = ExitPressure - BranchPressure
 
                     SubVpCheck(ExitPressure, PipeObj(PipeIndex).PStagSecOld(PipeSectionO), .vp(1), DeltaT, jct, subVap2)
 
@@ -261,14 +261,14 @@ NewtonLoop:
 
                     EntryPressure = PressureCalcDGCM(c1d, cnd, .vp(1))
 
-                    ResidB = BranchPressure - EntryPressure
+                    ImpliedDrop = BranchPressure - EntryPressure
                     SubVpCheck(EntryPressure, PipeObj(PipeIndex).PStagSecOld(PipeSectionO), .vp(1), DeltaT, jct, subVap2)
 
                 End If
             End With
 
             'bracket search region:  F1Min and F1Max bound the pressure drop across the valve
-            If f > Abs(ResidB) Or Sign(ResidB, True) <> sgn Then
+            If f > Abs(ImpliedDrop) Or Sign(ImpliedDrop, True) <> sgn Then
 
                 ' If the trial drop is larger than the implied drop, or the implied drop points
                 ' the other way, the trial is too large and becomes the new upper bound. Otherwise
@@ -319,7 +319,7 @@ Skip1:
         ' if the new residual is larger than the first pass's absolute residual, the first pass's
         ' drop and direction are restored.
         If canceled Then
-            If Abs(Residual) > MaxCorrection Then
+            If Abs(Residual) > RetryResidual Then
                 If Not Reversed Then   '5/21/2018
                     'The entry point into this loop is when either the pressure is at or is already below Vapor pressure
                     'In those cases the function is always being set to vapor pressure
@@ -403,7 +403,7 @@ Skip1:
         Dim UpPipe As Integer, DnPipe As Integer
         Dim UpPipeSect As Long, DnPipeSect As Long
         Dim B As Double, D As Double, C As Double, E As Double, c1d As Double, cnd As Double, DummyVar As Double
-        Dim PuUncorrected As Double, PdUncorrected As Double, Vapor_Pressure As Double
+        Dim PuUncorrected As Double, PdUncorrected As Double, PdWithHydro As Double
         Dim SubVapDn As Boolean, SubVapUp As Boolean
 
         ' Cv_True is zeroed first, so it reads 0 on every path that does not compute it, including
@@ -492,14 +492,14 @@ Skip1:
 
         ' Cv uses this value, which is the downstream pressure shifted by DP_JctHydro and then
         ' checked against vapor pressure, not Pd itself.
-        Vapor_Pressure = Pd + DP_JctHydro(jct)
-        SubVpCheck(Vapor_Pressure, PipeObj(DnPipe).PStagSecOld(DnPipeSect), PipeObj(DnPipe).vp(1), DeltaTime, jct, SubVapDn)
+        PdWithHydro = Pd + DP_JctHydro(jct)
+        SubVpCheck(PdWithHydro, PipeObj(DnPipe).PStagSecOld(DnPipeSect), PipeObj(DnPipe).vp(1), DeltaTime, jct, SubVapDn)
 
         ' 4.964028560100001E-06 equals 0.00222801 squared, so this inverts the flow formula used
         ' for the branch legs. The result is negative when the flow runs against the pressure
-        ' difference. For example, a positive JctFlow with Pu below Vapor_Pressure gives a
+        ' difference. For example, a positive JctFlow with Pu below PdWithHydro gives a
         ' negative Cv.
-        Cv = Sqrt((JctFlow ^ 2) / Abs(Pu - Vapor_Pressure) / (JctObj(jct).rho * 62.375) / 4.964028560100001E-06) * ((Pu - Vapor_Pressure) / Abs(Pu - Vapor_Pressure)) * (JctFlow / Abs(JctFlow))
+        Cv = Sqrt((JctFlow ^ 2) / Abs(Pu - PdWithHydro) / (JctObj(jct).rho * 62.375) / 4.964028560100001E-06) * ((Pu - PdWithHydro) / Abs(Pu - PdWithHydro)) * (JctFlow / Abs(JctFlow))
 
         ' Cv_True uses the pressures from before the vapor checks and before DP_JctHydro was
         ' added.
@@ -625,11 +625,11 @@ Skip1:
     Private Sub DischargeCalcDGCM(ByRef jct As Long, ByRef BackPressure As Single, ByRef ExitFlowOld As Double, ByRef ExitFlowNew As Double, ByRef Cv As Double, ByRef JctPressure As Double)
 
         Dim B As Double, D As Double, C As Double, E As Double
-        Dim fx As Double, f1Guess As Double
+        Dim fx As Double, PressureGuess As Double
         Dim UpPipeIndex As Integer, DnPipeIndex As Integer, UpSectionNum As Long, DnSectionNum As Long
         Dim residual As Double, MYSLOPE As Double
-        Dim f As Double, f1 As Double, fprime As Double, pv As Double, fdx As Double, Density As Double
-        Dim dsOld As Double, Delta As Double
+        Dim FlowUpOld As Double, FlowDnOld As Double, RTMUp As Double, pv As Double, VVOld As Double, Density As Double
+        Dim PressureDrop As Double, DropSign As Double
         Dim fMaxIter As Integer
         Dim MaxResid As Double
 
@@ -646,15 +646,15 @@ Skip1:
 
 
         With PipeObj(UpPipeIndex)
-            f = .FlowUpSecOld(UpSectionNum)
-            fprime = .RTM(UpSectionNum)
+            FlowUpOld = .FlowUpSecOld(UpSectionNum)
+            RTMUp = .RTM(UpSectionNum)
             pv = .vp(1)
-            fdx = .VVSecOld(UpSectionNum, True)
+            VVOld = .VVSecOld(UpSectionNum, True)
             ' The previous step's stagnation pressure is the starting guess.
-            f1Guess = .PStagSecOld(UpSectionNum)
+            PressureGuess = .PStagSecOld(UpSectionNum)
         End With
         With PipeObj(DnPipeIndex)
-            f1 = .FlowDnSecOld(DnSectionNum)
+            FlowDnOld = .FlowDnSecOld(DnSectionNum)
         End With
 
         'initial guess for bracketed Newton Raphson solver
@@ -664,28 +664,28 @@ Skip1:
         fMaxIter = 1000
         MaxResid = 0.000001
 
-        solver = New CommonRootFinders.NewtonBracketed(0, SolveMod.MaxPressureLimit, f1Guess, fMaxIter, MaxResid)
+        solver = New CommonRootFinders.NewtonBracketed(0, SolveMod.MaxPressureLimit, PressureGuess, fMaxIter, MaxResid)
 
         Do
             fx = solver.GetNextEvaluation(False)
 
 
             Try
-                dsOld = Abs(fx - BackPressure)    'fx is the jct pressure
+                PressureDrop = Abs(fx - BackPressure)    'fx is the jct pressure
 
-                ' Delta is the sign of fx - BackPressure, as +1 or -1, so the discharge flow
+                ' DropSign is the sign of fx - BackPressure, as +1 or -1, so the discharge flow
                 ' reverses when the back pressure is higher. For example, fx 60 and BackPressure
-                ' 20 give dsOld 40 and Delta 1.
-                Delta = dsOld / (fx - BackPressure)
+                ' 20 give PressureDrop 40 and DropSign 1.
+                DropSign = PressureDrop / (fx - BackPressure)
 
                 'discharge flow
-                ExitFlowNew = 0.0022280100000000003 * Cv * Sqrt(Density * 62.375) * Sqrt(dsOld) * Delta
+                ExitFlowNew = 0.0022280100000000003 * Cv * Sqrt(Density * 62.375) * Sqrt(PressureDrop) * DropSign
 
                 'residual:
-                residual = fdx + DeltaTime / Density * (PSI * (ExitFlowNew + ((fx - D) / E) - ((B - fx) / C)) + (1 - PSI) * (ExitFlowOld + f1 - f)) - (fprime / (fx - pv))
+                residual = VVOld + DeltaTime / Density * (PSI * (ExitFlowNew + ((fx - D) / E) - ((B - fx) / C)) + (1 - PSI) * (ExitFlowOld + FlowDnOld - FlowUpOld)) - (RTMUp / (fx - pv))
 
                 'slope of residual
-                MYSLOPE = fprime / ((fx - pv) ^ 2) + (PSI * DeltaTime / Density * ((1 / E) + (1 / C) + (0.0022280100000000003 * Cv * Sqrt(Density * 62.375) / (2 * Sqrt(dsOld)))))
+                MYSLOPE = RTMUp / ((fx - pv) ^ 2) + (PSI * DeltaTime / Density * ((1 / E) + (1 / C) + (0.0022280100000000003 * Cv * Sqrt(Density * 62.375) / (2 * Sqrt(PressureDrop)))))
 
                 solver.AddEvaluation(fx, residual, MYSLOPE)
             Catch ex As Exception
@@ -697,7 +697,7 @@ Skip1:
         Loop While Not solver.IterationComplete(errorCode)
 
         ' On a solver error, JctPressure and ExitFlowNew still carry the last evaluation's values.
-        If errorCode <> 0 Then
+        If errorCode <> CommonRootFinders.RootFinderErrorEnum.none Then
             Debug.Assert(False)
             TransientSolverError = SolverErrorEnum.DGCM_SPRAY_ERROR
         End If
@@ -713,18 +713,18 @@ Skip1:
     ''' </summary>
     Private Function PathIsClosed(ByRef jct As Long, ByRef Up_Pipe As Integer, ByRef Down_Pipe As Integer, ByRef nSecUp As Long, ByRef nSecDown As Long) As Boolean
 
-        Dim Test As Double
+        Dim FlowMagnitudeSum As Double
 
         With PipeObj(Up_Pipe)
             'TEST IF SUPPLY JUNCTION BWETWEEN UP AND DOWN PIPES IS CLOSED
-            Test = Abs(.FlowUpSecNew(nSecUp)) + Abs(.FlowDnSecNew(nSecUp))
+            FlowMagnitudeSum = Abs(.FlowUpSecNew(nSecUp)) + Abs(.FlowDnSecNew(nSecUp))
         End With
 
         With PipeObj(Down_Pipe)
-            Test = Test + Abs(.FlowUpSecNew(nSecDown)) + Abs(.FlowDnSecNew(nSecDown))
+            FlowMagnitudeSum = FlowMagnitudeSum + Abs(.FlowUpSecNew(nSecDown)) + Abs(.FlowDnSecNew(nSecDown))
         End With
 
-        If Test < 0.00000001 Then PathIsClosed = True Else PathIsClosed = False
+        If FlowMagnitudeSum < 0.00000001 Then PathIsClosed = True Else PathIsClosed = False
 
     End Function
 

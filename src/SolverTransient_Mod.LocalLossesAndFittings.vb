@@ -20,45 +20,45 @@ Partial Module SolverTransient_Mod
         ' calculates pipe flow given loss coefficient and boundary pressure
 
         Dim SolX(4) As Single
-        Dim VelCur As Single
+        Dim OldFlow As Single
         Dim EPS As Single = 0.000001
         Dim SolnError As Single
         Dim SolnZero As Single = 0
         Dim SolnMultiple As Single = 0
         Dim rootStat As Common_Mod.rootEnum
-        Dim pointU As Single
+        Dim NetLossFactor As Single
         Dim PStag As Double
-        Dim Pipe_Renamed As Pipe_Cls
+        Dim ThisPipe As Pipe_Cls
         ' initialize, prestore
-        Pipe_Renamed = PipeObj(Pipe)
+        ThisPipe = PipeObj(Pipe)
 
 
-        VelCur = Pipe_Renamed.FlowUpSecOld(nSec)
-        pointU = 0
+        OldFlow = ThisPipe.FlowUpSecOld(nSec)
+        NetLossFactor = 0
         ' The mainline factor takes the sign of last step's flow and the side-leg factor is always
-        ' added. RJL = 3 and RJS = 1 give pointU = 4 for positive old flow and -2 for negative old
+        ' added. RJL = 3 and RJS = 1 give NetLossFactor = 4 for positive old flow and -2 for negative old
         ' flow. Zero old flow drops the mainline term.
-        If RJL > 0 Then pointU = RJL * System.Math.Sign(VelCur)
-        If RJS > 0 Then pointU += RJS
+        If RJL > 0 Then NetLossFactor = RJL * System.Math.Sign(OldFlow)
+        If RJS > 0 Then NetLossFactor += RJS
 
-        ' pointU is zero when the two factors cancel (RJL = RJS with negative old flow) or when
+        ' NetLossFactor is zero when the two factors cancel (RJL = RJS with negative old flow) or when
         ' neither applies. The retry flips the mainline sign, so RJL = RJS = 2 becomes 4.
-        If pointU = 0 Then
+        If NetLossFactor = 0 Then
             ' Point boundary condition at main line junction on smooth flow characteristic
             ' we should never get here in actual practice
             ' so use numerator for positive flow, denominator for negative flow
-            If RJL > 0 Then pointU = -RJL * System.Math.Sign(VelCur)
-            If RJS > 0 Then pointU += RJS
+            If RJL > 0 Then NetLossFactor = -RJL * System.Math.Sign(OldFlow)
+            If RJS > 0 Then NetLossFactor += RJS
             ' This exit is taken when both factors are zero, or when old flow is zero with no side
             ' leg. The sub then returns with no new flow or pressure written for this section.
-            If pointU = 0 Then Exit Sub
+            If NetLossFactor = 0 Then Exit Sub
         End If
 
-        ' Quadratic in the flow, normalized so the squared term is 1. The division by pointU is
-        ' why a zero pointU must never reach here.
+        ' Quadratic in the flow, normalized so the squared term is 1. The division by NetLossFactor is
+        ' why a zero NetLossFactor must never reach here.
         SolX(2) = 1.0#
-        SolX(1) = Pipe_Renamed.BP(nSec) / pointU
-        SolX(0) = (JctPressure - Pipe_Renamed.cp(nSec)) / pointU
+        SolX(1) = ThisPipe.BP(nSec) / NetLossFactor
+        SolX(0) = (JctPressure - ThisPipe.cp(nSec)) / NetLossFactor
         ' All the following detection of a root solution are to determine correct direction of flow
         Dim flowGuessNegative As Boolean = False
         Dim FlowGuessPositive As Boolean = False
@@ -66,7 +66,7 @@ Partial Module SolverTransient_Mod
         If RJS > 0 Then
             flowGuessNegative = False
             FlowGuessPositive = False
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat = Common_Mod.rootEnum.RootMultiple Then SolnMultiple = SolnZero
 
             ' A root is kept only if PP at that flow returns JctPressure within EPS, or misses it
@@ -90,13 +90,13 @@ Partial Module SolverTransient_Mod
                     ' mainline and side leg
                     If SolnZero > 0 Then
                         ' positive solution, positive guess-this looks OK
-                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then
+                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then
                             ' positive solution, error wrong sign
                             rootStat = Common_Mod.rootEnum.RootError
                         End If
                     ElseIf SolnZero < 0 Then
                         ' negative solution - OK if error is positive
-                        If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then
+                        If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then
                             'negative  solution, negative Error
                             ' flow must be positive but G98 is negative, error
                             rootStat = Common_Mod.rootEnum.RootError
@@ -110,14 +110,14 @@ Partial Module SolverTransient_Mod
         If rootStat < Common_Mod.rootEnum.Root Then
             ' Second attempt guesses the direction opposite to last step's flow. Zero old flow
             ' takes the else branch and gets a positive guess.
-            If VelCur > 0 Then
+            If OldFlow > 0 Then
                 flowGuessNegative = True
                 FlowGuessPositive = False
             Else
                 flowGuessNegative = False
                 FlowGuessPositive = True
             End If
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat = Common_Mod.rootEnum.RootMultiple Then SolnMultiple = SolnZero
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PP(SolnZero, Pipe, nSec)
@@ -142,13 +142,13 @@ Partial Module SolverTransient_Mod
                     ' solving both legs,
                     If SolnZero > 0 Then
                         'positive solution, negative guess-this looks OK
-                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then
+                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then
                             ' positive solution, error wrong sign
                             rootStat = Common_Mod.rootEnum.RootError
                         End If
                     ElseIf SolnZero < 0 Then
                         'negative solution- OK if error is positive
-                        If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then
+                        If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then
                             'negative  solution, negative Error
                             ' flow must be positive but G98 is negative, error
                             rootStat = Common_Mod.rootEnum.RootError
@@ -163,7 +163,7 @@ Partial Module SolverTransient_Mod
             ' last step's flow.
             flowGuessNegative = Not flowGuessNegative
             FlowGuessPositive = Not FlowGuessPositive
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PP(SolnZero, Pipe, nSec)
                 SolnError = PStag - JctPressure
@@ -187,13 +187,13 @@ Partial Module SolverTransient_Mod
                     ' solving both legs
                     If SolnZero > 0 Then
                         'positive solution, negative guess-this looks OK
-                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then
+                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then
                             ' positive solution, error wrong sign
                             rootStat = Common_Mod.rootEnum.RootError
                         End If
                     ElseIf SolnZero < 0 Then
                         'negative solution- OK if error is positive
-                        If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then
+                        If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then
                             'negative  solution, negative Error
                             ' flow must be positive but G98 is negative, error
                             rootStat = Common_Mod.rootEnum.RootError
@@ -207,17 +207,17 @@ Partial Module SolverTransient_Mod
         If rootStat < Common_Mod.rootEnum.Root Then
             ' solution failed
             ' try solving positive flow only, no side leg
-            pointU = 0
+            NetLossFactor = 0
             ' Fallback with the mainline sign reversed from the first try, so the loss is applied
             ' as if flow ran against last step's direction. SolX(2) is still 1 from above.
-            If RJL > 0 Then pointU = -RJL * System.Math.Sign(VelCur)
-            If RJS > 0 Then pointU += RJS
-            If pointU = 0 Then Exit Sub
-            SolX(1) = Pipe_Renamed.BP(nSec) / pointU
-            SolX(0) = (JctPressure - Pipe_Renamed.cp(nSec)) / pointU
+            If RJL > 0 Then NetLossFactor = -RJL * System.Math.Sign(OldFlow)
+            If RJS > 0 Then NetLossFactor += RJS
+            If NetLossFactor = 0 Then Exit Sub
+            SolX(1) = ThisPipe.BP(nSec) / NetLossFactor
+            SolX(0) = (JctPressure - ThisPipe.cp(nSec)) / NetLossFactor
             flowGuessNegative = False
             FlowGuessPositive = True
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
 
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PP(SolnZero, Pipe, nSec)
@@ -243,13 +243,13 @@ Partial Module SolverTransient_Mod
                     ' solving both legs, Positive flow
                     If SolnZero > 0 Then
                         'positive solution, negative guess-this looks OK
-                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then
+                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then
                             ' positive solution, error wrong sign
                             rootStat = Common_Mod.rootEnum.RootError
                         End If
                     ElseIf SolnZero < 0 Then
                         'negative solution- OK if error is positive
-                        If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then
+                        If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then
                             'negative  solution, negative Error
                             ' flow must be positive but G98 is negative, error
                             rootStat = Common_Mod.rootEnum.RootError
@@ -263,7 +263,7 @@ Partial Module SolverTransient_Mod
             ' Last attempt flips the fallback's positive guess to negative.
             flowGuessNegative = Not flowGuessNegative
             FlowGuessPositive = Not FlowGuessPositive
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PP(SolnZero, Pipe, nSec)
                 SolnError = PStag - JctPressure
@@ -289,13 +289,13 @@ Partial Module SolverTransient_Mod
                     ' solving both legs
                     If SolnZero > 0 Then
                         'positive solution, negative guess-this looks OK
-                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then
+                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then
                             ' positive solution, error wrong sign
                             rootStat = Common_Mod.rootEnum.RootError
                         End If
                     ElseIf SolnZero < 0 Then
                         'negative solution- OK if error is positive
-                        If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then
+                        If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then
                             'negative  solution, negative Error
                             ' flow must be positive but G98 is negative, error
                             rootStat = Common_Mod.rootEnum.RootError
@@ -307,52 +307,52 @@ Partial Module SolverTransient_Mod
 
         ' Up and down flows at the section are set equal, so the local loss holds no volume.
         If rootStat >= Common_Mod.rootEnum.Root Then
-            Pipe_Renamed.FlowDnSecNew(nSec) = SolnZero
+            ThisPipe.FlowDnSecNew(nSec) = SolnZero
 
-            Pipe_Renamed.FlowUpSecNew(nSec) = SolnZero
-            Pipe_Renamed.PStagSecNew(nSec) = PStag
+            ThisPipe.FlowUpSecNew(nSec) = SolnZero
+            ThisPipe.PStagSecNew(nSec) = PStag
 
         ElseIf SolnMultiple <> 0 Then
             PStag = PP(SolnMultiple, Pipe, nSec)
-            Pipe_Renamed.FlowDnSecNew(nSec) = SolnMultiple
-            Pipe_Renamed.FlowUpSecNew(nSec) = SolnMultiple
-            Pipe_Renamed.PStagSecNew(nSec) = PStag
+            ThisPipe.FlowDnSecNew(nSec) = SolnMultiple
+            ThisPipe.FlowUpSecNew(nSec) = SolnMultiple
+            ThisPipe.PStagSecNew(nSec) = PStag
         Else
             Debug.Assert(False)
             ' On failure the section keeps whatever new values it already had, and only the solver
             ' error is set.
             TransientSolverError = SolverErrorEnum.LOCAL_LOSS_ROOT_ERROR
         End If
-        Pipe_Renamed = Nothing
+        ThisPipe = Nothing
     End Sub
 
 
     Private Sub PLocalLossVapor(ByRef jct As Integer, ByRef Pipe As Integer, ByRef nSec As Long, ByVal RJ As Single)
 
         Dim Pv_used As Double
-        Dim Q As Double
-        Dim Pipe_Renamed = PipeObj(Pipe)
+        Dim SignedFlowSquared As Double
+        Dim ThisPipe = PipeObj(Pipe)
 
 
-        Pv_used = Pipe_Renamed.vp(1)
+        Pv_used = ThisPipe.vp(1)
         ' The section is evaluated at Pv_used. The upstream flow comes from the characteristic at
         ' that pressure, and the downstream flow from the loss equation below.
-        Pipe_Renamed.FlowUpSecNew(nSec) = MP(Pv_used, Pipe, nSec, True, 0.0#)
+        ThisPipe.FlowUpSecNew(nSec) = MP(Pv_used, Pipe, nSec, True, 0.0#)
 
         ' A zero or negative RJ is replaced, so the division below never sees zero while Area and
         ' rho are nonzero. The replacement is negative here and positive in MLocalLossVapor, which
         ' fixes the flow direction when no loss factor is given.
         If RJ <= 0 Then
             ' no local loss, use area change value
-            RJ = CSng(-(1 / (2 * Pipe_Renamed.rho * System.Math.Pow(Pipe_Renamed.Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced), 2))) * 0.0002158399718807119)
+            RJ = CSng(-(1 / (2 * ThisPipe.rho * System.Math.Pow(ThisPipe.Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced), 2))) * 0.0002158399718807119)
         End If
         'From stead state energy equation: JctPres -Pvap = RJ * Q^2
-        Q = (JctObj(jct).TransientJctPressure - Pv_used) / RJ
-        ' Signed square root of the loss equation. A pressure difference of 8 with RJ = 2 gives Q
+        SignedFlowSquared = (JctObj(jct).TransientJctPressure - Pv_used) / RJ
+        ' Signed square root of the loss equation. A pressure difference of 8 with RJ = 2 gives SignedFlowSquared
         ' = 4 and a flow of 2, and a difference of -8 gives -2.
-        Pipe_Renamed.FlowDnSecNew(nSec) = System.Math.Sign(Q) * System.Math.Abs(Q) ^ 0.5
-        Pipe_Renamed.PStagSecNew(nSec) = GetStagnationPressure(Pv_used, Pipe, nSec)
-        Pipe_Renamed = Nothing
+        ThisPipe.FlowDnSecNew(nSec) = System.Math.Sign(SignedFlowSquared) * System.Math.Abs(SignedFlowSquared) ^ 0.5
+        ThisPipe.PStagSecNew(nSec) = GetStagnationPressure(Pv_used, Pipe, nSec)
+        ThisPipe = Nothing
 
         ' update vapor volumes has to be handled
         ' like an area change so check valve configurations
@@ -375,7 +375,7 @@ Partial Module SolverTransient_Mod
 
 
         Dim SolX(4) As Single
-        Dim VelCur As Single
+        Dim OldFlow As Single
         Dim EPS As Single = 0.0001
 
         Dim SolnError As Single
@@ -384,35 +384,35 @@ Partial Module SolverTransient_Mod
         Dim rootStat As common_mod.rootEnum
         Dim flowGuessNegative As Boolean
         Dim FlowGuessPositive As Boolean
-        Dim pointU As Single
-        Dim Pipe_Renamed As Pipe_Cls
+        Dim NetLossFactor As Single
+        Dim ThisPipe As Pipe_Cls
 
-        Pipe_Renamed = PipeObj(Pipe)
+        ThisPipe = PipeObj(Pipe)
 
-        VelCur = Pipe_Renamed.FlowDnSecOld(nSec)
-        pointU = 0
-        If RJL > 0 Then pointU = RJL * System.Math.Sign(VelCur)
+        OldFlow = ThisPipe.FlowDnSecOld(nSec)
+        NetLossFactor = 0
+        If RJL > 0 Then NetLossFactor = RJL * System.Math.Sign(OldFlow)
         ' Unlike PLocalLoss, the side-leg factor is subtracted here. RJL = 3 and RJS = 1 give
-        ' pointU = 2 for positive old flow and -4 for negative old flow.
-        If RJS > 0 Then pointU -= RJS
-        If pointU = 0 Then
+        ' NetLossFactor = 2 for positive old flow and -4 for negative old flow.
+        If RJS > 0 Then NetLossFactor -= RJS
+        If NetLossFactor = 0 Then
             ' pressure boundary, no side leg, flow goes to smaller pressure
             ' we should never get here in actual practice
             ' so use numerator for positive flow, denominator for negative flow
-            If RJL > 0 Then pointU = -RJL * System.Math.Sign(VelCur)
-            If RJS > 0 Then pointU -= RJS
-            If pointU = 0 Then Exit Sub
+            If RJL > 0 Then NetLossFactor = -RJL * System.Math.Sign(OldFlow)
+            If RJS > 0 Then NetLossFactor -= RJS
+            If NetLossFactor = 0 Then Exit Sub
         End If
         SolX(2) = 1.0#
-        SolX(1) = Pipe_Renamed.BM(nSec) / pointU
-        SolX(0) = (Pipe_Renamed.CM(nSec) - JctPressure) / pointU
+        SolX(1) = ThisPipe.BM(nSec) / NetLossFactor
+        SolX(0) = (ThisPipe.CM(nSec) - JctPressure) / NetLossFactor
         ' All the following detection of a root solution are to determine correct direction of flow
         ' filter invalid solutions
         ' try all positive flow first
         If RJS > 0 Then
             flowGuessNegative = False
             FlowGuessPositive = False
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PM(SolnZero, Pipe, nSec)
                 ' The error sign is the reverse of PLocalLoss (junction minus section), so the
@@ -424,23 +424,23 @@ Partial Module SolverTransient_Mod
                 ElseIf RJL <= 0 Then
                     If System.Math.Sign(SolnError) > 0 Then rootStat = Common_Mod.rootEnum.RootError
                 ElseIf SolnZero > 0 Then
-                    If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                    If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 ElseIf SolnZero < 0 Then
-                    If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                    If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 End If
             End If
 
         End If
         ' try all negative flow next
         If rootStat < Common_Mod.rootEnum.Root Then
-            If VelCur > 0 Then
+            If OldFlow > 0 Then
                 flowGuessNegative = True
                 FlowGuessPositive = False
             Else
                 flowGuessNegative = False
                 FlowGuessPositive = True
             End If
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PM(SolnZero, Pipe, nSec)
                 SolnError = JctPressure - PStag
@@ -454,10 +454,10 @@ Partial Module SolverTransient_Mod
                     ' solving both legs, negative flow
                     If SolnZero > 0 Then
                         'positive solution, negative guess-this looks OK
-                        If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                        If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                     ElseIf SolnZero < 0 Then
                         'negative solution- OK if error is positive
-                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                     End If
                 End If
             End If
@@ -468,7 +468,7 @@ Partial Module SolverTransient_Mod
             FlowGuessPositive = Not FlowGuessPositive
 
 
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PM(SolnZero, Pipe, nSec)
                 SolnError = JctPressure - PStag
@@ -484,10 +484,10 @@ Partial Module SolverTransient_Mod
                     ' solving both legs, positive flow
                     If SolnZero > 0 Then
                         'positive solution, negative guess-this looks OK
-                        If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                        If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                     ElseIf SolnZero < 0 Then
                         'negative solution- OK if error is positive
-                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                        If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                     End If
                 End If
             End If
@@ -496,13 +496,13 @@ Partial Module SolverTransient_Mod
         ' if main line only, then solver through side leg
         If rootStat < Common_Mod.rootEnum.Root Then
             ' Negating the squared coefficient solves the same balance with the quadratic term
-            ' reversed, while SolX(1) and SolX(0) keep their scaling by pointU. The negation stays
+            ' reversed, while SolX(1) and SolX(0) keep their scaling by NetLossFactor. The negation stays
             ' in effect for the last attempt below.
             SolX(2) = -SolX(2)
             flowGuessNegative = False
             FlowGuessPositive = True
 
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PM(SolnZero, Pipe, nSec)
                 SolnError = JctPressure - PStag
@@ -518,10 +518,10 @@ Partial Module SolverTransient_Mod
                     ' solving both legs, negative flow
                 ElseIf SolnZero > 0 Then
                     'positive solution, negative guess; OK if error is negative
-                    If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                    If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 ElseIf SolnZero < 0 Then
                     'negative solution, negative guess, negative Error is OK
-                    If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                    If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 End If
             End If
         End If
@@ -529,7 +529,7 @@ Partial Module SolverTransient_Mod
             flowGuessNegative = Not flowGuessNegative
             FlowGuessPositive = Not FlowGuessPositive
 
-            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, VelCur, flowGuessNegative, FlowGuessPositive, True, 0.00001)
+            rootStat = CommonNumbers.FindRoot(SolX, 2, SolnZero, OldFlow, flowGuessNegative, FlowGuessPositive, True, 0.00001)
             If rootStat >= Common_Mod.rootEnum.Root Then
                 PStag = PM(SolnZero, Pipe, nSec)
                 SolnError = JctPressure - PStag
@@ -544,10 +544,10 @@ Partial Module SolverTransient_Mod
                     ' solving both legs, negative flow
                 ElseIf SolnZero > 0 Then
                     'positive solution, negative guess, OK if error is negative
-                    If System.Math.Sign(SolnError) = System.Math.Sign(pointU) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                    If System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 ElseIf SolnZero < 0 Then
                     'negative solution, negative guess, negative Error is OK
-                    If Not (System.Math.Sign(SolnError) = System.Math.Sign(pointU)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
+                    If Not (System.Math.Sign(SolnError) = System.Math.Sign(NetLossFactor)) And Math.Abs(SolnError) > EPS Then rootStat = Common_Mod.rootEnum.RootError
                 End If
             End If
         End If
@@ -559,53 +559,53 @@ Partial Module SolverTransient_Mod
             ' Under DGCM the root is used only to fix PStag. Both flows are recomputed from PStag
             ' and the cavity volume, so SolnZero itself is not stored.
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
-                Pipe_Renamed.PStagSecNew(nSec) = PStag
+                ThisPipe.PStagSecNew(nSec) = PStag
                 ' The volume is RTM divided by the margin of PStag over vp(1), so PStag equal to
                 ' vp(1) makes the divisor zero.
-                Pipe_Renamed.VVSecNew(nSec) = (Pipe_Renamed.RTM(nSec) / (PStag - Pipe_Renamed.vp(1)))
+                ThisPipe.VVSecNew(nSec) = (ThisPipe.RTM(nSec) / (PStag - ThisPipe.vp(1)))
                 If nSec > 0 Then
-                    Pipe_Renamed.FlowUpSecNew(nSec) = MP(PStag, Pipe, nSec, False, 0.0#)
+                    ThisPipe.FlowUpSecNew(nSec) = MP(PStag, Pipe, nSec, False, 0.0#)
                     ' Continuity across the cavity. Downstream flow equals upstream flow plus rho
                     ' times the change of VVSecNew over DeltaTime, plus (1 - PSI) / PSI times last
                     ' step's flow difference. With PSI = 0.5 that factor is 1, and with PSI = 1
                     ' the old difference drops out. PSI and DeltaTime must be nonzero.
-                    Pipe_Renamed.FlowDnSecNew(nSec) = Pipe_Renamed.FlowUpSecNew(nSec) + ((Pipe_Renamed.VVSecNew(nSec) - Pipe_Renamed.VVSecOld(nSec, True)) * Pipe_Renamed.rho / DeltaTime) + ((1.0F - PSI) / PSI * (Pipe_Renamed.FlowDnSecOld(nSec) - Pipe_Renamed.FlowUpSecOld(nSec)))
+                    ThisPipe.FlowDnSecNew(nSec) = ThisPipe.FlowUpSecNew(nSec) + ((ThisPipe.VVSecNew(nSec) - ThisPipe.VVSecOld(nSec, True)) * ThisPipe.rho / DeltaTime) + ((1.0F - PSI) / PSI * (ThisPipe.FlowDnSecOld(nSec) - ThisPipe.FlowUpSecOld(nSec)))
                 Else
-                    Pipe_Renamed.FlowDnSecNew(nSec) = MM(PStag, Pipe, nSec, False, 0.0#)
+                    ThisPipe.FlowDnSecNew(nSec) = MM(PStag, Pipe, nSec, False, 0.0#)
                     ' Same balance solved for the upstream flow, so at nSec = 0 both terms are
                     ' subtracted from the downstream flow.
-                    Pipe_Renamed.FlowUpSecNew(nSec) = Pipe_Renamed.FlowDnSecNew(nSec) - ((Pipe_Renamed.VVSecNew(nSec) - Pipe_Renamed.VVSecOld(nSec, True)) * Pipe_Renamed.rho / DeltaTime) - ((1.0F - PSI) / PSI * (Pipe_Renamed.FlowDnSecOld(nSec) - Pipe_Renamed.FlowUpSecOld(nSec)))
+                    ThisPipe.FlowUpSecNew(nSec) = ThisPipe.FlowDnSecNew(nSec) - ((ThisPipe.VVSecNew(nSec) - ThisPipe.VVSecOld(nSec, True)) * ThisPipe.rho / DeltaTime) - ((1.0F - PSI) / PSI * (ThisPipe.FlowDnSecOld(nSec) - ThisPipe.FlowUpSecOld(nSec)))
                 End If
             Else
-                Pipe_Renamed.FlowDnSecNew(nSec) = SolnZero
-                Pipe_Renamed.FlowUpSecNew(nSec) = SolnZero
-                Pipe_Renamed.PStagSecNew(nSec) = PStag
+                ThisPipe.FlowDnSecNew(nSec) = SolnZero
+                ThisPipe.FlowUpSecNew(nSec) = SolnZero
+                ThisPipe.PStagSecNew(nSec) = PStag
             End If
         End If
-        Pipe_Renamed = Nothing
+        ThisPipe = Nothing
     End Sub
 
 
     Private Sub MLocalLossVapor(ByRef jct As Integer, ByRef Pipe As Integer, ByRef nSec As Long, ByVal RJ As Single)
         Dim Pv_used As Double
-        Dim Q As Double
-        Dim Pipe_Renamed = PipeObj(Pipe)
+        Dim SignedFlowSquared As Double
+        Dim ThisPipe = PipeObj(Pipe)
 
-        Pv_used = Pipe_Renamed.vp(1)
+        Pv_used = ThisPipe.vp(1)
 
         ' Mirror of PLocalLossVapor. Here the downstream flow comes from the characteristic at
         ' Pv_used and the upstream flow from the loss equation.
-        Pipe_Renamed.FlowDnSecNew(nSec) = MM(Pv_used, Pipe, nSec, True, 0.0#)
+        ThisPipe.FlowDnSecNew(nSec) = MM(Pv_used, Pipe, nSec, True, 0.0#)
 
         If RJ <= 0 Then
             ' no local loss, use area change value
-            RJ = CSng((1 / (2 * Pipe_Renamed.rho * System.Math.Pow(Pipe_Renamed.Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) , 2))) * 0.0002158399718807119)
+            RJ = CSng((1 / (2 * ThisPipe.rho * System.Math.Pow(ThisPipe.Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) , 2))) * 0.0002158399718807119)
         End If
         'From stead state energy equation: JctPres -Pvap = RJ * Q^2
-        Q = (JctObj(jct).TransientJctPressure - Pv_used) / RJ
-        Pipe_Renamed.FlowUpSecNew(nSec) = System.Math.Sign(Q) * System.Math.Abs(Q) ^ 0.5
-        Pipe_Renamed.PStagSecNew(nSec) = GetStagnationPressure(Pv_used, Pipe, nSec)
-        Pipe_Renamed = Nothing
+        SignedFlowSquared = (JctObj(jct).TransientJctPressure - Pv_used) / RJ
+        ThisPipe.FlowUpSecNew(nSec) = System.Math.Sign(SignedFlowSquared) * System.Math.Abs(SignedFlowSquared) ^ 0.5
+        ThisPipe.PStagSecNew(nSec) = GetStagnationPressure(Pv_used, Pipe, nSec)
+        ThisPipe = Nothing
 
         ' update vapor volumes has to be handled
         ' like an area change so check valve configurations
@@ -618,16 +618,16 @@ Partial Module SolverTransient_Mod
     Private Sub VolumeBalanceCalc(ByRef jct As Integer)
         Dim Flow As Double
         Dim PStagNew As Double
-        Dim Eq1 As Double
-        Dim Eq2 As Double
-        Dim Eq3 As Double
-        Dim Eq4 As Double
+        Dim cp1 As Double
+        Dim CM2 As Double
+        Dim BP1 As Double
+        Dim BM2 As Double
 
         Dim Pipe As Integer
-        Dim ipe As Integer
+        Dim PipeDown As Integer
         Dim NSecD As Long
         Dim nSec As Long
-        Call GetConnectingPipeSectionNums(jct, Pipe, nSec, ipe, NSecD)
+        Call GetConnectingPipeSectionNums(jct, Pipe, nSec, PipeDown, NSecD)
 
         If EmptyPipeConnectedToJct(jct, False, True) Then
             JctCalcEmptyPipe(jct, False, 0.0#)
@@ -635,12 +635,12 @@ Partial Module SolverTransient_Mod
 
 
         Else
-            Call GetCharacteristicConstants(Pipe, nSec, ipe, NSecD, Eq1, Eq2, Eq3, Eq4)
+            Call GetCharacteristicConstants(Pipe, nSec, PipeDown, NSecD, cp1, CM2, BP1, BM2)
             ' adjust the density ratio to account for undissolved air in the liquid phase
-            Eq4 *= JctObj(jct).JVolBal.DensityRatio
-            ' Zero extra loss, so the flow comes straight from the characteristic with Eq4 already
+            BM2 *= JctObj(jct).JVolBal.DensityRatio
+            ' Zero extra loss, so the flow comes straight from the characteristic with BM2 already
             ' scaled by the density ratio.
-            Flow = InteriorPipeFlow(Eq1, Eq2, Eq3, Eq4, 0.0#)
+            Flow = InteriorPipeFlow(cp1, CM2, BP1, BM2, 0.0#)
 
             UpdateData_KnownFlow(jct, Flow, False, Pipe, 0, False, False)
 
@@ -648,11 +648,11 @@ Partial Module SolverTransient_Mod
             PStagNew = PipeObj(Pipe).PStagSecNew(nSec)
 
 
-            ' PStagNew is read after UpdateData_KnownFlow, so the pressure passed on to ipe is the
+            ' PStagNew is read after UpdateData_KnownFlow, so the pressure passed on to PipeDown is the
             ' value stored for the section after the flow update.
-            UpdateData_KnownPressure(jct, PStagNew, False, ipe, False, False, False, 0.0#, 0.0#, 0.0#, 0.0#, Nothing)
+            UpdateData_KnownPressure(jct, PStagNew, False, PipeDown, False, False, False, 0.0#, 0.0#, 0.0#, 0.0#, Nothing)
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-                ValveVaporCalculations(jct, -1, Pipe, ipe, Eq1, Eq2, Eq3, Eq4)
+                ValveVaporCalculations(jct, -1, Pipe, PipeDown, cp1, CM2, BP1, BM2)
             End If
         End If
         ' LastFlow is stored on both paths. With an empty pipe it is the flow JctCalcEmptyPipe
@@ -663,28 +663,28 @@ Partial Module SolverTransient_Mod
 
 
     Private Sub TeeWyeCalc(ByRef jct As Integer)
-        Dim Flow As Double
-        Dim FlowTotal As Double
+        Dim SumC As Double
+        Dim SumB As Double
         Dim PStagNew As Double
 
 
         If EmptyPipeConnectedToJct(jct, False, True) Then
             JctCalcEmptyPipe(jct, False, 0.0#)
         Else
-            Call SumJct(jct, FlowTotal, Flow)
+            Call SumJct(jct, SumB, SumC)
             If Not ModelCavitation Then
                 ' Pressure is the ratio of the two sums from SumJct, e.g. 300 / 3 = 100. A zero
-                ' FlowTotal gives an infinite or NaN pressure.
-                PStagNew = Flow / FlowTotal
+                ' SumB gives an infinite or NaN pressure.
+                PStagNew = SumC / SumB
 
                 UpdateData_KnownPressure(jct, PStagNew, True, 0, False, False, False, 0.0#, 0.0#, 0.0#, 0.0#, Nothing)
             Else
                 ' Both cavitation models take the same call. With ModelCavitation set and any
                 ' other model, no pressure is written here.
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
-                    BranchVaporCalculations(jct, 0.0#, 0.0#, Flow, FlowTotal, 0.0#)
+                    BranchVaporCalculations(jct, 0.0#, 0.0#, SumC, SumB, 0.0#)
                 ElseIf ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-                    BranchVaporCalculations(jct, 0.0#, 0.0#, Flow, FlowTotal, 0.0#)
+                    BranchVaporCalculations(jct, 0.0#, 0.0#, SumC, SumB, 0.0#)
                 End If
             End If
         End If
@@ -695,13 +695,13 @@ Partial Module SolverTransient_Mod
 
     Private Sub AreaChangeCalc(ByRef jct As Integer)
 
-        Dim Eq1 As Double
-        Dim Eq2 As Double
-        Dim Eq3 As Double
-        Dim Eq4 As Double
+        Dim cp1 As Double
+        Dim CM2 As Double
+        Dim BP1 As Double
+        Dim BM2 As Double
         Dim Flow As Double
         Dim Pipe As Integer
-        Dim ipe As Integer
+        Dim PipeDown As Integer
         Dim NSecD As Long
         Dim nSec As Long
 
@@ -710,23 +710,23 @@ Partial Module SolverTransient_Mod
         Dim k As Double
 
         Dim MinorLoss As Double
-        Dim PT As Double
+        Dim AreaPipeFlow As Double
 
         If EmptyPipeConnectedToJct(jct, False, True) Then
             JctCalcEmptyPipe(jct, False, 0.0#)
 
         Else
-            GetConnectingPipeSectionNums(jct, Pipe, nSec, ipe, NSecD)
+            GetConnectingPipeSectionNums(jct, Pipe, nSec, PipeDown, NSecD)
 
             With JctObj(jct).JAreaChange
                 ' The sign of the second signed index decides which end of the area pipe is read:
                 ' positive reads section 0, otherwise its last section.
                 If JctObj(jct).PipeIndexSigned(2) > 0 Then
-                    PT = PipeObj(GetPipeIndexForArea(jct)).FlowUpSecNew(0)
+                    AreaPipeFlow = PipeObj(GetPipeIndexForArea(jct)).FlowUpSecNew(0)
                 Else
-                    PT = PipeObj(GetPipeIndexForArea(jct)).FlowDnSecNew(PipeObj(GetPipeIndexForArea(jct)).NSections)
+                    AreaPipeFlow = PipeObj(GetPipeIndexForArea(jct)).FlowDnSecNew(PipeObj(GetPipeIndexForArea(jct)).NSections)
                 End If
-                k = SolveMod.FindKFactor(jct, 1, 1, PT, Pipe, JctObj(jct).PipeAreaForLossSqFt, False)
+                k = SolveMod.FindKFactor(jct, 1, 1, AreaPipeFlow, Pipe, JctObj(jct).PipeAreaForLossSqFt, False)
 
 
             End With
@@ -744,8 +744,8 @@ Partial Module SolverTransient_Mod
                 CvFactor = CvFactor / (JctObj(jct).DesignFactor ^ 0.5)
             End If
 
-            ' compute characteristic equation constants (eq1, eq2, eq3)
-            Call GetCharacteristicConstants(Pipe, nSec, ipe, NSecD, Eq1, Eq2, Eq3, Eq4)
+            ' compute characteristic equation constants (cp1, CM2, BP1)
+            Call GetCharacteristicConstants(Pipe, nSec, PipeDown, NSecD, cp1, CM2, BP1, BM2)
 
             ' Negative Cv bypasses the valve equation. With SteadyCV = -1 the flow comes from the
             ' characteristic, otherwise BranchCalc handles the junction, and Exit Sub keeps the
@@ -754,11 +754,11 @@ Partial Module SolverTransient_Mod
                 If JctObj(jct).JAreaChange.SteadyCV = -1 Then
                     ' MinorLoss is never assigned in this method, so only the DP_JctHydro term is
                     ' passed as extra loss.
-                    Flow = InteriorPipeFlow(Eq1, Eq2, Eq3, Eq4, MinorLoss + SolveMod.DP_JctHydro(jct))
+                    Flow = InteriorPipeFlow(cp1, CM2, BP1, BM2, MinorLoss + SolveMod.DP_JctHydro(jct))
 
                     UpdateData_KnownFlow(jct, Flow, True, 0, 0, False, True)
                     If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-                        ValveVaporCalculations(jct, CvFactor, Pipe, ipe, Eq1, Eq2, Eq3, Eq4)
+                        ValveVaporCalculations(jct, CvFactor, Pipe, PipeDown, cp1, CM2, BP1, BM2)
                     End If
                 Else
                     BranchCalc(jct, 0)
@@ -777,11 +777,11 @@ Partial Module SolverTransient_Mod
                 Exit Sub
             End If
 
-            Flow = ValveFlowCalc(Eq1, Eq2, Eq3, Eq4, CvFactor, JctObj(jct).rho, SolveMod.DP_JctHydro(jct))
+            Flow = ValveFlowCalc(cp1, CM2, BP1, BM2, CvFactor, JctObj(jct).rho, SolveMod.DP_JctHydro(jct))
             UpdateData_KnownFlow(jct, Flow, False, 0, 0, False, False)
 
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-                ValveVaporCalculations(jct, CvFactor, Pipe, ipe, Eq1, Eq2, Eq3, Eq4)
+                ValveVaporCalculations(jct, CvFactor, Pipe, PipeDown, cp1, CM2, BP1, BM2)
             End If
         End If
 
@@ -884,18 +884,18 @@ Partial Module SolverTransient_Mod
     Private Function CvFromParameter(ByRef ParamVal As Single, ByRef ParamType As Integer, ByRef jct As Integer) As Single
         Dim Pipe As Integer
         Select Case ParamType
-            Case 0
+            Case ValveLossTypeEnum.ValveCv
                 Select Case JctObj(jct).JctType
-                    Case devComponents.FullStop,
-                        devComponents.PartShut,
-                        devComponents.PressureGrid,
-                        devComponents.ManEffBlow
+                    Case ComponentData.JunctionTypeEnum.JctTypeValve,
+                        ComponentData.JunctionTypeEnum.JctTypeControl,
+                        ComponentData.JunctionTypeEnum.JctTypePressureKnown,
+                        ComponentData.JunctionTypeEnum.JctTypeReliefValve
                         CvFromParameter = ParamVal
                 Case Else
                         Debug.Assert(False)
                 End Select
 
-            Case 7
+            Case ValveLossTypeEnum.ValveKv
                 ' A negative value is passed through unchanged; others are converted from Kv.
                 If ParamVal < 0 Then
                     CvFromParameter = ParamVal

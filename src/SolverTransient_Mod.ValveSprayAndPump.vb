@@ -16,14 +16,14 @@ Partial Module SolverTransient_Mod
         Dim Kv As Single
         Dim OpenPct As Single
         Dim K As Single
-        Dim b1 As Double
-        Dim Length As Double
-        Dim viscos As Double
+        Dim cp1 As Double
+        Dim BM2 As Double
+        Dim CM2 As Double
         Dim FlowRate As Double
         Dim SectionNumber As Long
-        Dim FrictionFactor As Double
+        Dim BP1 As Double
         Dim PipeIndex As Integer
-        Dim ExciterSectionIndex As Integer
+        Dim PipeIndexDownstream As Integer
         Dim SectionNumberDownstream As Long
         Dim ControlParameter As Single
         Dim ValveBackPressure As Double
@@ -50,10 +50,10 @@ Partial Module SolverTransient_Mod
 
             ' Only junction type 9 is handled on this path; other types return with nothing
             ' updated.
-            If JctObj(jct).JctType <> 9 Then Exit Sub
+            If JctObj(jct).JctType <> ComponentData.JunctionTypeEnum.JctTypeControl Then Exit Sub
 
-            GetConnectingPipeSectionNums(jct, PipeIndex, SectionNumber, ExciterSectionIndex, SectionNumberDownstream)
-            GetCharacteristicConstants(PipeIndex, SectionNumber, ExciterSectionIndex, SectionNumberDownstream, b1, viscos, FrictionFactor, Length)
+            GetConnectingPipeSectionNums(jct, PipeIndex, SectionNumber, PipeIndexDownstream, SectionNumberDownstream)
+            GetCharacteristicConstants(PipeIndex, SectionNumber, PipeIndexDownstream, SectionNumberDownstream, cp1, CM2, BP1, BM2)
 
             With JctObj(jct).JControlValve
 
@@ -61,15 +61,13 @@ Partial Module SolverTransient_Mod
                     'set CV to fully open CV
                     Cv = .FullyOpenCV
                 Else
-                    Dim LossTypeValue As Integer
-                    Dim parameter1 As Single
-                    LossTypeValue = .LossType
-                    Select Case LossTypeValue
-                        Case 7 'Unit (Kv)
+                    Dim KvFromParameter As Single
+                    Select Case .LossType
+                        Case ValveLossTypeEnum.ValveKv 'Unit (Kv)
                             'First get Kv from parameter equation.
-                            parameter1 = GetControlParameterValue(jct, CurrentTime, Units_Mod.Cv_To_Kv(.LastCv), -1, -1, False, False, False, 1, 0)
+                            KvFromParameter = GetControlParameterValue(jct, CurrentTime, Units_Mod.Cv_To_Kv(.LastCv), -1, -1, False, False, False, 1, 0)
                             'Then convert it Cv
-                            Cv = CvFromParameter(parameter1, .LossType, jct)
+                            Cv = CvFromParameter(KvFromParameter, .LossType, jct)
                         Case Else
                             Cv = GetControlParameterValue(jct, CurrentTime, .LastCv, -1, -1, False, False, False, 1, 0)
                     End Select
@@ -84,12 +82,12 @@ Partial Module SolverTransient_Mod
                 ValveCalcDGCM(jct, Cv, FlowRate, 0, DP_JctHydro(jct), False)
 
             Else
-                FlowRate = ValveFlowCalc(b1, viscos, FrictionFactor, Length, Cv, JctObj(jct).rho, DP_JctHydro(jct))
+                FlowRate = ValveFlowCalc(cp1, CM2, BP1, BM2, Cv, JctObj(jct).rho, DP_JctHydro(jct))
                 '*** Call UpdateInletValveData with known flowrate
                 UpdateData_KnownFlow(jct, FlowRate, False, 0, 0, False, False)
 
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-                    ValveVaporCalculations(jct, Cv, PipeIndex, ExciterSectionIndex, b1, viscos, FrictionFactor, Length)
+                    ValveVaporCalculations(jct, Cv, PipeIndex, PipeIndexDownstream, cp1, CM2, BP1, BM2)
                 End If
             End If
 
@@ -101,7 +99,7 @@ Partial Module SolverTransient_Mod
             With JctObj(jct).JValve
 
                 Select Case .LossType
-                    Case 0 '0 GROVE (Cv)
+                    Case ValveLossTypeEnum.ValveCv '0 GROVE (Cv)
 
                         ' With flexflow data and event flag 2, Cv is solved later from the
                         ' pressure curve, so only the static state and crack pressure are set
@@ -133,7 +131,7 @@ Partial Module SolverTransient_Mod
                             End If
                         End If
 
-                    Case 7 'UNIT
+                    Case ValveLossTypeEnum.ValveKv 'UNIT
                         If JctObj(jct).JValve.PctDependentValues = 2 Then
                             OpenPct = GetControlParameterValue(jct, CurrentTime, .GetOpenPctFromCV(.SteadyKv, False) / 100, -1, -1, False, False, False, 1, 0) * 100
                             Kv = JctObj(jct).JValve.OpenPctInfo.GetInterpolatedValue(OpenPct, 1, True, False, 0)
@@ -150,7 +148,7 @@ Partial Module SolverTransient_Mod
                         OpenPct = .GetOpenPctFromCV(Cv, False)
 
                     Case 3
-                        GetConnectingPipeSectionNums(jct, PipeIndex, SectionNumber, ExciterSectionIndex, SectionNumberDownstream)
+                        GetConnectingPipeSectionNums(jct, PipeIndex, SectionNumber, PipeIndexDownstream, SectionNumberDownstream)
 
                         K = FindKFactor(jct, .LossType, .FlowType, CSng(PipeObj(PipeIndex).FlowDnSecOld(SectionNumber)), PipeIndex, JctObj(jct).PipeAreaForLossSqFt, False)
 
@@ -190,15 +188,15 @@ Partial Module SolverTransient_Mod
 
             ' Loop settings: relative tolerance 1e-5, at most 1000 passes, and a finite-difference
             ' step of 0.01 on the curve x axis.
-            Dim QuasiPrimary As Single = 1.0
-            Dim QuasiSecondary As Single = 0.00001
+            Dim RelativeChange As Single = 1.0
+            Dim RelTolerance As Single = 0.00001
             Dim QuasiCount As Int64 = 0
             Dim QuasiMaxLoops As Int64 = 1000
             Dim Increment As Single = 0.01
-            Dim QuasiVal1 As Double
-            Dim DpFuturev As Single
-            Dim Qinf As Double
-            Dim DpFovQinf As Double
+            Dim DpPrevious As Double
+            Dim DpCurveMax As Single
+            Dim DpValve As Double
+            Dim DpValveNext As Double
             Dim Qold As Double
             Dim DpFlnCheck As Double
 
@@ -207,18 +205,18 @@ Partial Module SolverTransient_Mod
                 JctCalcEmptyPipe(jct, False, 0)
             Else       '[EPC]
                 'Get values that need to be calculated for both modeling assumptions and for liquid
-                GetConnectingPipeSectionNums(jct, PipeIndex, SectionNumber, ExciterSectionIndex, SectionNumberDownstream)
-                GetCharacteristicConstants(PipeIndex, SectionNumber, ExciterSectionIndex, SectionNumberDownstream, b1, viscos, FrictionFactor, Length)
+                GetConnectingPipeSectionNums(jct, PipeIndex, SectionNumber, PipeIndexDownstream, SectionNumberDownstream)
+                GetCharacteristicConstants(PipeIndex, SectionNumber, PipeIndexDownstream, SectionNumberDownstream, cp1, CM2, BP1, BM2)
 
                 ' Liquid Calcs
                 ' =================================================================
                 'Check to see if connected to gas pocket
                 Dim PartialPipeConnected As Boolean
-                ' viscos and Length are reused from here on: viscos carries the back pressure and
-                ' Length is zeroed, so ValveFlowCalc and the loop below see b1 - viscos as the
+                ' CM2 and BM2 are reused from here on: CM2 carries the back pressure and
+                ' BM2 is zeroed, so ValveFlowCalc and the loop below see cp1 - CM2 as the
                 ' pressure drop with no downstream resistance term.
                 If JctObj(jct).JValve.ExitType <> ExitTypeEnum.SpecifyExitTypeNormal Then 'valve with an exit other than normal (back pressure exit)
-                    Length = 0
+                    BM2 = 0
                     With JctObj(jct).JValve
                         If ComponentData.SystemData.VariableGExists And .BackPressureType = ExitPressureTypeEnum.PressureExit Then
                             ValveBackPressure = (.BackPressureSolver - JctObj(jct).JctElevation(2)) * JctObj(jct).rho * G * 0.0002158399718807119 + GetPAmbientAt(PressureAmbientLocationEnum.UseElevation, 0, 0, JctObj(jct).JctElevation(2), 0)
@@ -226,7 +224,7 @@ Partial Module SolverTransient_Mod
                             ValveBackPressure = .BackPressureSolver
                         End If
                     End With
-                    viscos = ValveBackPressure
+                    CM2 = ValveBackPressure
                     ' A gas pocket is only looked for on valves with a non-normal exit.
                     PartialPipeConnected = PartiallyFullPipeConnectedToJct(jct, True, False)
                 Else
@@ -239,58 +237,58 @@ Partial Module SolverTransient_Mod
                         If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
                             ValveCalcDGCM(jct, Cv, FlowRate, ValveBackPressure, DP_JctHydro(jct), False)
                         Else
-                            FlowRate = ValveFlowCalc(b1, viscos, FrictionFactor, Length, Cv, JctObj(jct).rho, DP_JctHydro(jct))
+                            FlowRate = ValveFlowCalc(cp1, CM2, BP1, BM2, Cv, JctObj(jct).rho, DP_JctHydro(jct))
                             '*** Call UpdateInletValveData with known flowrate
                             UpdateData_KnownFlow(jct, FlowRate, False, 0, 0, False, False)
                         End If
                     Else
                         'Test exit pressure against valve opening
-                        If b1 - viscos < CrackPressure Or ValveStatic Then
+                        If cp1 - CM2 < CrackPressure Or ValveStatic Then
                             FlowRate = 0
                             Cv = 0.0
                             UpdateData_KnownFlow(jct, FlowRate, False, 0, 0, False, False)
                         Else
                             ' Cv to be solved
                             '===============================
-                            Dim p1pu As Single
+                            Dim DpCurveMin As Single
                             With JctObj(jct).TransientData1
                                 ' First and last valid x of the curve bound the interpolation
                                 ' below.
-                                p1pu = .FirstValidSolverXValue(1)
-                                DpFuturev = .LastValidSolverXValue(1)
+                                DpCurveMin = .FirstValidSolverXValue(1)
+                                DpCurveMax = .LastValidSolverXValue(1)
                             End With
                             DpFlnCheck = -1
 
-                            While Not (QuasiPrimary < QuasiSecondary Or QuasiCount > QuasiMaxLoops)
+                            While Not (RelativeChange < RelTolerance Or QuasiCount > QuasiMaxLoops)
                                 QuasiCount = QuasiCount + 1
                                 Qold = FlowRate
-                                ' Qinf here holds the pressure drop across the valve for the
+                                ' DpValve here holds the pressure drop across the valve for the
                                 ' current flow guess. Values below the first valid x of the curve
                                 ' are raised to it.
-                                Qinf = b1 - FrictionFactor * FlowRate - viscos - Length * FlowRate
+                                DpValve = cp1 - BP1 * FlowRate - CM2 - BM2 * FlowRate
 
                                 'Keep the value inside the valid range of the data
-                                If Qinf < p1pu Then Qinf = p1pu
-                                ' If the step vanishes when added to Qinf, it is re-sized to 0.1%
-                                ' of Qinf. The new Increment is kept for the rest of the loop.
-                                DpFovQinf = Qinf + Increment
-                                If Qinf = DpFovQinf Then
-                                    Increment = CSng(Qinf * 0.001)
-                                    DpFovQinf = Qinf + Increment
+                                If DpValve < DpCurveMin Then DpValve = DpCurveMin
+                                ' If the step vanishes when added to DpValve, it is re-sized to 0.1%
+                                ' of DpValve. The new Increment is kept for the rest of the loop.
+                                DpValveNext = DpValve + Increment
+                                If DpValve = DpValveNext Then
+                                    Increment = CSng(DpValve * 0.001)
+                                    DpValveNext = DpValve + Increment
                                 End If
 
                                 'upper limit bound test
-                                If Qinf < DpFuturev And DpFovQinf > DpFuturev Then DpFovQinf = Qinf - Increment
+                                If DpValve < DpCurveMax And DpValveNext > DpCurveMax Then DpValveNext = DpValve - Increment
 
                                 'interpolate between the two values around the point of interest
                                 Dim slope As Single
                                 Dim intercpt As Single
                                 Dim Dp1 As Single
                                 Dim Dp2 As Single
-                                Dp1 = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits(CSng(Qinf), 1, False, 0, False, False, False)
-                                Dp2 = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits(CSng(DpFovQinf), 1, False, 0, False, False, False)
+                                Dp1 = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits(CSng(DpValve), 1, False, 0, False, False, False)
+                                Dp2 = JctObj(jct).TransientData1.GetInterpolatedValueSolverUnits(CSng(DpValveNext), 1, False, 0, False, False, False)
 
-                                CommonNumbers.GetStraightLineEqn(CSng(Qinf), Dp1, CSng(DpFovQinf), Dp2, slope, intercpt)
+                                CommonNumbers.GetStraightLineEqn(CSng(DpValve), Dp1, CSng(DpValveNext), Dp2, slope, intercpt)
 
                                 ' Both line terms get the same rho ^ 1.5 and constant factors as
                                 ' the Cv formula further down. The scaled line then gives FlowRate
@@ -299,12 +297,12 @@ Partial Module SolverTransient_Mod
                                 intercpt = intercpt * JctObj(jct).rho ^ 1.5 * 0.0022280100000000003 / 7.897784499465657
                                 slope = slope * JctObj(jct).rho ^ 1.5 * 0.0022280100000000003 / 7.897784499465657
 
-                                QuasiVal1 = DpFlnCheck
-                                DpFlnCheck = b1 - viscos - FrictionFactor * FlowRate - Length * FlowRate
+                                DpPrevious = DpFlnCheck
+                                DpFlnCheck = cp1 - CM2 - BP1 * FlowRate - BM2 * FlowRate
                                 ' With a flat segment the curve gives a constant intercpt, so DP =
                                 ' (FlowRate / intercpt) ^ 2.
                                 If slope = 0.0# Then
-                                    FlowRate = (b1 - viscos - (FlowRate / intercpt) ^ 2) / (FrictionFactor + Length)
+                                    FlowRate = (cp1 - CM2 - (FlowRate / intercpt) ^ 2) / (BP1 + BM2)
                                 Else
                                     ' A zero or negative drop cannot be square-rooted and forces
                                     ' zero flow for this pass.
@@ -312,7 +310,7 @@ Partial Module SolverTransient_Mod
                                         ' Solves DP = (FlowRate / DP ^ 0.5 - intercpt) / slope on
                                         ' the linearised curve, then takes the flow that leaves
                                         ' that drop across the characteristic.
-                                        FlowRate = (b1 - viscos - ((FlowRate / DpFlnCheck ^ 0.5) - intercpt) / slope) / (FrictionFactor + Length)
+                                        FlowRate = (cp1 - CM2 - ((FlowRate / DpFlnCheck ^ 0.5) - intercpt) / slope) / (BP1 + BM2)
                                     Else
 
                                         FlowRate = 0.0#
@@ -324,10 +322,10 @@ Partial Module SolverTransient_Mod
                                 FlowRate = Qold + relax * (FlowRate - Qold)
                                 'determine if converged
                                 If Not DpFlnCheck = 0.0# Then
-                                    QuasiPrimary = CSng(Math.Abs((DpFlnCheck - QuasiVal1) / DpFlnCheck))
+                                    RelativeChange = CSng(Math.Abs((DpFlnCheck - DpPrevious) / DpFlnCheck))
 
                                 Else
-                                    QuasiPrimary = CSng(Math.Abs(DpFlnCheck - QuasiVal1))
+                                    RelativeChange = CSng(Math.Abs(DpFlnCheck - DpPrevious))
 
                                 End If
 
@@ -336,7 +334,7 @@ Partial Module SolverTransient_Mod
                             ' Only a run that hits the loop limit with a residual above 1e-4 is an
                             ' error. Exiting here skips storing LastCv, LastKv and LastOpenPct and
                             ' the restricted-area vapor check.
-                            If QuasiCount > QuasiMaxLoops And QuasiPrimary > QuasiSecondary * 10 Then
+                            If QuasiCount > QuasiMaxLoops And RelativeChange > RelTolerance * 10 Then
                                 Debug.Assert(False)
                                 TransientSolverError = SolverErrorEnum.VALVE_ITERATION_ERROR
                                 Exit Sub
@@ -350,23 +348,23 @@ Partial Module SolverTransient_Mod
                                 With PipeObj(PipeIndex)
                                     .PStagSecNew(SectionNumber) = GetStagnationPressure(.vp(1), PipeIndex, SectionNumber)
                                 End With
-                                If ExciterSectionIndex <> 0 Then
-                                    With PipeObj(ExciterSectionIndex)
-                                        .PStagSecNew(SectionNumberDownstream) = GetStagnationPressure(.vp(1), ExciterSectionIndex, SectionNumberDownstream)
+                                If PipeIndexDownstream <> 0 Then
+                                    With PipeObj(PipeIndexDownstream)
+                                        .PStagSecNew(SectionNumberDownstream) = GetStagnationPressure(.vp(1), PipeIndexDownstream, SectionNumberDownstream)
                                     End With
                                 End If
                             End If
 
                             'if inflow to the junction then compute Cv from the pressure difference
                             If FlowRate > 0.0 Then
-                                If ExciterSectionIndex <> 0 Then
-                                    Qinf = PipeObj(PipeIndex).PStagSecNew(SectionNumber) - PipeObj(ExciterSectionIndex).PStagSecNew(SectionNumberDownstream)
+                                If PipeIndexDownstream <> 0 Then
+                                    DpValve = PipeObj(PipeIndex).PStagSecNew(SectionNumber) - PipeObj(PipeIndexDownstream).PStagSecNew(SectionNumberDownstream)
                                 Else
-                                    Qinf = PipeObj(PipeIndex).PStagSecNew(SectionNumber) - ValveBackPressure
+                                    DpValve = PipeObj(PipeIndex).PStagSecNew(SectionNumber) - ValveBackPressure
                                 End If
                                 ' Back-calculates Cv from the solved flow and the stagnation
                                 ' pressure drop to the downstream section or to the back pressure.
-                                Cv = CSng(FlowRate * 7.897784499465657 / (0.0022280100000000003 * JctObj(jct).rho ^ 1.5 * Qinf ^ 0.5))
+                                Cv = CSng(FlowRate * 7.897784499465657 / (0.0022280100000000003 * JctObj(jct).rho ^ 1.5 * DpValve ^ 0.5))
                             Else
                                 Cv = 0.0
                             End If
@@ -399,7 +397,7 @@ Partial Module SolverTransient_Mod
                 End If
 
                 If ActiveCavitationModel = cavitationModelEnum.cavitationModelDVCM Then
-                    ValveVaporCalculations(jct, Cv, PipeIndex, ExciterSectionIndex, b1, viscos, FrictionFactor, Length)
+                    ValveVaporCalculations(jct, Cv, PipeIndex, PipeIndexDownstream, cp1, CM2, BP1, BM2)
                 End If
             End If   '[EPC]
 
@@ -426,11 +424,11 @@ Partial Module SolverTransient_Mod
                     StaticRho = PipeObj(PipeIndex).rho
                     RVpJct = PipeObj(PipeIndex).vp(1)
                 Else
-                    If ExciterSectionIndex <> 0 Then     'if flow into pipe
-                        Velocity = CSng(Math.Abs(PipeObj(ExciterSectionIndex).FlowUpSecNew(SectionNumberDownstream) / PipeObj(ExciterSectionIndex).rho / PipeObj(ExciterSectionIndex).Area(diaChangeEnum.diaSolverReduced)))
-                        StaticPress = CSng(PipeObj(ExciterSectionIndex).PStagSecNew(SectionNumberDownstream))
-                        StaticRho = PipeObj(ExciterSectionIndex).rho
-                        RVpJct = PipeObj(ExciterSectionIndex).vp(1)
+                    If PipeIndexDownstream <> 0 Then     'if flow into pipe
+                        Velocity = CSng(Math.Abs(PipeObj(PipeIndexDownstream).FlowUpSecNew(SectionNumberDownstream) / PipeObj(PipeIndexDownstream).rho / PipeObj(PipeIndexDownstream).Area(diaChangeEnum.diaSolverReduced)))
+                        StaticPress = CSng(PipeObj(PipeIndexDownstream).PStagSecNew(SectionNumberDownstream))
+                        StaticRho = PipeObj(PipeIndexDownstream).rho
+                        RVpJct = PipeObj(PipeIndexDownstream).vp(1)
                     Else
                         Velocity = CSng(Math.Abs(PipeObj(PipeIndex).FlowDnSecNew(SectionNumber) / PipeObj(PipeIndex).rho / PipeObj(PipeIndex).Area(diaChangeEnum.diaSolverReduced)))
                         StaticPress = JctObj(jct).JValve.BackPressureSolver
@@ -455,8 +453,8 @@ Partial Module SolverTransient_Mod
     ''' </summary>
     Private Sub SprayCalc(ByRef jct As Integer, ByRef CurrentTime As Single)
 
-        Dim b1 As Double
-        Dim V1 As Double
+        Dim SumC As Double
+        Dim SumB As Double
         Dim JctPressure As Double
         Dim CdaFire2 As Single
         Dim Pdown As Single
@@ -473,11 +471,11 @@ Partial Module SolverTransient_Mod
         Dim msg As String
 
         Dim JctLastPressure As Single
-        Dim phasechangerho As Single
+        Dim CvEquivalent As Single
         Dim PipeIndex As Integer
         Dim SecNum As Long
-        Dim ExciterPipeIndex As Integer
-        Dim ExciterSecNum As Long
+        Dim PipeIndexDownstream As Integer
+        Dim SecNumDownstream As Long
         With JctObj(jct).JSpray
             Select Case .LossType
                 Case 0 'Steady State
@@ -489,8 +487,8 @@ Partial Module SolverTransient_Mod
                         Cda = CSng(.SteadyCdA / JctObj(jct).DesignFactor ^ 0.5)
                         If .SpargerHoles > 0 Then Cda *= .SpargerHoles
                     Else
-                        Dim Kttt As Single = GetControlParameterValue(jct, CurrentTime, .SteadyKFire, -1, -1, False, False, False, 1, 0)
-                        Cda = CSng(Kttt * CommonNumbers.Sqrt(0.006731509123029702) * .KFireFactor / JctObj(jct).DesignFactor ^ 0.5)
+                        Dim KFire As Single = GetControlParameterValue(jct, CurrentTime, .SteadyKFire, -1, -1, False, False, False, 1, 0)
+                        Cda = CSng(KFire * CommonNumbers.Sqrt(0.006731509123029702) * .KFireFactor / JctObj(jct).DesignFactor ^ 0.5)
                         If .SpargerHoles > 0 Then Cda *= .SpargerHoles
                     End If
             End Select
@@ -508,8 +506,8 @@ Partial Module SolverTransient_Mod
         '[EPC]
         Dim PartialPipeConnected As Boolean = PartiallyFullPipeConnectedToJct(jct, True, False)
         JctLastPressure = CSng(JctObj(jct).TransientJctPressure)
-        ' V1 and b1 are used only by the vapor branch below.
-        SumJct(jct, V1, b1)
+        ' SumB and SumC are used only by the vapor branch below.
+        SumJct(jct, SumB, SumC)
 
         ' A gas pocket pins the junction at the exit pressure with no discharge.
         If PartialPipeConnected Then
@@ -518,19 +516,19 @@ Partial Module SolverTransient_Mod
         Else
             If ActiveCavitationModel = cavitationModelEnum.cavitationModelDGCM Then
 
-                phasechangerho = CSng(Cda / 0.00018279880617578758)
+                CvEquivalent = CSng(Cda / 0.00018279880617578758)
 
                 ' With a zero coefficient the DGCM discharge equation would divide by zero, so a
                 ' two-pipe junction is solved as lossless. Pressure is then read from the
                 ' connecting section.
-                If phasechangerho = 0.0 AndAlso JctObj(jct).NumberOfPipes = 2 Then    ' bypass since equation has a divide by 0
+                If CvEquivalent = 0.0 AndAlso JctObj(jct).NumberOfPipes = 2 Then    ' bypass since equation has a divide by 0
                     'lossless calcs
                     JctCalcLosslessDGCM(jct, False, 1)
-                    GetConnectingPipeSectionNums(jct, PipeIndex, SecNum, ExciterPipeIndex, ExciterSecNum)
+                    GetConnectingPipeSectionNums(jct, PipeIndex, SecNum, PipeIndexDownstream, SecNumDownstream)
                     JctPressure = PipeObj(PipeIndex).PStagSecNew(SecNum)
                     FlowRate = 0.0
                 Else
-                    DischargeCalcDGCM(jct, Pdown, FlowRateLast, FlowRate, phasechangerho, JctPressure)
+                    DischargeCalcDGCM(jct, Pdown, FlowRateLast, FlowRate, CvEquivalent, JctPressure)
                 End If
 
             Else
@@ -565,7 +563,7 @@ Partial Module SolverTransient_Mod
                 UpdateData_KnownPressure(jct, JctPressure, True, 0, False, False, False, 0, 0, 0, 0, Nothing)
             End If
         Else
-            BranchVaporCalculations(jct, -FlowRate, -FlowRateLast, b1, V1, 0)
+            BranchVaporCalculations(jct, -FlowRate, -FlowRateLast, SumC, SumB, 0)
         End If
         '[EPC]
 
@@ -594,7 +592,7 @@ Partial Module SolverTransient_Mod
                     Case 2
                         ' At the start time, or under any special condition, the inertia model is
                         ' not used.
-                        If CurrentTime = TransientStartTimeSeconds Or .TransientSpecialCondition <> 0 Then
+                        If CurrentTime = TransientStartTimeSeconds Or .TransientSpecialCondition <> pumpSpecialConditions.pumpNoSpecialCondition Then
                             PumpCalcNoInertia(jct, CurrentTime)
                         Else
                             ' The event flag mapping differs by model: for models 2, 3 and 7 flag
@@ -622,7 +620,7 @@ Partial Module SolverTransient_Mod
                         End If
 
                     Case 5
-                        If CurrentTime = TransientStartTimeSeconds Or .TransientSpecialCondition <> 0 Then
+                        If CurrentTime = TransientStartTimeSeconds Or .TransientSpecialCondition <> pumpSpecialConditions.pumpNoSpecialCondition Then
                             PumpCalcNoInertia(jct, CurrentTime)
                         Else
                             Select Case JctObj(jct).TransEventFlag

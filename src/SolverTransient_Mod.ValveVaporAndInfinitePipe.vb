@@ -20,8 +20,8 @@ Partial Module SolverTransient_Mod
 
         Dim Pressure_Upstream_Pipe_at_VV_Flag As Boolean
         Dim Pressure_Downstream_Pipe_at_VV_Flag As Boolean
-        Dim Upstream_Pipe_Liquid As Boolean
-        Dim Downstream_Pipe_Liquid As Boolean
+        Dim Upstream_Pipe_Has_Cavity As Boolean
+        Dim Downstream_Pipe_Has_Cavity As Boolean
         Dim Specified_Flow As Double
         Dim rho As Single
 
@@ -126,26 +126,26 @@ Partial Module SolverTransient_Mod
             End If
 
         Else ' Some vapor exists somewhere - do physical cavity tracking
-            ' Reached only when vapor exists at the junction. Upstream_Pipe_Liquid and
-            ' Downstream_Pipe_Liquid are True when a positive volume was carried from the previous
+            ' Reached only when vapor exists at the junction. Upstream_Pipe_Has_Cavity and
+            ' Downstream_Pipe_Has_Cavity are True when a positive volume was carried from the previous
             ' step. The flags below are set only when no such volume exists, so for each end at
             ' most one of the two is True.
             Pressure_Upstream_Pipe_at_VV_Flag = False
             Pressure_Downstream_Pipe_at_VV_Flag = False
-            Upstream_Pipe_Liquid = PipeObj(Up_Pipe).VVSecOld(Up_Section, False) > 0
-            Downstream_Pipe_Liquid = False
+            Upstream_Pipe_Has_Cavity = PipeObj(Up_Pipe).VVSecOld(Up_Section, False) > 0
+            Downstream_Pipe_Has_Cavity = False
 
-            If Down_Pipe <> 0 Then Downstream_Pipe_Liquid = PipeObj(Down_Pipe).VVSecOld(Down_Section, False) > 0
+            If Down_Pipe <> 0 Then Downstream_Pipe_Has_Cavity = PipeObj(Down_Pipe).VVSecOld(Down_Section, False) > 0
 
             With PipeObj(Up_Pipe)
-                If GetStaticPressure(Up_Pipe, Up_Section, .vp(1), False) < .vp(1) And Upstream_Pipe_Liquid = False Then
+                If GetStaticPressure(Up_Pipe, Up_Section, .vp(1), False) < .vp(1) And Upstream_Pipe_Has_Cavity = False Then
                     Pressure_Upstream_Pipe_at_VV_Flag = True
                 End If
             End With
 
             If Down_Pipe <> 0 Then
                 With PipeObj(Down_Pipe)
-                    If GetStaticPressure(Down_Pipe, Down_Section, .vp(1), False) < .vp(1) And Downstream_Pipe_Liquid = False Then
+                    If GetStaticPressure(Down_Pipe, Down_Section, .vp(1), False) < .vp(1) And Downstream_Pipe_Has_Cavity = False Then
                         Pressure_Downstream_Pipe_at_VV_Flag = True
                     End If
                 End With
@@ -154,7 +154,7 @@ Partial Module SolverTransient_Mod
             ' Any end with a carried or newly forming cavity is held at vp(1) before the valve
             ' flow is solved. The pipe-side flows set here feed the volume update below.
             With PipeObj(Up_Pipe) 'new 3.20.15
-                If Upstream_Pipe_Liquid Or Pressure_Upstream_Pipe_at_VV_Flag Then
+                If Upstream_Pipe_Has_Cavity Or Pressure_Upstream_Pipe_at_VV_Flag Then
                     .FlowUpSecNew(Up_Section) = MP(.vp(1), Up_Pipe, Up_Section, True, 0)
                     .PStagSecNew(Up_Section) = GetStagnationPressure(.vp(1), Up_Pipe, Up_Section)
                 End If
@@ -162,7 +162,7 @@ Partial Module SolverTransient_Mod
 
             If Down_Pipe <> 0 Then
                 With PipeObj(Down_Pipe)
-                    If Downstream_Pipe_Liquid Or Pressure_Downstream_Pipe_at_VV_Flag Then
+                    If Downstream_Pipe_Has_Cavity Or Pressure_Downstream_Pipe_at_VV_Flag Then
                         .FlowDnSecNew(Down_Section) = MM(.vp(1), Down_Pipe, Down_Section, True, 0)
                         .PStagSecNew(Down_Section) = GetStagnationPressure(.vp(1), Down_Pipe, Down_Section)
                     End If
@@ -171,10 +171,10 @@ Partial Module SolverTransient_Mod
 
             ' Same flow cases as in the branch above. In addition, the liquid end opposite a
             ' cavity takes its pressure from PP or PM at Specified_Flow.
-            If (Upstream_Pipe_Liquid Or Pressure_Upstream_Pipe_at_VV_Flag) And (Downstream_Pipe_Liquid Or Pressure_Downstream_Pipe_at_VV_Flag) Then
+            If (Upstream_Pipe_Has_Cavity Or Pressure_Upstream_Pipe_at_VV_Flag) And (Downstream_Pipe_Has_Cavity Or Pressure_Downstream_Pipe_at_VV_Flag) Then
                 Specified_Flow = 0
 
-            ElseIf Upstream_Pipe_Liquid Or Pressure_Upstream_Pipe_at_VV_Flag Then
+            ElseIf Upstream_Pipe_Has_Cavity Or Pressure_Upstream_Pipe_at_VV_Flag Then
                 With PipeObj(Up_Pipe)
                     Specified_Flow = ValveFlowCalc(.vp(1), CM, 0, BM, Cv, JctObj(jct).rho, DP_JctHydro(jct))
                 End With
@@ -185,7 +185,7 @@ Partial Module SolverTransient_Mod
                     End With
                 End If
 
-            ElseIf Downstream_Pipe_Liquid Or Pressure_Downstream_Pipe_at_VV_Flag Then
+            ElseIf Downstream_Pipe_Has_Cavity Or Pressure_Downstream_Pipe_at_VV_Flag Then
                 With PipeObj(Down_Pipe)
                     Specified_Flow = ValveFlowCalc(cp, .vp(1), BP, 0, Cv, JctObj(jct).rho, DP_JctHydro(jct))
                 End With
@@ -204,13 +204,13 @@ Partial Module SolverTransient_Mod
 
             ' The volume grows from the carried VVSecOld by half a step times SumVol of the old
             ' and new flows at the section.
-            If Upstream_Pipe_Liquid Or Pressure_Upstream_Pipe_at_VV_Flag Then
+            If Upstream_Pipe_Has_Cavity Or Pressure_Upstream_Pipe_at_VV_Flag Then
                 With PipeObj(Up_Pipe)
                     .VVSecNew(Up_Section) = .VVSecOld(Up_Section, True) + (0.5 * DeltaTime * SumVol(.FlowUpSecOld(Up_Section), .FlowUpSecNew(Up_Section), .FlowDnSecOld(Up_Section), .FlowDnSecNew(Up_Section), rho))
                 End With
             End If
 
-            If Downstream_Pipe_Liquid Or Pressure_Downstream_Pipe_at_VV_Flag Then
+            If Downstream_Pipe_Has_Cavity Or Pressure_Downstream_Pipe_at_VV_Flag Then
                 If Down_Pipe <> 0 Then 'new 3.20.15
                     With PipeObj(Down_Pipe)
                         .VVSecNew(Down_Section) = .VVSecOld(Down_Section, True) + (0.5 * DeltaTime * SumVol(.FlowUpSecOld(Down_Section), .FlowUpSecNew(Down_Section), .FlowDnSecOld(Down_Section), .FlowDnSecNew(Down_Section), rho))
@@ -223,7 +223,7 @@ Partial Module SolverTransient_Mod
             Smoothed_Volume = 0
 
             If Down_Pipe <> 0 And Cv <> 0 Then
-                If (Upstream_Pipe_Liquid Or Pressure_Upstream_Pipe_at_VV_Flag) And (Downstream_Pipe_Liquid Or Pressure_Downstream_Pipe_at_VV_Flag) Then
+                If (Upstream_Pipe_Has_Cavity Or Pressure_Upstream_Pipe_at_VV_Flag) And (Downstream_Pipe_Has_Cavity Or Pressure_Downstream_Pipe_at_VV_Flag) Then
                     Smoothed_Volume = PipeObj(Up_Pipe).VVSecNew(Up_Section) + PipeObj(Down_Pipe).VVSecNew(Down_Section)
                     PipeObj(Up_Pipe).VVSecNew(Up_Section) = Smoothed_Volume / 2
                     PipeObj(Down_Pipe).VVSecNew(Down_Section) = Smoothed_Volume / 2
@@ -239,7 +239,7 @@ Partial Module SolverTransient_Mod
             Cav_Down = False
 
             With PipeObj(Up_Pipe)
-                If .VVSecNew(Up_Section) <= 0 And Upstream_Pipe_Liquid Then
+                If .VVSecNew(Up_Section) <= 0 And Upstream_Pipe_Has_Cavity Then
                     Cav_Up = True
                     .VVSecNew(Up_Section) = -1
                 End If
@@ -247,7 +247,7 @@ Partial Module SolverTransient_Mod
 
             If Down_Pipe <> 0 Then
                 With PipeObj(Down_Pipe)
-                    If .VVSecNew(Down_Section) <= 0 And Downstream_Pipe_Liquid Then
+                    If .VVSecNew(Down_Section) <= 0 And Downstream_Pipe_Has_Cavity Then
                         Cav_Down = True
                         .VVSecNew(Down_Section) = -1
                     End If
@@ -294,7 +294,7 @@ Partial Module SolverTransient_Mod
                         End If
                         ' This runs after the Specified_Flow reassignment above, so an upstream
                         ' end with no cavity is matched to whichever valve flow was kept.
-                        If Upstream_Pipe_Liquid = False And Pressure_Upstream_Pipe_at_VV_Flag = False Then
+                        If Upstream_Pipe_Has_Cavity = False And Pressure_Upstream_Pipe_at_VV_Flag = False Then
                             With PipeObj(Up_Pipe)
                                 .FlowUpSecNew(Up_Section) = Specified_Flow
                                 .FlowDnSecNew(Up_Section) = Specified_Flow
@@ -312,15 +312,15 @@ Partial Module SolverTransient_Mod
     ''' section and the two sections next to it.
     ''' </summary>
     Private Sub InfinitePipeCalc_New(ByRef jct As Integer, ByRef CurrentStep As Integer)
-        Dim StepIntoLeft As Double
-        Dim StepIntoRight As Double
+        Dim ElevShiftX1 As Double
+        Dim ElevShiftX2 As Double
         Dim SectionNumber As Integer
         Dim PressureLocalPrevious_n As Double
         Dim i As Integer
         Dim FlowLocalPrevious_n As Double
         Dim DirectionOfIntegration As Integer
         Dim ErrorString As String
-        Dim c0 As Double
+        Dim ElevShiftX3 As Double
         Dim kBrunone As Double
         Dim CP_n As Double
         Dim CM_n As Double
@@ -357,16 +357,16 @@ Partial Module SolverTransient_Mod
             With PipeObj(PipeIndexAtJunction)
                 ' Each sampled pressure is shifted by the dz of the sections between it and a
                 ' reference sample, scaled by HToP. With SectionNumber > 0 the reference is the
-                ' sample two sections in (c0 = 0). At section 0 the reference is the end section
-                ' itself (StepIntoLeft = 0).
+                ' sample two sections in (ElevShiftX3 = 0). At section 0 the reference is the end section
+                ' itself (ElevShiftX1 = 0).
                 If SectionNumber > 0 Then
-                    StepIntoLeft = -(.dz(SectionNumber) + .dz(SectionNumber - 1)) * .HToP
-                    StepIntoRight = -.dz(SectionNumber - 1) * .HToP
-                    c0 = 0
+                    ElevShiftX1 = -(.dz(SectionNumber) + .dz(SectionNumber - 1)) * .HToP
+                    ElevShiftX2 = -.dz(SectionNumber - 1) * .HToP
+                    ElevShiftX3 = 0
                 Else
-                    StepIntoLeft = 0
-                    StepIntoRight = -.dz(SectionNumber + 1) * .HToP
-                    c0 = -(.dz(SectionNumber + 1) + .dz(SectionNumber + 2)) * .HToP
+                    ElevShiftX1 = 0
+                    ElevShiftX2 = -.dz(SectionNumber + 1) * .HToP
+                    ElevShiftX3 = -(.dz(SectionNumber + 1) + .dz(SectionNumber + 2)) * .HToP
                 End If
             End With
 
@@ -377,23 +377,23 @@ Partial Module SolverTransient_Mod
                 ElseIf CurrentStep = 0 Then
                     ' Step 0 can fill only the sample two sections in; the other arrays start at
                     ' later steps so that each keeps its own lag.
-                    .X3_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + c0
+                    .X3_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + ElevShiftX3
                     .X3_Flow(0) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber - 2 * DirectionOfIntegration), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber - 2 * DirectionOfIntegration))
 
                 ElseIf CurrentStep = 1 Then
                     If FORMGraph.AnimationMode = AnimationModeEnum.AnimationModePlay Then ' Transient simulations should be backward-looking during run-mode. This guards against solution instabilities.
-                        .X3_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + c0
+                        .X3_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + ElevShiftX3
                         .X3_Flow(0) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber - 2 * DirectionOfIntegration), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber - 2 * DirectionOfIntegration))
                     End If
-                    .X2_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 1 * DirectionOfIntegration) + StepIntoRight
-                    .X3_Pressure(1) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + c0
+                    .X2_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 1 * DirectionOfIntegration) + ElevShiftX2
+                    .X3_Pressure(1) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + ElevShiftX3
 
                     .X2_Flow(0) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber - 1 * DirectionOfIntegration), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber - 1 * DirectionOfIntegration))
                     .X3_Flow(1) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber - 2 * DirectionOfIntegration), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber - 2 * DirectionOfIntegration))
                 ElseIf CurrentStep = 2 Then
-                    .X1_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber) + StepIntoLeft
-                    .X2_Pressure(1) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 1 * DirectionOfIntegration) + StepIntoRight
-                    .X3_Pressure(2) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + c0
+                    .X1_Pressure(0) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber) + ElevShiftX1
+                    .X2_Pressure(1) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 1 * DirectionOfIntegration) + ElevShiftX2
+                    .X3_Pressure(2) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + ElevShiftX3
 
                     .X1_Flow(0) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber))
                     .X2_Flow(1) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber - 1 * DirectionOfIntegration), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber - 1 * DirectionOfIntegration))
@@ -403,9 +403,9 @@ Partial Module SolverTransient_Mod
                     .PressureLocalPrevious = 2 * .X1_Pressure(0) - .X2_Pressure(1) 'First order extrapolation of pressure
                     .FlowLocalPrevious = .X1_Flow(0)
                 Else
-                    .X1_Pressure(1) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber) + StepIntoLeft
-                    .X2_Pressure(2) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 1 * DirectionOfIntegration) + StepIntoRight
-                    .X3_Pressure(3) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + c0
+                    .X1_Pressure(1) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber) + ElevShiftX1
+                    .X2_Pressure(2) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 1 * DirectionOfIntegration) + ElevShiftX2
+                    .X3_Pressure(3) = PipeObj(PipeIndexAtJunction).PStagSecOld(SectionNumber - 2 * DirectionOfIntegration) + ElevShiftX3
 
                     .X1_Flow(1) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber))
                     .X2_Flow(2) = Avg_D(PipeObj(PipeIndexAtJunction).FlowUpSecOld(SectionNumber - 1 * DirectionOfIntegration), PipeObj(PipeIndexAtJunction).FlowDnSecOld(SectionNumber - 1 * DirectionOfIntegration))
@@ -415,8 +415,8 @@ Partial Module SolverTransient_Mod
                     ' one call ago at the end section, X2(0) two calls ago one section in, and
                     ' X3(0) three calls ago two sections in. Equally spaced samples 9, 4 and 1
                     ' give 3*9 - 3*4 + 1 = 16.
-                    PressureLocalPrevious_n = CDbl(3 * .X1_Pressure(0) - 3 * .X2_Pressure(0) + .X3_Pressure(0))
-                    FlowLocalPrevious_n = CDbl(3 * .X1_Flow(0) - 3 * .X2_Flow(0) + .X3_Flow(0))
+                    PressureLocalPrevious_n = 3 * .X1_Pressure(0) - 3 * .X2_Pressure(0) + .X3_Pressure(0)
+                    FlowLocalPrevious_n = 3 * .X1_Flow(0) - 3 * .X2_Flow(0) + .X3_Flow(0)
 
                     ' Shifting down by one leaves index 0 holding what the next call needs; index
                     ' 3 keeps a stale copy until the next call overwrites it. Each array's lag
@@ -437,7 +437,7 @@ Partial Module SolverTransient_Mod
                     With PipeObj(PipeIndexAtJunction)
                         ' With SectionNumber > 0 the CM and BM terms are built from the
                         ' extrapolated state, and CP and BP are taken from the pipe. At section 0
-                        ' the roles swap. StepIntoLeft is subtracted again because X1 carried that
+                        ' the roles swap. ElevShiftX1 is subtracted again because X1 carried that
                         ' offset; at section 0 it is zero.
                         If SectionNumber > 0 Then
                             ' Brunone calculation is reversed because we are evaluating facing the previous time.
@@ -451,16 +451,16 @@ Partial Module SolverTransient_Mod
                                     ' Current Flow > Previous Flow
                                     VCurrent_p = FlowLocalPrevious_n - kBrunone * (FlowLocalPrevious_n - JctObj(jct).FlowLocalPrevious) ' Brunone
                                     PCurrent_p = PressureLocalPrevious_n - kBrunone * (PressureLocalPrevious_n - JctObj(jct).PressureLocalPrevious)
-                                    CM_n = PCurrent_p - .BSolver * VCurrent_p - StepIntoLeft
+                                    CM_n = PCurrent_p - .BSolver * VCurrent_p - ElevShiftX1
                                     BM_n = .BSolver + .RSec(SectionNumber) * Math.Abs(VCurrent_p)
                                 Else
                                     ' Current Flow < Previous Flow
                                     ' calculations for when Vp - Vk < 0 do not use the reflected pressure
-                                    CM_n = PressureLocalPrevious_n - .BSolver * (1 + kBrunone) * FlowLocalPrevious_n - StepIntoLeft
+                                    CM_n = PressureLocalPrevious_n - .BSolver * (1 + kBrunone) * FlowLocalPrevious_n - ElevShiftX1
                                     BM_n = .BSolver * (1 + kBrunone) + .RSec(SectionNumber) * Math.Abs(FlowLocalPrevious_n)
                                 End If
                             Else
-                                CM_n = PressureLocalPrevious_n - .BSolver * FlowLocalPrevious_n - StepIntoLeft ' Constant CMs
+                                CM_n = PressureLocalPrevious_n - .BSolver * FlowLocalPrevious_n - ElevShiftX1 ' Constant CMs
                                 BM_n = .BSolver + .RSec(SectionNumber) * Math.Abs(FlowLocalPrevious_n)
                             End If
                             CP_n = .cp(SectionNumber)

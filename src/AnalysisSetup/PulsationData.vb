@@ -33,7 +33,7 @@ Friend Class PulsationData
             Dim pulseLoc As Integer = JctIndexFromTag(Me.localPFAParameters.PFAPulseLocationTag)
             ' OrElse keeps JctObj from being indexed with a non-positive index. Only junction
             ' types 3 and 17 are kept as a pulse location. Any other type clears the location.
-            If pulseLoc <= 0 OrElse Not (JctObj(pulseLoc).JctType = 3 Or JctObj(pulseLoc).JctType = 17) Then
+            If pulseLoc <= 0 OrElse Not (JctObj(pulseLoc).JctType = ComponentData.JunctionTypeEnum.jctFlowKnown Or JctObj(pulseLoc).JctType = ComponentData.JunctionTypeEnum.jctPump) Then
                 ' Index and tag are cleared together so neither points at a junction the other has
                 ' dropped. A tag of 0 later makes PulseSetupStatus report Undefined in natural
                 ' frequency mode, and the differences list shows it as "Undefined".
@@ -200,7 +200,7 @@ Friend Class PulsationData
     Friend Overrides Function GetMyDifferencesListRelativeTo(ByVal PulsationDataIn As CodeBase.AnalysisSetup.DataSection,
                                           Optional ByVal SubSection As Section = Section.ALL_SECTIONS_IN_GROUP) As System.Text.StringBuilder
 
-        Dim AsIsString As New System.Text.StringBuilder
+        Dim Differences As New System.Text.StringBuilder
 
         Dim AsIsData As PulsationData = TryCast(PulsationDataIn, PulsationData)
         If Not AsIsData Is Nothing Then
@@ -212,7 +212,7 @@ Friend Class PulsationData
                         ' A mode change is reported on its own line. The detailed fields are
                         ' listed only when both modes match, because the fields of one mode mean
                         ' nothing in the other.
-                        AsIsString.AppendLine(GetDifferenceStringForInput("Pulsation Frequency Analysis Mode", .localPFAParameters.PulsationFrequencyAnalysisMode, Me.localPFAParameters.PulsationFrequencyAnalysisMode))
+                        Differences.AppendLine(GetDifferenceStringForInput("Pulsation Frequency Analysis Mode", .localPFAParameters.PulsationFrequencyAnalysisMode, Me.localPFAParameters.PulsationFrequencyAnalysisMode))
 
                     Else
                         Select Case Me.localPFAParameters.PulsationFrequencyAnalysisMode
@@ -221,31 +221,31 @@ Friend Class PulsationData
                             Case pulsationFreqAnalysisModeEnum.NaturalFrequencyEvaluation
                                 ' A tag of 0, which the constructor sets for a dropped junction,
                                 ' is shown as "Undefined" rather than as 0.
-                                If Not Me.localPFAParameters.PFAPulseLocationTag = .localPFAParameters.PFAPulseLocationTag Then AsIsString.AppendLine(GetDifferenceStringForInput("Pulse Applied At", If(.localPFAParameters.PFAPulseLocationTag = 0, "Undefined", .localPFAParameters.PFAPulseLocationTag), If(Me.localPFAParameters.PFAPulseLocationTag = 0, "Undefined", Me.localPFAParameters.PFAPulseLocationTag)))
+                                If Not Me.localPFAParameters.PFAPulseLocationTag = .localPFAParameters.PFAPulseLocationTag Then Differences.AppendLine(GetDifferenceStringForInput("Pulse Applied At", If(.localPFAParameters.PFAPulseLocationTag = 0, "Undefined", .localPFAParameters.PFAPulseLocationTag), If(Me.localPFAParameters.PFAPulseLocationTag = 0, "Undefined", Me.localPFAParameters.PFAPulseLocationTag)))
 
                                 If Not Me.localPFAParameters.PFACutoffFequencyType = .localPFAParameters.PFACutoffFequencyType Then
                                     ' The pump cutoff type reads "Calculated". Every other cutoff
                                     ' type reads "User-Specified".
-                                    AsIsString.AppendLine(GetDifferenceStringForInput("Cutoff Frequency Type", If(.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified"), If(Me.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified")))
+                                    Differences.AppendLine(GetDifferenceStringForInput("Cutoff Frequency Type", If(.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified"), If(Me.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified")))
                                 Else
                                     ' The cutoff types are equal here, so only the inputs of that
                                     ' type are listed. A user type lists the frequency. A pump
                                     ' type lists heads, speed and buffer but not the frequency.
                                     Select Case Me.localPFAParameters.PFACutoffFequencyType
                                         Case pfacutofftypeEnum.pfacutofftypeUser
-                                            If Not Me.localPFAParameters.PFACutoffFrequency = .localPFAParameters.PFACutoffFrequency Then AsIsString.AppendLine(GetDifferenceStringForInput("Cutoff Frequency", .localPFAParameters.PFACutoffFrequency & " Hz", Me.localPFAParameters.PFACutoffFrequency & " Hz"))
+                                            If Not Me.localPFAParameters.PFACutoffFrequency = .localPFAParameters.PFACutoffFrequency Then Differences.AppendLine(GetDifferenceStringForInput("Cutoff Frequency", .localPFAParameters.PFACutoffFrequency & " Hz", Me.localPFAParameters.PFACutoffFrequency & " Hz"))
 
                                         Case pfacutofftypeEnum.pfacutofftypePDPump
-                                            If Not Me.localPFAParameters.PFANumHeads_CutoffFreq = .localPFAParameters.PFANumHeads_CutoffFreq Then AsIsString.AppendLine(GetDifferenceStringForInput("Number of Heads for Cutoff Frequency", .localPFAParameters.PFANumHeads_CutoffFreq, Me.localPFAParameters.PFANumHeads_CutoffFreq))
-                                            If Not Me.localPFAParameters.PFAPumpSpeed_CutoffFreq = .localPFAParameters.PFAPumpSpeed_CutoffFreq Then AsIsString.AppendLine(GetDifferenceStringForInput("Speed for Cutoff Frequency", .localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM", Me.localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM"))
-                                            If Not Me.localPFAParameters.PFAPumpSpeedBuffer = .localPFAParameters.PFAPumpSpeedBuffer Then AsIsString.AppendLine(GetDifferenceStringForInput("Speed Buffer", .localPFAParameters.PFAPumpSpeedBuffer & " %", Me.localPFAParameters.PFAPumpSpeedBuffer & " %"))
+                                            If Not Me.localPFAParameters.PFANumHeads_CutoffFreq = .localPFAParameters.PFANumHeads_CutoffFreq Then Differences.AppendLine(GetDifferenceStringForInput("Number of Heads for Cutoff Frequency", .localPFAParameters.PFANumHeads_CutoffFreq, Me.localPFAParameters.PFANumHeads_CutoffFreq))
+                                            If Not Me.localPFAParameters.PFAPumpSpeed_CutoffFreq = .localPFAParameters.PFAPumpSpeed_CutoffFreq Then Differences.AppendLine(GetDifferenceStringForInput("Speed for Cutoff Frequency", .localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM", Me.localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM"))
+                                            If Not Me.localPFAParameters.PFAPumpSpeedBuffer = .localPFAParameters.PFAPumpSpeedBuffer Then Differences.AppendLine(GetDifferenceStringForInput("Speed Buffer", .localPFAParameters.PFAPumpSpeedBuffer & " %", Me.localPFAParameters.PFAPumpSpeedBuffer & " %"))
                                     End Select
                                 End If
 
                                 If Not Me.localPFAParameters.PFAPulseSource = .localPFAParameters.PFAPulseSource Then
                                     ' A pulse source value of 0 is shown as "Checked" and any
                                     ' other value as "Unchecked".
-                                    AsIsString.AppendLine(GetDifferenceStringForInput("Excitation RPM Scenarios", If(.localPFAParameters.PFAPulseSource = 0, "Checked", "Unchecked"), If(Me.localPFAParameters.PFAPulseSource = 0, "Checked", "Unchecked")))
+                                    Differences.AppendLine(GetDifferenceStringForInput("Excitation RPM Scenarios", If(.localPFAParameters.PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump, "Checked", "Unchecked"), If(Me.localPFAParameters.PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump, "Checked", "Unchecked")))
                                 Else
                                     Select Case Me.localPFAParameters.PFAPulseSource
                                         ' The Other source has no inputs of its own to list.
@@ -256,29 +256,29 @@ Friend Class PulsationData
                                             ' For example, a Bore of 2 on both sides with
                                             ' different units still produces a Bore line.
                                             If Not Me.localPFAParameters.PFAPumpMinRPM = .localPFAParameters.PFAPumpMinRPM _
-                                            Or Not Me.localPFAParameters.PFAPumpMinRPMUnits = .localPFAParameters.PFAPumpMinRPMUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Minimum Pump Speed", .localPFAParameters.PFAPumpMinRPM & " RPM", Me.localPFAParameters.PFAPumpMinRPM & " RPM"))
-                                            If Not Me.localPFAParameters.PFAPumpNumHeads = .localPFAParameters.PFAPumpNumHeads Then AsIsString.AppendLine(GetDifferenceStringForInput("Number of Heads", .localPFAParameters.PFAPumpNumHeads, Me.localPFAParameters.PFAPumpNumHeads))
+                                            Or Not Me.localPFAParameters.PFAPumpMinRPMUnits = .localPFAParameters.PFAPumpMinRPMUnits Then Differences.AppendLine(GetDifferenceStringForInput("Minimum Pump Speed", .localPFAParameters.PFAPumpMinRPM & " RPM", Me.localPFAParameters.PFAPumpMinRPM & " RPM"))
+                                            If Not Me.localPFAParameters.PFAPumpNumHeads = .localPFAParameters.PFAPumpNumHeads Then Differences.AppendLine(GetDifferenceStringForInput("Number of Heads", .localPFAParameters.PFAPumpNumHeads, Me.localPFAParameters.PFAPumpNumHeads))
                                             If Not Me.localPFAParameters.PFAPumpBore = .localPFAParameters.PFAPumpBore _
-                                            Or Not Me.localPFAParameters.PFAPumpBoreUnits = .localPFAParameters.PFAPumpBoreUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Bore", .localPFAParameters.PFAPumpBore & " " & .localPFAParameters.PFAPumpBoreUnits, Me.localPFAParameters.PFAPumpBore & " " & Me.localPFAParameters.PFAPumpBoreUnits))
+                                            Or Not Me.localPFAParameters.PFAPumpBoreUnits = .localPFAParameters.PFAPumpBoreUnits Then Differences.AppendLine(GetDifferenceStringForInput("Bore", .localPFAParameters.PFAPumpBore & " " & .localPFAParameters.PFAPumpBoreUnits, Me.localPFAParameters.PFAPumpBore & " " & Me.localPFAParameters.PFAPumpBoreUnits))
                                             If Not Me.localPFAParameters.PFAPumpStroke = .localPFAParameters.PFAPumpStroke _
-                                            Or Not Me.localPFAParameters.PFAPumpStrokeUnits = .localPFAParameters.PFAPumpStrokeUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Stroke", .localPFAParameters.PFAPumpStroke & " " & .localPFAParameters.PFAPumpStrokeUnits, Me.localPFAParameters.PFAPumpStroke & " " & Me.localPFAParameters.PFAPumpStrokeUnits))
+                                            Or Not Me.localPFAParameters.PFAPumpStrokeUnits = .localPFAParameters.PFAPumpStrokeUnits Then Differences.AppendLine(GetDifferenceStringForInput("Stroke", .localPFAParameters.PFAPumpStroke & " " & .localPFAParameters.PFAPumpStrokeUnits, Me.localPFAParameters.PFAPumpStroke & " " & Me.localPFAParameters.PFAPumpStrokeUnits))
                                             If Not Me.localPFAParameters.PFAPumpRodLength = .localPFAParameters.PFAPumpRodLength _
-                                            Or Not Me.localPFAParameters.PFAPumpRodLengthUnits = .localPFAParameters.PFAPumpRodLengthUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Rod Length", .localPFAParameters.PFAPumpRodLength & " " & .localPFAParameters.PFAPumpRodLengthUnits, Me.localPFAParameters.PFAPumpRodLength & " " & Me.localPFAParameters.PFAPumpRodLengthUnits))
+                                            Or Not Me.localPFAParameters.PFAPumpRodLengthUnits = .localPFAParameters.PFAPumpRodLengthUnits Then Differences.AppendLine(GetDifferenceStringForInput("Rod Length", .localPFAParameters.PFAPumpRodLength & " " & .localPFAParameters.PFAPumpRodLengthUnits, Me.localPFAParameters.PFAPumpRodLength & " " & Me.localPFAParameters.PFAPumpRodLengthUnits))
                                             ' The clearance text always shows "%", but a change in
                                             ' clearance units alone still produces the line.
                                             If Not Me.localPFAParameters.PFAPumpClearance = .localPFAParameters.PFAPumpClearance _
-                                            Or Not Me.localPFAParameters.PFAPumpClearanceUnits = .localPFAParameters.PFAPumpClearanceUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Clearance", .localPFAParameters.PFAPumpClearance & "%", Me.localPFAParameters.PFAPumpClearance & "%"))
+                                            Or Not Me.localPFAParameters.PFAPumpClearanceUnits = .localPFAParameters.PFAPumpClearanceUnits Then Differences.AppendLine(GetDifferenceStringForInput("Clearance", .localPFAParameters.PFAPumpClearance & "%", Me.localPFAParameters.PFAPumpClearance & "%"))
                                             If Not Me.localPFAParameters.PFAPumpSuctionPress = .localPFAParameters.PFAPumpSuctionPress _
-                                            Or Not Me.localPFAParameters.PFAPumpSuctionPressUnits = .localPFAParameters.PFAPumpSuctionPressUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Suction Pressure", .localPFAParameters.PFAPumpSuctionPress & " " & .localPFAParameters.PFAPumpSuctionPressUnits, Me.localPFAParameters.PFAPumpSuctionPress & " " & Me.localPFAParameters.PFAPumpSuctionPressUnits))
+                                            Or Not Me.localPFAParameters.PFAPumpSuctionPressUnits = .localPFAParameters.PFAPumpSuctionPressUnits Then Differences.AppendLine(GetDifferenceStringForInput("Suction Pressure", .localPFAParameters.PFAPumpSuctionPress & " " & .localPFAParameters.PFAPumpSuctionPressUnits, Me.localPFAParameters.PFAPumpSuctionPress & " " & Me.localPFAParameters.PFAPumpSuctionPressUnits))
                                             If Not Me.localPFAParameters.PFAPumpDischargePress = .localPFAParameters.PFAPumpDischargePress _
-                                            Or Not Me.localPFAParameters.PFAPumpDischargePressUnits = .localPFAParameters.PFAPumpDischargePressUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Discharge Pressure", .localPFAParameters.PFAPumpDischargePress & " " & .localPFAParameters.PFAPumpDischargePressUnits, Me.localPFAParameters.PFAPumpDischargePress & " " & Me.localPFAParameters.PFAPumpDischargePressUnits))
+                                            Or Not Me.localPFAParameters.PFAPumpDischargePressUnits = .localPFAParameters.PFAPumpDischargePressUnits Then Differences.AppendLine(GetDifferenceStringForInput("Discharge Pressure", .localPFAParameters.PFAPumpDischargePress & " " & .localPFAParameters.PFAPumpDischargePressUnits, Me.localPFAParameters.PFAPumpDischargePress & " " & Me.localPFAParameters.PFAPumpDischargePressUnits))
                                     End Select
                                 End If
 
                                 If Not Me.localPFAParameters.PFAPulseMagnitudeType = .localPFAParameters.PFAPulseMagnitudeType Then
                                     ' A magnitude type of 0 is shown as "Automatic" and any other
                                     ' value as "User-Specified".
-                                    AsIsString.AppendLine(GetDifferenceStringForInput("Pulse Magnitude Type", If(.localPFAParameters.PFAPulseMagnitudeType = 0, "Automatic", "User-Specified"), If(Me.localPFAParameters.PFAPulseMagnitudeType = 0, "Automatic", "User-Specified")))
+                                    Differences.AppendLine(GetDifferenceStringForInput("Pulse Magnitude Type", If(.localPFAParameters.PFAPulseMagnitudeType = PFAParamsStruct.PulseMagnitudeType.AutomaticallyCalculated, "Automatic", "User-Specified"), If(Me.localPFAParameters.PFAPulseMagnitudeType = PFAParamsStruct.PulseMagnitudeType.AutomaticallyCalculated, "Automatic", "User-Specified")))
                                 Else
                                     Select Case Me.localPFAParameters.PFAPulseMagnitudeType
                                         ' An automatic magnitude has no value to compare.
@@ -287,47 +287,47 @@ Friend Class PulsationData
                                             ' The magnitude units are compared here as well as the
                                             ' value.
                                             If Not Me.localPFAParameters.PFAUserPulseMagnitudeValue = .localPFAParameters.PFAUserPulseMagnitudeValue _
-                                            Or Not Me.localPFAParameters.PFAPulseMagnitudeUnits = .localPFAParameters.PFAPulseMagnitudeUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Pulse Magnitude", .localPFAParameters.PFAUserPulseMagnitudeValue & " " & .localPFAParameters.PFAPulseMagnitudeUnits, Me.localPFAParameters.PFAUserPulseMagnitudeValue & " " & Me.localPFAParameters.PFAPulseMagnitudeUnits))
+                                            Or Not Me.localPFAParameters.PFAPulseMagnitudeUnits = .localPFAParameters.PFAPulseMagnitudeUnits Then Differences.AppendLine(GetDifferenceStringForInput("Pulse Magnitude", .localPFAParameters.PFAUserPulseMagnitudeValue & " " & .localPFAParameters.PFAPulseMagnitudeUnits, Me.localPFAParameters.PFAUserPulseMagnitudeValue & " " & Me.localPFAParameters.PFAPulseMagnitudeUnits))
                                     End Select
                                 End If
 
                                 If Not Me.localPFAParameters.PFAPulseStartTime = .localPFAParameters.PFAPulseStartTime _
-                                    Or Not Me.localPFAParameters.PFAPulseStartTimeUnits = .localPFAParameters.PFAPulseStartTimeUnits Then AsIsString.AppendLine(GetDifferenceStringForInput("Pulse Start Time", .localPFAParameters.PFAPulseStartTime & " " & .localPFAParameters.PFAPulseStartTimeUnits, Me.localPFAParameters.PFAPulseStartTime & " " & Me.localPFAParameters.PFAPulseStartTimeUnits))
+                                    Or Not Me.localPFAParameters.PFAPulseStartTimeUnits = .localPFAParameters.PFAPulseStartTimeUnits Then Differences.AppendLine(GetDifferenceStringForInput("Pulse Start Time", .localPFAParameters.PFAPulseStartTime & " " & .localPFAParameters.PFAPulseStartTimeUnits, Me.localPFAParameters.PFAPulseStartTime & " " & Me.localPFAParameters.PFAPulseStartTimeUnits))
 
                             Case pulsationFreqAnalysisModeEnum.SteadyStatePulsation
-                                If Not Me.localPFAParameters.UsePulsationSteadying = .localPFAParameters.UsePulsationSteadying Then AsIsString.AppendLine(GetDifferenceStringForInput("Use Pulsation Steadying", .localPFAParameters.UsePulsationSteadying, Me.localPFAParameters.UsePulsationSteadying))
+                                If Not Me.localPFAParameters.UsePulsationSteadying = .localPFAParameters.UsePulsationSteadying Then Differences.AppendLine(GetDifferenceStringForInput("Use Pulsation Steadying", .localPFAParameters.UsePulsationSteadying, Me.localPFAParameters.UsePulsationSteadying))
 
                                 If Not Me.localPFAParameters.PFAPulseSource = .localPFAParameters.PFAPulseSource Then
                                     ' In steady state mode a source value of 0 reads
                                     ' "Reciprocating Pump" and any other value reads "Other".
-                                    AsIsString.AppendLine(GetDifferenceStringForInput("Pulsation Source", If(.localPFAParameters.PFAPulseSource = 0, "Reciprocating Pump", "Other"), If(Me.localPFAParameters.PFAPulseSource = 0, "Reciprocating Pump", "Other")))
+                                    Differences.AppendLine(GetDifferenceStringForInput("Pulsation Source", If(.localPFAParameters.PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump, "Reciprocating Pump", "Other"), If(Me.localPFAParameters.PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump, "Reciprocating Pump", "Other")))
                                 Else
                                     Select Case Me.localPFAParameters.PFAPulseSource
                                         Case PFAPulseSourceEnum.PFAPulseSourceOther
                                         Case PFAPulseSourceEnum.PFAPulseSourcePDPump
-                                            Dim csAacChgObjType As String
-                                            Dim csAacChgObjectLabel As String
+                                            Dim APIStandardLabel As String
+                                            Dim TagLabel As String
                                             ' The same fields, EvaluatingAPI618 and
                                             ' ReciprocatingCompressorTag, serve both application
                                             ' numbers. Only the wording of the labels depends on
                                             ' GetAppNumber. The result is 9 for the pump labels
                                             ' and 20 for the compressor labels.
                                             If GetAppNumber("") = 9 Then
-                                                csAacChgObjectLabel = "Reciprocating Pump Tag"
-                                                csAacChgObjType = "API Standard 674"
+                                                TagLabel = "Reciprocating Pump Tag"
+                                                APIStandardLabel = "API Standard 674"
                                             ElseIf GetAppNumber("") = 20 Then
-                                                csAacChgObjectLabel = "Reciprocating Compressor Tag"
-                                                csAacChgObjType = "API Standard 618"
+                                                TagLabel = "Reciprocating Compressor Tag"
+                                                APIStandardLabel = "API Standard 618"
                                             End If
-                                            If Not Me.localPFAParameters.EvaluatingAPI618 = .localPFAParameters.EvaluatingAPI618 Then AsIsString.AppendLine(GetDifferenceStringForInput(csAacChgObjType, If(.localPFAParameters.EvaluatingAPI618, "Evaluated", "Not Evaluated"), If(Me.localPFAParameters.EvaluatingAPI618, "Evaluated", "Not Evaluated")))
+                                            If Not Me.localPFAParameters.EvaluatingAPI618 = .localPFAParameters.EvaluatingAPI618 Then Differences.AppendLine(GetDifferenceStringForInput(APIStandardLabel, If(.localPFAParameters.EvaluatingAPI618, "Evaluated", "Not Evaluated"), If(Me.localPFAParameters.EvaluatingAPI618, "Evaluated", "Not Evaluated")))
                                             ' When the tags differ, only the tag line is written.
                                             ' Heads and speed are listed only when both sides name
                                             ' the same tag. A tag of 0 is shown as "User".
                                             If Not Me.localPFAParameters.ReciprocatingCompressorTag = .localPFAParameters.ReciprocatingCompressorTag Then
-                                                AsIsString.AppendLine(GetDifferenceStringForInput(csAacChgObjectLabel, If(.localPFAParameters.ReciprocatingCompressorTag = 0, "User", .localPFAParameters.ReciprocatingCompressorTag), If(Me.localPFAParameters.ReciprocatingCompressorTag = 0, "User", Me.localPFAParameters.ReciprocatingCompressorTag)))
+                                                Differences.AppendLine(GetDifferenceStringForInput(TagLabel, If(.localPFAParameters.ReciprocatingCompressorTag = 0, "User", .localPFAParameters.ReciprocatingCompressorTag), If(Me.localPFAParameters.ReciprocatingCompressorTag = 0, "User", Me.localPFAParameters.ReciprocatingCompressorTag)))
                                             Else
-                                                If Not Me.localPFAParameters.PFAPumpNumHeads = .localPFAParameters.PFAPumpNumHeads Then AsIsString.AppendLine(GetDifferenceStringForInput("Number of Heads", .localPFAParameters.PFAPumpNumHeads, Me.localPFAParameters.PFAPumpNumHeads))
-                                                If Not Me.localPFAParameters.PFAPumpSpeed = .localPFAParameters.PFAPumpSpeed Then AsIsString.AppendLine(GetDifferenceStringForInput("Speed", .localPFAParameters.PFAPumpSpeed & " RPM", Me.localPFAParameters.PFAPumpSpeed & " RPM"))
+                                                If Not Me.localPFAParameters.PFAPumpNumHeads = .localPFAParameters.PFAPumpNumHeads Then Differences.AppendLine(GetDifferenceStringForInput("Number of Heads", .localPFAParameters.PFAPumpNumHeads, Me.localPFAParameters.PFAPumpNumHeads))
+                                                If Not Me.localPFAParameters.PFAPumpSpeed = .localPFAParameters.PFAPumpSpeed Then Differences.AppendLine(GetDifferenceStringForInput("Speed", .localPFAParameters.PFAPumpSpeed & " RPM", Me.localPFAParameters.PFAPumpSpeed & " RPM"))
                                             End If
                                     End Select
                                 End If
@@ -336,16 +336,16 @@ Friend Class PulsationData
                                 ' change of type is reported, or else only the inputs of the
                                 ' shared type.
                                 If Not Me.localPFAParameters.PFACutoffFequencyType = .localPFAParameters.PFACutoffFequencyType Then
-                                    AsIsString.AppendLine(GetDifferenceStringForInput("Cutoff Frequency Type", If(.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified"), If(Me.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified")))
+                                    Differences.AppendLine(GetDifferenceStringForInput("Cutoff Frequency Type", If(.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified"), If(Me.localPFAParameters.PFACutoffFequencyType = pfacutofftypeEnum.pfacutofftypePDPump, "Calculated", "User-Specified")))
                                 Else
                                     Select Case Me.localPFAParameters.PFACutoffFequencyType
                                         Case pfacutofftypeEnum.pfacutofftypeUser
-                                            If Not Me.localPFAParameters.PFACutoffFrequency = .localPFAParameters.PFACutoffFrequency Then AsIsString.AppendLine(GetDifferenceStringForInput("Cutoff Frequency", .localPFAParameters.PFACutoffFrequency & " Hz", Me.localPFAParameters.PFACutoffFrequency & " Hz"))
+                                            If Not Me.localPFAParameters.PFACutoffFrequency = .localPFAParameters.PFACutoffFrequency Then Differences.AppendLine(GetDifferenceStringForInput("Cutoff Frequency", .localPFAParameters.PFACutoffFrequency & " Hz", Me.localPFAParameters.PFACutoffFrequency & " Hz"))
 
                                         Case pfacutofftypeEnum.pfacutofftypePDPump
-                                            If Not Me.localPFAParameters.PFANumHeads_CutoffFreq = .localPFAParameters.PFANumHeads_CutoffFreq Then AsIsString.AppendLine(GetDifferenceStringForInput("Number Of Heads For Cutoff Frequency", .localPFAParameters.PFANumHeads_CutoffFreq, Me.localPFAParameters.PFANumHeads_CutoffFreq))
-                                            If Not Me.localPFAParameters.PFAPumpSpeed_CutoffFreq = .localPFAParameters.PFAPumpSpeed_CutoffFreq Then AsIsString.AppendLine(GetDifferenceStringForInput("Speed For Cutoff Frequency", .localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM", Me.localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM"))
-                                            If Not Me.localPFAParameters.PFAPumpSpeedBuffer = .localPFAParameters.PFAPumpSpeedBuffer Then AsIsString.AppendLine(GetDifferenceStringForInput("Speed Buffer", .localPFAParameters.PFAPumpSpeedBuffer & " %", Me.localPFAParameters.PFAPumpSpeedBuffer & " %"))
+                                            If Not Me.localPFAParameters.PFANumHeads_CutoffFreq = .localPFAParameters.PFANumHeads_CutoffFreq Then Differences.AppendLine(GetDifferenceStringForInput("Number Of Heads For Cutoff Frequency", .localPFAParameters.PFANumHeads_CutoffFreq, Me.localPFAParameters.PFANumHeads_CutoffFreq))
+                                            If Not Me.localPFAParameters.PFAPumpSpeed_CutoffFreq = .localPFAParameters.PFAPumpSpeed_CutoffFreq Then Differences.AppendLine(GetDifferenceStringForInput("Speed For Cutoff Frequency", .localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM", Me.localPFAParameters.PFAPumpSpeed_CutoffFreq & " RPM"))
+                                            If Not Me.localPFAParameters.PFAPumpSpeedBuffer = .localPFAParameters.PFAPumpSpeedBuffer Then Differences.AppendLine(GetDifferenceStringForInput("Speed Buffer", .localPFAParameters.PFAPumpSpeedBuffer & " %", Me.localPFAParameters.PFAPumpSpeedBuffer & " %"))
                                     End Select
                                 End If
 
@@ -375,7 +375,7 @@ Friend Class PulsationData
                                         Case PFAParamsStruct.ToleranceType.RelativeOnly
                                             thisTolType = "Relative Only"
                                     End Select
-                                    AsIsString.AppendLine(GetDifferenceStringForInput("Average Pressure Tolerance Type", asisTolType, thisTolType))
+                                    Differences.AppendLine(GetDifferenceStringForInput("Average Pressure Tolerance Type", asisTolType, thisTolType))
                                 Else
                                     ' This Select reads the argument's tolerance type. Both types
                                     ' are equal on this branch, so the choice of side does not
@@ -387,27 +387,27 @@ Friend Class PulsationData
                                             ' absolute tolerance, and "Relative Only" lists only
                                             ' the relative one.
                                             If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute = .localPFAParameters.AllowedMismatchAvgPressure_Absolute _
-                                                Or Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units = .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units Then AsIsString.AppendLine(GetDifferenceStringForInput("Absolute Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units, Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units))
-                                            If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Relative = .localPFAParameters.AllowedMismatchAvgPressure_Relative Then AsIsString.AppendLine(GetDifferenceStringForInput("Relative Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Relative & " %", Me.localPFAParameters.AllowedMismatchAvgPressure_Relative & " %"))
+                                                Or Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units = .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units Then Differences.AppendLine(GetDifferenceStringForInput("Absolute Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units, Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units))
+                                            If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Relative = .localPFAParameters.AllowedMismatchAvgPressure_Relative Then Differences.AppendLine(GetDifferenceStringForInput("Relative Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Relative & " %", Me.localPFAParameters.AllowedMismatchAvgPressure_Relative & " %"))
                                         Case PFAParamsStruct.ToleranceType.EitherAbsoluteOrRelative
                                             If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute = .localPFAParameters.AllowedMismatchAvgPressure_Absolute _
-                                                Or Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units = .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units Then AsIsString.AppendLine(GetDifferenceStringForInput("Absolute Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units, Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units))
-                                            If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Relative = .localPFAParameters.AllowedMismatchAvgPressure_Relative Then AsIsString.AppendLine(GetDifferenceStringForInput("Relative Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Relative & " %", Me.localPFAParameters.AllowedMismatchAvgPressure_Relative & " %"))
+                                                Or Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units = .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units Then Differences.AppendLine(GetDifferenceStringForInput("Absolute Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units, Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units))
+                                            If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Relative = .localPFAParameters.AllowedMismatchAvgPressure_Relative Then Differences.AppendLine(GetDifferenceStringForInput("Relative Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Relative & " %", Me.localPFAParameters.AllowedMismatchAvgPressure_Relative & " %"))
                                         Case PFAParamsStruct.ToleranceType.AbsoluteOnly
                                             If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute = .localPFAParameters.AllowedMismatchAvgPressure_Absolute _
-                                                Or Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units = .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units Then AsIsString.AppendLine(GetDifferenceStringForInput("Absolute Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units, Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units))
+                                                Or Not Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units = .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units Then Differences.AppendLine(GetDifferenceStringForInput("Absolute Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & .localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units, Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute & " " & Me.localPFAParameters.AllowedMismatchAvgPressure_Absolute_Units))
                                         Case PFAParamsStruct.ToleranceType.RelativeOnly
-                                            If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Relative = .localPFAParameters.AllowedMismatchAvgPressure_Relative Then AsIsString.AppendLine(GetDifferenceStringForInput("Relative Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Relative & " %", Me.localPFAParameters.AllowedMismatchAvgPressure_Relative & " %"))
+                                            If Not Me.localPFAParameters.AllowedMismatchAvgPressure_Relative = .localPFAParameters.AllowedMismatchAvgPressure_Relative Then Differences.AppendLine(GetDifferenceStringForInput("Relative Average Pressure Tolerance", .localPFAParameters.AllowedMismatchAvgPressure_Relative & " %", Me.localPFAParameters.AllowedMismatchAvgPressure_Relative & " %"))
                                     End Select
                                 End If
 
-                                If Not Me.localPFAParameters.MaximumSettlingBlocks = .localPFAParameters.MaximumSettlingBlocks Then AsIsString.AppendLine(GetDifferenceStringForInput("Maximum Settling Blocks", .localPFAParameters.MaximumSettlingBlocks, Me.localPFAParameters.MaximumSettlingBlocks))
+                                If Not Me.localPFAParameters.MaximumSettlingBlocks = .localPFAParameters.MaximumSettlingBlocks Then Differences.AppendLine(GetDifferenceStringForInput("Maximum Settling Blocks", .localPFAParameters.MaximumSettlingBlocks, Me.localPFAParameters.MaximumSettlingBlocks))
                                 ' Also written when only the pulse source differs. The source
                                 ' decides whether the count reads as Revolutions, for source 0, or
                                 ' as Steps, so a change of source changes the displayed unit.
                                 If Not Me.localPFAParameters.RevolutionsOrStepsPerSettlingBlock = .localPFAParameters.RevolutionsOrStepsPerSettlingBlock _
-                                    Or Not Me.localPFAParameters.PFAPulseSource = .localPFAParameters.PFAPulseSource Then AsIsString.AppendLine(GetDifferenceStringForInput("Revolutions or Steps Per Settling Block", If(.localPFAParameters.PFAPulseSource = 0, .localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Revolutions", .localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Steps"), If(Me.localPFAParameters.PFAPulseSource = 0, Me.localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Revolutions", Me.localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Steps")))
-                                If Not Me.localPFAParameters.SuccessiveSettlingBlocksRequired = .localPFAParameters.SuccessiveSettlingBlocksRequired Then AsIsString.AppendLine(GetDifferenceStringForInput("Successive Settling Blocks Required", .localPFAParameters.SuccessiveSettlingBlocksRequired, Me.localPFAParameters.SuccessiveSettlingBlocksRequired))
+                                    Or Not Me.localPFAParameters.PFAPulseSource = .localPFAParameters.PFAPulseSource Then Differences.AppendLine(GetDifferenceStringForInput("Revolutions or Steps Per Settling Block", If(.localPFAParameters.PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump, .localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Revolutions", .localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Steps"), If(Me.localPFAParameters.PFAPulseSource = PFAPulseSourceEnum.PFAPulseSourcePDPump, Me.localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Revolutions", Me.localPFAParameters.RevolutionsOrStepsPerSettlingBlock & " Steps")))
+                                If Not Me.localPFAParameters.SuccessiveSettlingBlocksRequired = .localPFAParameters.SuccessiveSettlingBlocksRequired Then Differences.AppendLine(GetDifferenceStringForInput("Successive Settling Blocks Required", .localPFAParameters.SuccessiveSettlingBlocksRequired, Me.localPFAParameters.SuccessiveSettlingBlocksRequired))
 
                         End Select
                     End If
@@ -418,9 +418,9 @@ Friend Class PulsationData
 
         ' A non-empty list gets a leading line break so it starts on a fresh line. With no
         ' differences the builder stays empty.
-        If AsIsString.Length > 0 Then AsIsString.Insert(0, vbCrLf)
+        If Differences.Length > 0 Then Differences.Insert(0, vbCrLf)
 
-        Return AsIsString
+        Return Differences
 
     End Function
 
@@ -457,7 +457,7 @@ Friend Class PulsationData
                     ' The group becomes Undefined only when the pulse status is nonzero and is
                     ' neither of the two optional states. Each test calls Status again, which
                     ' reruns the full pulse check.
-                    If Me.Status(Section.PFA_PulseSetup) <> 0 And
+                    If Me.Status(Section.PFA_PulseSetup) <> Global.CodeBase.AnalysisSetup.Status.Defined And
                     Not Me.Status(Section.PFA_PulseSetup) = Global.CodeBase.AnalysisSetup.Status.OptionalDefault And
                     Not Me.Status(Section.PFA_PulseSetup) = Global.CodeBase.AnalysisSetup.Status.OptionalUserDefined Then
                         overallstatus = Global.CodeBase.AnalysisSetup.Status.Undefined
