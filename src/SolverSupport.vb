@@ -94,7 +94,7 @@ Partial Public Module GlobalDeclarations
         Return Math.Sqrt(2 * 32.174 * 144 * A ^ 2 / (K * 62.375 * 0.0000049640285601))
     End Function
 
-    ''' <summary>The density at a junction's pipe (uNum: the pipe's place at the junction).</summary>
+    ''' <summary>The density at a junction's pipe (PipeNum: the pipe's place at the junction).</summary>
     Public Function GetRhoAtJct(jct As Integer, PipeNum As Integer) As Double
         Dim P = JctObj(jct).PipeIndex(Math.Max(1, PipeNum))
         Return If(P > 0, PipeObj(P).rho, JctObj(jct).rho)

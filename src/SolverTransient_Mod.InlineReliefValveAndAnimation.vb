@@ -33,14 +33,14 @@ Partial Module SolverTransient_Mod
 
 
 				' Each outer pass refits the Cv line around the current junction pressure and
-				' re-solves. The loop stops when the relative change falls below VelErrorSpec, or
-				' after VelMaxIterations + 1 passes.
-				Dim VelError As Double = 1
+				' re-solves. The loop stops when the relative change falls below OuterErrorSpec, or
+				' after OuterMaxIterations + 1 passes.
+				Dim OuterError As Double = 1
 
-				Dim VelErrorSpec As Double = 0.00001
+				Dim OuterErrorSpec As Double = 0.00001
 
-				Dim VelNumIterations As Long = 0
-				Dim VelMaxIterations As Long = 1000
+				Dim OuterNumIterations As Long = 0
+				Dim OuterMaxIterations As Long = 1000
 
 				' Offset between the two points that define the local Cv line. It may be enlarged
 				' below.
@@ -54,13 +54,13 @@ Partial Module SolverTransient_Mod
 				Dim PressureErrorSpec As Double = 0.00001
 
 				''************************************************************
-				Dim SlopeView As Double
+				Dim LineIntercept As Double
 
 				' The code below uses the two closest points (for the given jct pressure) and matching the vertical velcoity to find the slope and intercept.
 
 				Dim PViewOld As Double
-				Dim VelViewLow As Double
-				Dim VelViewHigh As Double
+				Dim CvViewLow As Double
+				Dim CvViewHigh As Double
 
 				Dim PressDeltaView As Double
 				Dim PViewHigh As Double
@@ -69,8 +69,8 @@ Partial Module SolverTransient_Mod
 				Dim PressureFunction As Double
 				Dim PressureDerivative As Double
 
-				Dim cM_View As Double
-				Dim cP_View As Double
+				Dim JctPressurePrevIter As Double
+				Dim LineSlope As Double
 
 				Dim Blowdown As Double
 				Dim OverPres As Double
@@ -99,11 +99,11 @@ Partial Module SolverTransient_Mod
 					End With
 				End If
 
-				VelNumIterations = 0
-				VelError = 1
+				OuterNumIterations = 0
+				OuterError = 1
 
-				While Not (VelError < VelErrorSpec Or VelNumIterations > VelMaxIterations)
-					VelNumIterations = VelNumIterations + 1
+				While Not (OuterError < OuterErrorSpec Or OuterNumIterations > OuterMaxIterations)
+					OuterNumIterations = OuterNumIterations + 1
 
 					JctPressureOld = JctPressure
 					PViewOld = JctPressure - BackPressure
@@ -138,66 +138,66 @@ Partial Module SolverTransient_Mod
 
 
                     If .VariableDataType = SolveMod.VariableDataTypeEnum.VarDataNone Then
-                        ' There is no velocity variablity , solve for the slope and intecept (SlopeView,cP_View) have the presure on the x-axis and the
-                        ' the Cvalue on the Y-Axis. Notice the variable velviewlow and velviewhigh are actually storing the valve cv.
+                        ' There is no velocity variablity , solve for the slope and intecept (LineSlope,LineIntercept) have the presure on the x-axis and the
+                        ' the Cvalue on the Y-Axis. Notice the variables CvViewLow and CvViewHigh store the valve cv.
 
                         ' Get the slope and intecept of the straight line for a constant Cv.   ( Cv is on the yaxis)
-                        Call CommonNumbers.GetStraightLineEqn(BlowdownPressure - BackPressure, 0, OverPressure - BackPressure, GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5, cP_View, SlopeView)
+                        Call CommonNumbers.GetStraightLineEqn(BlowdownPressure - BackPressure, 0, OverPressure - BackPressure, GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5, LineSlope, LineIntercept)
 
                         ' Calculate the two points (cross sectional area velocity[m3/s or ft3/s])
                         ' of on the line so that the Vvert on the line matches vertical velocity.
-                        VelViewLow = SlopeView + cP_View * PViewOld
-                        VelViewHigh = SlopeView + cP_View * PressDeltaView
+                        CvViewLow = LineIntercept + LineSlope * PViewOld
+                        CvViewHigh = LineIntercept + LineSlope * PressDeltaView
 
                         ' Cap the slope so that it does not extend beyond maxcv, if necessary.
-                        If VelViewLow > (GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5) Then
-                            VelViewLow = GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
-                            VelViewHigh = GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
+                        If CvViewLow > (GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5) Then
+                            CvViewLow = GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
+                            CvViewHigh = GlobalDeclarations.JctObj(jct).JReliefValve.MaxCv / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
 
                             ' Recalculate the slope for the constant Cv.
-                            Call CommonNumbers.GetStraightLineEqn(PViewOld, VelViewLow, PressDeltaView, VelViewHigh, cP_View, SlopeView)
+                            Call CommonNumbers.GetStraightLineEqn(PViewOld, CvViewLow, PressDeltaView, CvViewHigh, LineSlope, LineIntercept)
 
                         End If
                     Else
                         ' The value does vary as a function of velocity
                         If Not GlobalDeclarations.JctObj(jct).JReliefValve.Balanced Then
-                            VelViewLow = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits(PViewOld)
-                            VelViewHigh = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits(PressDeltaView)
+                            CvViewLow = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits(PViewOld)
+                            CvViewHigh = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits(PressDeltaView)
                         Else
                             ' The curve generated in raw data is always a gauge pressure (if any extrapolation occurs, when the straight line is computed,
                             ' the proper solution will be acheived.
 
-                            VelViewLow = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits((PViewOld + BackPressure))
-                            VelViewHigh = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits((PressDeltaView + BackPressure))
+                            CvViewLow = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits((PViewOld + BackPressure))
+                            CvViewHigh = ComponentData.RawDataManager(.RDSetIndexCV).GetInterpolatedValueSolverUnits((PressDeltaView + BackPressure))
 
                         End If
 
 
                         ' Table values get the same DesignFactor scaling that MaxCv gets in the
                         ' constant case.
-                        VelViewLow = VelViewLow / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
-                        VelViewHigh = VelViewHigh / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
+                        CvViewLow = CvViewLow / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
+                        CvViewHigh = CvViewHigh / GlobalDeclarations.JctObj(jct).DesignFactor ^ 0.5
 
                         ' Kv tables are converted so the scaling below always acts on a Cv.
                         If (.LossType = SolveMod.ValveLossTypeEnum.ValveKv) Or (.LossType = SolveMod.ValveLossTypeEnum.ValveKvGauge) Then
-                            VelViewLow = Units_Mod.Kv_To_Cv(VelViewLow)
-                            VelViewHigh = Units_Mod.Kv_To_Cv(VelViewHigh)
+                            CvViewLow = Units_Mod.Kv_To_Cv(CvViewLow)
+                            CvViewHigh = Units_Mod.Kv_To_Cv(CvViewHigh)
                         End If
 
                         ' Calculate the slope and intercept of between the two "view points"
-                        Call CommonNumbers.GetStraightLineEqn(PViewOld, VelViewLow, PressDeltaView, VelViewHigh, cP_View, SlopeView)
+                        Call CommonNumbers.GetStraightLineEqn(PViewOld, CvViewLow, PressDeltaView, CvViewHigh, LineSlope, LineIntercept)
                     End If
 
 
                     ' Change units to metric from metric(m3/s)
-                    SlopeView = SlopeView * GlobalDeclarations.JctObj(jct).rho ^ 0.5 * 0.0022280100000000003 * 7.897784499465657
-                    cP_View = cP_View * GlobalDeclarations.JctObj(jct).rho ^ 0.5 * 0.0022280100000000003 * 7.897784499465657
+                    LineIntercept = LineIntercept * GlobalDeclarations.JctObj(jct).rho ^ 0.5 * 0.0022280100000000003 * 7.897784499465657
+                    LineSlope = LineSlope * GlobalDeclarations.JctObj(jct).rho ^ 0.5 * 0.0022280100000000003 * 7.897784499465657
 
-                    ' With zero slope the exit flow is SlopeView * Sqrt(dP). Newton's method
+                    ' With zero slope the exit flow is LineIntercept * Sqrt(dP). Newton's method
                     ' solves continuity: flow from the two characteristics equals flow out of the
                     ' valve. Math.Sign keeps the residual defined when the junction falls below
                     ' back pressure.
-                    If cP_View = 0 Then
+                    If LineSlope = 0 Then
 
                         ' Calcuate  delta pres from momentum from pipe to jct (part 1 of BACKPRES solver routine)
 
@@ -207,20 +207,20 @@ Partial Module SolverTransient_Mod
                         While Not (PressureError < PressureErrorSpec Or PressureNumIterations > PressureMaxIterations)
 
                             PressureNumIterations = PressureNumIterations + 1
-                            cM_View = JctPressure
-                            PressureFunction = (JctPressure - cp1) / BP1 + (JctPressure - CM2) / BM2 + SlopeView * Math.Sign(JctPressure - BackPressure) * (Math.Abs(JctPressure - BackPressure)) ^ 0.5
-                            PressureDerivative = 1 / BP1 + 1 / BM2 + 0.5 * SlopeView * (Math.Abs(JctPressure - BackPressure)) ^ -0.5
+                            JctPressurePrevIter = JctPressure
+                            PressureFunction = (JctPressure - cp1) / BP1 + (JctPressure - CM2) / BM2 + LineIntercept * Math.Sign(JctPressure - BackPressure) * (Math.Abs(JctPressure - BackPressure)) ^ 0.5
+                            PressureDerivative = 1 / BP1 + 1 / BM2 + 0.5 * LineIntercept * (Math.Abs(JctPressure - BackPressure)) ^ -0.5
 
                             JctPressure = JctPressure - PressureFunction / PressureDerivative
                             ' Relaxation using previous jct pressure
-                            JctPressure = cM_View + Relaxation * (JctPressure - cM_View)
+                            JctPressure = JctPressurePrevIter + Relaxation * (JctPressure - JctPressurePrevIter)
 
                             ' Relative change, falling back to absolute when the new pressure is
                             ' exactly zero so nothing is divided by zero.
                             If JctPressure <> 0 Then
-                                PressureError = Math.Abs((cM_View - JctPressure) / JctPressure)
+                                PressureError = Math.Abs((JctPressurePrevIter - JctPressure) / JctPressure)
                             Else
-                                PressureError = Math.Abs(cM_View - JctPressure)
+                                PressureError = Math.Abs(JctPressurePrevIter - JctPressure)
                             End If
                         End While
 
@@ -237,7 +237,7 @@ Partial Module SolverTransient_Mod
                         ' At or below back pressure the valve is shut and there is no flow, but
                         ' JctPressure keeps the Newton result.
                         If JctPressure > BackPressure Then
-                            FlowExitNew = SlopeView * ((JctPressure - BackPressure) ^ 0.5)
+                            FlowExitNew = LineIntercept * ((JctPressure - BackPressure) ^ 0.5)
 
                         Else
                             ' Relief Valve is Closed, No Flow
@@ -247,7 +247,7 @@ Partial Module SolverTransient_Mod
                     Else
 
 
-                        ' The residual here is the continuity balance divided by cP_View, which
+                        ' The residual here is the continuity balance divided by LineSlope, which
                         ' turns the linear term into (P - BackPressure)^1.5. Fractional powers
                         ' need P above back pressure, so this Newton loop only starts in that
                         ' case.
@@ -260,16 +260,16 @@ Partial Module SolverTransient_Mod
                             While Not (PressureError < PressureErrorSpec Or PressureNumIterations > PressureMaxIterations)
 
                                 PressureNumIterations = PressureNumIterations + 1
-                                cM_View = JctPressure
-                                PressureFunction = (JctPressure - cp1) / (BP1 * cP_View) + (JctPressure - CM2) / (BM2 * cP_View) + SlopeView / cP_View * (JctPressure - BackPressure) ^ 0.5 + (JctPressure - BackPressure) ^ 1.5
-                                PressureDerivative = 1 / (BP1 * cP_View) + 1 / (BM2 * cP_View) + 0.5 * SlopeView / cP_View * (JctPressure - BackPressure) ^ (-0.5) + 1.5 * (JctPressure - BackPressure) ^ 0.5
+                                JctPressurePrevIter = JctPressure
+                                PressureFunction = (JctPressure - cp1) / (BP1 * LineSlope) + (JctPressure - CM2) / (BM2 * LineSlope) + LineIntercept / LineSlope * (JctPressure - BackPressure) ^ 0.5 + (JctPressure - BackPressure) ^ 1.5
+                                PressureDerivative = 1 / (BP1 * LineSlope) + 1 / (BM2 * LineSlope) + 0.5 * LineIntercept / LineSlope * (JctPressure - BackPressure) ^ (-0.5) + 1.5 * (JctPressure - BackPressure) ^ 0.5
                                 JctPressure = JctPressure - PressureFunction / PressureDerivative
                                 ' Relaxation using previous jct pressure
-                                JctPressure = cM_View + Relaxation * (JctPressure - cM_View)
+                                JctPressure = JctPressurePrevIter + Relaxation * (JctPressure - JctPressurePrevIter)
                                 If JctPressure <> 0 Then
-                                    PressureError = Math.Abs((cM_View - JctPressure) / JctPressure)
+                                    PressureError = Math.Abs((JctPressurePrevIter - JctPressure) / JctPressure)
                                 Else
-                                    PressureError = Math.Abs(cM_View - JctPressure)
+                                    PressureError = Math.Abs(JctPressurePrevIter - JctPressure)
                                 End If
 
                             End While
@@ -281,7 +281,7 @@ Partial Module SolverTransient_Mod
                                 TransientSolverError = SolveMod.SolverErrorEnum.RELIEF_VALVE_ITERATION_ERROR
                                 Exit Sub
                             End If
-                            FlowExitNew = (SlopeView + cP_View * (JctPressure - BackPressure)) * ((JctPressure - BackPressure) ^ 0.5)
+                            FlowExitNew = (LineIntercept + LineSlope * (JctPressure - BackPressure)) * ((JctPressure - BackPressure) ^ 0.5)
 
                         Else
 
@@ -299,34 +299,34 @@ Partial Module SolverTransient_Mod
                     ' Relaxation using previous jct pressure (not this is not viewpresure )
                     JctPressure = JctPressureOld + Relaxation * (JctPressure - JctPressureOld)
                     If JctPressure <> 0 Then
-                        ' VelError is the relative change in junction pressure between outer
+                        ' OuterError is the relative change in junction pressure between outer
                         ' passes.
-                        VelError = Math.Abs((JctPressure - JctPressureOld) / JctPressure)
+                        OuterError = Math.Abs((JctPressure - JctPressureOld) / JctPressure)
                     Else
-                        VelError = Math.Abs(JctPressure - JctPressureOld)
+                        OuterError = Math.Abs(JctPressure - JctPressureOld)
                     End If
 
 
                 End While
-                Dim ValveArea As Double
-                Dim densityLbFt3 As Double
-                Dim JctPressureDiffFt As Double
+                Dim FlowGPM As Double
+                Dim SpecificGravity As Double
+                Dim JctPressureDiff As Double
                 Dim tempFlowExitNew As Double
 
                 ' ValveCv is back-calculated from the final flow and differential, using the same
                 ' 0.00222801 factor as the scaling above.
-                ValveArea = FlowExitNew / GlobalDeclarations.JctObj(jct).rho / 0.0022280100000000003
-                densityLbFt3 = GlobalDeclarations.JctObj(jct).rho / 62.375
-                JctPressureDiffFt = JctPressure - BackPressure
+                FlowGPM = FlowExitNew / GlobalDeclarations.JctObj(jct).rho / 0.0022280100000000003
+                SpecificGravity = GlobalDeclarations.JctObj(jct).rho / 62.375
+                JctPressureDiff = JctPressure - BackPressure
 
-                If JctPressureDiffFt > 0 Then
-                    ValveCv = ValveArea * Math.Sqrt(densityLbFt3 / JctPressureDiffFt)
+                If JctPressureDiff > 0 Then
+                    ValveCv = FlowGPM * Math.Sqrt(SpecificGravity / JctPressureDiff)
                 Else
                     ValveCv = 0
                 End If
 
-                If VelNumIterations > VelMaxIterations Then
-                    If Not IsValidDouble(VelError) OrElse VelError > VelErrorSpec * 10 Then
+                If OuterNumIterations > OuterMaxIterations Then
+                    If Not IsValidDouble(OuterError) OrElse OuterError > OuterErrorSpec * 10 Then
                         Debug.Assert(False)
                         TransientSolverError = SolveMod.SolverErrorEnum.RELIEF_VALVE_ITERATION_ERROR
                         Exit Sub
@@ -649,11 +649,8 @@ Partial Module SolverTransient_Mod
 
 		End If
 
-        Dim timestep As Long
-
-        timestep = 0
         ' Brings every pipe and junction to step 0 before any event is applied.
-        UpdateAllPipesAndJcts(timestep, 0)
+        UpdateAllPipesAndJcts(0, 0)
 
 
 		If EventsExist = True Then
@@ -753,7 +750,7 @@ ErrorsDuringTransient:
 
 		Dim PumpExitPressure As Double
 		Dim PumpDP As Double
-		Dim FlowExit As Double
+		Dim NeededRise As Double
 
 		PumpSpeedControlledPumpWithClosedCheckValve = 1
 
@@ -785,17 +782,17 @@ ErrorsDuringTransient:
 					PumpExitPressure = cp1
 
 
-					' Despite the name this is a pressure rise: what the pump must add to cp1,
+					' The pressure rise the pump must add to cp1,
 					' with the hydrostatic term, to reach the control pressure.
-					FlowExit = ControlPressure - PumpExitPressure + DP_JctHydro(jct)
+					NeededRise = ControlPressure - PumpExitPressure + DP_JctHydro(jct)
 
 
 					' No positive pump rise, or a negative needed rise, gives 0.
-					If PumpDP > 0 And FlowExit >= 0 Then
+					If PumpDP > 0 And NeededRise >= 0 Then
 
 						' Result = Sqrt(needed rise / PumpDPTransient(jct, 0)). For example, a
 						' need of 25 against 100 gives 0.5.
-						PumpSpeedControlledPumpWithClosedCheckValve = (FlowExit / PumpDP) ^ 0.5
+						PumpSpeedControlledPumpWithClosedCheckValve = (NeededRise / PumpDP) ^ 0.5
 
 					Else
 						PumpSpeedControlledPumpWithClosedCheckValve = 0
@@ -1066,18 +1063,18 @@ ErrorsDuringTransient:
 		Dim i As Integer
 		Dim j As Long
 		Dim Area As Single
-		Dim EnergyKE As Single
-		Dim EnergyPipe As Single
+		Dim EnergyPressure As Single
+		Dim EnergyKinetic As Single
 		Dim PV As Single
 		Dim FC As Single
 		Dim FileOfInterest As String
-		Dim AreaLoc As Single
+		Dim PipeVolume As Single
 		Dim FileNum As Integer
 		Dim FirstTime As Boolean
-		Dim FlowUp As Single
-		Dim FlowDn As Single
-		Dim EnergyKE1 As Single
-		Dim EnergyPipe1 As Single
+		Dim VelUp As Single
+		Dim VelDn As Single
+		Dim EnergyPressure1 As Single
+		Dim EnergyKinetic1 As Single
 		' CreateFile truncates the file. Otherwise one row is appended per call, and the file is
 		' closed each time.
 		FileOfInterest = CommonFiles.BuildFilePath("energy.txt", 7, 0)
@@ -1091,8 +1088,8 @@ ErrorsDuringTransient:
 			FileOpen(FileNum, FileOfInterest, OpenMode.Append)
 		End If
 
-		EnergyPipe = 0
-		EnergyKE = 0
+		EnergyKinetic = 0
+		EnergyPressure = 0
 
 
 		' Pipes 1 to 3 are totalled apart from pipes 4 and up, and each group gives its own three
@@ -1101,8 +1098,8 @@ ErrorsDuringTransient:
 
 			With PipeObj(i)
 
-				' AreaLoc is the whole pipe's length times area, and it is applied at every node.
-				AreaLoc = .LengthTotalFeet * .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced)
+				' PipeVolume is the whole pipe's length times area, and it is applied at every node.
+				PipeVolume = .LengthTotalFeet * .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced)
 				' go over all the pipe sections
 				For j = 0 To .NSections
 
@@ -1111,65 +1108,65 @@ ErrorsDuringTransient:
 						' End nodes carry half weight in the pressure sum and have velocity on one
 						' side only.
 						Case 0
-							FlowUp = 0
-							FlowDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-							' EnergyKE accumulates the pressure term, and EnergyPipe below takes
+							VelUp = 0
+							VelDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+							' EnergyPressure accumulates the pressure term, and EnergyKinetic below takes
 							' the velocity term.
-							EnergyKE = EnergyKE + .PStagSecNew(j) * AreaLoc / 2 / 0.0002158399718807119
+							EnergyPressure = EnergyPressure + .PStagSecNew(j) * PipeVolume / 2 / 0.0002158399718807119
 						Case .NSections
-							FlowUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-							FlowDn = 0
-							EnergyKE = EnergyKE + .PStagSecNew(j) * AreaLoc / 2 / 0.0002158399718807119
+							VelUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+							VelDn = 0
+							EnergyPressure = EnergyPressure + .PStagSecNew(j) * PipeVolume / 2 / 0.0002158399718807119
 
 						Case Else
-							FlowUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-							FlowDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-							EnergyKE = EnergyKE + .PStagSecNew(j) * AreaLoc / 0.0002158399718807119
+							VelUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+							VelDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+							EnergyPressure = EnergyPressure + .PStagSecNew(j) * PipeVolume / 0.0002158399718807119
 
 					End Select
-					EnergyPipe = EnergyPipe + 0.5 * .rho * AreaLoc / 2 * (FlowUp ^ 2 + FlowDn ^ 2)
+					EnergyKinetic = EnergyKinetic + 0.5 * .rho * PipeVolume / 2 * (VelUp ^ 2 + VelDn ^ 2)
 				Next
 
 			End With
 
 		Next
 
-		EnergyPipe1 = 0
-		EnergyKE1 = 0
+		EnergyKinetic1 = 0
+		EnergyPressure1 = 0
 
 
 		For i = 4 To GlobalDeclarations.MaxPipeIndex
 			With PipeObj(i)
 
-				AreaLoc = .LengthTotalFeet * .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced)
+				PipeVolume = .LengthTotalFeet * .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced)
 				' go over all the pipe sections
 				For j = 0 To .NSections
 					Select Case j
 						Case 0
-                            FlowUp = 0
-                            FlowDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-                            EnergyKE1 = EnergyKE1 + .PStagSecNew(j) * AreaLoc / 2 / 0.0002158399718807119
+                            VelUp = 0
+                            VelDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+                            EnergyPressure1 = EnergyPressure1 + .PStagSecNew(j) * PipeVolume / 2 / 0.0002158399718807119
                         Case .NSections
-                            FlowUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-                            FlowDn = 0
-                            EnergyKE1 = EnergyKE1 + .PStagSecNew(j) * AreaLoc / 2 / 0.0002158399718807119
+                            VelUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+                            VelDn = 0
+                            EnergyPressure1 = EnergyPressure1 + .PStagSecNew(j) * PipeVolume / 2 / 0.0002158399718807119
 
                         Case Else
-                            FlowUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-                            FlowDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
-                            EnergyKE1 = EnergyKE1 + .PStagSecNew(j) * AreaLoc / 0.0002158399718807119
+                            VelUp = .FlowUpSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+                            VelDn = .FlowDnSecNew(j) / .Area(GlobalDeclarations.diaChangeEnum.diaSolverReduced) / .rho
+                            EnergyPressure1 = EnergyPressure1 + .PStagSecNew(j) * PipeVolume / 0.0002158399718807119
 
                     End Select
-					EnergyPipe1 = EnergyPipe1 + 0.5 * .rho * AreaLoc / 2 * (FlowUp ^ 2 + FlowDn ^ 2)
+					EnergyKinetic1 = EnergyKinetic1 + 0.5 * .rho * PipeVolume / 2 * (VelUp ^ 2 + VelDn ^ 2)
 				Next
 
 			End With
 
 		Next
 
-        ' Columns are time, EnergyPipe, EnergyKE and their sum, then the same three for pipes 4
+        ' Columns are time, EnergyKinetic, EnergyPressure and their sum, then the same three for pipes 4
         ' and up.
-        PrintLine(FileNum, CurrentTime & vbTab & EnergyPipe & vbTab & EnergyKE & vbTab & EnergyKE + EnergyPipe & vbTab & EnergyPipe1 & vbTab & EnergyKE1 & vbTab & EnergyKE1 + EnergyPipe1)
+        PrintLine(FileNum, CurrentTime & vbTab & EnergyKinetic & vbTab & EnergyPressure & vbTab & EnergyPressure + EnergyKinetic & vbTab & EnergyKinetic1 & vbTab & EnergyPressure1 & vbTab & EnergyPressure1 + EnergyKinetic1)
 
         FileClose(FileNum)
 

@@ -9,7 +9,7 @@ Partial Module SolverTransient_Mod
     'Local Quadratic evaluation for pump H or B, Return H or B
     Friend Function PumpQuadValue(ByRef JctIndex As Integer, ByRef X As Double, ByRef DX As Double, ByRef InterpType As Long, Optional ByVal UseLinear As Integer = 0) As Double
         ' For any junction type other than 17 the function returns 0.
-        If JctObj(JctIndex).JctType <> 17 Then Exit Function
+        If JctObj(JctIndex).JctType <> ComponentData.JunctionTypeEnum.JctTypePump Then Exit Function
 
         ' Int rounds toward minus infinity, so DX1 lies in [0,1). For example, X=37 and DX=10 give
         ' J=3 and DX1=0.7, and after the increment below the table points used are 3, 4 and 5.
@@ -57,7 +57,7 @@ Partial Module SolverTransient_Mod
     'Local Quadratic evaluation for turbine H or B, Return H or B
     Friend Function TurbineQuadValue(ByRef JctIndex As Integer, ByRef X As Double, ByRef DX As Double, ByRef InterpType As Long, ByRef FH() As Double, ByRef FB() As Double, Optional ByVal UseLinear As Integer = 0) As Double
         ' For any junction type other than 29 the function returns 0.
-        If JctObj(JctIndex).JctType <> 29 Then Exit Function
+        If JctObj(JctIndex).JctType <> ComponentData.JunctionTypeEnum.JctTypeTurbine Then Exit Function
 
         Dim J As Integer = Int(X / DX)
         Dim DX1 As Double = (X - J * DX) / DX
@@ -144,7 +144,7 @@ Partial Module SolverTransient_Mod
             Dim BMVaporSolver As Double = BM
 
             'INTEGRAL PUMP---Check for DnPipeVaporPresAtJct Only
-            Dim jctPiezometricHead As Single = .rho
+            Dim jctRho As Single = .rho
             ' Stays 0 unless the pump has an integral check valve, and that 0 is what
             ' PumpFlowCalcKnownSpeed then receives.
             Dim PumpHeadLoss As Single
@@ -218,7 +218,7 @@ Partial Module SolverTransient_Mod
                                 ' The section flows are set first because SumVol reads the new
                                 ' flows. No earlier volume is added, since this branch runs only
                                 ' when VaporExistsAtJct is false.
-                                .VVSecNew(UpSec) = 0.5 * DeltaTime * SumVol(.FlowUpSecOld(UpSec), .FlowUpSecNew(UpSec), .FlowDnSecOld(UpSec), .FlowDnSecNew(UpSec), jctPiezometricHead)
+                                .VVSecNew(UpSec) = 0.5 * DeltaTime * SumVol(.FlowUpSecOld(UpSec), .FlowUpSecNew(UpSec), .FlowDnSecOld(UpSec), .FlowDnSecNew(UpSec), jctRho)
                             End If
                         End With
                     End If
@@ -229,7 +229,7 @@ Partial Module SolverTransient_Mod
                             .FlowUpSecNew(DnSec) = LocalQ
                             .FlowDnSecNew(DnSec) = MM(.VP(1), Down_Pipe, DnSec, True)
                             .PStagSecNew(DnSec) = GetStagnationPressure(.VP(1), Down_Pipe, DnSec) '12.52
-                            .VVSecNew(DnSec) = 0.5 * DeltaTime * SumVol(.FlowUpSecOld(DnSec), .FlowUpSecNew(DnSec), .FlowDnSecOld(DnSec), .FlowDnSecNew(DnSec), jctPiezometricHead)
+                            .VVSecNew(DnSec) = 0.5 * DeltaTime * SumVol(.FlowUpSecOld(DnSec), .FlowUpSecNew(DnSec), .FlowDnSecOld(DnSec), .FlowDnSecNew(DnSec), jctRho)
                         End If
                     End With
 
@@ -379,7 +379,7 @@ Partial Module SolverTransient_Mod
                             ' The volume accumulates the old volume plus half a time step times
                             ' SumVol of the old and new end flows.
                             .VVSecNew(UpSec) = .VVSecOld(UpSec, True) + 0.5 * DeltaTime * _
-                                SumVol(.FlowUpSecOld(UpSec), .FlowUpSecNew(UpSec), .FlowDnSecOld(UpSec), .FlowDnSecNew(UpSec), jctPiezometricHead)
+                                SumVol(.FlowUpSecOld(UpSec), .FlowUpSecNew(UpSec), .FlowDnSecOld(UpSec), .FlowDnSecNew(UpSec), jctRho)
                         End With
                     End If
                 End If
@@ -388,7 +388,7 @@ Partial Module SolverTransient_Mod
                     'is below the vapor pressure and vapor does not exist
                     With PipeObj(Down_Pipe)
                         .VVSecNew(DnSec) = .VVSecOld(DnSec, True) + 0.5 * DeltaTime * _
-                            SumVol(.FlowUpSecOld(DnSec), .FlowUpSecNew(DnSec), .FlowDnSecOld(DnSec), .FlowDnSecNew(DnSec), jctPiezometricHead)
+                            SumVol(.FlowUpSecOld(DnSec), .FlowUpSecNew(DnSec), .FlowDnSecOld(DnSec), .FlowDnSecNew(DnSec), jctRho)
                     End With
                 End If
                 'fix abnormalities - 04/18/03
@@ -420,7 +420,6 @@ Partial Module SolverTransient_Mod
                     If .JPump.IntegralCheckValve = True Then
                         'integral check valves
                         '*********************************************************************
-                        '* BUG 5021
                         '* PipeObj.JctDnPipEstimate is only set in a single core system that is
                         '* not solved in parallel
                         '*********************************************************************

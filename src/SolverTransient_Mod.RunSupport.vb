@@ -7,7 +7,7 @@ Partial Module SolverTransient_Mod
     Private Sub RunSolverTransient_Error()
         'errors contained in this routine do not close down the solver, but prevent the Output file and other important files from being saved.
         Dim ErrorMessage As New System.Text.StringBuilder
-        Dim MyMarshalByRefObject As Object
+        Dim MessageOwner As Object
         Dim StringArray As List(Of String)
 
 
@@ -43,9 +43,9 @@ Partial Module SolverTransient_Mod
                 ' Only GENERAL_TRANSIENT_ERROR passes the trapped InternalException. Every other
                 ' code gets a plain exclamation box.
                 If TransientSolverError = SolverErrorEnum.GENERAL_TRANSIENT_ERROR Then
-                    ShowMessage(InternalException, MyMarshalByRefObject, ErrorMessage.ToString)
+                    ShowMessage(InternalException, MessageOwner, ErrorMessage.ToString)
                 Else
-                    ShowMessage(ErrorMessage, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MyMarshalByRefObject, HelpSource.HelpEnum.None, MessageBoxDefaultButton.Button1, Nothing)
+                    ShowMessage(ErrorMessage, MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageOwner, HelpSource.HelpEnum.None, MessageBoxDefaultButton.Button1, Nothing)
                 End If
                 AddMessageToIterateForm("Error occurred running transient solver. " & GetErrorMessage(TransientSolverError))
             End If
@@ -88,35 +88,35 @@ Partial Module SolverTransient_Mod
         ' error code:  zero = no error, -1 = error
         Dim iPipes(1) As Integer
         Dim PipeIndex As Integer
-        Dim PipeTotal As Integer
+        Dim SortedPipe As Integer
         Dim absError As Single
         Dim StrError As String
         Dim Mode As Integer
-        Dim VABS As String
+        Dim BatchMessage As String
         Dim SNumber As Long
         Dim TestFlow As Single
         Dim CancellationCriteria As Single
-        Dim PercentError As Single
+        Dim PressureAbsTol As Single
         Dim ErrorCode As Integer
-        Dim TestPressureDifference As Single
+        Dim TestVolumeFlow As Single
 
         If EXE_Mode And ErrorTrap Then On Error Resume Next
         ArtificialTransientExists = False
         ' ArtificialTransientCriteria is a percent. For example, 5 gives 0.05, so old 100 and new
         ' 103 (0.03) pass, but old 100 and new 106 (0.06) are flagged.
         CancellationCriteria = 0.01 * TransientControl.ArtificialTransientCriteria 'test percent error
-        ' PercentError is used as an absolute threshold on the nonzero pressure when the other
-        ' pressure is exactly zero, not as a fraction.
-        PercentError = 0.01
+        ' PressureAbsTol is an absolute threshold on the nonzero pressure when the other
+        ' pressure is exactly zero, not a fraction.
+        PressureAbsTol = 0.01
         With TransientControl
             ' When the criterion is not positive, TestFlow is fixed at 0.01 and
-            ' TestPressureDifference is made negative so the per-pipe override below never runs.
+            ' TestVolumeFlow is made negative so the per-pipe override below never runs.
             ' Otherwise TestFlow is recomputed for each pipe from its .rho.
             If .ArtificialTransientMinFlowCriteria <= 0 Then
                 TestFlow = 0.01
-                TestPressureDifference = -1.0
+                TestVolumeFlow = -1.0
             Else
-                TestPressureDifference = .ArtificialTransientMinFlowCriteria * Convert_To_CFS(.ArtificialTransientMinFlowCriteriaUnits)
+                TestVolumeFlow = .ArtificialTransientMinFlowCriteria * Convert_To_CFS(.ArtificialTransientMinFlowCriteriaUnits)
             End If
         End With
 
@@ -125,9 +125,9 @@ Partial Module SolverTransient_Mod
         CommonSort.SortedObjects(objtypesEnum.objtypePipe, CommonSort.sortsetEnum.sortsetAll, 0, iPipes, 0)
         NumArtificialTransient = 0
         For PipeIndex = 1 To MaxPipeIndex
-            PipeTotal = iPipes(PipeIndex)
-            With PipeObj(PipeTotal)
-                If TestPressureDifference > 0 Then TestFlow = TestPressureDifference * .rho
+            SortedPipe = iPipes(PipeIndex)
+            With PipeObj(SortedPipe)
+                If TestVolumeFlow > 0 Then TestFlow = TestVolumeFlow * .rho
                 'test both branches and also section zero nodes
                 For Mode = 1 To 2
                     StrError = ""
@@ -138,14 +138,14 @@ Partial Module SolverTransient_Mod
                     End If
                     'check to see if pipe is part of a pump with sudden start model - if so then continue to next pipe
                     If Mode = 1 Then
-                        If JctObj(PipeObj(PipeTotal).UpstreamJctIndex).JctType = JunctionCommon.JctTypeEnum.jtBCPUMP Then
-                            If JctObj(PipeObj(PipeTotal).UpstreamJctIndex).JPump.PumpType = BasePump.PumpTypeEnum.ptSuddenStart Then
+                        If JctObj(PipeObj(SortedPipe).UpstreamJctIndex).JctType = JunctionCommon.JctTypeEnum.jtBCPUMP Then
+                            If JctObj(PipeObj(SortedPipe).UpstreamJctIndex).JPump.PumpType = BasePump.PumpTypeEnum.ptSuddenStart Then
                                 Continue For
                             End If
                         End If
                     Else
-                        If JctObj(PipeObj(PipeTotal).DownstreamJctIndex).JctType = JunctionCommon.JctTypeEnum.jtBCPUMP Then
-                            If JctObj(PipeObj(PipeTotal).DownstreamJctIndex).JPump.PumpType = BasePump.PumpTypeEnum.ptSuddenStart Then
+                        If JctObj(PipeObj(SortedPipe).DownstreamJctIndex).JctType = JunctionCommon.JctTypeEnum.jtBCPUMP Then
+                            If JctObj(PipeObj(SortedPipe).DownstreamJctIndex).JPump.PumpType = BasePump.PumpTypeEnum.ptSuddenStart Then
                                 Continue For
                             End If
                         End If
@@ -159,13 +159,13 @@ Partial Module SolverTransient_Mod
                         'both pressures are zero
                     ElseIf .PStagSecOld(SNumber) = 0.0 Then
                         absError = Math.Abs(.PStagSecNew(SNumber))
-                        If absError > PercentError Then
+                        If absError > PressureAbsTol Then
                             ErrorCode = -1
                             StrError = LanguageObj.GetLangString(LangGroupEnum.langgroupGENERAL, "Zero Pressure")
                         End If
                     ElseIf .PStagSecNew(SNumber) = 0.0 Then
                         absError = Math.Abs(.PStagSecOld(SNumber))
-                        If absError > PercentError Then
+                        If absError > PressureAbsTol Then
                             ErrorCode = -1
                             StrError = LanguageObj.GetLangString(LangGroupEnum.langgroupGENERAL, "Zero Pressure")
                         End If
@@ -183,8 +183,8 @@ Partial Module SolverTransient_Mod
                         ' flow.
                         NumArtificialTransient = NumArtificialTransient + 1
                         If BatchMode Then
-                            VABS = LanguageObj.GetLangString(LangGroupEnum.langgroupSYSTEM_CHECKS, "Artificial Transient - Initial pressure conditions at Pipe xxxx Station yyyy are not steady (Error = zzzz)", .NumberAndName(False, 1, True), CStr(SNumber), StrError)
-                            AddStringToBatchErrorArray("***" & LanguageObj.GetLangString(LangGroupEnum.langgroupGENERAL, "CRITICAL WARNING") & "*** " & VABS)
+                            BatchMessage = LanguageObj.GetLangString(LangGroupEnum.langgroupSYSTEM_CHECKS, "Artificial Transient - Initial pressure conditions at Pipe xxxx Station yyyy are not steady (Error = zzzz)", .NumberAndName(False, 1, True), CStr(SNumber), StrError)
+                            AddStringToBatchErrorArray("***" & LanguageObj.GetLangString(LangGroupEnum.langgroupGENERAL, "CRITICAL WARNING") & "*** " & BatchMessage)
                         End If
                         MessageManager.addMessage(MessageMgr.messageTypeEnum.ImpArtificialTransPipeUnsteadyInitialPressure, New List(Of String)({.NumberAndName(False, 1, True), CStr(SNumber), StrError}), .Number, False)
                         StrError = ""
@@ -220,8 +220,8 @@ Partial Module SolverTransient_Mod
                     If ErrorCode = -1 Then
                         NumArtificialTransient = NumArtificialTransient + 1
                         If BatchMode Then
-                            VABS = LanguageObj.GetLangString(LangGroupEnum.langgroupSYSTEM_CHECKS, "Artificial Transient - Initial flow conditions at Pipe xxxx Station yyyy are not steady (Error = zzzz)", .NumberAndName(False, 1, True), CStr(SNumber), StrError)
-                            AddStringToBatchErrorArray("***" & LanguageObj.GetLangString(LangGroupEnum.langgroupGENERAL, "CRITICAL WARNING") & "*** " & VABS)
+                            BatchMessage = LanguageObj.GetLangString(LangGroupEnum.langgroupSYSTEM_CHECKS, "Artificial Transient - Initial flow conditions at Pipe xxxx Station yyyy are not steady (Error = zzzz)", .NumberAndName(False, 1, True), CStr(SNumber), StrError)
+                            AddStringToBatchErrorArray("***" & LanguageObj.GetLangString(LangGroupEnum.langgroupGENERAL, "CRITICAL WARNING") & "*** " & BatchMessage)
                         End If
                         MessageManager.addMessage(MessageMgr.messageTypeEnum.ImpArtificialTransPipeUnsteadyInitialFlow, New List(Of String)({.NumberAndName(False, 1, True), CStr(SNumber), StrError}), .Number, False)
                     End If

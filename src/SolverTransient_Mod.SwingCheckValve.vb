@@ -95,15 +95,15 @@ Partial Module SolverTransient_Mod
 
     ''' <summary>
     ''' Returns the maximum reverse closing velocity in ft/s as a negative number. Built-in types
-    ''' use a quartic in Decel, in which Slope1 is the constant term and DynamicRegionVMaxConstant
+    ''' use a quartic in Decel, in which DynamicRegionVMaxCoef0 is the constant term and DynamicRegionVMaxCoef4
     ''' the fourth-power coefficient. User data are interpolated or evaluated as a polynomial in the
     ''' data set's X units.
     ''' </summary>
     Private Function GetCheckValveMaxClosingVelocity(ByRef PerformanceDataType As GlobalDeclarations.checkvalvePerformanceDataType, ByRef DynamicPerformanceType As GlobalDeclarations.checkvalvedynperfDataSource, ByRef Deceleration As Single, Optional ByVal JctIndex As Integer = -1) As Single
         'No values for the Deceleration and NozzleThroughPipeVelocityRatio option. These parameters have a range of values
 
-        Dim DynamicRegionVMaxConstant, DynamicRegionVMaxSlope1, DynamicRegionVMaxSlope2 As Single
-        Dim DynamicRegionVMaxSlope3, DynamicRegionVMaxSlope4 As Single
+        Dim DynamicRegionVMaxCoef4, DynamicRegionVMaxCoef0, DynamicRegionVMaxCoef1 As Single
+        Dim DynamicRegionVMaxCoef2, DynamicRegionVMaxCoef3 As Single
         Dim FunctionReturnValue As Single
         Dim i As Integer
 
@@ -112,88 +112,88 @@ Partial Module SolverTransient_Mod
         ' Deceleration is ByRef, so the unit conversion below works on this copy and the caller's
         ' value stays in ft/s^2.
         Decel = Deceleration
-        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxSlope1. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxSlope2. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxSlope3. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxSlope4. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxConstant. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxCoef0. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxCoef1. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxCoef2. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxCoef3. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+        'UPGRADE_WARNING: Couldn't resolve default property of object DynamicRegionVMaxCoef4. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
         Select Case PerformanceDataType
 
             Case GlobalDeclarations.checkvalvePerformanceDataType.NonDimensional
 
                 Select Case DynamicPerformanceType
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TMovingBall
-                        DynamicRegionVMaxSlope1 = 0.03012773
-                        DynamicRegionVMaxSlope2 = 3.452097
-                        DynamicRegionVMaxSlope3 = -8.151403
-                        DynamicRegionVMaxSlope4 = 8.015757
-                        DynamicRegionVMaxConstant = 0.0#
+                        DynamicRegionVMaxCoef0 = 0.03012773
+                        DynamicRegionVMaxCoef1 = 3.452097
+                        DynamicRegionVMaxCoef2 = -8.151403
+                        DynamicRegionVMaxCoef3 = 8.015757
+                        DynamicRegionVMaxCoef4 = 0.0#
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TNozzleWeak
-                        DynamicRegionVMaxSlope1 = 0.0000919
-                        DynamicRegionVMaxSlope2 = -0.07305223
-                        DynamicRegionVMaxSlope3 = 0.9708396
-                        DynamicRegionVMaxSlope4 = -0.8437369
-                        DynamicRegionVMaxConstant = 0.254511
+                        DynamicRegionVMaxCoef0 = 0.0000919
+                        DynamicRegionVMaxCoef1 = -0.07305223
+                        DynamicRegionVMaxCoef2 = 0.9708396
+                        DynamicRegionVMaxCoef3 = -0.8437369
+                        DynamicRegionVMaxCoef4 = 0.254511
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TNozzleStrong
-                        DynamicRegionVMaxSlope1 = 0.001284846
-                        DynamicRegionVMaxSlope2 = 0.06340072
-                        DynamicRegionVMaxSlope3 = -0.0270039
-                        DynamicRegionVMaxSlope4 = 0.07022005
-                        DynamicRegionVMaxConstant = -0.01838536
+                        DynamicRegionVMaxCoef0 = 0.001284846
+                        DynamicRegionVMaxCoef1 = 0.06340072
+                        DynamicRegionVMaxCoef2 = -0.0270039
+                        DynamicRegionVMaxCoef3 = 0.07022005
+                        DynamicRegionVMaxCoef4 = -0.01838536
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TSplitDiscWeak
-                        DynamicRegionVMaxSlope1 = 0.007343031
-                        DynamicRegionVMaxSlope2 = 1.224437
-                        DynamicRegionVMaxSlope3 = 0.0#
-                        DynamicRegionVMaxSlope4 = 0.0#
-                        DynamicRegionVMaxConstant = 0.0#
+                        DynamicRegionVMaxCoef0 = 0.007343031
+                        DynamicRegionVMaxCoef1 = 1.224437
+                        DynamicRegionVMaxCoef2 = 0.0#
+                        DynamicRegionVMaxCoef3 = 0.0#
+                        DynamicRegionVMaxCoef4 = 0.0#
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TSplitDiscStrong
-                        DynamicRegionVMaxSlope1 = -0.003740808
-                        DynamicRegionVMaxSlope2 = 0.3269152
-                        DynamicRegionVMaxSlope3 = 1.129767
-                        DynamicRegionVMaxSlope4 = 0.0#
-                        DynamicRegionVMaxConstant = 0.0#
+                        DynamicRegionVMaxCoef0 = -0.003740808
+                        DynamicRegionVMaxCoef1 = 0.3269152
+                        DynamicRegionVMaxCoef2 = 1.129767
+                        DynamicRegionVMaxCoef3 = 0.0#
+                        DynamicRegionVMaxCoef4 = 0.0#
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TSwing
-                        DynamicRegionVMaxSlope1 = 0.01347448
-                        DynamicRegionVMaxSlope2 = 11.46027
-                        DynamicRegionVMaxSlope3 = -84.01416
-                        DynamicRegionVMaxSlope4 = 332.2737
-                        DynamicRegionVMaxConstant = -488.0413
+                        DynamicRegionVMaxCoef0 = 0.01347448
+                        DynamicRegionVMaxCoef1 = 11.46027
+                        DynamicRegionVMaxCoef2 = -84.01416
+                        DynamicRegionVMaxCoef3 = 332.2737
+                        DynamicRegionVMaxCoef4 = -488.0413
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BSwing
-                        DynamicRegionVMaxSlope1 = -0.0002185547
-                        DynamicRegionVMaxSlope2 = 2.461117
-                        DynamicRegionVMaxSlope3 = -0.03026207
-                        DynamicRegionVMaxSlope4 = 685.1296
-                        DynamicRegionVMaxConstant = -4518.515
+                        DynamicRegionVMaxCoef0 = -0.0002185547
+                        DynamicRegionVMaxCoef1 = 2.461117
+                        DynamicRegionVMaxCoef2 = -0.03026207
+                        DynamicRegionVMaxCoef3 = 685.1296
+                        DynamicRegionVMaxCoef4 = -4518.515
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BResilientHinge
-                        DynamicRegionVMaxSlope1 = 0.0003761529
-                        DynamicRegionVMaxSlope2 = 0.3203497
-                        DynamicRegionVMaxSlope3 = 0.4004224
-                        DynamicRegionVMaxSlope4 = -1.686798
-                        DynamicRegionVMaxConstant = 5.250367
+                        DynamicRegionVMaxCoef0 = 0.0003761529
+                        DynamicRegionVMaxCoef1 = 0.3203497
+                        DynamicRegionVMaxCoef2 = 0.4004224
+                        DynamicRegionVMaxCoef3 = -1.686798
+                        DynamicRegionVMaxCoef4 = 5.250367
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BResilientHingeWithSpring
-                        DynamicRegionVMaxSlope1 = -0.0003822661
-                        DynamicRegionVMaxSlope2 = 0.2284066
-                        DynamicRegionVMaxSlope3 = 0.2228525
-                        DynamicRegionVMaxSlope4 = -3.887541
-                        DynamicRegionVMaxConstant = 18.62772
+                        DynamicRegionVMaxCoef0 = -0.0003822661
+                        DynamicRegionVMaxCoef1 = 0.2284066
+                        DynamicRegionVMaxCoef2 = 0.2228525
+                        DynamicRegionVMaxCoef3 = -3.887541
+                        DynamicRegionVMaxCoef4 = 18.62772
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BSilent
-                        DynamicRegionVMaxSlope1 = -0.0001428849
-                        DynamicRegionVMaxSlope2 = 0.1227405
-                        DynamicRegionVMaxSlope3 = -0.09081702
-                        DynamicRegionVMaxSlope4 = 0.6443465
-                        DynamicRegionVMaxConstant = -0.2304657
+                        DynamicRegionVMaxCoef0 = -0.0001428849
+                        DynamicRegionVMaxCoef1 = 0.1227405
+                        DynamicRegionVMaxCoef2 = -0.09081702
+                        DynamicRegionVMaxCoef3 = 0.6443465
+                        DynamicRegionVMaxCoef4 = -0.2304657
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BDualDisc
-                        DynamicRegionVMaxSlope1 = -0.001818975
-                        DynamicRegionVMaxSlope2 = 0.236971
-                        DynamicRegionVMaxSlope3 = -0.4430643
-                        DynamicRegionVMaxSlope4 = 1.3805
-                        DynamicRegionVMaxConstant = -0.5056877
+                        DynamicRegionVMaxCoef0 = -0.001818975
+                        DynamicRegionVMaxCoef1 = 0.236971
+                        DynamicRegionVMaxCoef2 = -0.4430643
+                        DynamicRegionVMaxCoef3 = 1.3805
+                        DynamicRegionVMaxCoef4 = -0.5056877
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BTiltedDisc
-                        DynamicRegionVMaxSlope1 = -0.002963285
-                        DynamicRegionVMaxSlope2 = 0.1323272
-                        DynamicRegionVMaxSlope3 = -0.2900158
-                        DynamicRegionVMaxSlope4 = 0.3405929
-                        DynamicRegionVMaxConstant = 0.0#
+                        DynamicRegionVMaxCoef0 = -0.002963285
+                        DynamicRegionVMaxCoef1 = 0.1323272
+                        DynamicRegionVMaxCoef2 = -0.2900158
+                        DynamicRegionVMaxCoef3 = 0.3405929
+                        DynamicRegionVMaxCoef4 = 0.0#
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BBall
                 End Select
 
@@ -201,83 +201,83 @@ Partial Module SolverTransient_Mod
 
                 Select Case DynamicPerformanceType
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TMovingBall
-                        DynamicRegionVMaxSlope1 = -0.004442688
-                        DynamicRegionVMaxSlope2 = 0.2455041
-                        DynamicRegionVMaxSlope3 = 0.007867968
-                        DynamicRegionVMaxSlope4 = -0.0007652285
-                        DynamicRegionVMaxConstant = 0.00002745055
+                        DynamicRegionVMaxCoef0 = -0.004442688
+                        DynamicRegionVMaxCoef1 = 0.2455041
+                        DynamicRegionVMaxCoef2 = 0.007867968
+                        DynamicRegionVMaxCoef3 = -0.0007652285
+                        DynamicRegionVMaxCoef4 = 0.00002745055
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TNozzleWeak
-                        DynamicRegionVMaxSlope1 = 0.00174888
-                        DynamicRegionVMaxSlope2 = 0.01252974
-                        DynamicRegionVMaxSlope3 = 0.0002649742
-                        DynamicRegionVMaxSlope4 = -0.00001040111
-                        DynamicRegionVMaxConstant = 0.0000002898566
+                        DynamicRegionVMaxCoef0 = 0.00174888
+                        DynamicRegionVMaxCoef1 = 0.01252974
+                        DynamicRegionVMaxCoef2 = 0.0002649742
+                        DynamicRegionVMaxCoef3 = -0.00001040111
+                        DynamicRegionVMaxCoef4 = 0.0000002898566
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TNozzleStrong
-                        DynamicRegionVMaxSlope1 = 0.00004816322
-                        DynamicRegionVMaxSlope2 = 0.01619192
-                        DynamicRegionVMaxSlope3 = -0.0004998412
-                        DynamicRegionVMaxSlope4 = 0.000008812714
-                        DynamicRegionVMaxConstant = -0.00000005650467
+                        DynamicRegionVMaxCoef0 = 0.00004816322
+                        DynamicRegionVMaxCoef1 = 0.01619192
+                        DynamicRegionVMaxCoef2 = -0.0004998412
+                        DynamicRegionVMaxCoef3 = 0.000008812714
+                        DynamicRegionVMaxCoef4 = -0.00000005650467
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TSplitDiscWeak
-                        DynamicRegionVMaxSlope1 = -0.003482976
-                        DynamicRegionVMaxSlope2 = 0.09747849
-                        DynamicRegionVMaxSlope3 = -0.0003013292
-                        DynamicRegionVMaxSlope4 = 0.0002794013
-                        DynamicRegionVMaxConstant = -0.00001440982
+                        DynamicRegionVMaxCoef0 = -0.003482976
+                        DynamicRegionVMaxCoef1 = 0.09747849
+                        DynamicRegionVMaxCoef2 = -0.0003013292
+                        DynamicRegionVMaxCoef3 = 0.0002794013
+                        DynamicRegionVMaxCoef4 = -0.00001440982
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TSplitDiscStrong
-                        DynamicRegionVMaxSlope1 = 0.004252996
-                        DynamicRegionVMaxSlope2 = 0.02722037
-                        DynamicRegionVMaxSlope3 = -0.0008397007
-                        DynamicRegionVMaxSlope4 = 0.0000749442
-                        DynamicRegionVMaxConstant = -0.000001551132
+                        DynamicRegionVMaxCoef0 = 0.004252996
+                        DynamicRegionVMaxCoef1 = 0.02722037
+                        DynamicRegionVMaxCoef2 = -0.0008397007
+                        DynamicRegionVMaxCoef3 = 0.0000749442
+                        DynamicRegionVMaxCoef4 = -0.000001551132
                     Case GlobalDeclarations.checkvalvedynperfDataSource.TSwing
-                        DynamicRegionVMaxSlope1 = 0.1022539
-                        DynamicRegionVMaxSlope2 = 0.1210793
-                        DynamicRegionVMaxSlope3 = 0.02040811
-                        DynamicRegionVMaxSlope4 = -0.00150118
-                        DynamicRegionVMaxConstant = 0.00003571936
+                        DynamicRegionVMaxCoef0 = 0.1022539
+                        DynamicRegionVMaxCoef1 = 0.1210793
+                        DynamicRegionVMaxCoef2 = 0.02040811
+                        DynamicRegionVMaxCoef3 = -0.00150118
+                        DynamicRegionVMaxCoef4 = 0.00003571936
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BSwing
-                        DynamicRegionVMaxSlope1 = -0.002428171
-                        DynamicRegionVMaxSlope2 = 0.1476893
-                        DynamicRegionVMaxSlope3 = -0.000009858295
-                        DynamicRegionVMaxSlope4 = 0.001199491
-                        DynamicRegionVMaxConstant = -0.0000427291
+                        DynamicRegionVMaxCoef0 = -0.002428171
+                        DynamicRegionVMaxCoef1 = 0.1476893
+                        DynamicRegionVMaxCoef2 = -0.000009858295
+                        DynamicRegionVMaxCoef3 = 0.001199491
+                        DynamicRegionVMaxCoef4 = -0.0000427291
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BResilientHinge
-                        DynamicRegionVMaxSlope1 = 0.002561608
-                        DynamicRegionVMaxSlope2 = 0.03136227
-                        DynamicRegionVMaxSlope3 = 0.0005635582
-                        DynamicRegionVMaxSlope4 = -0.00003412869
-                        DynamicRegionVMaxConstant = 0.00000152715
+                        DynamicRegionVMaxCoef0 = 0.002561608
+                        DynamicRegionVMaxCoef1 = 0.03136227
+                        DynamicRegionVMaxCoef2 = 0.0005635582
+                        DynamicRegionVMaxCoef3 = -0.00003412869
+                        DynamicRegionVMaxCoef4 = 0.00000152715
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BResilientHingeWithSpring
-                        DynamicRegionVMaxSlope1 = -0.004285228
-                        DynamicRegionVMaxSlope2 = 0.01358419
-                        DynamicRegionVMaxSlope3 = 0.00007031625
-                        DynamicRegionVMaxSlope4 = -0.000006507833
-                        DynamicRegionVMaxConstant = 0.0000001654404
+                        DynamicRegionVMaxCoef0 = -0.004285228
+                        DynamicRegionVMaxCoef1 = 0.01358419
+                        DynamicRegionVMaxCoef2 = 0.00007031625
+                        DynamicRegionVMaxCoef3 = -0.000006507833
+                        DynamicRegionVMaxCoef4 = 0.0000001654404
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BSilent
-                        DynamicRegionVMaxSlope1 = -0.001217379
-                        DynamicRegionVMaxSlope2 = 0.009604586
-                        DynamicRegionVMaxSlope3 = -0.00006526934
-                        DynamicRegionVMaxSlope4 = 0.00000425317
-                        DynamicRegionVMaxConstant = -0.00000001397174
+                        DynamicRegionVMaxCoef0 = -0.001217379
+                        DynamicRegionVMaxCoef1 = 0.009604586
+                        DynamicRegionVMaxCoef2 = -0.00006526934
+                        DynamicRegionVMaxCoef3 = 0.00000425317
+                        DynamicRegionVMaxCoef4 = -0.00000001397174
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BDualDisc
-                        DynamicRegionVMaxSlope1 = -0.01395153
-                        DynamicRegionVMaxSlope2 = 0.02059824
-                        DynamicRegionVMaxSlope3 = -0.0004364569
-                        DynamicRegionVMaxSlope4 = 0.0000154117
-                        DynamicRegionVMaxConstant = -0.00000006397882
+                        DynamicRegionVMaxCoef0 = -0.01395153
+                        DynamicRegionVMaxCoef1 = 0.02059824
+                        DynamicRegionVMaxCoef2 = -0.0004364569
+                        DynamicRegionVMaxCoef3 = 0.0000154117
+                        DynamicRegionVMaxCoef4 = -0.00000006397882
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BTiltedDisc
-                        DynamicRegionVMaxSlope1 = -0.01586284
-                        DynamicRegionVMaxSlope2 = 0.02085857
-                        DynamicRegionVMaxSlope3 = -0.001542889
-                        DynamicRegionVMaxSlope4 = 0.00005911882
-                        DynamicRegionVMaxConstant = -0.00000005936936
+                        DynamicRegionVMaxCoef0 = -0.01586284
+                        DynamicRegionVMaxCoef1 = 0.02085857
+                        DynamicRegionVMaxCoef2 = -0.001542889
+                        DynamicRegionVMaxCoef3 = 0.00005911882
+                        DynamicRegionVMaxCoef4 = -0.00000005936936
                     Case GlobalDeclarations.checkvalvedynperfDataSource.BBall
-                        DynamicRegionVMaxSlope1 = -0.008851672
-                        DynamicRegionVMaxSlope2 = 0.1784865
-                        DynamicRegionVMaxSlope3 = 0.04466446
-                        DynamicRegionVMaxSlope4 = -0.008092356
-                        DynamicRegionVMaxConstant = 0.0005328734
+                        DynamicRegionVMaxCoef0 = -0.008851672
+                        DynamicRegionVMaxCoef1 = 0.1784865
+                        DynamicRegionVMaxCoef2 = 0.04466446
+                        DynamicRegionVMaxCoef3 = -0.008092356
+                        DynamicRegionVMaxCoef4 = 0.0005328734
                 End Select
 
             Case GlobalDeclarations.checkvalvePerformanceDataType.UserDefined
@@ -306,10 +306,10 @@ Partial Module SolverTransient_Mod
 
             ' Example for TSplitDiscWeak, non-dimensional, Decel 0.2: 0.007343031 + 1.224437*0.2 =
             ' 0.2522 (the other terms are zero), returned as -0.2522.
-            FunctionReturnValue = -1.0# * (DynamicRegionVMaxSlope1 + (DynamicRegionVMaxSlope2 * Decel) + _
-                                  (DynamicRegionVMaxSlope3 * (Decel ^ 2.0#)) + _
-                                  (DynamicRegionVMaxSlope4 * (Decel ^ 3.0#)) + _
-                                  (DynamicRegionVMaxConstant * (Decel ^ 4.0#)))
+            FunctionReturnValue = -1.0# * (DynamicRegionVMaxCoef0 + (DynamicRegionVMaxCoef1 * Decel) + _
+                                  (DynamicRegionVMaxCoef2 * (Decel ^ 2.0#)) + _
+                                  (DynamicRegionVMaxCoef3 * (Decel ^ 3.0#)) + _
+                                  (DynamicRegionVMaxCoef4 * (Decel ^ 4.0#)))
 
         End If
 
@@ -325,16 +325,16 @@ Partial Module SolverTransient_Mod
     Private Sub CalcSwingCheckValveCv(ByRef JctIndex As Integer, ByRef ValveCv As Double)
         ' Only check-valve junctions are solved; for any other type ValveCv is left as passed in.
         If Not (JctObj(JctIndex).JctType = GlobalDeclarations.eJunctionType.ChkVlv) Then Exit Sub
-        Dim pipesect1, pipesect3 As Integer
-        Dim pipesect2, pipesect4 As Long
-        Dim pipe1sect1, pipe1sect2, pipe2sect1, pipe2sect2 As Double
-        Dim iRhoPipe, LastTheta, LastFlow As Double
+        Dim pipeSF, pipeEF As Integer
+        Dim secNumSF, secNumEF As Long
+        Dim cp1, CM2, BP1, BM2 As Double
+        Dim RhoPipe, LastTheta, LastFlow As Double
         Dim fInverted, fConverged As Boolean
         Dim fi As Double
         Dim fi1 As Double
         Dim dfi As Double
         Dim dfi1 As Double
-        Dim dFlowdTheta As Double
+        Dim dfidTheta As Double
         Dim dfi1dTheta As Double
         Dim delTheta As Double
         Dim delFlow As Double
@@ -348,10 +348,10 @@ Partial Module SolverTransient_Mod
         Dim ThetaMin, ThetaMax As Double
         Dim ValveAngle As Double
         Dim SteadyCV As Double
-        Dim LastFlow2 As Double
-        Dim LowBound As Double
-        Dim HighBound As Double
-        Dim CombinedBound As Double
+        Dim PrevIterFlow As Double
+        Dim ForceTol As Double
+        Dim FlowTol As Double
+        Dim CombinedTol As Double
         Dim IterCount As Integer
         Dim IterMaxCount As Integer
         Dim tstep As Double
@@ -361,10 +361,10 @@ Partial Module SolverTransient_Mod
         Dim CvThetaLineConstant, CvValveStrokeLineConstant As Double
         Dim ForceLineConstant, ForceLineSlope As Double
 
-        Call GetConnectingPipeSectionNums(JctIndex, pipesect1, pipesect2, pipesect3, pipesect4)
-        Call GetCharacteristicConstants(pipesect1, pipesect2, pipesect3, pipesect4, pipe1sect1, pipe1sect2, pipe2sect1, pipe2sect2)
+        Call GetConnectingPipeSectionNums(JctIndex, pipeSF, secNumSF, pipeEF, secNumEF)
+        Call GetCharacteristicConstants(pipeSF, secNumSF, pipeEF, secNumEF, cp1, CM2, BP1, BM2)
 
-        iRhoPipe = GetRhoAtJct(JctIndex, pipesect1)
+        RhoPipe = GetRhoAtJct(JctIndex, pipeSF)
         ' Angles are held in degrees; the trigonometric and inertia terms convert them with this
         ' factor.
         deg2rad = 3.1415927 / 180.0#
@@ -397,19 +397,19 @@ Partial Module SolverTransient_Mod
 
         ' cnst1 is the disc weight times its arm; cnst2 scales Q|Q|/Cv^2 into the force balance.
         cnst1 = DiskWeight * Ldisk
-        cnst2 = (144.0# * Ldisk * DiskArea) / ((0.0022280100000000003 ^ 2.0#) * iRhoPipe * 62.375)
+        cnst2 = (144.0# * Ldisk * DiskArea) / ((0.0022280100000000003 ^ 2.0#) * RhoPipe * 62.375)
         ' Inertia term from a central difference. Together with cnst3, the force balance carries
         ' -(I/g)*(theta - (2*ThetaPrev - ThetaOld))*deg2rad/tstep^2, the angular acceleration over
         ' the last two steps. 32.17404 is g in ft/s^2 and turns weight-based inertia into mass.
         ' Example: ThetaPrev 30 and ThetaOld 28 extrapolate to 32 degrees, so the term vanishes
         ' only if the disc keeps the same angular speed.
         cnst3 = ((DiskInertia + LeverInertia) * deg2rad * (ThetaPrev + (ThetaPrev - ThetaOld))) / (32.17404 * (tstep ^ 2.0#))
-        cnst4 = 1.0# / ((0.0022280100000000003 ^ 2.0#) * iRhoPipe * 62.375)
+        cnst4 = 1.0# / ((0.0022280100000000003 ^ 2.0#) * RhoPipe * 62.375)
         ' fi1 balances the valve's Q|Q|/Cv^2 term, scaled by cnst4, against a line in flow built
         ' from the pipes' characteristic constants. cnst5 is the slope of that line and cnst6 its
         ' constant.
-        cnst5 = pipe2sect1 + pipe2sect2
-        cnst6 = pipe1sect2 - pipe1sect1
+        cnst5 = BP1 + BM2
+        cnst6 = CM2 - cp1
 
         ' Newton starts from the last step's angle. Near ThetaMax it is pulled 0.1 degree inside,
         ' since ThetaMax is treated as the closed position below.
@@ -419,21 +419,21 @@ Partial Module SolverTransient_Mod
         If CommonNumbers.NearRealNumbers(LastTheta, ThetaMax, 0.99999) Then LastTheta = ThetaMax - 0.1
 
         'Initial guess for the flow
-        If PipeObj(pipesect1).FlowDnSecOld(pipesect2) <> 0.0# Then
+        If PipeObj(pipeSF).FlowDnSecOld(secNumSF) <> 0.0# Then
             ' Seeds Newton with the previous time step's flow at this section end.
-            LastFlow = PipeObj(pipesect1).FlowDnSecOld(pipesect2)
+            LastFlow = PipeObj(pipeSF).FlowDnSecOld(secNumSF)
         Else
             'A value of zero can disturb the algorithm, so set the initial flow
             LastFlow = 0.00001
         End If
-        CombinedBound = 0.00001
-        LowBound = 0.000001
-        HighBound = 0.000001
+        CombinedTol = 0.00001
+        ForceTol = 0.000001
+        FlowTol = 0.000001
         IterCount = 0
         ' Hard cap on passes. The bisection starting at pass 101 normally ends the loop well
         ' before it.
         IterMaxCount = 1000
-        LastFlow2 = LastFlow
+        PrevIterFlow = LastFlow
 
         Do
             IterCount = IterCount + 1
@@ -448,18 +448,18 @@ Partial Module SolverTransient_Mod
             dfi = -1.0# * ((2.0# * cnst2 * LastFlow) / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 2.0#))
 
             'Derivative of the force balance with respect to the angle
-            dFlowdTheta = (2.0# * cnst2 * CvValveStrokeLineConstant * (LastFlow * Math.Abs(LastFlow))) / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 3.0#) - (deg2rad * (DiskInertia + LeverInertia) / (32.17404 * (tstep ^ 2.0#))) - (cnst1 * deg2rad * Math.Sin(deg2rad * (LastTheta - ValveAngle))) - (LeverWeight * ShaftCg * deg2rad * Math.Sin((LastTheta - ValveAngle - LeverAng) * deg2rad)) - SpringK + ForceLineSlope
+            dfidTheta = (2.0# * cnst2 * CvValveStrokeLineConstant * (LastFlow * Math.Abs(LastFlow))) / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 3.0#) - (deg2rad * (DiskInertia + LeverInertia) / (32.17404 * (tstep ^ 2.0#))) - (cnst1 * deg2rad * Math.Sin(deg2rad * (LastTheta - ValveAngle))) - (LeverWeight * ShaftCg * deg2rad * Math.Sin((LastTheta - ValveAngle - LeverAng) * deg2rad)) - SpringK + ForceLineSlope
 
             'Flow balance through the valve and its derivatives
             fi1 = cnst4 * (LastFlow * Math.Abs(LastFlow)) / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 2.0#) + cnst5 * LastFlow + cnst6
             dfi1 = cnst5 + 2.0# * cnst4 * LastFlow / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 2.0#)
             dfi1dTheta = -1.0# * (2.0# * cnst4 * CvValveStrokeLineConstant * (LastFlow * Math.Abs(LastFlow)) / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 3.0#))
 
-            If dFlowdTheta * dfi1 - dfi1dTheta * dfi <> 0.0# Then
-                ' Newton step for two unknowns by Cramer's rule on the Jacobian [dfi, dFlowdTheta;
-                ' dfi1, dfi1dTheta]. dFlowdTheta is the force balance's derivative with respect to
+            If dfidTheta * dfi1 - dfi1dTheta * dfi <> 0.0# Then
+                ' Newton step for two unknowns by Cramer's rule on the Jacobian [dfi, dfidTheta;
+                ' dfi1, dfi1dTheta]. dfidTheta is the force balance's derivative with respect to
                 ' angle. A singular Jacobian leaves the angle unchanged this pass.
-                delTheta = (fi1 * dfi - fi * dfi1) / (dFlowdTheta * dfi1 - dfi1dTheta * dfi)
+                delTheta = (fi1 * dfi - fi * dfi1) / (dfidTheta * dfi1 - dfi1dTheta * dfi)
             Else
                 delTheta = 0.0#
             End If
@@ -474,42 +474,42 @@ Partial Module SolverTransient_Mod
                 ' Flow update from the linearised force balance, using delTheta as computed above
                 ' before clamping. dfi is proportional to LastFlow, which is why a zero flow is
                 ' never used as a seed.
-                delFlow = (-fi / dfi) - delTheta * dFlowdTheta / dfi
+                delFlow = (-fi / dfi) - delTheta * dfidTheta / dfi
             Else
                 delFlow = 0.0#
             End If
-            ' The flow's sign is fixed by the sign of pipe1sect1 - pipe1sect2 and does not change
+            ' The flow's sign is fixed by the sign of cp1 - CM2 and does not change
             ' during the iteration. A step that would cross zero is replaced by half the magnitude
             ' of the previous iterate's flow, held at that sign.
-            If (pipe1sect1 - pipe1sect2) > 0 Then
+            If (cp1 - CM2) > 0 Then
                 If LastFlow + delFlow > 0.0# Then
                     'Note: Don't allow LastFlow or delFlow to go less than or equal to zero during swing check valve solution
                     LastFlow = LastFlow + delFlow
                 Else
-                    'UPGRADE_WARNING: Couldn't resolve default property of object LastFlow2. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-                    LastFlow = Math.Abs(LastFlow2) / 2.0#
+                    'UPGRADE_WARNING: Couldn't resolve default property of object PrevIterFlow. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+                    LastFlow = Math.Abs(PrevIterFlow) / 2.0#
                 End If
             Else
                 If LastFlow + delFlow < 0.0# Then
                     LastFlow = LastFlow + delFlow
                 Else
-                    'UPGRADE_WARNING: Couldn't resolve default property of object LastFlow2. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-                    LastFlow = -Math.Abs(LastFlow2) / 2.0#
+                    'UPGRADE_WARNING: Couldn't resolve default property of object PrevIterFlow. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
+                    LastFlow = -Math.Abs(PrevIterFlow) / 2.0#
                 End If
             End If
             ' Kept as the previous iterate for the zero-crossing fallback above.
-            LastFlow2 = LastFlow
+            PrevIterFlow = LastFlow
 
             fConverged = False
             fInverted = False
 
             ' A normal exit needs both residuals within 1e-6. The summed 1e-5 test applies only on
             ' the last allowed pass. fConverged and fInverted are always set together.
-            If (Math.Abs(fi) <= LowBound And Math.Abs(fi1) <= HighBound) Then
+            If (Math.Abs(fi) <= ForceTol And Math.Abs(fi1) <= FlowTol) Then
                 fConverged = True
                 fInverted = True
             ElseIf IterCount >= IterMaxCount Then
-                If Math.Abs(fi) + Math.Abs(fi1) <= CombinedBound Then
+                If Math.Abs(fi) + Math.Abs(fi1) <= CombinedTol Then
                     fConverged = True
                     fInverted = True
                 End If
@@ -524,18 +524,18 @@ Partial Module SolverTransient_Mod
                 'flags true to stop solving the nonlinear equations
                 Dim ThetaHigh As Double
                 Dim ThetaLow As Double
-                Dim iflowLow As Integer
+                Dim BisectionCount As Integer
                 ThetaHigh = ThetaMax
                 ThetaLow = ThetaMin
-                iflowLow = 0
+                BisectionCount = 0
                 Do
                     ' Calculate the new theta
                     LastTheta = ThetaLow + (ThetaHigh - ThetaLow) / 2.0#
 
                     'Calculate the flow
-                    LastFlow = ValveFlowCalc(pipe1sect1, pipe1sect2, pipe2sect1, pipe2sect2, _
+                    LastFlow = ValveFlowCalc(cp1, CM2, BP1, BM2, _
                                             CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta, _
-                                            iRhoPipe, 0)
+                                            RhoPipe, 0)
                     'Calculate Force Balance
                     fi = cnst1 * Math.Cos((LastTheta - ValveAngle) * deg2rad) + LeverWeight * ShaftCg * Math.Cos((LastTheta - ValveAngle - LeverAng) * deg2rad) + (SpringK * (ThetaSpr - LastTheta)) + (ForceLineSlope * LastTheta) + ForceLineConstant - cnst2 * (LastFlow * Math.Abs(LastFlow)) / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 2.0#) - (((DiskInertia + LeverInertia) / 32.17404) * (LastTheta * deg2rad) / (tstep ^ 2.0#)) + cnst3
                     ' Barrier term used only in the bisection. Near ThetaMin it adds a large
@@ -552,7 +552,7 @@ Partial Module SolverTransient_Mod
                     fi1 = cnst4 * (LastFlow * Math.Abs(LastFlow)) / ((CvThetaLineConstant + CvValveStrokeLineConstant * LastTheta) ^ 2.0#) + cnst5 * LastFlow + cnst6
 
                     ' Accepts either a small force residual or a bracket narrower than 1e-14.
-                    If (Math.Abs(fi) < LowBound Or (ThetaHigh - ThetaLow) / 2.0# < 0.00000000000001) Then
+                    If (Math.Abs(fi) < ForceTol Or (ThetaHigh - ThetaLow) / 2.0# < 0.00000000000001) Then
                         fInverted = True
                         fConverged = True
                         ' Snaps to the stops so the Cv selection below treats the valve as fully
@@ -568,8 +568,8 @@ Partial Module SolverTransient_Mod
                         End If
                     End If
 
-                    iflowLow = iflowLow + 1
-                Loop While (iflowLow <= 1000)
+                    BisectionCount = BisectionCount + 1
+                Loop While (BisectionCount <= 1000)
             End If
 
         Loop While Not ((fConverged And fInverted) Or (IterCount > IterMaxCount))

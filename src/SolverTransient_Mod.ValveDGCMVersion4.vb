@@ -44,29 +44,29 @@ Partial Module SolverTransient_Mod
                     If JctObj(jct).NumberOfPipes = 1 Then
                         ValveCalcDGCM_Exit(jct, Cv, mDotValve, BackPressure)
                     Else
-                        Dim Pstag1Dgcm As Double, Pstag2Dgcm As Double, Pstag1New As Double, Pstag2New As Double
-                        Dim FlowSF As Double, FlowEF As Double, FlowDnEF As Double, VvSecOldSF As Double, VvSecOldEF As Double
+                        Dim Pstag1Dgcm As Double, Pstag2Dgcm As Double, Pstag1Best As Double, Pstag2Best As Double
+                        Dim FlowSF As Double, FlowUpOldSF As Double, FlowDnEF As Double, VvSecOldSF As Double, VvSecOldEF As Double
                         Dim FlowUpNewSF As Double, FlowDnNewEF As Double
-                        Dim DpAbs As Double, SFnew As Double, SFEFDgcm As Double
+                        Dim DpAbs As Double, DpSign As Double, SqrtDp As Double
                         Dim ResSF As Double, dResSFdP1 As Double, dResSFdP2 As Double
                         Dim ResEF As Double, dResEFdP1 As Double, dResEFdP2 As Double
                         Dim DeltaP1 As Double, DeltaP2 As Double
                         Dim RHSSf As Double, ValveCoef As Double, SFCoef As Double, RHSEf As Double, EFCoef As Double
-                        Dim Fs2Dgcm As Double, CvGuessgcm As Double, mDotLossless As Double
+                        Dim NearZeroState As Double, CvGuessgcm As Double, mDotLossless As Double
                         Dim FlowSFNew As Double, PStagSFIter As Double, PstagEFIter As Double, secVvEFIter As Double
                         Dim OrificeStagStaticType As StagStaticTypeEnum
                         Dim IsUnderTolerance As Boolean = False
                         Dim Eps As Double
-                        Dim iter As Double, iterLimit As Double
+                        Dim iter As Double
 
                         Dim IsConverged As Boolean = False
-                        Dim N1 As Double = 100
-                        Dim maxIter As Integer = 5
+                        Dim iterLimit As Double = 100
+                        Dim lastPass As Integer = 5
                         Dim DeltaFactor As Double = 1.0
                         Dim Rho As Double = JctObj(jct).rho
                         Dim DeltaT As Double = DeltaTime
                         Dim LoopMax As Double = 50
-                        Dim Eps1Dgcm As Double = 1000
+                        Dim BestResidual As Double = 1000
 
                         ' Interior pressures are seeded from the estimated flow before the
                         ' lossless calculation. That calculation supplies mDotLossless for
@@ -84,67 +84,67 @@ Partial Module SolverTransient_Mod
                                 mDotValve = -1
                                 Return
                             End If
-                        ElseIf JctObj(jct).JctType = 20 Then
+                        ElseIf JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeValve Then
                             Eps = 0.000001
                             IsUnderTolerance = True
                         Else
                             Eps = 0.00000001
                         End If
 
-                        Dim g As Integer
+                        Dim passIndex As Integer
 
                         ' Each pass restarts Newton with a smaller step factor and a larger
                         ' iteration cap. Pass 0 takes full steps for up to 100 iterations, and
                         ' pass 5 takes 0.001 steps for up to 1,000,000. The best state from
                         ' earlier passes is the starting point for the next pass.
-                        For g = 0 To maxIter
-                            Select Case g
+                        For passIndex = 0 To lastPass
+                            Select Case passIndex
                                 Case 1
                                     DeltaFactor = 0.5
-                                    N1 = 1000
+                                    iterLimit = 1000
                                 Case 2
                                     DeltaFactor = 0.1
-                                    N1 = 1000
+                                    iterLimit = 1000
                                 Case 3
                                     DeltaFactor = 0.05
-                                    N1 = 5000
+                                    iterLimit = 5000
                                 Case 4
                                     DeltaFactor = 0.01
-                                    N1 = 20000
+                                    iterLimit = 20000
                                 Case 5
                                     DeltaFactor = 0.001
-                                    N1 = 1000000
+                                    iterLimit = 1000000
                                     LoopMax = 200
                             End Select
 
                             Dim loops As Double = 0
 
                             With PipeObj(pipeSF)
-                                FlowEF = .FlowUpSecOld(secNumSF)
+                                FlowUpOldSF = .FlowUpSecOld(secNumSF)
                                 FlowSF = .FlowDnSecOld(secNumSF)
 
                                 VvSecOldSF = .VVSecOld(secNumSF, True)
                                 ' A zero here means no best state has been recorded yet, so the
                                 ' solve starts from the previous step's stagnation pressure.
-                                If (Pstag1New = 0) Then
+                                If (Pstag1Best = 0) Then
                                     Pstag1Dgcm = .PStagSecOld(secNumSF)
                                 Else
-                                    Pstag1Dgcm = Pstag1New
+                                    Pstag1Dgcm = Pstag1Best
                                 End If
                             End With
 
                             With PipeObj(pipeEF)
                                 FlowDnEF = .FlowDnSecOld(secNumEF)
                                 VvSecOldEF = .VVSecOld(secNumEF, True)
-                                If (Pstag2New = 0) Then
+                                If (Pstag2Best = 0) Then
                                     Pstag2Dgcm = .PStagSecOld(secNumEF)
                                 Else
-                                    Pstag2Dgcm = Pstag2New
+                                    Pstag2Dgcm = Pstag2Best
                                 End If
                             End With
 
                             'SF
-                            RHSSf = (1 - PSI) * DeltaT * (FlowSF - FlowEF) / Rho + VvSecOldSF -
+                            RHSSf = (1 - PSI) * DeltaT * (FlowSF - FlowUpOldSF) / Rho + VvSecOldSF -
                                     PSI * DeltaT * Cs / (Rho * Fs)
                             ' ValveCoef times the square-root drop equals
                             ' PSI*DeltaT*mDotValve/Rho, because Sqrt(62.375/Rho) equals
@@ -158,7 +158,6 @@ Partial Module SolverTransient_Mod
                                     DeltaT * PSI * Cp / (Rho * Fp)
                             EFCoef = DeltaT * PSI / (Rho * Fp)
 
-                            iterLimit = N1
                             iter = 1
 
                             Do While iter <= iterLimit
@@ -172,68 +171,68 @@ Partial Module SolverTransient_Mod
                                 ' this valve passes at a drop of 0.0001 (Sqrt gives 0.01), during
                                 ' the first two loops, or once the near-zero helper has been
                                 ' engaged. Otherwise hand off to NearZeroFlowHelper.
-                                If Abs(ValveFlowEst) > 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(Rho * 62.375) * CommonNumbers.Sqrt(0.0001) Or (loops < 3) Or (Fs2Dgcm <> 0) Then
+                                If Abs(ValveFlowEst) > 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(Rho * 62.375) * CommonNumbers.Sqrt(0.0001) Or (loops < 3) Or (NearZeroState <> 0) Then
                                     If DpAbs <> 0 Then
-                                        SFnew = (Pstag1Dgcm - Pstag2Dgcm - DpHydro) / Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)
-                                        SFEFDgcm = CommonNumbers.Sqrt(DpAbs) * SFnew
+                                        DpSign = (Pstag1Dgcm - Pstag2Dgcm - DpHydro) / Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)
+                                        SqrtDp = CommonNumbers.Sqrt(DpAbs) * DpSign
                                     Else
-                                        ' SFEFDgcm divides the derivatives below, so a zero drop
+                                        ' SqrtDp divides the derivatives below, so a zero drop
                                         ' uses 1e-12 to keep them finite.
-                                        SFEFDgcm = 0.000000000001
+                                        SqrtDp = 0.000000000001
                                     End If
                                 Else
-                                    NearZeroFlowHelper(jct, Pstag1Dgcm, Pstag2Dgcm, Cv, mDotLossless, Fs2Dgcm, mDotValve)
-                                    If Fs2Dgcm < 0 Then
+                                    NearZeroFlowHelper(jct, Pstag1Dgcm, Pstag2Dgcm, Cv, mDotLossless, NearZeroState, mDotValve)
+                                    If NearZeroState < 0 Then
                                         Exit Sub
                                     Else
                                         DpAbs = Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)
-                                        SFnew = (Pstag1Dgcm - Pstag2Dgcm - DpHydro) / DpAbs
-                                        SFEFDgcm = CommonNumbers.Sqrt(DpAbs) * SFnew
+                                        DpSign = (Pstag1Dgcm - Pstag2Dgcm - DpHydro) / DpAbs
+                                        SqrtDp = CommonNumbers.Sqrt(DpAbs) * DpSign
                                     End If
                                 End If
 
                                 'Calculate variables for jacobian to be inverted
                                 With PipeObj(pipeSF)
-                                    ResSF = (ValveCoef * SFEFDgcm + Pstag1Dgcm * SFCoef + RHSSf) * (Pstag1Dgcm - .vp(1)) - .RTM(secNumSF)
-                                    dResSFdP1 = RHSSf - (.vp(1) - Pstag1Dgcm) * (SFCoef + ValveCoef / (2 * SFEFDgcm)) + ValveCoef * SFEFDgcm + SFCoef * Pstag1Dgcm
-                                    dResSFdP2 = ValveCoef * (.vp(1) - Pstag1Dgcm) / (2 * SFEFDgcm)
+                                    ResSF = (ValveCoef * SqrtDp + Pstag1Dgcm * SFCoef + RHSSf) * (Pstag1Dgcm - .vp(1)) - .RTM(secNumSF)
+                                    dResSFdP1 = RHSSf - (.vp(1) - Pstag1Dgcm) * (SFCoef + ValveCoef / (2 * SqrtDp)) + ValveCoef * SqrtDp + SFCoef * Pstag1Dgcm
+                                    dResSFdP2 = ValveCoef * (.vp(1) - Pstag1Dgcm) / (2 * SqrtDp)
                                 End With
                                 With PipeObj(pipeEF)
-                                    ResEF = (EFCoef * Pstag2Dgcm - ValveCoef * SFEFDgcm + RHSEf) * (Pstag2Dgcm - .vp(1)) - .RTM(secNumEF)
-                                    dResEFdP2 = RHSEf + (Pstag2Dgcm - .vp(1)) * (EFCoef + ValveCoef / (2 * SFEFDgcm)) - ValveCoef * SFEFDgcm + EFCoef * Pstag2Dgcm
-                                    dResEFdP1 = -ValveCoef * (Pstag2Dgcm - .vp(1)) / (2 * SFEFDgcm)
+                                    ResEF = (EFCoef * Pstag2Dgcm - ValveCoef * SqrtDp + RHSEf) * (Pstag2Dgcm - .vp(1)) - .RTM(secNumEF)
+                                    dResEFdP2 = RHSEf + (Pstag2Dgcm - .vp(1)) * (EFCoef + ValveCoef / (2 * SqrtDp)) - ValveCoef * SqrtDp + EFCoef * Pstag2Dgcm
+                                    dResEFdP1 = -ValveCoef * (Pstag2Dgcm - .vp(1)) / (2 * SqrtDp)
                                 End With
 
                                 'record best answers for states to pass out of subroutine
-                                If (Abs(ResSF) + Abs(ResEF)) < Eps1Dgcm And Pstag1Dgcm > PipeObj(pipeSF).vp(1) And Pstag2Dgcm > PipeObj(pipeEF).vp(1) Then
-                                    Pstag1New = Pstag1Dgcm
-                                    Pstag2New = Pstag2Dgcm
-                                    Eps1Dgcm = Abs(ResSF) + Abs(ResEF)
+                                If (Abs(ResSF) + Abs(ResEF)) < BestResidual And Pstag1Dgcm > PipeObj(pipeSF).vp(1) And Pstag2Dgcm > PipeObj(pipeEF).vp(1) Then
+                                    Pstag1Best = Pstag1Dgcm
+                                    Pstag2Best = Pstag2Dgcm
+                                    BestResidual = Abs(ResSF) + Abs(ResEF)
                                     loops = 0
                                 End If
 
-                                ' Setting iter to N1 makes the end-of-pass check below fire on
+                                ' Setting iter to iterLimit makes the end-of-pass check below fire on
                                 ' this loop.
                                 If loops > LoopMax Then
-                                    iter = N1
-                                ElseIf Fs2Dgcm <> 0 And loops > 2 Then
-                                    iter = N1
+                                    iter = iterLimit
+                                ElseIf NearZeroState <> 0 And loops > 2 Then
+                                    iter = iterLimit
                                 End If
 
                                 ' Solve 2x2 system
                                 DeltaP1 = (ResEF * dResSFdP2 - ResSF * dResEFdP2) / (dResSFdP1 * dResEFdP2 - dResSFdP2 * dResEFdP1)
                                 DeltaP2 = (ResEF * dResSFdP1 - ResSF * dResEFdP1) / (dResSFdP2 * dResEFdP1 - dResSFdP1 * dResEFdP2)
                                 ' Convergence needs both relative steps under Eps and then both
-                                ' absolute residuals under Eps. With the helper engaged (Fs2Dgcm >
+                                ' absolute residuals under Eps. With the helper engaged (NearZeroState >
                                 ' 0), only the residual test applies.
-                                If ((Abs(DeltaP1) / Abs(Pstag1Dgcm) < Eps) And (Abs(DeltaP2) / Abs(Pstag2Dgcm) < Eps)) Or Fs2Dgcm > 0 Then
+                                If ((Abs(DeltaP1) / Abs(Pstag1Dgcm) < Eps) And (Abs(DeltaP2) / Abs(Pstag2Dgcm) < Eps)) Or NearZeroState > 0 Then
                                     If Abs(ResSF) < Eps And Abs(ResEF) < Eps Then
                                         FlowUpNewSF = (Cs - Pstag1Dgcm) / Fs
                                         FlowDnNewEF = (Pstag2Dgcm - Cp) / Fp
-                                        ' When Fs2Dgcm is 1, the flow set by NearZeroFlowHelper is
+                                        ' When NearZeroState is 1, the flow set by NearZeroFlowHelper is
                                         ' kept as it stands.
-                                        If Fs2Dgcm <> 1 Then mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(Rho * 62.375) * SFEFDgcm
-                                        PipeObj(pipeSF).VVSecNew(secNumSF) = VvSecOldSF + (PSI * (mDotValve - FlowUpNewSF) + (1 - PSI) * (FlowSF - FlowEF)) * DeltaTime / Rho
+                                        If NearZeroState <> 1 Then mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(Rho * 62.375) * SqrtDp
+                                        PipeObj(pipeSF).VVSecNew(secNumSF) = VvSecOldSF + (PSI * (mDotValve - FlowUpNewSF) + (1 - PSI) * (FlowSF - FlowUpOldSF)) * DeltaTime / Rho
                                         PipeObj(pipeEF).VVSecNew(secNumEF) = VvSecOldEF + (PSI * (FlowDnNewEF - mDotValve) + (1 - PSI) * (FlowDnEF - FlowSF)) * DeltaTime / Rho
 
                                         ' A converged state is accepted only with both pressures
@@ -244,20 +243,18 @@ Partial Module SolverTransient_Mod
                                             Exit Do
                                         End If
 
-                                        If iter < N1 Then
+                                        If iter < iterLimit Then
                                             ' The downstream side has fallen below vapor while the
                                             ' characteristics still give positive flow. Search for
                                             ' the P2 at which the known-pressure calculation
                                             ' returns Cv within 0.5%.
                                             If Pstag2Dgcm < PipeObj(pipeEF).vp(1) And ValveFlowCalc(Cs, Cp, Fs, Fp, Cv, Rho, DpHydro) > 0 Then
                                                 With PipeObj(pipeEF)
-                                                    Dim PStagGuess As Double = .PStagSecOld(secNumEF)
-                                                    Dim Pv As Double = .vp(1)
-                                                    SubVpCheck(Pstag2Dgcm, PStagGuess, Pv, DeltaT, jct, False)
+                                                    SubVpCheck(Pstag2Dgcm, .PStagSecOld(secNumEF), .vp(1), DeltaT, jct, False)
 
                                                     ' Try estimated flow and downstream pressure and if necessary modify estimates until
                                                     ' outlet pressure reaches vapor
-                                                    Dim LastValue As Integer = 0
+                                                    Dim SearchStage As Integer = 0
 
                                                     ' find P2 that holds system at vapor
                                                     For i As Integer = 1 To 1000
@@ -270,7 +267,7 @@ Partial Module SolverTransient_Mod
                                                                                    secVvEFIter, CvGuessgcm, OrificeStagStaticType)
                                                         Pstag1Dgcm = PipeObj(pipeSF).PStagSecNew(secNumSF)
                                                         'Use division to prevent machine sensitivity in convergence.
-                                                        Select Case LastValue
+                                                        Select Case SearchStage
                                                             ' Coarse-to-fine search: step up 0.01 until
                                                             ' CvGuessgcm reaches Cv, back down 0.001 until it
                                                             ' drops below, then up 0.0001. If the last stage
@@ -281,7 +278,7 @@ Partial Module SolverTransient_Mod
                                                                 If CvGuessgcm < Cv Then
                                                                     Pstag2Dgcm = Pstag2Dgcm + 1 / 100
                                                                 Else
-                                                                    LastValue = 1
+                                                                    SearchStage = 1
                                                                     Pstag2Dgcm = Pstag2Dgcm - 1 / 1000
                                                                 End If
                                                             Case 1
@@ -291,7 +288,7 @@ Partial Module SolverTransient_Mod
                                                                     If (Abs(CvGuessgcm - Cv) / Cv) < 0.005 Then
                                                                         Exit For
                                                                     Else
-                                                                        LastValue = 2
+                                                                        SearchStage = 2
                                                                         Pstag2Dgcm = Pstag2Dgcm + 1 / 10000
                                                                     End If
                                                                 End If
@@ -320,13 +317,11 @@ Partial Module SolverTransient_Mod
                                                 ' END of if valve is open from P2 side
                                             ElseIf Pstag1Dgcm < PipeObj(pipeSF).vp(1) Then
                                                 With PipeObj(pipeSF)
-                                                    Dim PStagGuess As Double = .PStagSecOld(secNumSF)
-                                                    Dim Pv As Double = .vp(1)
-                                                    SubVpCheck(Pstag1Dgcm, PStagGuess, Pv, DeltaT, jct, False)
+                                                    SubVpCheck(Pstag1Dgcm, .PStagSecOld(secNumSF), .vp(1), DeltaT, jct, False)
 
                                                     ' Try estimated flow and upstream pressure and if necessary modify estimates until
                                                     ' inlet pressure reaches vapor
-                                                    Dim LastValue As Integer = 0
+                                                    Dim SearchStage As Integer = 0
 
                                                     ' find P1 that holds system at vapor
                                                     For i As Integer = 1 To 1000
@@ -339,12 +334,12 @@ Partial Module SolverTransient_Mod
                                                                                    secVvEFIter, CvGuessgcm, OrificeStagStaticType)
                                                         Pstag2Dgcm = PipeObj(pipeEF).PStagSecNew(secNumEF)
                                                         'Use division to prevent machine sensitivity in convergence.
-                                                        Select Case LastValue
+                                                        Select Case SearchStage
                                                             Case 0
                                                                 If CvGuessgcm < Cv Then
                                                                     Pstag1Dgcm = Pstag1Dgcm + 1 / 100
                                                                 Else
-                                                                    LastValue = 1
+                                                                    SearchStage = 1
                                                                     Pstag1Dgcm = Pstag1Dgcm - 1 / 1000
                                                                 End If
                                                             Case 1
@@ -354,7 +349,7 @@ Partial Module SolverTransient_Mod
                                                                     If (Abs(CvGuessgcm - Cv) / Cv) < 0.005 Then
                                                                         Exit For
                                                                     Else
-                                                                        LastValue = 2
+                                                                        SearchStage = 2
                                                                         Pstag1Dgcm = Pstag1Dgcm + 1 / 10000
                                                                     End If
                                                                 End If
@@ -417,8 +412,8 @@ Partial Module SolverTransient_Mod
                                 ' Only the last pass reaches the fallback below. On earlier passes
                                 ' iter goes past iterLimit, and the next, more heavily damped pass
                                 ' starts.
-                                If iter = N1 Then
-                                    If g >= maxIter Then
+                                If iter = iterLimit Then
+                                    If passIndex >= lastPass Then
                                         ' JctType 20 junctions accept the current pressures on the
                                         ' last pass whatever the residual.
                                         If IsUnderTolerance Then
@@ -432,21 +427,21 @@ Partial Module SolverTransient_Mod
                                         End If
 
                                         'Fall back to the best recorded answers
-                                        Pstag1Dgcm = Pstag1New
-                                        Pstag2Dgcm = Pstag2New
+                                        Pstag1Dgcm = Pstag1Best
+                                        Pstag2Dgcm = Pstag2Best
 
                                         ' The sign and square-root drop are recomputed because the
                                         ' pressures have been replaced by the best recorded pair.
-                                        SFEFDgcm = CommonNumbers.Sqrt(Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)) * ((Pstag1Dgcm - Pstag2Dgcm - DpHydro) / Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro))
-                                        ResSF = (ValveCoef * SFEFDgcm + Pstag1Dgcm * SFCoef + RHSSf) * (Pstag1Dgcm - PipeObj(pipeSF).vp(1)) - PipeObj(pipeSF).RTM(secNumSF)
-                                        ResEF = (EFCoef * Pstag2Dgcm - ValveCoef * SFEFDgcm + RHSEf) * (Pstag2Dgcm - PipeObj(pipeEF).vp(1)) - PipeObj(pipeEF).RTM(secNumEF)
+                                        SqrtDp = CommonNumbers.Sqrt(Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)) * ((Pstag1Dgcm - Pstag2Dgcm - DpHydro) / Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro))
+                                        ResSF = (ValveCoef * SqrtDp + Pstag1Dgcm * SFCoef + RHSSf) * (Pstag1Dgcm - PipeObj(pipeSF).vp(1)) - PipeObj(pipeSF).RTM(secNumSF)
+                                        ResEF = (EFCoef * Pstag2Dgcm - ValveCoef * SqrtDp + RHSEf) * (Pstag2Dgcm - PipeObj(pipeEF).vp(1)) - PipeObj(pipeEF).RTM(secNumEF)
 
                                         ' On the first fallback with no helper engaged, run
                                         ' NearZeroFlowHelper and repeat the body with its state.
-                                        ' After that, Fs2Dgcm is nonzero and this branch is
+                                        ' After that, NearZeroState is nonzero and this branch is
                                         ' skipped.
-                                        If Fs2Dgcm = 0 Then
-                                            NearZeroFlowHelper(jct, Pstag1Dgcm, Pstag2Dgcm, Cv, mDotLossless, Fs2Dgcm, mDotValve)
+                                        If NearZeroState = 0 Then
+                                            NearZeroFlowHelper(jct, Pstag1Dgcm, Pstag2Dgcm, Cv, mDotLossless, NearZeroState, mDotValve)
                                             GoTo 100
                                         End If
 
@@ -458,8 +453,8 @@ Partial Module SolverTransient_Mod
                                             Exit Do
                                         End If
 
-                                        If Fs2Dgcm = 1 Then
-                                            NearZeroFlowHelper(jct, Pstag1Dgcm, Pstag2Dgcm, Cv, mDotLossless, Fs2Dgcm, mDotValve)
+                                        If NearZeroState = 1 Then
+                                            NearZeroFlowHelper(jct, Pstag1Dgcm, Pstag2Dgcm, Cv, mDotLossless, NearZeroState, mDotValve)
                                             IsConverged = True
                                             Exit Do
                                         End If
@@ -496,15 +491,11 @@ Partial Module SolverTransient_Mod
                         ' Both pressures pass through the vapor check before the final flow is
                         ' derived from them.
                         With PipeObj(pipeSF)
-                            Dim PStagGuess As Double = .PStagSecOld(secNumSF)
-                            Dim Pv As Double = .vp(1)
-                            SubVpCheck(Pstag1Dgcm, PStagGuess, Pv, DeltaTime, jct, False)
+                            SubVpCheck(Pstag1Dgcm, .PStagSecOld(secNumSF), .vp(1), DeltaTime, jct, False)
                         End With
 
                         With PipeObj(pipeEF)
-                            Dim PStagGuess As Double = .PStagSecOld(secNumEF)
-                            Dim Pv As Double = .vp(1)
-                            SubVpCheck(Pstag2Dgcm, PStagGuess, Pv, DeltaTime, jct, False)
+                            SubVpCheck(Pstag2Dgcm, .PStagSecOld(secNumEF), .vp(1), DeltaTime, jct, False)
                         End With
 
                         DpAbs = Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)
@@ -512,8 +503,8 @@ Partial Module SolverTransient_Mod
                         ' Below a drop of 1e-14 the sign division is meaningless, so the lossless
                         ' calculation sets the flow instead.
                         If DpAbs > 0.00000000000001 Then
-                            SFnew = (Pstag1Dgcm - Pstag2Dgcm - DpHydro) / Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)
-                            SFEFDgcm = CommonNumbers.Sqrt(DpAbs) * SFnew
+                            DpSign = (Pstag1Dgcm - Pstag2Dgcm - DpHydro) / Abs(Pstag1Dgcm - Pstag2Dgcm - DpHydro)
+                            SqrtDp = CommonNumbers.Sqrt(DpAbs) * DpSign
                         Else
                             JctCalcLosslessDGCM(jct, True, mDotValve)
                             Return
@@ -522,8 +513,8 @@ Partial Module SolverTransient_Mod
                         FlowUpNewSF = (Cs - Pstag1Dgcm) / Fs
                         FlowDnNewEF = (Pstag2Dgcm - Cp) / Fp
                         ' The square-root law means four times the drop gives twice the flow. The
-                        ' sign of SFEFDgcm carries the direction.
-                        mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * SFEFDgcm
+                        ' sign of SqrtDp carries the direction.
+                        mDotValve = 0.0022280100000000003 * Cv * CommonNumbers.Sqrt(JctObj(jct).rho * 62.375) * SqrtDp
 
                         ' The SF section's downstream flow and the EF section's upstream flow both
                         ' equal the valve flow, so mass passes through the junction unchanged.
@@ -546,10 +537,10 @@ Partial Module SolverTransient_Mod
 
                             Dim TestFileName As String = "S:\DGCM_Testing\ValveTest_J" & CStr(JctObj(jct).Number) & ".txt"
                             Dim TestFileTextLine As String = CStr(iter) & vbTab &
-                                    CStr(g) & vbTab &
+                                    CStr(passIndex) & vbTab &
                                     CStr(Pstag1Dgcm) & vbTab &
                                     CStr(Pstag2Dgcm) & vbTab &
-                                    CStr(Eps1Dgcm) & vbCrLf
+                                    CStr(BestResidual) & vbCrLf
                             FileIO.FileSystem.WriteAllText(TestFileName, TestFileTextLine, True)
 
                         End If
