@@ -389,13 +389,6 @@ Partial Public Module GlobalDeclarations
         cvoverrideStateOverrideActive = 1
     End Enum
 
-    Public Enum devComponents
-        FullStop = 20
-        PartShut = 9
-        ManEffBlow = 15
-        PressureGrid = 6
-    End Enum
-
     Public Enum diaChangeEnum
         diaInput = 0
         diaSolverReduced = 1
