@@ -360,10 +360,10 @@ Partial Public Module GlobalDeclarations
         cvStateFailedOpen = 1
         cvStateFailedOpenPermanent = 2
         cvStateFailedClosed = 3
-        cvStateOpeningTowardsControl = 4
-        cvStateClosingTowardsControl = 5
-        cvStateOpeningTowardsFailure = 6
-        cvStateClosingTowardsFailure = 7
+        cvStateClosingTowardsFailure = 4
+        cvStateOpeningTowardsFailure = 5
+        cvStateOpeningTowardsControl = 6
+        cvStateClosingTowardsControl = 7
         cvStateFailedClosedPermanent = 8
         cvStateOverrideControl = 9
         cvStateCvTrasnsientAfterControl = 10
