@@ -63,16 +63,16 @@ Partial Public Class Pump
 End Class
 
 Partial Public Class CheckValve
-    ''' <summary>The Cv-against-angle line at an angle (deg): the slope and intercept of the segment of the Cv table (angle, Cv) around it.</summary>
+    ''' <summary>The Cv-against-angle line at an angle (deg): the intercept and slope of the segment of the Cv table (angle, Cv) around it.</summary>
     Public CvThetaData As New RawDataSet
     Public CvLengthData As New RawDataSet
 
-    Public Sub GetCvThetaLineConstants(jct As Integer, Theta As Double, ByRef Slope As Double, ByRef Intercept As Double, Optional Reserved1 As Double = 0, Optional Reserved2 As Double = 0)
+    Public Sub GetCvThetaLineConstants(jct As Integer, Theta As Double, ByRef Intercept As Double, ByRef Slope As Double, Optional Reserved1 As Double = 0, Optional Reserved2 As Double = 0)
         LineAt(CvThetaData, Theta, Slope, Intercept)
     End Sub
 
     ''' <summary>The Cv-against-disk-position line at a position (the Cv table (position, Cv)).</summary>
-    Public Sub GetCvLengthLineConstants(jct As Integer, Position As Double, ByRef Slope As Double, ByRef Intercept As Double)
+    Public Sub GetCvLengthLineConstants(jct As Integer, Position As Double, ByRef Intercept As Double, ByRef Slope As Double)
         LineAt(CvLengthData, Position, Slope, Intercept)
     End Sub
 
