@@ -266,7 +266,7 @@ Partial Public Class JunctionCommon
         End If
     End Sub
 
-    ''' <summary>The status of the partially full pipes at the junction: the lowest status of its pipes (0 full).</summary>
+    ''' <summary>The status of the partially full pipes at the junction: the highest status of its pipes (0 full).</summary>
     Public Sub UpdatePartialPipeStatus()
         Dim Status = 0
         For i As Integer = 1 To NumberOfPipes()

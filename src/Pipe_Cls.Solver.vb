@@ -13,7 +13,6 @@ Partial Public Class Pipe_Cls
     ' Input
     ''' <summary>Inner diameter (ft) by diaChangeEnum: the input and the one the solver uses (the input when not set).</summary>
     Public IDFeet() As Double = {0, 0}
-    ''' <summary>The wave speed the user gave (ft/s); the solver uses the one the sectioning gives, L / (NSections * TimeStep).</summary>
     Public BeginElevation As Double, EndElevation As Double
     ''' <summary>Darcy friction factor, used when the steady flow is zero and no loss can be taken from the steady pressures.</summary>
     Public FrictionFactor As Double = 0.02
