@@ -271,8 +271,6 @@ Partial Module SolverTransient_Mod
         Dim CpSec As Double, CMSec As Double, BPSec As Double, BMSec As Double
         Dim SectionStart, SectionStop, SectionIncrement As Int64
 
-        SectionIncrement = 1
-
         ' Sections 0 and NSections are never solved here. Their values come from the junction
         ' routines such as UpdateData_KnownFlow.
         For PipeIndex = 1 To MaxPipeIndex

@@ -220,7 +220,7 @@ Partial Module SolverTransient_Mod
             Dim CpSec, CMSec, BPSec, BMSec As Double
             Dim BV, BB, dtrp, A, B As Double
 
-            Dim SecIncrement As Long = 1
+            Dim SecIncrement As Long
             Dim bSolutionStartPoint As Long
             Dim bSolutionEndPoint As Long
             For iPipe = startpipe To endpipe
