@@ -191,7 +191,7 @@ Partial Module SolverTransient_Mod
 		If JctObj(jct).JctType = ComponentData.JunctionTypeEnum.JctTypeSurgeTank Then
 			If JctObj(jct).JSurgeTank.UseTankAccumulatedVolData = 0 Then
 				Sum_Num = Sum_Num + G * DeltaTime * FlowRateOut / (2 * TankArea) * PressureConversion - LiquidHeight * G * rho * PressureConversion
-				Sum_Denom = Sum_Denom + G * DeltaTime / (2 * rho * TankArea) * PressureConversion
+				Sum_Denom = Sum_Denom + G * DeltaTime / (2 * TankArea) * PressureConversion
 			Else
 				' Liquid height after moving one step's volume at the current outflow; the head
 				' change becomes a per unit flow term.

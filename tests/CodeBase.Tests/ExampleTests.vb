@@ -55,6 +55,15 @@ Public Class ExampleTests
             ' The end-of-run check reports a tank 110 ft high overflowing.
             Run(Program, "SurgeTank.imp", Function(t) t.Replace("TankHeight= 150", "TankHeight= 110"))
             Assert.Contains(MessageManager.Messages, Function(m) m.Text.StartsWith("Surge tank J2 overflowed at"))
+            ' Closed over its water by a dipping tube, the tank squeezes its gas as p V^1.2 = constant,
+            ' and the junction stands at the gas pressure plus the water's head at every step.
+            Run(Program, "SurgeTank.imp", Function(t) t.Replace("TankHeightUnits= feet", "TankHeightUnits= feet" & vbLf & "JSurgeTank.DippingTubeUsed= True" & vbLf &
+                "JSurgeTank.DippingTubeBottomFt= 50" & vbLf & "JSurgeTank.PressureGas= 14.696" & vbLf & "JSurgeTank.Polytropic= 1.2"))
+            Dim Level = Jct(transJctOutEnum.eTransSurgeTankLevel, 2), Pressure = Jct(transJctOutEnum.transJctPressure, 2)
+            For i = 0 To Level.Length - 1
+                Dim GasPressure = 14.696 * ((150 - Level(0)) / (150 - Level(i))) ^ 1.2
+                Assert.InRange(Pressure(i) - GasPressure - 62.3 * Level(i) / 144, -0.001, 0.001)
+            Next
 
             ' Relief valve: it opens at 100 psid and holds the branch at about 164.4 psia (313 psia
             ' without it), passing about 135.9 lbm/s.
