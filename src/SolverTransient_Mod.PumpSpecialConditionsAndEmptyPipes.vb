@@ -262,11 +262,10 @@ Partial Module SolverTransient_Mod
         'for adjacent junctions still need to calculate the flowrate in the junction along this pipe
         If GetJctFlowRate Then
             With JctObj(jct)
-                ' The loop stops at the first connection that is not the empty pipe. The sign of
-                ' that connection picks which end's flow is read. JctFlowRate is left unchanged if
-                ' every connection is the empty pipe.
+                ' The empty pipe's own connection sign picks which of its ends, the one at this
+                ' junction, is read.
                 For Jx = 1 To .NumberOfPipes
-                    If .PipeIndex(Jx) <> DPipe Then
+                    If .PipeIndex(Jx) = DPipe Then
                         If .PipeIndexSigned(Jx) > 0 Then
                             With PipeObj(DPipe)
                                 'flow at downstream end
