@@ -178,7 +178,7 @@ Partial Module SolverTransient_Mod
 			With PipeObj(PipeUp)
 				'Calculate first VVSecNew using PUnstead / known RTM value
 				If (.PInteriorNew(UpPipeSec) < .vp(1) And .PInteriorOld(UpPipeSec) > .vp(1) And .PStagSecNew(UpPipeSec) < 10 * .vp(1)) Then
-					dPdT = (.vp(1) - .PInteriorNew(UpPipeSec)) / (.PStagSecOld(UpPipeSec) - .PInteriorNew(UpPipeSec)) * DeltaTime
+					dPdT = (.vp(1) - .PInteriorNew(UpPipeSec)) / (.PInteriorOld(UpPipeSec) - .PInteriorNew(UpPipeSec)) * DeltaTime
 					.VVSecNew(UpPipeSec) = .VVSecOld(UpPipeSec, True) + dPdT * PSI / .rho * (.FlowDnSecNew(UpPipeSec) - .FlowUpSecNew(UpPipeSec))
 				Else
 					' Above vapour pressure, the cavity volume follows the gas law RTM / (P - vp).
@@ -202,7 +202,7 @@ Partial Module SolverTransient_Mod
 			'Down Pipe
 			With PipeObj(DnPipe)
 				If (.PInteriorNew(DnPipeSec) < .vp(1) And .PInteriorOld(DnPipeSec) > .vp(1) And .PStagSecNew(DnPipeSec) < 10 * .vp(1)) Then
-					dPdT = (.vp(1) - .PInteriorNew(DnPipeSec)) / (.PStagSecOld(DnPipeSec) - .PInteriorNew(DnPipeSec)) * DeltaTime
+					dPdT = (.vp(1) - .PInteriorNew(DnPipeSec)) / (.PInteriorOld(DnPipeSec) - .PInteriorNew(DnPipeSec)) * DeltaTime
 					.VVSecNew(DnPipeSec) = .VVSecOld(DnPipeSec, True) + dPdT * PSI / .rho * (.FlowDnSecNew(DnPipeSec) - .FlowUpSecNew(DnPipeSec))
 				Else
 					If (.PStagSecNew(DnPipeSec) > .vp(1)) Then

@@ -97,7 +97,7 @@ Partial Module SolverTransient_Mod
                                     ' Same linear split as in InteriorPipeDGCM. Only the part of
                                     ' DeltaTime after pressure crossed vp(1) adds cavity volume,
                                     ' and it uses only the PSI-weighted new flows.
-                                    TimeBelowVaporOverRho = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PStagSecOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
+                                    TimeBelowVaporOverRho = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PInteriorOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
                                     .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + TimeBelowVaporOverRho * PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc))
                                 Else
                                     .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + (PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc)) + (1.0F - PSI) * (.FlowDnSecOld(SectionOfCalc) - .FlowUpSecOld(SectionOfCalc))) * DeltaTime / .rho
@@ -128,7 +128,7 @@ Partial Module SolverTransient_Mod
                                 SubVpCheck(.PStagSecNew(SectionOfCalc), .PStagSecOld(SectionOfCalc), .vp(1), DeltaTime, jct)
 
                                 If .PInteriorNew(SectionOfCalc) < .vp(1) And .PInteriorOld(SectionOfCalc) > .vp(1) Then
-                                    TimeBelowVaporOverRho = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PStagSecOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
+                                    TimeBelowVaporOverRho = (.vp(1) - .PInteriorNew(SectionOfCalc)) / (.PInteriorOld(SectionOfCalc) - .PInteriorNew(SectionOfCalc)) * DeltaTime / .rho
                                     .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + TimeBelowVaporOverRho * PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc))
                                 Else
                                     .VVSecNew(SectionOfCalc) = .VVSecOld(SectionOfCalc, True) + (PSI * (.FlowDnSecNew(SectionOfCalc) - .FlowUpSecNew(SectionOfCalc)) + (1.0F - PSI) * (.FlowDnSecOld(SectionOfCalc) - .FlowUpSecOld(SectionOfCalc))) * DeltaTime / .rho
@@ -566,9 +566,9 @@ Partial Module SolverTransient_Mod
             ' calling this routine.
             If .PInteriorNew(nSec) < .vp(1) And .PInteriorOld(nSec) > .vp(1) Then
                 ' TimeBelowVapor is the part of the step spent below vapor pressure, assuming a linear change.
-                ' For example, PStagSecOld 30, PInteriorNew -10 and vp 0 give 10/40, so a quarter
+                ' For example, PInteriorOld 30, PInteriorNew -10 and vp 0 give 10/40, so a quarter
                 ' of DeltaTime.
-                TimeBelowVapor = (.vp(1) - .PInteriorNew(nSec)) / (.PStagSecOld(nSec) - .PInteriorNew(nSec)) * DeltaTime
+                TimeBelowVapor = (.vp(1) - .PInteriorNew(nSec)) / (.PInteriorOld(nSec) - .PInteriorNew(nSec)) * DeltaTime
                 VVSecNew = .VVSecOld(nSec, True) + TimeBelowVapor * PSI / .rho * (FlowDnNew - FlowUpNew)
             Else
                 VVSecNew = .VVSecOld(nSec, True) + (DeltaTime / .rho) * (PSI * (FlowDnNew - FlowUpNew) + (1.0F - PSI) * (.FlowDnSecOld(nSec) - .FlowUpSecOld(nSec)))

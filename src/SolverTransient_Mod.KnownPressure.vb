@@ -477,9 +477,9 @@ Partial Module SolverTransient_Mod
                             If .PInteriorNew(sectionNumber) < .vp(1) And .PInteriorOld(sectionNumber) > .vp(1) Then
                                 ' This branch runs when the interior pressure crossed below vp(1)
                                 ' during this step. pInt becomes the part of DeltaTime after the
-                                ' crossing. For example, vp(1) = 2, PInteriorNew = 0, PStagSecOld
+                                ' crossing. For example, vp(1) = 2, PInteriorNew = 0, PInteriorOld
                                 ' = 8 and DeltaTime = 0.01 give 2/8 * 0.01 = 0.0025.
-                                pInt = (.vp(1) - .PInteriorNew(sectionNumber)) / (.PStagSecOld(sectionNumber) - .PInteriorNew(sectionNumber)) * DeltaTime
+                                pInt = (.vp(1) - .PInteriorNew(sectionNumber)) / (.PInteriorOld(sectionNumber) - .PInteriorNew(sectionNumber)) * DeltaTime
                                 If JctObj(jct).JctType = 1 Then
                                     p = .VVSecOld(sectionNumber, True) + pInt * PSI / .rho * FlowInSum
                                 Else

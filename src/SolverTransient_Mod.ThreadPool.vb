@@ -351,8 +351,8 @@ Partial Module SolverTransient_Mod
                                 ' The interior pressure fell through vapour pressure during this
                                 ' step, so the cavity only grows for the part of the step after
                                 ' the crossing. For example, with vp = 0.5, new pressure = -1.5
-                                ' and old pressure = 3.5, dtrp = 2 / 5 = 0.4 of DeltaTime.
-                                dtrp = (pPipe.vp(pPipe.ThermalCodeNum) - pPipe.PInteriorNew(iSection)) / (pPipe.PStagSecOld(iSection) - pPipe.PInteriorNew(iSection)) * DeltaTime
+                                ' and old interior pressure = 3.5, dtrp = 2 / 5 = 0.4 of DeltaTime.
+                                dtrp = (pPipe.vp(pPipe.ThermalCodeNum) - pPipe.PInteriorNew(iSection)) / (pPipe.PInteriorOld(iSection) - pPipe.PInteriorNew(iSection)) * DeltaTime
 
                                 pPipe.VVSecNew(iSection) = pPipe.VVSecOld(iSection) + (dtrp * PSI / pPipe.rho) * (pPipe.FlowDnSecNew(iSection) - pPipe.FlowUpSecNew(iSection))
                             Else
