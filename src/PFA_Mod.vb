@@ -293,7 +293,7 @@ Module PFA_Mod
                         .TransientModel = ComponentData.JctPumpModelEnum.TimeDependent
 
                         'y units
-                        PulseUnits = ComponentData.PFAParameters.PFAPulseMagnitudeUnits
+                        PulseUnits = LocalPFAParams.PFAPulseMagnitudeUnits
                         If CommonStrings.UnitsExist(PulseUnits) Then
                             .TransientData(TransientCt).YUnits(1) = PulseUnits
                         Else

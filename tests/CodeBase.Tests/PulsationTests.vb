@@ -180,6 +180,12 @@ Public Class PulsationTests
         End With
         PFA_Mod.ApplyPulse(Params, -1, Changed)
         Assert.False(Changed)
+        ' A pump's pulse is in the pump's own flow units, whatever the project's pulse last had.
+        ComponentData.PFAParameters.PFAPulseMagnitudeUnits = "gal/min"
+        Pump.JPump.IsFixedFlowPump = True : Pump.JPump.DesignFlowHead = 10 : Pump.JPump.DesignFlowHeadUnits = "ft3/sec"
+        Params.PFAPulseLocationTag = 5
+        PFA_Mod.ApplyPulse(Params, -1, Changed)
+        Assert.Equal("ft3/sec", Pump.JPump.TransientData(0).YUnits(1))
 
         ' The panel's data section drops a location that is no longer an assigned flow or a pump.
         ComponentData.PFAParameters = New ComponentData.PFAParamsStruct With {.PFAPulseLocationTag = 2, .PFAPulseLocationJctIndex = 3}
