@@ -27,6 +27,7 @@ Public Class Checkpoint
         Public mvarGasCriticalPressureRatio As Double
         Public mvarGasPressurePSIA As Double
         Public mvarGasDensityLBM_FT3 As Double
+        Public mvarGasTemperatureDEGR As Double
         Public mvarGasSegmentList As List(Of CheckpointGasSegment)
         Public mvarDrainedJunctionsList As List(Of Integer)
         Public mvarSplitBubbleGasSegmentLists As List(Of List(Of CheckpointGasSegment))

@@ -618,6 +618,7 @@ Friend Class GasBubble
             Gas_CompressionExpansionPolytropicIndex = .mvarGasCompressionExpansionPolytropicIndex
             Gas_SpecificGasConstant = .mvarGasSpecificGasConstant
             Gas_CriticalPressureRatio = .mvarGasCriticalPressureRatio
+            Initial_GasTemperatureDEGR = .mvarGasTemperatureDEGR
 
             ' Restored segments keep their stored IDs. Drained junctions come from the checkpoint
             ' list, not from the segments.
@@ -898,6 +899,7 @@ Friend Class GasBubble
             .mvarGasCriticalPressureRatio = Gas_CriticalPressureRatio
             .mvarGasPressurePSIA = Next_GasPressurePSIA
             .mvarGasDensityLBM_FT3 = Next_GasDensityLBM_FT3
+            .mvarGasTemperatureDEGR = Initial_GasTemperatureDEGR
 
             Checkpoint.CopyList(List_WorkingDrainedJunctions, .mvarDrainedJunctionsList)
             .mvarGasSegmentList = New List(Of Checkpoint.CheckpointGasSegment)
