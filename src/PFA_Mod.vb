@@ -1827,7 +1827,12 @@ Module PFA_Mod
         CompressorPistonHalfStrokeLengthFeet = 0.5 * CompressorPistonFullStrokeLengthFeet
         CompressorPistonRodLengthFeet = ComponentData.PFAParameters.PFAPumpRodLength * Units_Mod.Convert_To_Feet(ComponentData.PFAParameters.PFAPumpRodLengthUnits)
         CompressorPistonBoreFeet = ComponentData.PFAParameters.PFAPumpBore * Units_Mod.Convert_To_Feet(ComponentData.PFAParameters.PFAPumpBoreUnits)
-        CompressorClearanceLengthInches = ComponentData.PFAParameters.PFAPumpClearance
+        ' The pulsation panel gives the clearance as a percentage of the stroke.
+        If ComponentData.PFAParameters.PFAPumpClearanceUnits = "Percent" Then
+            CompressorClearanceLengthInches = ComponentData.PFAParameters.PFAPumpClearance / 100 * CompressorPistonFullStrokeLengthFeet * 12
+        Else
+            CompressorClearanceLengthInches = ComponentData.PFAParameters.PFAPumpClearance * Units_Mod.Convert_To_Feet(ComponentData.PFAParameters.PFAPumpClearanceUnits) * 12
+        End If
 
         ' The valve timing angles returned here feed every call of
         ' GetMulticylinderVolumetricFlow_Liquid below.

@@ -234,8 +234,8 @@ Public Class ResultsTests
     End Sub
 
     ''' <summary>
-    ''' A triplex single-acting plunger pump (junction 2, 4 in bore, 6 in stroke, 24 in rod, 1 in
-    ''' clearance) at 300 RPM from 20 to 1020 psia into a pipe of water (K 319000 psi), dt 1 ms.
+    ''' A triplex single-acting plunger pump (junction 2, 4 in bore, 6 in stroke, 24 in rod, 16.7 %
+    ''' clearance: 1 in) at 300 RPM from 20 to 1020 psia into a pipe of water (K 319000 psi), dt 1 ms.
     ''' </summary>
     Public Shared Sub PumpCycle()
         SystemData = New SystemDataType With {.BulkModulus = 319000, .BulkModulusUnits = "psia"}
@@ -250,7 +250,7 @@ Public Class ResultsTests
         With PFAParameters
             .PFAPulseLocationTag = 2 : .PFAPumpNumHeads = 3
             .PFAPumpBore = 4 : .PFAPumpBoreUnits = "inches" : .PFAPumpStroke = 6 : .PFAPumpStrokeUnits = "inches"
-            .PFAPumpRodLength = 24 : .PFAPumpRodLengthUnits = "inches" : .PFAPumpClearance = 1 : .PFAPumpClearanceUnits = "inches"
+            .PFAPumpRodLength = 24 : .PFAPumpRodLengthUnits = "inches" : .PFAPumpClearance = 100 / 6 : .PFAPumpClearanceUnits = "Percent"
             .PFAPumpSuctionPress = 20 : .PFAPumpSuctionPressUnits = "psia" : .PFAPumpDischargePress = 1020 : .PFAPumpDischargePressUnits = "psia"
         End With
         PFA_Mod.CalcReciprocatingPumpForcingFunction(300)
