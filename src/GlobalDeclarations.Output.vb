@@ -13,8 +13,8 @@ Partial Public Module GlobalDeclarations
     End Enum
 
     ''' <summary>
-    ''' The junction values the transient output file holds. The weir's upstream liquid height is
-    ''' asked for by its number (36).
+    ''' The junction values the transient output file holds. The level (eTransSurgeTankLevel) is a
+    ''' surge tank's or a tank's. The weir's upstream liquid height is asked for by its number (36).
     ''' </summary>
     Public Enum transJctOutEnum
         transJctPressure = 0

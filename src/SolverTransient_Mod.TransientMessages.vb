@@ -77,7 +77,7 @@ Partial Module SolverTransient_Mod
 
                             '   Determine if tank is drained.
 
-                            TransOutFile.GetRangeJunctionWHValues(transJctOutEnum.transJctMassIn, JctObj(CurrentJunctionTag).Number, LastRecordIndex, TimeDataArray, 0, -1, 0, TransientControl.TotalTimeSteps, "None", True, False, Nothing, False, , -1, -1)
+                            TransOutFile.GetRangeJunctionWHValues(transJctOutEnum.eTransSurgeTankLevel, JctObj(CurrentJunctionTag).Number, LastRecordIndex, TimeDataArray, 0, -1, 0, TransientControl.TotalTimeSteps, "None", True, False, Nothing, False, , -1, -1)
 
                             ' MaxMinSet returns the extreme value and puts its position in the
                             ' time-data array into TimeOfMinimum and TimeOfMaximum.

@@ -111,7 +111,11 @@ Partial Public Class TransientOutputFile
         For j = 1 To MaxJctIndex
             With JctObj(j)
                 Line.Append(vbTab).Append(Num(.TransientJctPressure)).Append(vbTab).Append(Num(.TransientJctNetFlow))
-                Line.Append(vbTab).Append(Num(SubObjectValue(JctObj(j), "JSurgeTank", "LiquidHeightFt")))
+                ' The level: a surge tank's, or a tank's height above its bottom (an infinite
+                ' tank's surface elevation), as ChkTankEmptyAndPipeElev reads it.
+                Dim Level = SubObjectValue(JctObj(j), "JSurgeTank", "LiquidHeightFt")
+                If .JctType = junctionEnum.Tank Then Level = If(.JTank.TankType = tankBaseTypeEnum.InfiniteTank, .JTank.LiquidElevationFt, .JTank.LiquidHeightFt)(LiqLevelEnum.LiqLevelHydro)
+                Line.Append(vbTab).Append(Num(Level))
                 Line.Append(vbTab).Append(Num(SubObjectValue(JctObj(j), "JAirValve", "GasVolume")))
                 Line.Append(vbTab).Append(Num(SubObjectValue(JctObj(j), "JWeir", "LiquidUpHeightFt")))
             End With
@@ -148,7 +152,7 @@ Partial Public Class TransientOutputFile
         For j = 1 To MaxJctIndex
             Dim Jct = $"J{JctObj(j).Number} "
             Jcts.Add(CStr(JctObj(j).Number))
-            Columns.AddRange({Jct & "P (psia)", Jct & "MassIn (lbm/s)", Jct & "SurgeTankLevel (ft)", Jct & "AirValveGasVolume (ft3)", Jct & "WeirUpHeight (ft)"})
+            Columns.AddRange({Jct & "P (psia)", Jct & "MassIn (lbm/s)", Jct & "Level (ft)", Jct & "AirValveGasVolume (ft3)", Jct & "WeirUpHeight (ft)"})
         Next
         Writer.WriteLine("PIPES" & vbTab & String.Join(vbTab, Pipes))
         Writer.WriteLine("JUNCTIONS" & vbTab & String.Join(vbTab, Jcts))

@@ -42,6 +42,14 @@ Public Class SolverTests
             TransOutFile.GetRangePipeWHValues(transFilePipeEnum.transFilePipePressureStag, 1, 10, 0, Valve, 0, 0, 0, 1000, "None")
             Assert.True(Flow.Skip(1).All(Function(q) Math.Abs(q) < 0.001))
             Assert.InRange(Valve(1) - 44.513, 268.94 * 0.98, 268.94 * 1.02)
+
+            ' The reservoir made a standpipe of 100 ft² filled to 100 ft of its 120: the check of the
+            ' archived results reads its level, and finds it not drained.
+            FORMMDI.OpenProject(ProgramHarness.ExampleCopy("ReservoirPipeValve.imp", Function(t) t.Replace("JTank.TankType= 0", "JTank.TankType= 1" & vbLf &
+                "JTank.TankAreaFt2= 100" & vbLf & "JTank.TankHeightFt= 120" & vbLf & "JTank.LiquidHeightFt= 100 100")))
+            FORMMDI.tb_Analysis_Run.PerformClick()
+            SolverTransient_Mod.ChkTankEmptyAndPipeElev(True)
+            Assert.False(JctObj(1).JTank.TankDrainedFlag)
         End Using
     End Sub
 
