@@ -113,8 +113,8 @@ Partial Public Class TransientOutputFile
                 Line.Append(vbTab).Append(Num(.TransientJctPressure)).Append(vbTab).Append(Num(.TransientJctNetFlow))
                 ' The level: a surge tank's, or a tank's height above its bottom (an infinite
                 ' tank's surface elevation), as ChkTankEmptyAndPipeElev reads it.
-                Dim Level = SubObjectValue(JctObj(j), "JSurgeTank", "LiquidHeightFt")
-                If .JctType = junctionEnum.Tank Then Level = If(.JTank.TankType = tankBaseTypeEnum.InfiniteTank, .JTank.LiquidElevationFt, .JTank.LiquidHeightFt)(LiqLevelEnum.LiqLevelHydro)
+                Dim Level = If(.JctType <> junctionEnum.Tank, SubObjectValue(JctObj(j), "JSurgeTank", "LiquidHeightFt"),
+                               If(.JTank.TankType = tankBaseTypeEnum.InfiniteTank, .JTank.LiquidElevationFt, .JTank.LiquidHeightFt)(LiqLevelEnum.LiqLevelHydro))
                 Line.Append(vbTab).Append(Num(Level))
                 Line.Append(vbTab).Append(Num(SubObjectValue(JctObj(j), "JAirValve", "GasVolume")))
                 Line.Append(vbTab).Append(Num(SubObjectValue(JctObj(j), "JWeir", "LiquidUpHeightFt")))
